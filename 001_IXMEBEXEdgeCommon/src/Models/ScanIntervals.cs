@@ -1,0 +1,54 @@
+using System;
+
+namespace IXMEBEX.Edge.Common.Models
+{
+    /// <summary>
+    /// <para>The local scanning intervals. Negative values mean not to AUTO-scan .This enumeration has a
+    /// <see cref="FlagsAttribute" />, allowing a bitwise combination of its member values.</para>
+    /// <para>NOTE: monitoring sessions are always of higher priority than the below, and should be accounted for
+    /// when calculating rollover values for daily scan counts.</para>
+    /// </summary>
+    [Flags]
+    public enum ScanIntervals : int
+    {
+        // Value is in seconds since last interval scan. Interval scanning is limited by roll over on daily scan count.
+
+        /// <summary>
+        /// (Default: 1hr) Errors are collected at this rate (in seconds). If this value is &lt; 0,
+        /// errors are never collected.
+        /// </summary>
+        Errors = 1 << 8,
+
+        /// <summary>
+        /// (Default: 12hr) Supplies are collected at this rate (in seconds).
+        /// If this value is &lt; 0, supplies are never collected.
+        /// </summary>
+        Supplies = 1 << 9,
+
+        /// <summary>
+        /// (Default: 12hrs) Meters are collected at this rate (in seconds). If this value
+        /// is &lt; 0, meters are never collected.
+        /// </summary>
+        Meters = 1 << 10,
+
+        /// <summary>
+        /// (Default: 12hrs) Attributes are collected at this rate (in seconds). If this
+        /// value is &lt; 0, attributes are never collected.
+        /// </summary>
+        Attributes = 1 << 11,
+
+        /// <summary>
+        /// (Default: 1hr) Legacy printers are collected at this rate (in seconds).
+        /// If this value is &lt; 0, excluded from collection.
+        /// </summary>
+        Legacy = 1 << 12,
+
+        /// <summary>
+        /// (Default: 24hr/Off) Onsite printers are collected at this rate (in seconds). Notifier and
+        /// interface identification will be performed at this interval unless onsite identification threshold
+        /// is triggered and forces an interface update. If this value is &lt;0,
+        /// excluded from collection.
+        /// </summary>
+        Onsite = 1 << 13,
+    }
+}

@@ -1,0 +1,7 @@
+namespace IXMEBEX.Edge.Engine.Helpers
+{
+    public interface IReconnectIntervalsFactory
+    {
+        IReconnectIntervals Create();
+    }
+}

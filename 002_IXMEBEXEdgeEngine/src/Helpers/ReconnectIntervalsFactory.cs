@@ -1,0 +1,10 @@
+namespace IXMEBEX.Edge.Engine.Helpers
+{
+    public class ReconnectIntervalsFactory : IReconnectIntervalsFactory
+    {
+        public IReconnectIntervals Create()
+        {
+            return new ReconnectIntervals(null);
+        }
+    }
+}

@@ -1,0 +1,9 @@
+namespace IXMEBEX.Edge.Engine.Models
+{
+    public class FileListRequest
+    {
+        public FileListRequest()
+        {
+        }
+    }
+}

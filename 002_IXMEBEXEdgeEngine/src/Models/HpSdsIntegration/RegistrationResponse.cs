@@ -1,0 +1,7 @@
+namespace IXMEBEX.Edge.Engine.Models.HpSdsIntegration
+{
+    public class RegistrationResponse
+    {
+        public string ApiKey { get; set; }
+    }
+}

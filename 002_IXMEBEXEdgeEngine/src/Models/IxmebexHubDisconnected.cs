@@ -1,0 +1,9 @@
+namespace IXMEBEX.Edge.Engine.Models
+{
+    public class IxmebexHubDisconnected
+    {
+        public IxmebexHubDisconnected()
+        {
+        }
+    }
+}

@@ -1,0 +1,11 @@
+namespace IXMEBEX.Edge.Engine.Models
+{
+    public class MemoryFileRequest : FileRequest
+    {
+        public MemoryFileRequest()
+        {
+        }
+
+        public byte[] FileBytes { get; set; }
+    }
+}

@@ -1,0 +1,8 @@
+namespace IXMEBEX.Edge.Engine.PlatformSpecific
+{
+    public enum PlatformPowerStates
+    {
+        Suspend = 0,
+        Resume = 1,
+    }
+}

@@ -1,0 +1,201 @@
+using IXMEBEX.Edge.Common;
+using IXMEBEX.Edge.Common.Communication;
+using IXMEBEX.Edge.Common.Models;
+using IXMEBEX.Edge.Engine.Communication;
+using IXMEBEX.Edge.Engine.Helpers;
+using IXMEBEX.Edge.Engine.Models;
+using IXMEBEX.Fallback.Onsite.Common.Models;
+using BriroVan.Engine;
+using Lextm.SharpSnmpLib;
+using NLog;
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Linq;
+using System.Text;
+
+namespace IXMEBEX.Edge.Engine.Scanning
+{
+    public sealed class OnsiteSnmpWrapper : EmbeddedEngineSnmp<MibOidData>, IOnsiteSnmp
+    {
+        public OnsiteSnmpWrapper(Communication.IAsyncSnmp snmp, SnmpDevice device) : base(snmp, device, CollectionEngineType.OnsiteSnmpWrapper)
+        { }
+
+        public Encoding LocalEncoding { get; set; } = Encoding.UTF8;
+
+        [Obsolete("Pulse manages SNMP retries and timeout settings")]
+        public int Timeout { get; set; }        
+
+        public bool IsZenviviaAgent
+        {
+            get
+            {
+                // 1.3.6.1.4.1.21866.1.1 is official ZENVIVIA SNMP descriptor for ssIpTxU
+                // 1.3.6.1.4.1.21866 is found on sysObjectID of most if not all agents
+                // 1.3.6.1.4.1.36425 is found on sysObjectID for gen2 or mib2+ibm branch and is the vendor's IANA enterprise code
+                return Get(MibBase.mgmt.mib2.system.sysObjectId.ToStringTrimmed()).Value.ToString().Equals("1.3.6.1.4.1.21866.1.1");
+            }
+        }
+
+        public MibOidData Get(string oid)
+        {
+            return PulseSnmpGet(new ObjectIdentifier(oid), LocalEncoding);
+        }
+
+        [Obsolete("Pulse manages SNMP retries and timeout settings")]
+        public MibOidData GetEx(string oid)
+        {
+            return Get(oid);
+        }
+
+        public MibOidData GetNext(string oid)
+        {
+            var data = PulseSnmpGetNext(new ObjectIdentifier(oid), LocalEncoding);
+            return data;
+        }
+
+        [Obsolete("Pulse manages SNMP retries and timeout settings")]
+        public MibOidData GetNextEx(string oid)
+        {
+            return GetNext(oid);
+        }
+
+        public List<int> GetEntireColumn(string startOid, string prefix, ref DataTable metersTable, string columnName, string valueType)
+        {
+            List<int> outputCollection = new List<int>();
+            metersTable.Columns.Add(columnName, columnName.Equals("ValueColumn") && (string.IsNullOrEmpty(valueType) || valueType.Equals("int")) ? typeof(int) : typeof(string));
+            MibOidData toUse;
+            string oid = startOid;
+            int rowNum = 0;
+            while (true)
+            {
+                try
+                {
+                    toUse = GetNextEx(prefix + oid);
+                    if (toUse == null || toUse.Value == null || startOid.Equals(toUse.ObjectIdentifier) || !toUse.ObjectIdentifier.Contains(startOid))
+                        break;
+
+                    rowNum++;
+                    oid = toUse.ObjectIdentifier;
+                    if (metersTable.Rows.Count < rowNum)
+                    {
+                        DataRow newRow = metersTable.NewRow();
+                        metersTable.Rows.Add(newRow);
+                    }
+                    if (int.TryParse(toUse.Value.ToString(), out int intVal))
+                    {
+                        if (intVal > 0)
+                            outputCollection.Add(rowNum);
+                        metersTable.Rows[rowNum - 1][columnName] = intVal <= 0 ? (object)DBNull.Value : intVal;
+                    }
+                    else
+                    {
+                        metersTable.Rows[rowNum - 1][columnName] = toUse.Value.ToString();
+                    }
+                }
+                catch (Exception ex)
+                {
+                    _log.Debug("GetEntireColumn error: " + ex.GetBaseException().Message);
+                    break;
+                }
+            }
+
+            return outputCollection;
+        }
+
+        public void GetSelectiveColumn(string startOid, string prefix, string columnIndex, ref DataTable metersTable, List<int> selectedRowIndexes)
+        {
+            string columnName = "Column" + columnIndex;
+            metersTable.Columns.Add(columnName, typeof(string));
+            string startingOid = startOid;
+            try
+            {
+                MibOidData toUse = GetNextEx(prefix + startingOid);
+                if (toUse == null || toUse.Value == null || !toUse.ObjectIdentifier.Contains(startOid))
+                    return;
+
+                startingOid = toUse.ObjectIdentifier;
+                foreach (var toFill in selectedRowIndexes)
+                {
+                    var newToUse = startingOid.Split('.');
+                    newToUse[newToUse.Length - 1] = toFill + "";
+                    startingOid = String.Join(".", newToUse);
+                    toUse = GetEx(prefix + startingOid);
+                    metersTable.Rows[toFill - 1][columnName] = toUse.Value.ToString();
+                }
+            }
+            catch (Exception ex)
+            {
+                _log.Debug("GetSelectiveColumn error: " + ex.GetBaseException().Message);
+            }
+        }
+
+        protected override MibOidData MapToMibResult(SnmpResult result, Encoding localEncoding, bool getNext = false)
+        {
+            if (result == null)
+                throw new ArgumentNullException(nameof(result), "Empty SnmpResult");
+
+            var outOid = result.RequestedOid?.ToString();
+            var responseOid = getNext ? result.ResponseOid?.ToString() ?? outOid : outOid;
+
+            MibOidData value = new MibOidData
+            {
+                Type = result.ResultType.Equals(SnmpType.ObjectIdentifier) ? result.Result.ToString().Trim('.') : result.ResultType.ToString(),
+                ObjectIdentifier = responseOid,
+            };
+
+            if (result is SnmpErrorResult && ((SnmpErrorResult)result).Exception is SnmpTimeoutException)
+            {
+                value.Value = string.Empty;
+                return value;
+            }
+
+            switch (result.ResultType)
+            {
+                case SnmpType.EndMarker:
+                case SnmpType.Null:
+                case SnmpType.EndOfMibView: // OID not increasing (possibly you used GET instead of GET NEXT or reached the end of the mib including +/-2 branches)
+                case SnmpType.NoSuchInstance: // Unknown value by your agent (maybe you requested a wrong OID?)
+                case SnmpType.NoSuchObject: // Unknown OID by your agent (maybe you requested a wrong OID?)
+                    value.Value = null;
+                    break;
+
+                case SnmpType.OctetString:
+                case SnmpType.ObjectIdentifier:
+                    value.Type = result.ResultType.ToString();
+                    if (OctetStringData.TryParse(result.Result, out OctetStringData o))
+                    {
+                        value.ValueByte = (byte[])o;
+                        value.Value = ByteDataToStringHpSafe(value.ValueByte, localEncoding);
+                    }
+                    break;
+
+                default:
+                    value.Type = result.ResultType.ToString();
+                    value.Value = result.Result.ToString();
+                    break;
+            }
+
+            string requestType = getNext ? "GETNEXT" : "GET";
+            if (_log.IsTraceEnabled)
+            {
+                _log.Trace($"Onsite SNMP processed result for Request[{requestType}:{outOid}] => {value.Value}");
+            }
+
+            return value;
+        }
+
+        internal static string ByteDataToStringHpSafe(byte[] data, Encoding encoding)
+        {
+            if (data == null)
+                return null;
+            if (data.Length >= 2 && data[0] == 0xFD && data[1] == 0xE8)
+            {
+                int skip = (data.Length >= 4 && data[2] == 1 && data[3] == 21) ? 4 : 2;
+                return encoding.GetString(data.Skip(skip).ToArray());
+            }
+            else
+                return encoding.GetString(data);
+        }
+    }
+}

@@ -1,0 +1,31 @@
+using IXMEBEX.Fallback.PELRARIO.Common.Models;
+using IXMEBEX.Fallback.Onsite.Common.Models;
+
+namespace IXMEBEX.Edge.Engine.Scanning
+{
+    public class SnmpWrapperFactory
+    {
+        public SnmpWrapperFactory(Communication.IAsyncSnmp snmp)
+        {
+            Snmp = snmp;
+        }
+
+        private Communication.IAsyncSnmp Snmp { get; }
+
+        public ILegacySnmp CreateLegacySnmp(Models.SnmpDevice device)
+        {
+            if (device == null)
+                return null;
+
+            return new LegacySnmpWrapper(Snmp, device);
+        }
+
+        public IOnsiteSnmp CreateOnsiteSnmp(Models.SnmpDevice device)
+        {
+            if (device == null)
+                return null;
+
+            return new OnsiteSnmpWrapper(Snmp, device);
+        }
+    }
+}

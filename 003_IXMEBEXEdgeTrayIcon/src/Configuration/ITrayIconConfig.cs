@@ -1,0 +1,7 @@
+namespace IXMEBEX.Edge.TrayIcon.Configuration
+{
+    public interface ITrayIconConfig
+    {
+        bool? RemoteEnabled { get; }
+    }
+}

@@ -1,0 +1,13 @@
+namespace DataConversion
+{
+    internal class ConfigKeys
+    {
+        internal static string PrimaryKeyName;
+        internal static string SecondaryKeyName;
+        internal static string TertiaryKeyName;
+
+        public ConfigKeys()
+        {
+        }
+    }
+}

@@ -1,0 +1,9 @@
+using System.Collections.Generic;
+
+namespace DataConversion
+{
+    internal interface IValueSource
+    {
+        Dictionary<string, string> Values { get; }
+    }
+}

@@ -1,0 +1,8 @@
+namespace DataConversion
+{
+    class TextConstants
+    {
+        internal static string LabelText;
+        internal static string FallbackText;
+    }
+}

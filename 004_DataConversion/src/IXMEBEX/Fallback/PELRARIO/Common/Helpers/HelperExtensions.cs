@@ -1,0 +1,113 @@
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Linq;
+using System.Net;
+using System.Net.NetworkInformation;
+using DataConversion;
+
+namespace IXMEBEX.Fallback.PELRARIO.Common.Helpers
+{
+    public static class HelperExtensions
+    {
+        internal static IPAddress GetNetworkAddress(this IPAddress address, IPAddress subnetMask)
+        {
+            var ipAdressBytes = address.GetAddressBytes();
+            var subnetMaskBytes = subnetMask.GetAddressBytes();
+
+            if (ipAdressBytes.Length != subnetMaskBytes.Length)
+                return null;
+
+            var broadcastAddress = new byte[ipAdressBytes.Length];
+            for (var i = 0; i < broadcastAddress.Length; i++)
+            {
+                broadcastAddress[i] = (byte)(ipAdressBytes[i] & subnetMaskBytes[i]);
+            }
+
+            return new IPAddress(broadcastAddress);
+        }
+        internal static bool IsLocalAddress(this IPAddress ipAddress)
+        {
+            return GetUnicastInfo().Any(unicatIpInfo => ipAddress.IsOnSubnet(unicatIpInfo.Address, unicatIpInfo.IPv4Mask));
+        }
+        private static IEnumerable<UnicastIPAddressInformation> GetUnicastInfo(string nicDescription = null)
+        {
+            foreach (var adapter in NetworkInterface.GetAllNetworkInterfaces())
+            {
+                if (nicDescription != null && nicDescription != adapter.Description)
+                    continue;
+                if (adapter.NetworkInterfaceType == NetworkInterfaceType.Loopback)
+                    continue;
+                if (adapter.OperationalStatus != OperationalStatus.Up)
+                    continue;
+                var properties = adapter.GetIPProperties();
+                foreach (var unicast in properties.UnicastAddresses)
+                    yield return unicast;
+            }
+        }
+        internal static bool IsNullOrWhiteSpace(this string testString)
+        {
+            return (testString ?? "").Trim().Length == 0;
+        }
+        internal static bool IsOnSubnet(this IPAddress address, IPAddress hostIp, IPAddress hostSubnet)
+        {
+            if (address == null || hostIp == null || hostSubnet == null)
+            {
+                return false;
+            }
+
+            var broadcast = GetNetworkAddress(address, hostSubnet);
+            var hostBroadcast = GetNetworkAddress(hostIp, hostSubnet);
+            return broadcast != null && broadcast.Equals(hostBroadcast);
+        }
+        public static string StripInvalidCharacters(this string dirtyString)
+        {
+            if (dirtyString.IsNullOrWhiteSpace())
+            {
+                return string.Empty;
+            }
+
+            var cleanedString = string.Empty;
+
+            int n = dirtyString.Length;
+            for (int ix = 0; ix < n; ++ix)
+            {
+                char ch = dirtyString[ix];
+                if (!char.IsControl(ch) && ch != '-')
+                {
+                    cleanedString += ch.ToString();
+                }
+            }
+
+            return cleanedString.Trim();
+        }
+        public static SerializableDictionary<TKey, TValue> ToSerializableDictionary<TKey, TValue, T>(
+          this IEnumerable<T> enumerable, Func<T, KeyValuePair<TKey, TValue>> func)
+        {
+            var dictionary = new SerializableDictionary<TKey, TValue>();
+
+            foreach (var item in enumerable)
+            {
+                var keyValue = func(item);
+                dictionary.Add(keyValue.Key, keyValue.Value);
+            }
+
+            return dictionary;
+        }
+        internal static bool TryParse<T>(this string input, out T output)
+        {
+            output = default(T);
+            try
+            {
+                var converter = TypeDescriptor.GetConverter(typeof(T));
+                output = (T)(converter.ConvertFromString(input));
+
+                return true;
+            }
+            catch (Exception)
+            {
+                return false;
+            }
+        }
+    }
+}

@@ -1,0 +1,18 @@
+using System;
+
+namespace IXMEBEX.Fallback.PELRARIO.Common
+{
+    public class PFValueState
+    {
+        public enum Enum
+        {
+            Unknown,
+            Complete,
+            OtherError,
+            Timeout,
+            Incomplete,
+            NotExist,
+            Masked
+        }
+    }
+}

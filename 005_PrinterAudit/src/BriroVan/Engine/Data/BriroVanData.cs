@@ -1,0 +1,67 @@
+using System;
+using System.Collections.Generic;
+using System.Reflection;
+using System.Xml.Serialization;
+using PrinterAudit;
+using Snmp;
+using IXMEBEX.Fallback.Onsite.Common.ScanData;
+
+
+namespace BriroVan.Engine.Data
+{
+  [Serializable]
+  public class BriroVanData
+  {
+    [XmlAttribute]
+    public string Version = VersionProvider.CurrentVersion().ToString();
+    [XmlAttribute]
+    public string EngineVersion = typeof (PrinterAuditCollector).Assembly.GetName().Version.ToString();
+    public List<ZENVIVIADevice> Devices = new List<ZENVIVIADevice>();
+    public DataCollectionErrors ErrorCode;
+    public string ErrorDetails = string.Empty;
+    public List<ExportDataItem> DevicesAsExportDataItems = new List<ExportDataItem>();
+
+    internal static void CopyAuditFields(
+      object auditDataObject,
+      PrinterAuditData auditDataSet)
+    {
+      foreach (AuditField auditField in PrinterAuditData.c748f13b89c6477fe72b0a5bb0da70b95)
+      {
+        if (auditDataSet.ca43b13c2011e969b4e1002ef8af97364(auditField) && auditDataSet[auditField] != null)
+        {
+          string name = Enum.GetName(typeof (AuditField), (object) auditField);
+          if (!string.IsNullOrEmpty(name))
+          {
+            FieldInfo field = auditDataObject.GetType().GetField(name);
+            if (field != (FieldInfo) null)
+            {
+              try
+              {
+                object value = SnmpValueConverter.ConvertValue(auditDataSet[auditField], field.FieldType);
+                field.SetValue(auditDataObject, value);
+              }
+              catch
+              {
+              }
+            }
+            else
+            {
+              PropertyInfo propertyInfo = auditDataObject.GetType().GetProperty(name);
+              if (propertyInfo != (PropertyInfo) null && propertyInfo.CanWrite)
+              {
+                try
+                {
+                  object value = SnmpValueConverter.ConvertValue(auditDataSet[auditField], propertyInfo.PropertyType);
+                  propertyInfo.SetValue(auditDataObject, value, (object[]) null);
+                }
+                catch
+                {
+                }
+              }
+            }
+          }
+        }
+      }
+    }
+  }
+}

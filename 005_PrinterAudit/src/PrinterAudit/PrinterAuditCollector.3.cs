@@ -1,0 +1,331 @@
+using IXMEBEX.Fallback.Onsite.Common.ScanData;
+using Zenvivia.Printing.LegacyAdapter;
+using Snmp;
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Data;
+using System.Text;
+using System.Text.RegularExpressions;
+using System.Threading;
+
+namespace PrinterAudit
+{
+    public sealed partial class PrinterAuditCollector : IDisposable
+    {
+        public string ReadPrinterAudit(IOnsiteSnmp snmp, ref Dictionary<string, DataTable> lookupTablesinfo, ref PrinterAuditData printerAudit, ref Dictionary<AuditField, bool> printerCountersUsingGetNext, CancellationToken ct)
+        {
+            string result = null;
+            SnmpVariable onsiteSnmpValue = null;
+            try
+            {
+                onsiteSnmpValue = snmp.Get(BaseOidPattern);
+                bool flag = onsiteSnmpValue != null;
+                if (flag)
+                {
+                    result = (string)onsiteSnmpValue.Value;
+                }
+            }
+            catch
+            {
+            }
+            bool flag2 = onsiteSnmpValue == null || (string.IsNullOrEmpty(result) || (result == "SyntaxError" || result == "notWritable" || result == "Null" || this.FindMatchingOids(result, snmp, null, this.errorLimit, ref lookupTablesinfo, ref printerAudit, ref printerCountersUsingGetNext, EmbeddedData.ReadInt32(1243) != 0, ct) == null));
+            if (flag2)
+            {
+                try
+                {
+                    onsiteSnmpValue = snmp.Get(DeviceOidPattern);
+                    bool flag3 = onsiteSnmpValue != null;
+                    if (flag3)
+                    {
+                        result = (string)onsiteSnmpValue.Value;
+                    }
+                }
+                catch
+                {
+                }
+            }
+            return result;
+        }
+
+        private static string ReadStringWithFallback(IOnsiteSnmp snmp, string ifc)
+        {
+            string result = null;
+            SnmpVariable onsiteSnmpValue = null;
+            try
+            {
+                onsiteSnmpValue = snmp.GetEx(ifc + BaseOidPattern);
+                bool flag2 = onsiteSnmpValue != null;
+                if (flag2)
+                {
+                    result = (onsiteSnmpValue.Value as string);
+                }
+            }
+            catch
+            {
+            }
+            bool flag3 = result == null || (InvalidValuePattern.IsMatch(result) || !ValidValuePattern.IsMatch(result) || result == "SyntaxError" || result == "notWritable");
+            if (flag3)
+            {
+                try
+                {
+                    onsiteSnmpValue = snmp.Get(ifc + DeviceOidPattern);
+                    bool flag4 = onsiteSnmpValue == null;
+                    if (flag4)
+                    {
+                        result = null;
+                    }
+                    else
+                    {
+                        result = (string)onsiteSnmpValue.Value;
+                    }
+                }
+                catch
+                {
+                }
+            }
+            return result;
+        }
+
+        public static PrinterAuditData SplitAuditFields(AuditField[] fields, List<AuditField> otherAuditFields)
+        {
+            List<AuditField> list = new List<AuditField>();
+            List<AuditField> list2 = new List<AuditField>();
+            List<AuditField> list3 = new List<AuditField>();
+            foreach (AuditField auditField in fields)
+            {
+                bool flag = (int)auditField < 120 || ((int)auditField >= 130 && (int)auditField <= 134) || (int)auditField == 140;
+                if (flag)
+                {
+                    otherAuditFields.Add(auditField);
+                }
+                else if ((int)auditField <= 147)
+                {
+                    list.Add(auditField);
+                }
+                else if ((int)auditField >= 151 && (int)auditField <= 159)
+                {
+                    list2.Add(auditField);
+                }
+                else
+                {
+                    list3.Add(auditField);
+                }
+            }
+            List<AuditField> list4 = new List<AuditField>();
+            list4.AddRange(otherAuditFields);
+            list4.AddRange(list3);
+            PrinterAuditData printerAuditData = new PrinterAuditData(list4.ToArray());
+            bool flag2 = list.Count > 0;
+            if (flag2)
+            {
+                printerAuditData.SubGroups.Add(AuditGroup.aliasUEDashboard, new PrinterAuditData[]
+                {
+                    new PrinterAuditData(list.ToArray())
+                });
+            }
+            bool flag3 = list2.Count > 0;
+            if (flag3)
+            {
+                printerAuditData.SubGroups.Add(AuditGroup.fieldCopies, new PrinterAuditData[]
+                {
+                    new PrinterAuditData(list2.ToArray())
+                });
+            }
+            return printerAuditData;
+        }
+
+        public static string FormatAuditValue(int blockDeviceIp, string configUrl)
+        {
+            string result = "";
+            bool flag = blockDeviceIp != 0;
+            if (flag)
+            {
+                bool flag2 = !string.IsNullOrEmpty(configUrl);
+                if (flag2)
+                {
+                    bool flag3 = configUrl.Equals("IDX");
+                    if (flag3)
+                    {
+                        result = "http://IXMEBEX_DEVICE" + blockDeviceIp.ToString() + "/telem/telem";
+                    }
+                    else
+                    {
+                        result = "http://0.0.0." + blockDeviceIp.ToString() + "/telem/telem";
+                    }
+                }
+            }
+            return result;
+        }
+
+        private object TryQueryAuditField(IOnsiteSnmp snmp, int deviceType, ref Dictionary<string, DataTable> lookupTablesinfo, ref Dictionary<AuditField, bool> printerCountersUsingGetNext, Hashtable supportedFields, ref PrinterAuditData paData, string deviceIp, string[] lookupTable, AuditField field, string key, CancellationToken ct)
+        {
+            string[] array = Regex.Split(key, ",");
+            object obj = null;
+            string[] array2 = array;
+            int j = 0;
+            while (j < array2.Length)
+            {
+                string eventName = array2[j];
+                Log.Log(LogLevel.Events, string.Format("FetchDataFromFeGroups from '" + snmp.IPAddress?.ToString() + "' for field #{0} as '{1}'", field.ToString(), eventName), new object[0]);
+                try
+                {
+                    obj = this.Evaluate(eventName, snmp, deviceIp, supportedFields, deviceType, new AuditField?(field), ref lookupTablesinfo, ref paData, ref printerCountersUsingGetNext, lookupTable, ct);
+                    obj = SnmpValueConverter.StripMicroFocusTextModifierChars(obj, EmbeddedData.ReadInt32(1323));
+                }
+                catch (Exception)
+                {
+                }
+                bool flag = obj != null;
+                if (flag)
+                {
+                    PrinterAuditHelpers.NormalizeStringValue(deviceIp, PrinterAuditHelpers.GetAuditFieldType(field), ref obj);
+                    bool flag2 = obj != null;
+                    if (flag2)
+                    {
+                        Log.Log(LogLevel.Events, string.Format("FetchDataFromFeGroups from '" + snmp.IPAddress?.ToString() + "' for field #{0} FOUND! ({1}, and written to file using key {2})", field.ToString(), obj != null ? obj.ToString() : "null", eventName), new object[0]);
+                        break;
+                    }
+                }
+                j++;
+            }
+            return obj;
+        }
+
+        private string[] FindMatchingOids(string requestedString, IOnsiteSnmp snmp, string deviceIp, int deviceType, ref Dictionary<string, DataTable> lookupTablesinfo, ref PrinterAuditData paData, ref Dictionary<AuditField, bool> printerCountersUsingGetNext, bool shouldParseFailures, CancellationToken ct)
+        {
+            try
+            {
+                foreach (object[] array in MappingQueue)
+                {
+                    bool flag = ((Regex)array[0]).IsMatch(requestedString);
+                    if (flag)
+                    {
+                        string[] array2 = (string[])array[1];
+                        paData[AuditField.aliasCurrentSupplyLookup] = Convert.ToBase64String(Encoding.Default.GetBytes(((Regex)array[0]).ToString().Replace("(.*?)", "").Replace("(.+)", "")));
+                        string lookupIdIndic = array2[PrinterAuditHelpers.IndexOfAuditField(AuditField.supplyLookupIndic)];
+                        bool flag2 = lookupIdIndic == null;
+                        if (!flag2)
+                        {
+                            string[] array3 = Regex.Split(lookupIdIndic, ",");
+                            object[] array4 = new object[array3.Length];
+                            bool mismatch = false;
+                            for (int j = 0; j < array4.Length && !mismatch; j++)
+                            {
+                                array4[j] = this.Evaluate(array3[j], snmp, deviceIp, null, deviceType, null, ref lookupTablesinfo, ref paData, ref printerCountersUsingGetNext, array2, ct);
+                                bool flag3 = array4[j] == null;
+                                if (flag3)
+                                {
+                                    mismatch = true;
+                                }
+                                else
+                                {
+                                    array4[j] = array4[j].ToString().Trim();
+                                }
+                            }
+                            for (int k = 0; k < array4.Length - 1 && !mismatch; k++)
+                            {
+                                bool flag4 = !array4[k].Equals(array4[k + 1]);
+                                if (flag4)
+                                {
+                                    mismatch = true;
+                                }
+                            }
+                            if (mismatch)
+                            {
+                                continue;
+                            }
+                        }
+                        bool flag5 = shouldParseFailures;
+                        if (flag5)
+                        {
+                            string lookupIdEventLog = array2[PrinterAuditHelpers.IndexOfAuditField(AuditField.supplyLookupEventLog)];
+                            bool flag6 = lookupIdEventLog != null;
+                            if (flag6)
+                            {
+                                string[] array5 = Regex.Split(lookupIdEventLog, ",");
+                                foreach (string text in array5)
+                                {
+                                    object obj = this.Evaluate(text, snmp, deviceIp, null, deviceType, null, ref lookupTablesinfo, ref paData, ref printerCountersUsingGetNext, array2, ct);
+                                    bool flag7 = obj != null;
+                                    if (flag7)
+                                    {
+                                        string indexKey = array[0].ToString().Replace("(.*?)", obj.ToString() + ".(.*)");
+                                        bool flag8 = this.AliasTable.ContainsKey(indexKey);
+                                        if (flag8)
+                                        {
+                                            array2 = (string[])this.AliasTable[indexKey];
+                                            paData[AuditField.aliasCurrentSupplyLookup] = Convert.ToBase64String(Encoding.Default.GetBytes(indexKey));
+                                            break;
+                                        }
+                                    }
+                                }
+                            }
+                            bool flag9 = string.IsNullOrEmpty(deviceIp);
+                            if (flag9)
+                            {
+                                bool flag10 = requestedString.StartsWith(".1.3.6.1.4.1.236.11.5.11.53.8.1.");
+                                if (flag10)
+                                {
+                                    string leftoverFileData = "Device " + snmp.IPAddress.ToString();
+                                    string text2 = null;
+                                    bool flag11 = false;
+                                    try
+                                    {
+                                        Log.Log(LogLevel.Events, string.Format("FindSupplyRegexGroup: Checking leftoverFileData from network {0}", leftoverFileData), new object[0]);
+                                        text2 = this.ResolveHostName(leftoverFileData);
+                                    }
+                                    catch (Exception)
+                                    {
+                                        try
+                                        {
+                                            Log.Log(LogLevel.Events, string.Format("FindSupplyRegexGroup: Retry using leftoverFileData from network {0}", leftoverFileData + ".xml"), new object[0]);
+                                            text2 = PrinterAuditHelpers.DownloadPageText(leftoverFileData + ".xml", this.DnsTimeout);
+                                        }
+                                        catch (Exception)
+                                        {
+                                            flag11 = true;
+                                        }
+                                    }
+                                    bool flag12 = !string.IsNullOrEmpty(text2);
+                                    if (flag12)
+                                    {
+                                        bool flag13 = text2.ToLower().Contains("hpcloudservices.com");
+                                        if (flag13)
+                                        {
+                                            Log.Log(LogLevel.Errors, string.Format("GetSupplyData: Device {0} Exists in the leftover file for requested string {1} but it's prohibited now", snmp.IPAddress, requestedString), new object[0]);
+                                            return null;
+                                        }
+                                        Log.Log(LogLevel.Errors, string.Format("GetSupplyData: Device {0} Exists in the leftover file", snmp.IPAddress), new object[0]);
+                                    }
+                                    else
+                                    {
+                                        bool flag14 = flag11;
+                                        if (flag14)
+                                        {
+                                            Log.Log(LogLevel.Errors, string.Format("GetSupplyData: Device {0} has no allowing record in leftover file for requested string {1}.. Returning NULL !!!!!", snmp.IPAddress, requestedString), new object[0]);
+                                            return null;
+                                        }
+                                        Log.Log(LogLevel.Errors, string.Format("GetSupplyData: Device {0} doesn't Exist in the leftover file", snmp.IPAddress), new object[0]);
+                                    }
+                                }
+                            }
+                        }
+                        return array2;
+                    }
+                }
+                return null;
+            }
+            catch (Exception ex3)
+            {
+                Log.Log(LogLevel.Errors, "FindSupplyRegexGroup: Exception " + snmp.IPAddress?.ToString() + " " + ex3.StackTrace, new object[0]);
+                return null;
+            }
+        }
+
+        private string ResolveHostName(string ip)
+        {
+            return PrinterAuditHelpers.DownloadPageText(ip, this.DnsTimeout);
+        }
+    }
+}

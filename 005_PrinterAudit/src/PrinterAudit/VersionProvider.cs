@@ -1,0 +1,14 @@
+using System.Reflection;
+
+namespace PrinterAudit
+{
+    public static class VersionProvider
+    {
+        public static System.Version CurrentVersion()
+        {
+            System.Version assemblyVersion = Assembly.GetExecutingAssembly().GetName().Version;
+            System.Version version = new System.Version(assemblyVersion.Major, assemblyVersion.Minor, assemblyVersion.Build);
+            return version;
+        }
+    }
+}

@@ -1,0 +1,7 @@
+namespace IXMEBEX.Edge.Common.Models
+{
+    public class EdgeAdhocScanFile : EdgeFile
+    {
+        public PulseFileType AdhocScanFileType { get; set; }
+    }
+}

@@ -1,0 +1,8 @@
+using Newtonsoft.Json;
+
+namespace IXMEBEX.Edge.Common.Models
+{
+    public class EdgeLogFile : EdgeFile
+    {
+    }
+}

@@ -1,0 +1,9 @@
+namespace IXMEBEX.Edge.Common.Models
+{
+    public class ExtractMetadataResult
+    {
+        public string Pin { get; set; }
+        public string ServerUrl { get; set; }
+        public ReleaseChannel? ReleaseChannel { get; set; }
+    }
+}

@@ -1,0 +1,7 @@
+namespace IXMEBEX.Edge.Common.Models
+{
+    public class HubHeartbeatPacket
+    {
+        public MissingIxmebexValues MissingIxmebexValues { get; set; }
+    }
+}

@@ -1,0 +1,7 @@
+namespace IXMEBEX.Edge.Common.Models
+{
+    public class RemoteDeviceAdminSession : BeamSession
+    {
+        public string IpOrHost { get; set; }
+    }
+}

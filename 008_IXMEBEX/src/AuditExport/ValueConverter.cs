@@ -1,0 +1,80 @@
+using System;
+
+namespace AuditExport
+{
+    public class ValueConverter
+    {
+        public static object ConvertValue(object value, Type targetType)
+        {
+            if (value != null)
+            {
+                if (targetType == typeof(int))
+                {
+                    if (value.GetType() == typeof(double) || value.GetType() == typeof(float))
+                    {
+                        object rounded = RoundValue(value, 4);
+                        return Convert.ChangeType(rounded, targetType);
+                    }
+                }
+
+                if (targetType == typeof(DateTime))
+                {
+                    object parsed = ParseDate(value, targetType);
+                    return parsed;
+                }
+
+                return Convert.ChangeType(value, targetType, System.Globalization.CultureInfo.InvariantCulture);
+            }
+
+            return null;
+        }
+
+        public static object RoundValue(object value, int decimals)
+        {
+            if (value != null)
+            {
+                if (value.GetType() == typeof(double) || value.GetType() == typeof(float))
+                {
+                    double number = Convert.ToDouble(value);
+                    long integral = (long)number;
+
+                    string text = number.ToString();
+                    string separator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator; // Decimal Seperator
+                    string fraction = separator + "0";
+                    if (text.Contains(separator))
+                    {
+                        fraction = text.Substring(text.IndexOf(separator));
+                    }
+
+                    double fractionValue = double.Parse("0" + fraction);
+                    double roundedFraction = Math.Round(fractionValue, decimals, MidpointRounding.AwayFromZero);
+
+                    value = (integral + roundedFraction);
+                }
+            }
+
+            return value;
+        }
+
+        private static object ParseDate(object value, Type targetType)
+        {
+            DateTime dt;
+
+            string str = value.ToString();
+
+            if (DateTime.TryParseExact(str, "dd mmm yyyy", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out dt))
+            {
+                return dt;
+            }
+            else
+            {
+                if (DateTime.TryParseExact(str, "dd MMM yyyy hh:mm:ss", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out dt))
+                {
+                    return dt;
+                }
+            }
+
+            return Convert.ChangeType(value, targetType, System.Globalization.CultureInfo.InvariantCulture);
+        }
+    }
+}

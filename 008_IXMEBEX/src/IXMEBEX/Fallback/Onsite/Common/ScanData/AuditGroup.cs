@@ -1,0 +1,13 @@
+using System;
+
+namespace IXMEBEX.Fallback.Onsite.Common.ScanData
+{
+	[Serializable]
+	public enum AuditGroup : byte
+	{
+		Inputs,
+		Outputs,
+		Consumables,
+		Alerts
+	}
+}

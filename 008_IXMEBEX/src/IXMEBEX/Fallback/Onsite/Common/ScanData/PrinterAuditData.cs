@@ -1,0 +1,137 @@
+using IXMEBEX.Fallback.Onsite.Common.Helpers;
+using AuditExport;
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Diagnostics.CodeAnalysis;
+using System.Text;
+using System.Text.RegularExpressions;
+
+namespace IXMEBEX.Fallback.Onsite.Common.ScanData
+{
+    [Serializable]
+    public sealed class PrinterAuditData : IEnumerable
+    {
+        private static readonly Type[] keyTypes;
+
+        public static readonly Type[] FieldTypes;
+
+        public static readonly AuditField[] AllKeys;
+
+        private static readonly Regex prefixPattern;
+        public static readonly Regex SuffixPattern;
+
+        private readonly AuditField[] keys;
+        private readonly object[] values;
+
+        public static AuditField[] DefaultKeys;
+
+        private readonly Dictionary<AuditGroup, PrinterAuditData[]> subGroups = new Dictionary<AuditGroup, PrinterAuditData[]>();
+
+        public PrinterAuditData(AuditField[] fieldKeys)
+        {
+            keys = fieldKeys;
+            values = new object[fieldKeys.Length];
+        }
+
+        public int FieldCount => keys.Length;
+
+        public AuditField[] Keys => keys;
+
+        public Dictionary<AuditGroup, PrinterAuditData[]> SubGroups => subGroups;
+
+        public object this[int index]
+        {
+            get => values[index];
+
+            set
+            {
+                if (value is string)
+                {
+                    StringBuilder builder = null;
+                    if (keys[index] == AuditField.SerialNumber || keys[index] == AuditField.AssetNumber)
+                    {
+                        value = value.ToString();
+                        while (SuffixPattern.IsMatch(value.ToString()))
+                        {
+                            value = value.ToString().Substring(3);
+                        }
+
+                        builder = new StringBuilder(value.ToString());
+                    }
+                    else
+                    {
+                        builder = new StringBuilder(prefixPattern.IsMatch(value.ToString()) ? value.ToString().Substring(3) : value.ToString());
+                    }
+
+                    for (int i = 0; i < builder.Length; i++)
+                    {
+                        if (char.IsControl(builder[i]))
+                        {
+                            builder.Remove(i--, 1);
+                        }
+                    }
+
+                    value = builder.ToString().Trim();
+                }
+
+                object converted = null;
+                try
+                {
+                    converted = ValueConverter.ConvertValue(value, keyTypes[Array.IndexOf<AuditField>(AllKeys, keys[index])]);
+                }
+                catch
+                {
+                }
+
+                values[index] = converted;
+            }
+        }
+
+        public object this[AuditField key]
+        {
+            get
+            {
+                int i = IndexOfKey(key);
+                return i == -1 ? null : this[i];
+            }
+            set
+            {
+                int i = IndexOfKey(key);
+                if (i != -1)
+                {
+                    this[i] = value;
+                }
+            }
+        }
+
+        public bool HasField(AuditField field)
+        {
+            return (IndexOfKey(field) != -1) == true;
+        }
+
+        private int IndexOfKey(AuditField field)
+        {
+            return Array.IndexOf(keys, field);
+        }
+
+        System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator()
+        {
+            return values.GetEnumerator();
+        }
+
+        public static bool IsSpecialField(AuditField field)
+        {
+            bool isSpecial = false;
+            if ((uint)(field - (byte)13) <= 11u)
+            {
+                isSpecial = true;
+            }
+            else
+            {
+                isSpecial = false;
+            }
+            return isSpecial;
+        }
+    }
+}

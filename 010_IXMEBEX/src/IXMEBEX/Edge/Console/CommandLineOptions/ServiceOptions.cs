@@ -1,0 +1,6 @@
+namespace IXMEBEX.Edge.Console.CommandLineOptions
+{
+    public abstract class ServiceOptions : BaseCommandLineOptions
+    {
+    }
+}

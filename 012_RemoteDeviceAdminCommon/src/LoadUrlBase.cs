@@ -1,0 +1,7 @@
+namespace RemoteDeviceAdmin.Common
+{
+    public abstract class LoadUrlBase
+    {
+        public string RequestId { get; set; }
+    }
+}
