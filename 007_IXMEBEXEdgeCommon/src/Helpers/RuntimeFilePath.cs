@@ -53,7 +53,7 @@ namespace IXMEBEX.Edge.Common.Helpers
 				return false;
 			}
 
-			if (!CheckSubdirectory(logger, createIfMissing: fileMode != FileMode.Open))
+			if (!CheckSubdirectory(logger, allowCreate: fileMode != FileMode.Open, checkWritable: fileMode != FileMode.Open))
 			{
 				stream = null;
 				return false;

@@ -67,6 +67,6 @@ namespace IXMEBEX.Edge.Common.ModelDefinitions
 
         public Guid ModelId { get; set; }
 
-        public Dictionary<string, string> MappingEntries { get; set; }
+        public virtual Dictionary<string, string> MappingEntries { get; set; }
     }
 }

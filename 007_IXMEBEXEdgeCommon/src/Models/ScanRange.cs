@@ -9,7 +9,7 @@ namespace IXMEBEX.Edge.Common.Models
         }
 
         public ScanRange(string[] hosts, TimeSpan interval)
-            : this(hosts, interval, new[] { SnmpProperties.V1Public })
+            : this(hosts, interval, new[] { Models.SnmpProperties.V1Public })
         {
         }
 

@@ -1,0 +1,90 @@
+using IXMEBEX.Edge.Common.Helpers;
+using IXMEBEX.Edge.Common.Models;
+using System;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Threading.Tasks;
+using Xunit;
+
+namespace IXMEBEX.Edge.Common.Tests
+{
+    public class CommonTests
+    {
+        private class TestDevice : Device
+        {
+            public override string Key => "test";
+            public override string Name => "test";
+        }
+
+        [Fact]
+        public async Task MessageBusDeliversByType()
+        {
+            var bus = new MessageBus();
+            string received = null;
+            int numbers = 0;
+            bus.Subscribe<string>(s => received = s);
+            bus.Subscribe<int>(_ => numbers++);
+            await bus.Publish("hello");
+            Assert.Equal("hello", received);
+            Assert.Equal(0, numbers);
+        }
+
+        [Fact]
+        public void IpRangeCollectionParsesAddressesRangesAndPatterns()
+        {
+            var ranges = IpRangeCollection.Parse(new[] { "127.0.0.1", "127.0.1.10-127.0.1.20", "127.0.2.*" }, null, TimeSpan.Zero);
+            Assert.Contains(IPAddress.Parse("127.0.0.1"), ranges.SourceAddresses);
+            Assert.True(ranges.Contains(IPAddress.Parse("127.0.1.15")));
+            Assert.True(ranges.Contains(IPAddress.Parse("127.0.2.200")));
+            Assert.False(ranges.Contains(IPAddress.Parse("127.0.1.21")));
+        }
+
+        [Fact]
+        public void OverlappingRangesAreConsolidated()
+        {
+            var ranges = IpRangeCollection.Parse(new[] { "127.0.1.1-127.0.1.20", "127.0.1.10-127.0.1.30", "127.0.1.31" }, null, TimeSpan.Zero);
+            var range = Assert.Single(ranges.SourceRanges);
+            Assert.Equal(30UL, range.AddressCount());
+        }
+
+        [Fact]
+        public void HandshakeRoundTripsWithTheActivationKey()
+        {
+            var token = HandshakeHelper.Encode(new Handshake { EdgeId = "edge-1", Pin = "1234" }, HandshakeHelper.ActivationKey);
+            Assert.Equal("edge-1", HandshakeHelper.Decode(token, HandshakeHelper.ActivationKey).EdgeId);
+            Assert.Throws<ArgumentException>(() => HandshakeHelper.Encode(new Handshake(), "short"));
+        }
+
+        [Fact]
+        public void ScanTimeTrackerGivesTheIntervalsDue()
+        {
+            var device = new TestDevice();
+            var now = DateTime.UtcNow;
+            device.MarkScanRequired(ScanIntervals.Standard | ScanIntervals.Actinic, now.AddMinutes(-1));
+            device.MarkScanRequired(ScanIntervals.StandardFull, now.AddHours(1));
+            Assert.Equal(ScanIntervals.Standard | ScanIntervals.Actinic, device.GetIntervalsDue(now));
+            device.MarkScanStarted(ScanIntervals.Standard, now);
+            Assert.Equal(ScanIntervals.Actinic, device.GetIntervalsDue(now));
+        }
+
+        [Fact]
+        public void RuntimeFilePathCreatesItsFolderWhenWriting()
+        {
+            var root = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(root);
+            try
+            {
+                var path = new RuntimeFilePath(root, new[] { "sub" }, "file.txt");
+                Assert.False(path.TryOpenFile(FileMode.Open, FileAccess.Read, FileShare.Read, out _));
+                Assert.True(path.TryOpenFile(FileMode.Create, FileAccess.Write, FileShare.None, out FileStream stream));
+                stream.Dispose();
+                Assert.True(File.Exists(Path.Combine(root, "sub", "file.txt")));
+            }
+            finally
+            {
+                Directory.Delete(root, true);
+            }
+        }
+    }
+}
