@@ -81,34 +81,32 @@ namespace Lextm.SharpSnmpLib
         public override string ToString() => _value.ToString(CultureInfo.InvariantCulture);
     }
 
-    public sealed class Counter32 : SnmpDataBase
+    /// <summary>The unsigned 32-bit types: one value, told apart by their type code.</summary>
+    public abstract class Unsigned32Data : SnmpDataBase
     {
         private readonly uint _value;
-        public Counter32(uint value) { _value = value; }
+        internal Unsigned32Data(uint value) { _value = value; }
         public uint ToUInt32() => _value;
+        internal override byte[] Content => Ber.Unsigned(_value);
+        public override string ToString() => _value.ToString(CultureInfo.InvariantCulture);
+    }
+
+    public sealed class Counter32 : Unsigned32Data
+    {
+        public Counter32(uint value) : base(value) { }
         public override SnmpType TypeCode => SnmpType.Counter32;
-        internal override byte[] Content => Ber.Unsigned(_value);
-        public override string ToString() => _value.ToString(CultureInfo.InvariantCulture);
     }
 
-    public sealed class Gauge32 : SnmpDataBase
+    public sealed class Gauge32 : Unsigned32Data
     {
-        private readonly uint _value;
-        public Gauge32(uint value) { _value = value; }
-        public uint ToUInt32() => _value;
+        public Gauge32(uint value) : base(value) { }
         public override SnmpType TypeCode => SnmpType.Gauge32;
-        internal override byte[] Content => Ber.Unsigned(_value);
-        public override string ToString() => _value.ToString(CultureInfo.InvariantCulture);
     }
 
-    public sealed class TimeTicks : SnmpDataBase
+    public sealed class TimeTicks : Unsigned32Data
     {
-        private readonly uint _value;
-        public TimeTicks(uint value) { _value = value; }
-        public uint ToUInt32() => _value;
+        public TimeTicks(uint value) : base(value) { }
         public override SnmpType TypeCode => SnmpType.TimeTicks;
-        internal override byte[] Content => Ber.Unsigned(_value);
-        public override string ToString() => _value.ToString(CultureInfo.InvariantCulture);
     }
 
     public sealed class Counter64 : SnmpDataBase

@@ -53,9 +53,9 @@ namespace Lextm.SharpSnmpLib.Security
         public IAuthenticationProvider AuthenticationProvider { get; }
     }
 
-    public sealed class DESPrivacyProvider : IPrivacyProvider
+    public abstract class PassphrasePrivacyProvider : IPrivacyProvider
     {
-        public DESPrivacyProvider(OctetString phrase, IAuthenticationProvider auth)
+        internal PassphrasePrivacyProvider(OctetString phrase, IAuthenticationProvider auth)
         {
             Phrase = phrase ?? throw new ArgumentNullException(nameof(phrase));
             AuthenticationProvider = auth ?? throw new ArgumentNullException(nameof(auth));
@@ -64,15 +64,14 @@ namespace Lextm.SharpSnmpLib.Security
         public IAuthenticationProvider AuthenticationProvider { get; }
     }
 
-    public sealed class AESPrivacyProvider : IPrivacyProvider
+    public sealed class DESPrivacyProvider : PassphrasePrivacyProvider
     {
-        public AESPrivacyProvider(OctetString phrase, IAuthenticationProvider auth)
-        {
-            Phrase = phrase ?? throw new ArgumentNullException(nameof(phrase));
-            AuthenticationProvider = auth ?? throw new ArgumentNullException(nameof(auth));
-        }
-        internal OctetString Phrase { get; }
-        public IAuthenticationProvider AuthenticationProvider { get; }
+        public DESPrivacyProvider(OctetString phrase, IAuthenticationProvider auth) : base(phrase, auth) { }
+    }
+
+    public sealed class AESPrivacyProvider : PassphrasePrivacyProvider
+    {
+        public AESPrivacyProvider(OctetString phrase, IAuthenticationProvider auth) : base(phrase, auth) { }
     }
 
     /// <summary>The v3 users known to the manager, by user name.</summary>

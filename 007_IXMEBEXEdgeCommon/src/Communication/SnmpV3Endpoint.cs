@@ -11,15 +11,16 @@ namespace IXMEBEX.Edge.Common.Communication
     {
         public SnmpV3Endpoint(IPEndPoint target, ISnmpProperties snmpProperties) : base(target, snmpProperties)
         {
-            IAuthenticationProvider auth = snmpProperties.AuthMode?.ToUpperInvariant() == "MD5"
+            var authMode = snmpProperties.AuthMode?.ToUpperInvariant();
+            IAuthenticationProvider auth = authMode == "MD5"
                 ? new MD5AuthenticationProvider(new OctetString(snmpProperties.AuthPassword))
-                : snmpProperties.AuthMode?.ToUpperInvariant() == "SHA1" || snmpProperties.AuthMode?.ToUpperInvariant() == "SHA"
+                : authMode == "SHA1" || authMode == "SHA"
                     ? new SHA1AuthenticationProvider(new OctetString(snmpProperties.AuthPassword))
                     : (IAuthenticationProvider)DefaultAuthenticationProvider.Instance;
             Privacy = PrivMode == UsmPrivMode.DES ? new DESPrivacyProvider(new OctetString(snmpProperties.PrivPassword), auth)
                 : PrivMode == UsmPrivMode.AES ? new AESPrivacyProvider(new OctetString(snmpProperties.PrivPassword), auth)
                 : (IPrivacyProvider)new DefaultPrivacyProvider(auth);
-            UserRegistry = new UserRegistry().Add(new OctetString(Username ?? string.Empty), Privacy);
+            UserRegistry = new UserRegistry().Add(UserName, Privacy);
         }
 
         public string Username => SnmpProperties.Username;
@@ -28,13 +29,14 @@ namespace IXMEBEX.Edge.Common.Communication
         public UsmPrivMode PrivMode => SnmpProperties.PrivMode;
         public IPrivacyProvider Privacy { get; }
         public UserRegistry UserRegistry { get; }
+        private OctetString UserName => new OctetString(Username ?? string.Empty);
 
         public override ISnmpMessage GenerateGet(ObjectIdentifier oid) =>
-            new GetRequestMessage(VersionCode.V3, Messenger.NextMessageId, Messenger.NextRequestId, new OctetString(Username ?? string.Empty),
+            new GetRequestMessage(VersionCode.V3, Messenger.NextMessageId, Messenger.NextRequestId, UserName,
                 new OctetString(ContextName ?? string.Empty), new[] { new Variable(oid) }, Privacy, Messenger.MaxMessageSize, LastMessageReceived);
 
         public override ISnmpMessage GenerateGetNext(ObjectIdentifier oid) =>
-            new GetNextRequestMessage(VersionCode.V3, Messenger.NextMessageId, Messenger.NextRequestId, new OctetString(Username ?? string.Empty),
+            new GetNextRequestMessage(VersionCode.V3, Messenger.NextMessageId, Messenger.NextRequestId, UserName,
                 new OctetString(ContextName ?? string.Empty), new[] { new Variable(oid) }, Privacy, Messenger.MaxMessageSize, LastMessageReceived);
     }
 }
