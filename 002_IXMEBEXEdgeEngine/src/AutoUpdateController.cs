@@ -2,7 +2,7 @@ using IXMEBEX.Edge.Common;
 using IXMEBEX.Edge.Common.Helpers;
 using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Engine.Configuration;
-using IXMEBEX.Edge.Engine.Configuration.HjsonConfig;
+using static IXMEBEX.Edge.Engine.Configuration.HjsonConfig;
 using IXMEBEX.Edge.Engine.Helpers;
 using IXMEBEX.Edge.Engine.PlatformSpecific;
 using Newtonsoft.Json;
@@ -132,7 +132,7 @@ namespace IXMEBEX.Edge.Engine
                 // strictly compare means that a local build or non-release version won't get updated.
                 switch (CurrentVersion.GetBuildType())
                 {
-                    case BuildType.Local:
+                    case BuildType.LocalDev:
                         Logger.Warn($"AutoUpdate disabled for local development build ({CurrentVersion})");
                         return false;
                     case BuildType.NonRelease:

@@ -73,7 +73,7 @@ namespace IXMEBEX.Edge.Engine
                 .Where(x => x.Key != null)
                 .Where(x => !x.Key.GetScanStatus().Any(status => status.Status == ScanStatus.ScanState.InProgress))
                 .OrderBy(x => (
-                    !x.Key.GetScanStatus().Any(status => status.Status == ScanStatus.ScanState.NotScanned),
+                    !x.Key.GetScanStatus().Any(status => status.Status == ScanStatus.ScanState.NotStarted),
                     x.Key.GetScanStatus().Min(status => status.NextScanDue)
                 ));
 
@@ -156,10 +156,10 @@ namespace IXMEBEX.Edge.Engine
 
             return new OverallScanStats
             {
-                NeverScanned = scanStatuses.Count(x => x.Status == ScanStatus.ScanState.NotScanned),
-                Due1MinuteAgo = scanStatuses.Count(x => x.Status == ScanStatus.ScanState.Stalled),
+                NeverScanned = scanStatuses.Count(x => x.Status == ScanStatus.ScanState.NotStarted),
+                Due1MinuteAgo = scanStatuses.Count(x => x.Status == ScanStatus.ScanState.Overdue),
                 DueNow = scanStatuses.Count(x => x.Status == ScanStatus.ScanState.Due),
-                DueInInterval = scanStatuses.Count(x => x.Status == ScanStatus.ScanState.Scheduled
+                DueInInterval = scanStatuses.Count(x => x.Status == ScanStatus.ScanState.Idle
                     && x.NextScanDue <= dueInIntervalCutoff)
             };
 

@@ -107,7 +107,7 @@ namespace IXMEBEX.Edge.Engine
                         {
                             double rtt = DateTimeOffset.UtcNow.Subtract(packet.CurrentTime).TotalMilliseconds;
 
-                            if (result == IxmebexHubConnection.HubSendResult.Success)
+                            if (result == IxmebexHubConnection.HubSendResult.Ack)
                             {
                                 this.Logger.Info(() => $"Heartbeat {result} (Duration={(double)rtt}ms Timestamp={packet.CurrentTime.ToUnixTimestamp()})");
                             }

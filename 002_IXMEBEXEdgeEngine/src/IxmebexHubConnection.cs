@@ -437,7 +437,7 @@ namespace IXMEBEX.Edge.Engine
 
         protected Task Start(CancellationToken cancellation)
         {
-            return Task.Factory.FromAsync(SignalRHub.BeginStart(cancellation), SignalRHub.EndStart);
+            return Config.Transport.HasValue ? SignalRHub.Start(Config.Transport.Value) : SignalRHub.Start();
         }
 
         public async Task ConnectAndHandshake(IIxmebexConfigFile configFile,
@@ -446,7 +446,7 @@ namespace IXMEBEX.Edge.Engine
             if (!activationRequired && string.IsNullOrWhiteSpace(Config.SharedKey))
                 throw new ArgumentException("Missing value for SharedKey");
 
-            var key = (activationRequired || string.IsNullOrWhiteSpace(Config.SharedKey)) ? "<default-handshake-key>" : Config.SharedKey;
+            var key = (activationRequired || string.IsNullOrWhiteSpace(Config.SharedKey)) ? HandshakeHelper.ActivationKey : Config.SharedKey;
 
             logger.Debug("CONNECTING ***************");
             //Connection may or may not raise HandshakeResponse immediately, so buffer reply task here

@@ -9,7 +9,6 @@ using IXMEBEX.Edge.Common.Helpers;
 using IXMEBEX.Edge.Common.Models;
 using System.Net;
 using DeepEqual.Syntax;
-using IXMEBEX.Edge.Engine.Memory;
 using IXMEBEX.Edge.Engine.Configuration;
 using IXMEBEX.Edge.Engine.Helpers;
 using IXMEBEX.Edge.Engine.PlatformSpecific;
@@ -123,7 +122,7 @@ namespace IXMEBEX.Edge.Engine
 
             bus.Subscribe<PlatformPowerStateChanged>(powerState =>
             {
-                if (powerState.Mode == PlatformPowerStateChangedType.Suspend)
+                if (powerState.Mode == PlatformPowerStates.Suspend)
                 {
                     Logger.Warn("OS going into suspend, disconnecting");
                     Connection?.Disconnect(DisconnectReasonCode.PlatformSuspend);

@@ -8,6 +8,9 @@ namespace IXMEBEX.Edge.Common
 {
     public static class TimeSpanExtensions
     {
+        /// <summary>Seconds since 1970-01-01 UTC.</summary>
+        public static long ToUnixTimestamp(this DateTimeOffset value) => value.ToUnixTimeSeconds();
+
         public static TimeSpan Milliseconds(this int value)
         {
             return TimeSpan.FromMilliseconds(value);

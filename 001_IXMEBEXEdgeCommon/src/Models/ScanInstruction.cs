@@ -7,7 +7,7 @@ namespace IXMEBEX.Edge.Common.Models
 	{
 		public ScanInstruction() : this(string.Empty, ScanIntervals.Default_0_5_24_Hours) { }
 
-		public ScanInstruction(string id, ScanIntervals interval)
+		public ScanInstruction(string id, ScanIntervals interval = ScanIntervals.Default_0_5_24_Hours)
 		{
 			Id = id;
 			Interval = interval;

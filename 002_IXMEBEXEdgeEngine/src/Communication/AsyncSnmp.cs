@@ -1,6 +1,6 @@
 using IXMEBEX.Edge.Common;
 using IXMEBEX.Edge.Common.Communication;
-using IXMEBEX.Edge.Common.Communication.MibBase;
+using static IXMEBEX.Edge.Common.Communication.MibBase;
 using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Common.Transition;
 using IXMEBEX.Edge.Engine.Configuration;

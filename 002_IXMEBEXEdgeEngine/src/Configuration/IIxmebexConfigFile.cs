@@ -3,7 +3,7 @@ using System.Threading.Tasks;
 
 namespace IXMEBEX.Edge.Engine.Configuration
 {
-    public interface IIxmebexConfigFile : IIxmebexConfig
+    public interface IIxmebexConfigFile : IIxmebexConfig, IDisposable
     {
         string Filepath { get; }
 

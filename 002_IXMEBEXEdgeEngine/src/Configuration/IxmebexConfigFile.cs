@@ -210,7 +210,7 @@ Seed: """"
                     exception.Message + " Check that the current user has " +
                     (writable ? "write" : "read") +
                     $" permission to this file, or explicitly specify a config file path using the --config parameter.",
-                    writable ? ExitCode.ConfigFileReadOnly : ExitCode.ConfigFileCannotOpenReadOnly, exception);
+                    writable ? ExitCode.ConfigFileWriteAccessDenied : ExitCode.ConfigFileReadAccessDenied, exception);
 
             }
 

@@ -9,11 +9,9 @@ using System.Threading;
 using Lextm.SharpSnmpLib;
 
 using IXMEBEX.Edge.Common.Communication;
-using IXMEBEX.Edge.Common.Communication.Models;
 using IXMEBEX.Edge.Common.Helpers;
 using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Engine.Communication;
-using IXMEBEX.Edge.Engine.Extensions;
 using IXMEBEX.Edge.Engine.Models;
 using IXMEBEX.Edge.Engine.Scanning;
 

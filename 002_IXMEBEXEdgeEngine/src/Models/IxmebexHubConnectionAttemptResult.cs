@@ -1,6 +1,6 @@
 using IXMEBEX.Edge.Common;
 using IXMEBEX.Edge.Common.Models;
-using IXMEBEX.Edge.Engine.IxmebexHubConnection;
+using static IXMEBEX.Edge.Engine.IxmebexHubConnection;
 using IXMEBEX.Edge.Engine.Helpers;
 using System;
 

@@ -50,7 +50,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
 
         int InstallHpJamC(string installFile, string logFile);
 
-        HpJamcInstallStatus DetectInstalledHpJamC();
+        HpJamcStatus DetectInstalledHpJamC();
 
         int UninstallHpJamC();
 

@@ -37,7 +37,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
             try
             {
                 const string uname = @"uname"; //Unix Name is a command that prints system inforamtion
-                var execResult = ProcessHelper.ExecProcess(null, uname, "-m", processTimeout: 2 * 60 * 1000);
+                var execResult = ProcessHelper.ExecProcess(null, uname, "-m", timeout: 2 * 60 * 1000);
 
                 if (execResult.ExitCode == 0 && !String.IsNullOrWhiteSpace(execResult.StandardOutput))
                 {
@@ -91,7 +91,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
         {
             Logger.Info("Starting service...");
 
-            var execResult = ProcessHelper.ExecProcess(Logger, ServiceControlExec, ServiceStartParams, processTimeout, testErrorOnly:true);
+            var execResult = ProcessHelper.ExecProcess(Logger, ServiceControlExec, ServiceStartParams, processTimeout);
             if (execResult.ExitCode == 0)
             {
                 Logger.Info("Service started");
@@ -108,7 +108,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
         {
             Logger.Info($"Stopping service {ServiceName}");
 
-            var execResult = ProcessHelper.ExecProcess(Logger, ServiceControlExec, ServiceStopParams, processTimeout, testErrorOnly:true);
+            var execResult = ProcessHelper.ExecProcess(Logger, ServiceControlExec, ServiceStopParams, processTimeout);
             if (execResult.ExitCode == 0)
             {
                 Logger.Info("Service stopped");
@@ -276,7 +276,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
             Logger.Info("Writing " + filePath);
             File.WriteAllText(filePath, fileContents);
 
-            var unixResponse = Syscall.chmod(filePath, filePermissions);
+            var unixResponse = Syscall.chmod(filePath, (FilePermissions)filePermissions);
             
             if (unixResponse != 0)
             {
@@ -292,9 +292,9 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
             throw new NotImplementedException("HP's JAMc cannot be installed on this machine, Unix operating systems are not supported.");
         }
 
-        public override HpJamcInstallStatus DetectInstalledHpJamC()
+        public override HpJamcStatus DetectInstalledHpJamC()
         {
-            return HpJamcInstallStatus.NotInstalled;
+            return HpJamcStatus.NotInstalled;
         }
 
         public override int UninstallHpJamC()

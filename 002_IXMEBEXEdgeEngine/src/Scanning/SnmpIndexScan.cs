@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using System.Text.RegularExpressions;
+using IXMEBEX.Edge.Common;
 using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Common.Scanning;
 using IXMEBEX.Edge.Engine.Communication;

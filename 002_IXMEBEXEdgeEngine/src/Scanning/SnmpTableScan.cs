@@ -9,6 +9,7 @@ namespace IXMEBEX.Edge.Engine.Scanning
 
     using IXMEBEX.Edge.Common;
     using IXMEBEX.Edge.Common.Models;
+    using IXMEBEX.Edge.Common.Scanning;
     using IXMEBEX.Edge.Engine.Communication;
     using IXMEBEX.Edge.Engine.Models;
 

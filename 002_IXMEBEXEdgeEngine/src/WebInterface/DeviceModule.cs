@@ -4,7 +4,6 @@ using System.Linq;
 using IXMEBEX.Edge.Common;
 using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Common.Models.Web;
-using IXMEBEX.Edge.Engine.Collection;
 using IXMEBEX.Edge.Engine.Helpers;
 using IXMEBEX.Edge.Engine.Models;
 using Nancy;

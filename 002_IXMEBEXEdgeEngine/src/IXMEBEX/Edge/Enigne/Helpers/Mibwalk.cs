@@ -218,11 +218,11 @@ namespace IXMEBEX.Edge.Enigne.Helpers
             }
             if (raw.IsAscii())
             {
-                return raw.EncodeOctetString(OctetStringEncoding.Ascii);
+                return CharacterEncoding.EncodeOctetString(raw, OctetStringEncoding.Ascii, null);
             }
             else
             {
-                return $"{raw.EncodeOctetString(OctetStringEncoding.Hex)} (hex)";
+                return $"{CharacterEncoding.EncodeOctetString(raw, OctetStringEncoding.Hex, null)} (hex)";
             }
         }
 
