@@ -19,7 +19,7 @@ namespace RemoteDeviceAdmin.Tests
         static readonly byte[] Page = Enumerable.Range(0, 3 * Constants.MaxBytesPerMessage + 123).Select(i => (byte)(i * 7)).ToArray();
         readonly Relay _relay = new Relay(FreePort(), TimeSpan.FromSeconds(1));
         readonly HttpListener _target = new HttpListener();
-        readonly HttpClient _browser = new HttpClient();
+        readonly HttpClient _browser = new HttpClient(new HttpClientHandler { AllowAutoRedirect = false });
 
         public BeamClientTests()
         {
@@ -47,6 +47,7 @@ namespace RemoteDeviceAdmin.Tests
                 {
                     var body = Page;
                     if (ctx.Request.Url.AbsolutePath == "/slow") await Task.Delay(4000);
+                    if (ctx.Request.Url.AbsolutePath == "/moved") { ctx.Response.Redirect(_target.Prefixes.First() + "next"); body = new byte[0]; }
                     if (ctx.Request.HttpMethod == "POST")
                     {
                         var ms = new System.IO.MemoryStream();
@@ -91,6 +92,18 @@ namespace RemoteDeviceAdmin.Tests
 
                 Assert.Equal(upload, await response.Content.ReadAsByteArrayAsync());
                 Assert.Equal(new[] { 1, 2 }, chunks);
+            }
+        }
+
+        [Fact]
+        public async Task Redirect_to_the_target_is_rewritten_to_a_path_on_the_public_url()
+        {
+            using (var client = await Connect())
+            {
+                var response = await _browser.GetAsync(new Uri(client.PublicUrl, "/moved"));
+
+                Assert.Equal(HttpStatusCode.Redirect, response.StatusCode);
+                Assert.Equal("/next", response.Headers.Location.OriginalString);
             }
         }
 
