@@ -71,7 +71,7 @@ namespace IXMEBEX.Edge.Engine
             var proxy = WebClientFactory.CreateProxy(config);
             var snmp = new AsyncSnmp(config);
             var scanStatistics = new ScanStatistics();
-            var globalStatus = new GlobalStatus { NetworkInfo = hostPlatform.GetNetworkInfo() };
+            var globalStatus = new GlobalStatus();
             globalStatus.UpdateActivationStatus(config);
 
             var container = new Container();
@@ -92,12 +92,7 @@ namespace IXMEBEX.Edge.Engine
             container.RegisterInstance(globalStatus);
             container.RegisterInstance(scanStatistics);
             container.RegisterInstance<UpdateScanStatisticsDelegate>(() => scanStatistics);
-            container.RegisterInstance(new IxmebexHostInfo
-            {
-                IXMEBEXBaseVersion = (Assembly.GetEntryAssembly() ?? typeof(EdgeEngine).Assembly).GetName().Version.ToString(),
-                IXMEBEXEngineVersion = Version.ToString(),
-                Environment = hostPlatform.GetEnvironmentInfo()
-            });
+            container.RegisterInstance(LocalEnvironmentController.GetHostInfo(hostPlatform));
             container.Register<IIxmebexHubConnectionFactory, IxmebexHubConnectionFactory>(Lifestyle.Singleton);
             container.Register<ISignalRHubConnectionFactory, SignalRHubConnectionFactory>(Lifestyle.Singleton);
             container.Register<IReconnectIntervalsFactory, ReconnectIntervalsFactory>(Lifestyle.Singleton);

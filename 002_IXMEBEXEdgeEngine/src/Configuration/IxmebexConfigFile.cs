@@ -132,7 +132,7 @@ Seed: """"
         protected Stream Stream { get; }
 
         public bool IsWritable() => Stream.CanWrite;
-        void IDisposable.Dispose() => Stream.Dispose();
+        public void Dispose() => Stream.Dispose();
 
         protected static FileStream OpenConfigFileStream(ILogger logger, IHostPlatform hostPlatform, string overrideFilepath, bool tryCreate, out string configFilePath) {
             var fileAccess = tryCreate ? FileAccess.ReadWrite : FileAccess.Read;

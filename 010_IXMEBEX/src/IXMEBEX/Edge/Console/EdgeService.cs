@@ -76,7 +76,7 @@ namespace IXMEBEX.Edge.Console
                     ? (ExitCode = fatal.ExitCode,
                           $"Error during service startup: {fatal.Message}"
                       ).Item2
-                    : (ExitCode = ExitCode.UnhandledException,
+                    : (ExitCode = ExitCode.UnhandledStartupFailure,
                           $"Unhandled exception during service startup: {e.GetMessages()}"
                       ).Item2;
 
@@ -92,7 +92,7 @@ namespace IXMEBEX.Edge.Console
                 Status.SetServiceState(WindowsServiceStatus.State.SERVICE_STOP_PENDING);
 
                 if (Engine is null && ExitCode == ExitCode.Success)
-                    ExitCode = ExitCode.ServiceStopped;
+                    ExitCode = ExitCode.InternalSoftware;
 
 
                 var reason =
@@ -131,12 +131,12 @@ namespace IXMEBEX.Edge.Console
 
                 Logger.Fatal("Engine failed to terminate with " + ExitCode.ToDisplayString() + " properly.");
                 LogManager.Flush();
-                Environment.Exit((int)ExitCode.ExceptionDuringEngineTermination);
+                Environment.Exit((int)ExitCode.UnhandledShutdownFailure);
             }
             catch (Exception e) {
                 Logger.Fatal("Engine stop handler fatal error: " + e.GetMessages());
                 LogManager.Flush();
-                Environment.Exit((int)ExitCode.ExceptionDuringEngineTermination);
+                Environment.Exit((int)ExitCode.UnhandledShutdownFailure);
             }
         }
 

@@ -62,7 +62,7 @@ namespace IXMEBEX.Edge.Console {
 					, VerifyBuildOptions, DisplayExitCodes, ImportIceProxyConfigOptions>(args) as Parsed<object>)
 				?.Value as BaseCommandLineOptions;
 			if (parsedArgs == null) {
-				return ExitCode.ErrorInvalidArgument;
+				return ExitCode.Usage;
 			}
 
 			LoggingHelpers.EnableConsoleLogging(parsedArgs.Debug, parsedArgs.Trace, parsedArgs.LogFile);
@@ -107,12 +107,12 @@ namespace IXMEBEX.Edge.Console {
 					engine.EndProcess(shutdown);
 
 					System.Console.WriteLine("Engine failed to terminate properly.");
-					return ExitCode.ErrorEngineStoppedAbnormally;
+					return ExitCode.UnhandledShutdownFailure;
 				}
 				case HostinfoOptions hostinfoOptions:
 					Logger.Debug($"HostPlatform = {hostPlatform.OsPlatformName}");
 					Logger.Info("Local host information:");
-					HostInfo hostInfo = LocalEnvironmentController.GetHostInfo(hostPlatform);
+					IxmebexHostInfo hostInfo = LocalEnvironmentController.GetHostInfo(hostPlatform);
 					LoggingHelpers.LogSerialized(Logger, hostInfo);
 					Logger.Info("Local network information:");
 					LoggingHelpers.LogSerialized(Logger, hostPlatform.GetNetworkInfo());
@@ -185,7 +185,7 @@ namespace IXMEBEX.Edge.Console {
 								} catch (Exception exception) {
 									Logger.Error($"Failed to set configuration: {exception.GetMessages()}");
 									Logger.Debug(exception);
-									return ExitCode.FallbackConfigException;
+									return ExitCode.ConfigVerbSetFailed;
 								}
 							}
 
@@ -209,7 +209,7 @@ namespace IXMEBEX.Edge.Console {
 							} catch (Exception exception) when (exception is not IIxmebexFatalException) {
 								Logger.Error($"Failed to apply configuration: {exception.GetMessages()}");
 								Logger.Debug(exception);
-								return ExitCode.FallbackConfigIoException;
+								return ExitCode.ConfigVerbMetadataFailed;
 							}
 
 							if (configOptions.InstallService) {
@@ -218,15 +218,15 @@ namespace IXMEBEX.Edge.Console {
 									ExitCode exitCode = hostPlatform.InstallService(serviceConfig.Filepath);
 									if (exitCode != ExitCode.Success) {
 										Logger.Fatal($"Service install failed with code {exitCode}");
-										return ExitCode.ErrorServiceInstallFailed;
+										return ExitCode.InstallServiceFailed;
 									}
 								} catch (NotImplementedException) {
 									Logger.Fatal("Service install support is not implemented on this platform");
-									return ExitCode.ErrorServiceInstallNotSupported;
+									return ExitCode.InstallServiceNotImplemented;
 								} catch (Exception exception) {
 									Logger.Error($"Failed to install service: {exception.GetMessages()}");
 									Logger.Debug(exception);
-									return ExitCode.ErrorInstallingService;
+									return ExitCode.InstallServiceException;
 								}
 							}
 
@@ -240,7 +240,7 @@ namespace IXMEBEX.Edge.Console {
 					} catch (Exception exception) when (exception is not IIxmebexFatalException) {
 						Logger.Error($"Unhandled exception while applying configuration: {exception.GetMessages()}");
 						Logger.Debug(exception);
-						return ExitCode.FallbackConfigUnhandledException;
+						return ExitCode.ConfigVerbException;
 					}
 
 					if (configOptions.StartService) {
@@ -259,7 +259,7 @@ namespace IXMEBEX.Edge.Console {
 							}
 						} catch (NotImplementedException) {
 							Logger.Fatal("Service install support is not implemented on this platform");
-							return ExitCode.ErrorServiceInstallNotSupported;
+							return ExitCode.InstallServiceNotImplemented;
 						}
 					}
 
@@ -275,10 +275,10 @@ namespace IXMEBEX.Edge.Console {
 						return exitCode;
 					} catch (NotImplementedException) {
 						Logger.Fatal("Service stop support is not implemented on this platform");
-						return ExitCode.ErrorServiceStopNotSupported;
+						return ExitCode.StopServiceNotImplemented;
 					} catch (Exception exception) {
 						Logger.Fatal($"Service stop failed: {exception.GetMessages()}");
-						return ExitCode.ErrorStoppingService;
+						return ExitCode.StopServiceException;
 					}
 				case UninstallServiceOptions uninstallServiceOptions:
 					try {
@@ -290,24 +290,24 @@ namespace IXMEBEX.Edge.Console {
 						return hostPlatform.UninstallService(uninstallServiceOptions.RemoveConfigFile, uninstallServiceOptions.ConfigFile);
 					} catch (NotImplementedException) {
 						Logger.Fatal("Service uninstall support is not implemented on this platform");
-						return ExitCode.ErrorServiceUninstallNotSupported;
+						return ExitCode.UninstallServiceNotImplemented;
 					} catch (Exception exception) {
 						Logger.Fatal($"Service uninstall failed: {exception.GetMessages()}");
-						return ExitCode.ErrorUninstallingService;
+						return ExitCode.UninstallServiceException;
 					}
 				case SetPinOptions setPinOptions: {
 					ExtractMetadataResult result = ExtractMetadata(Logger, setPinOptions.ActivationPin);
 					if (result == null || (string.IsNullOrWhiteSpace(result.Pin) &&
 					                       string.IsNullOrWhiteSpace(result.ServerUrl))) {
 						Logger.Info($"No activation PIN or server URL found in \"{setPinOptions.ActivationPin}\"");
-						return ExitCode.FallbackArgumentsProcessedButQuitWasSpecified;
+						return ExitCode.SetPinNoMetadata;
 					}
 
 					using (IxmebexConfigFile activeConfig = await IxmebexConfigFile
 						.LoadOrCreate(Logger, hostPlatform, configFile, true).ConfigureAwait(false)) {
 						if (!await ApplyConfig(Logger, activeConfig, result).ConfigureAwait(false)) {
 							Logger.Fatal("Failed to write config file");
-							return ExitCode.FallbackErrorInvalidConfigFileTypeSpecified;
+							return ExitCode.SetPinConfigWriteFailed;
 						}
 					}
 
@@ -368,11 +368,11 @@ namespace IXMEBEX.Edge.Console {
 				case VerifyBuildOptions verifyBuildOptions: {
 					System.Console.WriteLine("##teamcity[testStarted name='ObfuscationCheck']");
 					System.Console.WriteLine($"##teamcity[testStdOut name='ObfuscationCheck' out='Overall obfuscation status: {obfuscationStatus}']");
-					if (obfuscationStatus != ObfuscationStatus.Success) {
+					if (obfuscationStatus != ObfuscationStatus.ObfuscationOk) {
 						System.Console.WriteLine($"##teamcity[testFailed name='ObfuscationCheck' message='{obfuscationStatus}']");
 					}
 					System.Console.WriteLine("##teamcity[testFinished name='ObfuscationCheck']");
-					return obfuscationStatus != null && obfuscationStatus.Value == ObfuscationStatus.Success ? ExitCode.Success : ExitCode.ObfuscationCheckFailed;
+					return obfuscationStatus != null && obfuscationStatus.Value == ObfuscationStatus.ObfuscationOk ? ExitCode.Success : ExitCode.VerifyBuildObfuscationFailed;
 				}
 				case DisplayExitCodes displayExitCodesOptions: {
 					Type enumType = typeof(ExitCode);
@@ -415,17 +415,17 @@ namespace IXMEBEX.Edge.Console {
 					} catch (Exception e) {
 						Logger.Error($"Failed to read or write ICE proxy settings: {e.GetBaseException().Message}");
 						Logger.Debug(e);
-						return ExitCode.IceProxyImportFailed;
+						return ExitCode.ImportIceProxyFailed;
 					}
 				}
 			}
 
-			return ExitCode.ErrorInvalidArgument;
+			return ExitCode.Usage;
 		}
 
 		protected static Task<ExitCode> RunService(string[] args) {
 			ServiceBase.Run(new EdgeService(args));
-			return Task.FromResult(ExitCode.ErrorSevereSystemError);
+			return Task.FromResult(ExitCode.InternalSoftware);
 		}
 
 		protected static ExitCode StartService(IHostPlatform hostPlatform, int? processTimeout = null) {
@@ -433,12 +433,12 @@ namespace IXMEBEX.Edge.Console {
 				return processTimeout.HasValue ? hostPlatform.StartService(processTimeout.Value) : hostPlatform.StartService(60000);
 			} catch (NotImplementedException) {
 				Logger.Fatal("Service start support is not implemented on this platform");
-				return ExitCode.ErrorServiceStartNotSupported;
+				return ExitCode.StartServiceNotImplemented;
 			} catch (Exception exception) {
 				Exception exceptionBase = exception.GetBaseException();
 				Logger.Error("Failed to start service: " + exceptionBase.Message);
 				Logger.Debug(exceptionBase);
-				return ExitCode.ErrorStartingService;
+				return ExitCode.StartServiceException;
 			}
 		}
 
@@ -468,8 +468,8 @@ namespace IXMEBEX.Edge.Console {
 
 		public static async Task ApplyIceImportedProxy(IxmebexConfigFile writeableConfig, IceProxyConfig iceProxyConfig) {
 			switch (iceProxyConfig.ProxyType) {
-				case ICEProxyType.History:
-				case ICEProxyType.Manual:
+				case ICEProxyType.iceptLoggedOnUser:
+				case ICEProxyType.iceptNamed:
 					await writeableConfig.Modify(x => {
 						x.ProxyServer = iceProxyConfig.ProxyAddress;
 					}).ConfigureAwait(false);
@@ -489,7 +489,7 @@ namespace IXMEBEX.Edge.Console {
 					}
 
 					break;
-				case ICEProxyType.PacFile:
+				case ICEProxyType.iceptAutoConfigUrl:
 					if (iceProxyConfig.ProxyAuthenticate) {
 						if (TryParseDomain(iceProxyConfig.ProxyLogin, out string parsedDomain, out string parsedUsername)) {
 							await writeableConfig.Modify(x => {
@@ -536,7 +536,7 @@ namespace IXMEBEX.Edge.Console {
 					return;
 				case Exception exception:
 					Logger.Fatal($"Unhandled exception: {exception.GetMessages()}\n{exception}");
-					Environment.Exit((int)ExitCode.ErrorSevereSystemError);
+					Environment.Exit((int)ExitCode.InternalSoftware);
 					return;
 				default:
 					Logger.Fatal($"Unhandled error: {eventArgs.ExceptionObject}");

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using CommandLine;
 using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Engine.Configuration;
-using IXMEBEX.Edge.Engine.IxmebexHubConnection;
+using static IXMEBEX.Edge.Engine.IxmebexHubConnection;
 using NLog;
 
 namespace IXMEBEX.Edge.Console.CommandLineOptions

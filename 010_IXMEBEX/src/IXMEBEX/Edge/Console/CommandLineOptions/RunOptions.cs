@@ -3,7 +3,7 @@ using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Engine.Configuration;
 using IXMEBEX.Edge.Engine.Helpers;
 using IXMEBEX.Edge.Engine.PlatformSpecific;
-using IXMEBEX.Edge.Engine.IxmebexHubConnection;
+using static IXMEBEX.Edge.Engine.IxmebexHubConnection;
 using NLog;
 using System.Collections.Generic;
 
