@@ -59,7 +59,6 @@ namespace IXMEBEX.Edge.Engine
 
             LoggingHelpers.ReconfigureLogging(config);
             TlsHelper.SetProtocols(config, Logger);
-            ServerCertificateValidationHelper.Instance.HookGlobalServicePointManager();
 
             Bus.Subscribe<IxmebexConfigRoot>(configRoot =>
             {

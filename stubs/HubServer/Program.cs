@@ -65,7 +65,7 @@ namespace HubServer
     internal static class Program
     {
         const string HubName = "IxmebexHub";
-        const string DefaultHandshakeKey = "<default-handshake-key>";
+        const string DefaultHandshakeKey = "ACTIVATION_KEY_PLACEHOLDER_000000"; // the engine's HandshakeHelper.ActivationKey
         static readonly ConcurrentDictionary<string, Conn> Conns = new ConcurrentDictionary<string, Conn>();
         static readonly ConcurrentDictionary<string, bool> IssuedKeys = new ConcurrentDictionary<string, bool>();
         static readonly object OutLock = new object();
