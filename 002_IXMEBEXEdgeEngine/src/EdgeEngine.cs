@@ -88,6 +88,7 @@ namespace IXMEBEX.Edge.Engine
             container.RegisterInstance(new ScanRunnerFactory(snmp, proxy, extra));
             container.Register<SnmpDiscoveryRunner>(Lifestyle.Singleton);
             container.Register<LocalDnsClient>(Lifestyle.Singleton);
+            container.Register<IxmebexDnsProtocol>(Lifestyle.Singleton);
             container.Register<DeviceRepository>(Lifestyle.Singleton);
             container.RegisterInstance(globalStatus);
             container.RegisterInstance(scanStatistics);
