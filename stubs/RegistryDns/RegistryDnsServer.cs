@@ -57,6 +57,10 @@ namespace RegistryDns
                     if (answer != null)
                         await _udp.SendAsync(answer, answer.Length, request.RemoteEndPoint);
                 }
+                catch (ObjectDisposedException)
+                {
+                    return;
+                }
                 catch (Exception ex)
                 {
                     Console.WriteLine($"bad query from {request.RemoteEndPoint}: {ex.Message}");
