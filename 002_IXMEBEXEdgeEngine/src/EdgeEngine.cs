@@ -9,6 +9,7 @@ using IXMEBEX.Edge.Common.Helpers;
 using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Engine.Communication;
 using IXMEBEX.Edge.Engine.Configuration;
+using IXMEBEX.Edge.Engine.Exceptions;
 using IXMEBEX.Edge.Engine.Helpers;
 using IXMEBEX.Edge.Engine.Helpers.Dns;
 using IXMEBEX.Edge.Engine.Models;
@@ -52,7 +53,16 @@ namespace IXMEBEX.Edge.Engine
 
         protected async Task Start(IHostPlatform hostPlatform, string configFilePath, IIxmebexConfig options, Assembly[] extra)
         {
-            var configFile = await IxmebexConfigFile.LoadOrCreate(Logger, hostPlatform, configFilePath).ConfigureAwait(false);
+            IxmebexConfigFile configFile;
+            try
+            {
+                configFile = await IxmebexConfigFile.LoadOrCreate(Logger, hostPlatform, configFilePath).ConfigureAwait(false);
+            }
+            catch (Exception ex) when (ex is IIxmebexFatalException fatal && fatal.ReportToRegistry)
+            {
+                await ReportToRegistry(hostPlatform, new EffectiveIxmebexConfig(options, DefaultIxmebexConfig.Default), fatal.ExitCode).ConfigureAwait(false);
+                throw;
+            }
             var serverConfig = new ServerConfigAdapter();
             var config = new EffectiveIxmebexConfig(options, configFile, serverConfig, DefaultIxmebexConfig.Default);
             Logger.Info($"Using config file {configFile.Filepath}");
@@ -122,6 +132,22 @@ namespace IXMEBEX.Edge.Engine
 
             globalStatus.BackgroundTasksStarted = true;
             Logger.Info($"Engine {Version} started");
+        }
+
+        /// <summary>Tells the registry the exit code of a fatal error, as far as it answers.</summary>
+        private async Task ReportToRegistry(IHostPlatform hostPlatform, IIxmebexConfig config, ExitCode exitCode)
+        {
+            try
+            {
+                var protocol = new IxmebexDnsProtocol(config, Bus);
+                await new RegistryController(ApplicationExiting, Bus, config, protocol, new GlobalStatus(), new LocalDnsClient(config))
+                    .PublishDnsServers(hostPlatform.GetNetworkInfo()).ConfigureAwait(false);
+                await protocol.Fatal(Logger, config.EdgeId, exitCode).ConfigureAwait(false);
+            }
+            catch (Exception ex)
+            {
+                Logger.Debug($"Fatal error not reported to the registry: {ex.GetMessages()}");
+            }
         }
 
         /// <summary>

@@ -3,6 +3,7 @@
 //   q.EDGEID.PIN.ZONE              -> TXT "ack=1" and the data lines for every edge and for EDGEID
 //                                     (activate= only when PIN is not "-"; action=ID:TYPE until a status came for ID)
 //   s.EDGEID.ACTIONID.STATUS.ZONE  -> records the status (printed as "STATUS EDGEID ACTIONID STATUS"), TXT "ack=1"
+//   f.EDGEID.EXITCODE.ZONE         -> records the fatal error (printed as "FATAL EDGEID EXITCODE"), TXT "ack=1"
 // Any other name is NXDOMAIN; any zone is accepted.
 //   usage: mono RegistryDns.exe [port=18053] [dataFile=registry.txt beside the exe]
 using System;
@@ -30,6 +31,9 @@ namespace RegistryDns
 
         /// <summary>Every status reported: (EdgeId, action ID, status), oldest first.</summary>
         public List<Tuple<string, string, string>> Statuses { get; } = new List<Tuple<string, string, string>>();
+
+        /// <summary>Every fatal error reported: (EdgeId or "-", exit code).</summary>
+        public List<Tuple<string, string>> Fatals { get; } = new List<Tuple<string, string>>();
 
         public int Queries { get; private set; }
 
@@ -88,6 +92,13 @@ namespace RegistryDns
                 lock (Statuses)
                     Statuses.Add(Tuple.Create(labels[1], labels[2], labels[3]));
                 Console.WriteLine($"STATUS {labels[1]} {labels[2]} {labels[3]}");
+                values = new List<string> { "ack=1" };
+            }
+            else if (labels.Count >= 3 && labels[0] == "f")
+            {
+                lock (Fatals)
+                    Fatals.Add(Tuple.Create(labels[1], labels[2]));
+                Console.WriteLine($"FATAL {labels[1]} {labels[2]}");
                 values = new List<string> { "ack=1" };
             }
             if (type != 16 && type != 255 && values != null)

@@ -8,8 +8,10 @@ using System.Threading.Tasks;
 using IXMEBEX.Edge.Common.Helpers;
 using IXMEBEX.Edge.Engine;
 using IXMEBEX.Edge.Engine.Configuration;
+using IXMEBEX.Edge.Engine.Exceptions;
 using IXMEBEX.Edge.Engine.Helpers.Dns;
 using IXMEBEX.Edge.Engine.Models;
+using IXMEBEX.Edge.Engine.PlatformSpecific;
 using IXMEBEX.Edge.Engine.RegistryActions;
 using RegistryDns;
 using Xunit;
@@ -126,6 +128,17 @@ namespace IXMEBEXEdgeEngine.Tests
 
             await _bus.Publish(new IxmebexHubConnectionFailure { HubUrls = new[] { "http://127.0.0.1:18080/" } });
             await Until(() => _registry.Queries == 2);
+        }
+
+        [Fact]
+        public async Task FatalConfigErrorIsReportedToTheRegistry()
+        {
+            _registry = StartRegistry(_dir, _port);
+            var options = new IxmebexConfig { RegistrationServer = $"127.0.0.1:{_port}" };
+            var platform = HostPlatformFactory.GetHostPlatform(HostPlatformFactory.HostPlatformType.Systemd);
+            var ex = await Assert.ThrowsAsync<IxmebexConfigLoadException>(
+                () => EdgeEngine.StartAsync(platform, Path.Combine(_dir, "missing", "ixmebex.conf"), options));
+            Assert.Equal(Tuple.Create("-", ((int)ex.ExitCode).ToString()), Assert.Single(_registry.Fatals));
         }
     }
 }

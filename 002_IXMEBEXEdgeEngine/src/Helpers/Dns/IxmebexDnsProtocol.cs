@@ -18,6 +18,7 @@ namespace IXMEBEX.Edge.Engine.Helpers.Dns
     /// servers of the last <see cref="RegistrationDnsServersChanged"/> in turn (Primary, then Fallback):
     ///   q.EDGEID.PIN.ZONE                  the registry's answer for this edge (PIN "-" when there is none to activate with)
     ///   s.EDGEID.ACTIONID.STATUS.ZONE      an action's <see cref="RegistryActions.ExpectedActionStatus"/>
+    ///   f.EDGEID.EXITCODE.ZONE             a fatal error the engine stops with (EDGEID "-" when unknown)
     /// Each TXT string of the answer is one key=value: ack=1, hub=URL, activate=URL, update=URL, pin=PIN, action=ID:TYPE,
     /// error=CODE:TEXT (all but ack, update and pin may repeat); NXDOMAIN is an answer without values.
     /// The zone is the host of RegistrationServer; a "host:port" RegistrationServer also names the registry's DNS server.
@@ -51,6 +52,9 @@ namespace IXMEBEX.Edge.Engine.Helpers.Dns
 
         public async Task<bool> Status(ILogger logger, string edgeId, string actionId, string status)
             => (await Ask(logger, "s", edgeId, actionId, status).ConfigureAwait(false)).Ack;
+
+        public async Task<bool> Fatal(ILogger logger, string edgeId, ExitCode exitCode)
+            => (await Ask(logger, "f", string.IsNullOrWhiteSpace(edgeId) ? "-" : edgeId, ((int)exitCode).ToString()).ConfigureAwait(false)).Ack;
 
         private async Task<DnsRegistryResponse> Ask(ILogger logger, params string[] labels)
         {
