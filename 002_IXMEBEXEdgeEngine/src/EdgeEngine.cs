@@ -69,7 +69,7 @@ namespace IXMEBEX.Edge.Engine
 
             LoggingHelpers.ReconfigureLogging(config);
             TlsHelper.SetProtocols(config, Logger);
-            ServerCertificateValidationHelper.Instance.HookGlobalServicePointManager();
+            _ = ServerCertificateValidationHelper.Instance; // hooks the global ServicePointManager once
 
             Bus.Subscribe<IxmebexConfigRoot>(configRoot =>
             {
