@@ -20,7 +20,7 @@ namespace IXMEBEX.Edge.Engine
 {
     /// <summary>
     /// Asks the DNS registry for this edge's hub and activation URLs and actions at start, every RegistryInterval minutes
-    /// and when the hub connection fails; publishes them as <see cref="IxmebexRegistryResponse"/> and <see cref="ExpectedAction"/>s.
+    /// and when the network changes or the hub connection fails; publishes them as <see cref="IxmebexRegistryResponse"/> and <see cref="ExpectedAction"/>s.
     /// </summary>
     public class RegistryController : BaseController
     {
@@ -36,7 +36,11 @@ namespace IXMEBEX.Edge.Engine
             DnsClient = localDnsClient;
 
             Bus.Subscribe<IxmebexHubConnectionFailure>(failure => RegistryWanted.Set());
-            Bus.Subscribe<IxmebexNetworkInfo>(networkInfo => PublishDnsServers(networkInfo));
+            Bus.Subscribe<IxmebexNetworkInfo>(async networkInfo =>
+            {
+                await PublishDnsServers(networkInfo).ConfigureAwait(false);
+                RegistryWanted.Set();
+            });
         }
 
         public override string LoggerName => "Registry";
