@@ -9,6 +9,7 @@ using IXMEBEX.Edge.Common.Helpers;
 using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Engine.Communication;
 using IXMEBEX.Edge.Engine.Configuration;
+using IXMEBEX.Edge.Engine.Exceptions;
 using IXMEBEX.Edge.Engine.Helpers;
 using IXMEBEX.Edge.Engine.Helpers.Dns;
 using IXMEBEX.Edge.Engine.Models;
@@ -52,13 +53,23 @@ namespace IXMEBEX.Edge.Engine
 
         protected async Task Start(IHostPlatform hostPlatform, string configFilePath, IIxmebexConfig options, Assembly[] extra)
         {
-            var configFile = await IxmebexConfigFile.LoadOrCreate(Logger, hostPlatform, configFilePath).ConfigureAwait(false);
+            IxmebexConfigFile configFile;
+            try
+            {
+                configFile = await IxmebexConfigFile.LoadOrCreate(Logger, hostPlatform, configFilePath).ConfigureAwait(false);
+            }
+            catch (Exception ex) when (ex is IIxmebexFatalException fatal && fatal.ReportToRegistry)
+            {
+                await ReportToRegistry(hostPlatform, new EffectiveIxmebexConfig(options, DefaultIxmebexConfig.Default), fatal.ExitCode).ConfigureAwait(false);
+                throw;
+            }
             var serverConfig = new ServerConfigAdapter();
             var config = new EffectiveIxmebexConfig(options, configFile, serverConfig, DefaultIxmebexConfig.Default);
             Logger.Info($"Using config file {configFile.Filepath}");
 
             LoggingHelpers.ReconfigureLogging(config);
             TlsHelper.SetProtocols(config, Logger);
+            _ = ServerCertificateValidationHelper.Instance; // hooks the global ServicePointManager once
 
             Bus.Subscribe<IxmebexConfigRoot>(configRoot =>
             {
@@ -87,6 +98,7 @@ namespace IXMEBEX.Edge.Engine
             container.RegisterInstance(new ScanRunnerFactory(snmp, proxy, extra));
             container.Register<SnmpDiscoveryRunner>(Lifestyle.Singleton);
             container.Register<LocalDnsClient>(Lifestyle.Singleton);
+            container.Register<IxmebexDnsProtocol>(Lifestyle.Singleton);
             container.Register<DeviceRepository>(Lifestyle.Singleton);
             container.RegisterInstance(globalStatus);
             container.RegisterInstance(scanStatistics);
@@ -115,6 +127,22 @@ namespace IXMEBEX.Edge.Engine
 
             globalStatus.BackgroundTasksStarted = true;
             Logger.Info($"Engine {Version} started");
+        }
+
+        /// <summary>Tells the registry the exit code of a fatal error, as far as it answers.</summary>
+        private async Task ReportToRegistry(IHostPlatform hostPlatform, IIxmebexConfig config, ExitCode exitCode)
+        {
+            try
+            {
+                var protocol = new IxmebexDnsProtocol(config, Bus);
+                await new RegistryController(ApplicationExiting, Bus, config, protocol, new GlobalStatus(), new LocalDnsClient(config))
+                    .PublishDnsServers(hostPlatform.GetNetworkInfo()).ConfigureAwait(false);
+                await protocol.Fatal(Logger, config.EdgeId, exitCode).ConfigureAwait(false);
+            }
+            catch (Exception ex)
+            {
+                Logger.Debug($"Fatal error not reported to the registry: {ex.GetMessages()}");
+            }
         }
 
         /// <summary>
