@@ -7,6 +7,8 @@ using System.Net;
 using System.Net.Sockets;
 using System.Threading;
 
+[assembly: Xunit.CollectionBehavior(DisableTestParallelization = true)]
+
 namespace IXMEBEXEdgeEngine.Tests
 {
     /// <summary>Runs stubs/HubServer on a free local port and collects the lines it logs.</summary>
