@@ -60,7 +60,7 @@ namespace IXMEBEX.Edge.Engine.Communication
 
         public AsyncSnmp(IIxmebexConfig ixmebexConfig)
             : this(new AsyncUdpSocket(AddressFamily.InterNetwork),
-                   new AsyncUdpSocket(AddressFamily.InterNetworkV6),
+                   Socket.OSSupportsIPv6 ? new AsyncUdpSocket(AddressFamily.InterNetworkV6) : null,
                    ixmebexConfig)
         {
         }
@@ -79,7 +79,7 @@ namespace IXMEBEX.Edge.Engine.Communication
             UdpSocketV4.OnReceive += RecieveHandler;
 
             UdpSocketV6 = udpSocketIPv6;
-            UdpSocketV6.OnReceive += RecieveHandler;
+            if (UdpSocketV6 != null) UdpSocketV6.OnReceive += RecieveHandler;
 
             DefaultTimeout =
                 (IxmebexConfig.SnmpTimeout ?? DefaultIxmebexConfig.SnmpTimeout).Milliseconds()
@@ -91,7 +91,7 @@ namespace IXMEBEX.Edge.Engine.Communication
                 .MinimumValue(0)
                 .MaximumValue(MAX_TIMEOUT_RETRIES);
 
-            SnmpLog.Info("Listening on " + UdpSocketV4.LocalEndPoint + " and " + UdpSocketV6.LocalEndPoint);
+            SnmpLog.Info("Listening on " + UdpSocketV4.LocalEndPoint + " and " + UdpSocketV6?.LocalEndPoint);
 
             Task.Run(async () =>
             {
@@ -119,7 +119,7 @@ namespace IXMEBEX.Edge.Engine.Communication
             Cancellation.Cancel();
             Cancellation.Dispose();
             UdpSocketV4.OnReceive -= RecieveHandler;
-            UdpSocketV6.OnReceive -= RecieveHandler;
+            if (UdpSocketV6 != null) UdpSocketV6.OnReceive -= RecieveHandler;
             CleanupTracking(disposing: true);
         }
 
@@ -227,7 +227,7 @@ namespace IXMEBEX.Edge.Engine.Communication
                 case AddressFamily.InterNetwork:
                     return UdpSocketV4;
                 case AddressFamily.InterNetworkV6:
-                    return UdpSocketV6;
+                    return UdpSocketV6 ?? throw new NotSupportedException($"IPv6 is not available here for target {pendingRequest.Target.Target}");
                 default:
                     throw new ArgumentException("target", $"Unsupported address family in target {pendingRequest.Target.Target}");
             }

@@ -82,11 +82,11 @@ namespace IXMEBEX.Edge.Engine.Communication
                 HrDeviceDescr = result["snmp;" + IXMEBEX.Edge.Common.Communication.MibBase.mgmt.mib2.host.hrDevice.hrDeviceTable.hrDeviceEntry.hrDeviceDescr.ToStringTrimmed()],
                 HrDeviceID = result["snmp;" + IXMEBEX.Edge.Common.Communication.MibBase.mgmt.mib2.host.hrDevice.hrDeviceTable.hrDeviceEntry.hrDeviceId.ToStringTrimmed()],
                 EnterpriseNumbers = result["snmpindex;" + IXMEBEX.Edge.Common.Communication.MibBase.privateEnterprise.ToStringTrimmed()].Split('/')
-                    .Where(x => !string.IsNullOrWhiteSpace(x))
+                    .Where(x => uint.TryParse(x, out _))
                     .Select(uint.Parse)
                     .ToArray(),
-                LocaleLanguage = result["language"],
-                LocaleCharacterSet = int.Parse(result["characterset"])
+                LocaleLanguage = result.TryGetValue("language", out var language) ? language : null,
+                LocaleCharacterSet = result.TryGetValue("characterset", out var characterSet) && int.TryParse(characterSet, out var cs) ? cs : 0
             };
             log.Debug($"Discovery: Found device at {snmpEndpoint}: {SystemExtensions.NewLine}{device.DiscoveryInfo.ToString(true)}");
 

@@ -15,6 +15,7 @@ namespace IXMEBEX.Edge.Engine.Scanning
 		public ScanRunnerFactory(IAsyncSnmp snmpSocket, IWebProxy proxy, IEnumerable<Assembly> extraAssemblies)
 		{
 			var container = new Container();
+			container.Options.ResolveUnregisteredConcreteTypes = true; // factories may take concrete helpers such as SnmpWrapperFactory
 
 			container.Register(() => snmpSocket, Lifestyle.Singleton);
 			container.Register(() => proxy, Lifestyle.Singleton);

@@ -65,9 +65,8 @@ namespace IXMEBEX.Edge.Engine.Scanning
 			}
 
 			var newOid = new ObjectIdentifier(arr);
-			newOid.Append(maxArcValue);
 
-			return newOid;
+			return newOid.Append(maxArcValue);
 		}
 
 		public class SnmpIndexScanFactory : IScanRunnerFactory
