@@ -9,7 +9,7 @@ namespace IXMEBEX.Edge.Common.Models
 
     public enum DeviceStatus { Connected, Disconnected }
 
-    public enum DeviceDiscoveryResult { FoundNew, FoundExisting }
+    public enum DeviceDiscoveryResult { FoundNew, FoundExisting, NotFound }
 
     public enum ReleaseChannel { Production, BetaProduction, Release }
 
