@@ -175,18 +175,14 @@ namespace IXMEBEX.Edge.Engine
 
             device.MarkScanCompleted(intervals, ScanConfig);
 
-            foreach (var interval in intervals.Split())
+            var packet = new DataValuePacket
             {
-                var packet = new DataValuePacket
-                {
-                    ServerDeviceId = device.ServerDeviceId,
-                    Interval = interval,
-                    DataValues = datapoints.Where(x => x.ScanIntervalTypes.HasAnyFlag(interval))
-                                           .Select(x => new DataValue(x.ScanInstructionId, x.Value, scanTime)).ToList()
-                };
-                if (packet.DataValues.Any())
-                    await Bus.Publish(packet).ConfigureAwait(false);
-            }
+                ServerDeviceId = device.ServerDeviceId,
+                Interval = intervals,
+                DataValues = datapoints.Select(x => new DataValue(x.ScanInstructionId, x.Value, scanTime)).ToList()
+            };
+            if (packet.DataValues.Any())
+                await Bus.Publish(packet).ConfigureAwait(false);
         }
 
         private void CountScan(Device device)
