@@ -47,7 +47,7 @@ namespace IXMEBEX.WebCrawler
                 + ",application/ecmascript " // ecma
                 + ",application/x-font-truetype" // fonts
                 + ", application/xhtml+xml, application/xml", // markup
-                IsUriRecrawlingEnabled = true,
+                IsUriRecrawlingEnabled = false,
                 IsExternalPageCrawlingEnabled = false,
                 IsExternalPageLinksCrawlingEnabled = false,
                 HttpServicePointConnectionLimit = 200,
@@ -230,7 +230,7 @@ namespace IXMEBEX.WebCrawler
 
                             // AngleSharp can only be used to read, and parse html documents. If using AngleSharp, the html must first be parsed, at that time all localized links can be rewritten. Rewriting local links is required to be able to use the archive file standalone.
                             // For none-html files we'll always copy them 1:1 for now.
-                            if (crawledPage.Content.Bytes != null && !response.ContentType.Contains("text/css") && !response.ContentType.Contains("javascript"))
+                            if (crawledPage.Content.Bytes != null && response.ContentType.Contains("html"))
                             {
                                 //Parse the page to rewrite the links to become local
                                 try

@@ -99,13 +99,15 @@ namespace Abot.Crawler
                         PageCrawlStartingAsync?.Invoke(this, new PageCrawlStartingArgs(context, page));
 
                         var crawledPage = await FetchAsync(client, page, token).ConfigureAwait(false);
-                        PageCrawlCompletedAsync?.Invoke(this, new PageCrawlCompletedArgs(context, crawledPage));
 
+                        // As Abot does: the page's links are parsed and scheduled before PageCrawlCompleted is raised,
+                        // so a handler that changes the page's documents does not change the links crawled.
                         var linksDecision = ShouldCrawlLinks(crawledPage, context);
                         if (!linksDecision.Allow)
                         {
                             ApplyStop(linksDecision, context);
                             PageLinksCrawlDisallowedAsync?.Invoke(this, new PageLinksCrawlDisallowedArgs(context, crawledPage, linksDecision.Reason));
+                            PageCrawlCompletedAsync?.Invoke(this, new PageCrawlCompletedArgs(context, crawledPage));
                             continue;
                         }
 
@@ -124,6 +126,7 @@ namespace Abot.Crawler
                                 IsInternal = IsInternalUri(link, context.RootUri)
                             });
                         }
+                        PageCrawlCompletedAsync?.Invoke(this, new PageCrawlCompletedArgs(context, crawledPage));
                     }
                 }
             }

@@ -1,0 +1,125 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.IO;
+using System.IO.Compression;
+using System.Linq;
+using System.Text.RegularExpressions;
+using System.Threading;
+using System.Threading.Tasks;
+using IXMEBEX.Edge.Engine.Communication;
+using IXMEBEX.Edge.Engine.Helpers;
+using IXMEBEX.Edge.Engine.Models;
+using IXMEBEX.Edge.Enigne.Helpers;
+using IXMEBEXEdgeEngine.Tests;
+using Newtonsoft.Json.Linq;
+using Xunit;
+
+namespace IXMEBEX.Edge.Engine.Tests
+{
+    /// <summary>Runs stubs/PrinterWeb/start.sh (the printer's web pages on 127.0.0.1:80, needs root) while the tests of its class run.</summary>
+    public sealed class PrinterWebStandIn : IDisposable
+    {
+        private readonly Process _process;
+
+        public PrinterWebStandIn()
+        {
+            var dir = new DirectoryInfo(Path.GetDirectoryName(typeof(PrinterWebStandIn).Assembly.Location));
+            while (!File.Exists(Path.Combine(dir.FullName, "stubs", "PrinterWeb", "start.sh"))) dir = dir.Parent;
+            _process = Process.Start(new ProcessStartInfo("sh", $"\"{Path.Combine(dir.FullName, "stubs", "PrinterWeb", "start.sh")}\"")
+            { UseShellExecute = false, RedirectStandardError = true, RedirectStandardOutput = true });
+            _process.BeginErrorReadLine();
+            _process.BeginOutputReadLine();
+            for (var i = 0; i < 50; i++)
+                try { new System.Net.WebClient().DownloadString("http://127.0.0.1/"); return; }
+                catch (System.Net.WebException) { Thread.Sleep(200); }
+            throw new TimeoutException("printer web page stand-in did not start (stubs/PrinterWeb/start.sh needs root and python3)");
+        }
+
+        public void Dispose()
+        {
+            try { _process.Kill(); } catch (InvalidOperationException) { }
+            _process.Dispose();
+        }
+    }
+
+    /// <summary>The ad-hoc scan's mibwalk file and web crawl against the snmpd and printer web page stand-ins.</summary>
+    [Collection("snmpd")]
+    public class AdhocTests : IClassFixture<PrinterWebStandIn>
+    {
+        private readonly SnmpStandIn _snmpd;
+
+        public AdhocTests(SnmpStandIn snmpd, PrinterWebStandIn web)
+        {
+            _snmpd = snmpd;
+        }
+
+        private static Dictionary<string, string> Entries(byte[] zip)
+        {
+            using (var archive = new ZipArchive(new MemoryStream(zip)))
+                return archive.Entries.ToDictionary(e => e.FullName, e => new StreamReader(e.Open()).ReadToEnd());
+        }
+
+        [Fact]
+        public async Task WebCrawlStoresEachPageOnceWithLocalLinksAndAReadme()
+        {
+            var zip = new MemoryStream();
+            using (var archive = new ZipArchive(zip, ZipArchiveMode.Create, true))
+                await new WebCrawl(new Uri("http://127.0.0.1/")).RunAsync(archive, new CancellationTokenSource(60_000));
+            var files = Entries(zip.ToArray());
+
+            Assert.Equal(new[] { "127.0.0.1-Readme.md", "127.0.0.1/index.html", "127.0.0.1/info.html", "127.0.0.1/info/supplies.html", "127.0.0.1/logo.png", "127.0.0.1/status.html", "127.0.0.1/style.css" },
+                files.Keys.OrderBy(x => x, StringComparer.Ordinal));
+            Assert.Contains("ecidca-webcrawl-v1", files["127.0.0.1-Readme.md"]);
+            Assert.Contains("Crawled page count:** 8", files["127.0.0.1-Readme.md"]);
+            Assert.DoesNotContain("TIMED OUT", files["127.0.0.1-Readme.md"]);
+            Assert.Equal("PNG", files["127.0.0.1/logo.png"].Substring(1, 3));
+            Assert.Contains("color: #036", files["127.0.0.1/style.css"]);
+        }
+
+        [Fact]
+        public async Task WebCrawlRewritesLinksToTheArchivesPaths()
+        {
+            var zip = new MemoryStream();
+            using (var archive = new ZipArchive(zip, ZipArchiveMode.Create, true))
+                await new WebCrawl(new Uri("http://127.0.0.1/")).RunAsync(archive, new CancellationTokenSource(60_000));
+            var files = Entries(zip.ToArray());
+
+            var index = files["127.0.0.1/index.html"];
+            Assert.Contains("href=\"../127.0.0.1/status.html\"", index);
+            Assert.Contains("href=\"info/supplies.html\"", index);
+            Assert.Contains("href=\"../127.0.0.1/info.html\"", index);
+            Assert.Contains("href=\"../127.0.0.1/style.css\"", index);
+            Assert.Contains("src=\"../127.0.0.1/logo.png\"", index);
+            Assert.Contains("href=\"http://127.0.0.2/elsewhere.html\"", index);
+            Assert.Contains("href=\"../../127.0.0.1/status.html\"", files["127.0.0.1/info/supplies.html"]);
+        }
+
+        [Fact]
+        public async Task MibwalkFileHoldsEveryOidInOrderUpToTheEndOfTheMib()
+        {
+            var device = await new SnmpDiscoveryRunner(_snmpd.Scans).InitialQueryAsync(NLog.LogManager.GetLogger("test"), SnmpStandIn.Agent, new[] { Common.Models.SnmpProperties.V1Public });
+            var file = await new Mibwalk(device, _snmpd.Snmp).RunAsync(CancellationToken.None);
+
+            Assert.StartsWith("pulse-mibwalk-v1", file);
+            var oids = Regex.Matches(file, @"^(\d+(?:\.\d+)+) \(", RegexOptions.Multiline).Cast<Match>().Select(m => m.Groups[1].Value).ToList();
+            Assert.Equal("1.3.6.1.2.1.1.1.0", oids.First());
+            Assert.Contains("1.3.6.1.2.1.43.10.2.1.4.1.1 (counter) 123456", file);
+            Assert.Equal(oids.OrderBy(x => x, new OidOrder()), oids);
+            Assert.Contains($"**Total OIDs**: {oids.Count}", file);
+            Assert.Contains("Successful End of Tree", file);
+        }
+
+        private class OidOrder : IComparer<string>
+        {
+            public int Compare(string x, string y)
+            {
+                var a = x.Split('.').Select(uint.Parse).ToArray();
+                var b = y.Split('.').Select(uint.Parse).ToArray();
+                for (var i = 0; i < Math.Min(a.Length, b.Length); i++)
+                    if (a[i] != b[i]) return a[i].CompareTo(b[i]);
+                return a.Length.CompareTo(b.Length);
+            }
+        }
+    }
+}
