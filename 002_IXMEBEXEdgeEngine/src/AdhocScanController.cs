@@ -130,12 +130,13 @@ namespace IXMEBEX.Edge.Engine
                                 {
                                     Logger.Info($"Starting Adhoc Scan on {device.Key} ({device.SnmpProperties})");
 
+                                    // One job at a time: a ZipArchive takes one writer at a time.
                                     if (request.MibWalk)
-                                        tasks.Add(Task.Run(async () =>
+                                        await Task.Run(async () =>
                                         {
                                             using (var cancellationTokenSource = new CancellationTokenSource())
                                             {
-                                                CheckMibWalkCriteria(device, cancellationTokenSource.Token);
+                                                await CheckMibWalkCriteria(device, cancellationTokenSource.Token).ConfigureAwait(false);
 
                                                 var walkTask = RunMibwalkAsync(device, cancellationTokenSource.Token);
 
@@ -165,10 +166,10 @@ namespace IXMEBEX.Edge.Engine
                                                         mibwalkOutput).ConfigureAwait(false);
                                                 }
                                             }
-                                        }));
+                                        }).ConfigureAwait(false);
 
                                     if (request.WebScan)
-                                        tasks.Add(Task.Run(async () =>
+                                        await Task.Run(async () =>
                                         {
                                             using (var cancellationTokenSource = new CancellationTokenSource())
                                             {
@@ -189,6 +190,8 @@ namespace IXMEBEX.Edge.Engine
                                                 {
                                                     cancellationTokenSource.Cancel();
 
+                                                    await scanTask;
+
                                                     await zipArchive.AddFileAsync($"{filenameLabel}_webscan_timeout.md",
                                                         string.Join(Environment.NewLine,
                                                             $"Adhoc web Scan {device.Endpoint.Address}".H1(),
@@ -202,7 +205,7 @@ namespace IXMEBEX.Edge.Engine
                                                     Logger.Info($"Failed to complete requested webscan within the timeout of {request.TotalWebScanTimeout} minutes for {device.Endpoint.Address}");
                                                 }
                                             }
-                                        }));
+                                        }).ConfigureAwait(false);
 
                                     try
                                     {

@@ -367,7 +367,7 @@ namespace HubServer
             Out(new JObject
             {
                 ["time"] = DateTime.UtcNow.ToString("o"), ["upload"] = kind, ["name"] = Param("name"), ["fileName"] = fileName,
-                ["fileType"] = Regex.Replace(Param("filename*") ?? "", "^[^']*'[^']*'", ""), ["bytes"] = parts.Count > 0 ? parts[0].Value.Length : 0, ["savedTo"] = path, ["context"] = context
+                ["fileType"] = Uri.UnescapeDataString(Regex.Replace(Param("filename*") ?? "", "^[^']*'[^']*'", "")), ["bytes"] = parts.Count > 0 ? parts[0].Value.Length : 0, ["savedTo"] = path, ["context"] = context
             });
             Reply(res, 200, "{}");
         }

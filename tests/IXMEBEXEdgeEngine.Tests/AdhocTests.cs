@@ -110,6 +110,50 @@ namespace IXMEBEX.Edge.Engine.Tests
             Assert.Contains("Successful End of Tree", file);
         }
 
+        [Fact]
+        public async Task AdhocScanRequestsThroughTheEngineArriveAsZipsAtTheHub()
+        {
+            using (var hub = new HubStandIn())
+            {
+                var engine = await RunningEngine.StartEngine(hub, RunningEngine.NewConfigFile(
+                    "Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: 07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c\nSnmpTimeout: 1000\nSnmpRetries: 0\n"),
+                    new TaskCompletionSource<ExitCode>());
+                try
+                {
+                    hub.WaitFor(line => line.Contains("validKey=True"), TimeSpan.FromSeconds(60));
+                    hub.Send("AdhocScan [{\"Context\":\"both\",\"IPs\":[\"127.0.0.1\"],\"MibWalk\":true,\"WebScan\":true}]");
+                    var both = Upload(hub);
+                    hub.Send("AdhocScan [{\"Context\":\"web\",\"IPs\":[\"127.0.0.1\",\"127.0.0.3\"],\"WebScan\":true}]");
+                    var web = Upload(hub);
+                    var silent = Upload(hub);
+
+                    Assert.Equal(new[] { "both", "Mibwalk, Webscan" }, new[] { (string)both.Item1["context"], (string)both.Item1["fileType"] });
+                    Assert.StartsWith("Scan_127.0.0.1_", (string)both.Item1["fileName"]);
+                    Assert.StartsWith("pulse-mibwalk-v1", both.Item2["127.0.0.1_mibwalk.md"]);
+                    Assert.Contains("**prtMarkerLifeCount**: True", both.Item2["127.0.0.1_mibwalk.md"]);
+                    Assert.Contains("Successful End of Tree", both.Item2["127.0.0.1_mibwalk.md"]);
+                    Assert.Contains("NPI0EDGE01", both.Item2["127.0.0.1_device.json"]);
+                    Assert.Contains("ecidca-webcrawl-v1", both.Item2["127.0.0.1-Readme.md"]);
+                    Assert.Contains("127.0.0.1/status.html", both.Item2.Keys);
+
+                    Assert.Equal(new[] { "web", "Webscan" }, new[] { (string)web.Item1["context"], (string)web.Item1["fileType"] });
+                    Assert.Equal(new[] { "127.0.0.1-Readme.md", "127.0.0.1_device.json" }, web.Item2.Keys.Where(x => x.StartsWith("127.0.0.1_") || x.EndsWith(".md")).OrderBy(x => x, StringComparer.Ordinal));
+                    Assert.Equal(new[] { "127.0.0.3_error.md" }, silent.Item2.Keys);
+                    Assert.Contains("SNMP discovery failed", silent.Item2["127.0.0.3_error.md"]);
+                }
+                finally
+                {
+                    engine.EndProcess(new EngineShutdown("test over", ExitCode.Success, TimeSpan.FromSeconds(5)));
+                }
+            }
+        }
+
+        private static Tuple<JObject, Dictionary<string, string>> Upload(HubStandIn hub)
+        {
+            var upload = JObject.Parse(hub.WaitFor(line => line.Contains("\"upload\":\"fileupload\""), TimeSpan.FromSeconds(120)));
+            return Tuple.Create(upload, Entries(File.ReadAllBytes((string)upload["savedTo"])));
+        }
+
         private class OidOrder : IComparer<string>
         {
             public int Compare(string x, string y)

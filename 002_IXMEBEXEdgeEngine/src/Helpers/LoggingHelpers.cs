@@ -91,7 +91,7 @@ namespace IXMEBEX.Edge.Engine.Helpers
                 ContractResolver = new RedactingContractResolver(),
                 NullValueHandling = mode == SerializeMode.ShowNulls ? NullValueHandling.Include : NullValueHandling.Ignore,
                 Formatting = mode == SerializeMode.JsonString ? Formatting.None : Formatting.Indented,
-                Converters = { new StringEnumConverter() }
+                Converters = { new StringEnumConverter(), new Common.Helpers.IpAddressJsonConverter(), new Common.Helpers.IpEndpointJsonConverter() }
             };
             return JsonConvert.SerializeObject(value, settings);
         }

@@ -235,7 +235,7 @@ namespace IXMEBEX.Edge.Common.Helpers
 
         public IEnumerable<Tuple<object, IPAddress>> ResolveIPs(CancellationToken cancellation)
         {
-            _hostnames?.Select(x => x.ResolveIp()).ToList();
+            Task.WaitAll(_hostnames?.Select(x => x.ResolveIp()).ToArray() ?? new Task[0], cancellation);
 
             foreach (var address in _ipAddresses)
             {

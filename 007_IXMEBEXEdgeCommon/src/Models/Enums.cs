@@ -13,6 +13,7 @@ namespace IXMEBEX.Edge.Common.Models
 
     public enum ReleaseChannel { Production, BetaProduction, Release }
 
+    [Flags] // an ad-hoc scan file is Mibwalk | Webscan
     public enum PulseFileType { Log, Mibwalk, Webscan }
 
     public enum DisconnectReasonCode
