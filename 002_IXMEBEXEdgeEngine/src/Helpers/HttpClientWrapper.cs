@@ -52,12 +52,12 @@ namespace IXMEBEX.Edge.Engine.Helpers
         public async Task<T> GetAsync<T>(Uri url, TimeSpan? timeout = null)
             => JsonConvert.DeserializeObject<T>(await GetStringAsync(url, timeout).ConfigureAwait(false));
 
-        /// <summary>Every value of the JSON answer, keyed by its JSON path.</summary>
+        /// <summary>Every value of the JSON answer, keyed by its JSON path from the root ("$.List[0].Name", as WorkflowDevice reads it).</summary>
         public async Task<IEnumerable<KeyValuePair<string, object>>> GetJsonPathDictionaryAsync(Uri url, TimeSpan? timeout = null)
         {
             var json = JToken.Parse(await GetStringAsync(url, timeout).ConfigureAwait(false));
             return json.SelectTokens("$..*").OfType<JValue>()
-                .Select(value => new KeyValuePair<string, object>(value.Path, value.Value))
+                .Select(value => new KeyValuePair<string, object>(value.Path.StartsWith("[") ? "$" + value.Path : "$." + value.Path, value.Value))
                 .ToList();
         }
 
