@@ -86,5 +86,14 @@ namespace IXMEBEX.Edge.Common.Tests
                 Directory.Delete(root, true);
             }
         }
+
+        [Fact]
+        public void ResolveIPsWaitsForTheHostNameLookups()
+        {
+            var ips = IpRangeCollection.Parse(new[] { "10.0.0.1", "printer.test" },
+                async name => { await Task.Delay(300); return IPAddress.Parse("10.0.0.9"); }, TimeSpan.FromMinutes(1));
+
+            Assert.Equal(new[] { "10.0.0.1", "printer.test=10.0.0.9" }, ips.ResolveIPs(default).Select(x => x.Item1 is string name ? $"{name}={x.Item2}" : x.Item2.ToString()));
+        }
     }
 }

@@ -108,6 +108,7 @@ namespace IXMEBEX.Edge.Engine.Tests
             Assert.Equal(oids.OrderBy(x => x, new OidOrder()), oids);
             Assert.Contains($"**Total OIDs**: {oids.Count}", file);
             Assert.Contains("Successful End of Tree", file);
+            Assert.Contains("ERROR: MIB-Walk validation could not be performed.", file); // no criteria checked here; the engine test has them
         }
 
         [Fact]
