@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Net;
 using System.Text;
+using System.Threading;
 
 namespace IXMEBEX.Fallback.Onsite.Common.Models
 {
@@ -22,28 +23,28 @@ namespace IXMEBEX.Fallback.Onsite.Common.Models
         /// </summary>
         /// <param name="oid">SNMP OID</param>
         /// <returns>Object SNMPPACKET</returns>
-        Edge.Common.Objects.Snmp.SNMPPACKET Get(string oid);
+        AuditExport.ScanValue Get(string oid);
 
         /// <summary>
         /// Performs SNMP Get EX, using EngId and EngBoot counters.
         /// </summary>
         /// <param name="oid">SNMP OID</param>
         /// <returns>Object SNMPPACKET</returns>
-        Edge.Common.Objects.Snmp.SNMPPACKET GetEx(string oid);
+        AuditExport.ScanValue GetEx(string oid);
 
         /// <summary>
         /// Performs SNMP GetNext operation.
         /// </summary>
         /// <param name="oid">SNMP OID</param>
         /// <returns>Object SNMPPACKET</returns>
-        Edge.Common.Objects.Snmp.SNMPPACKET GetNext(string oid);
+        AuditExport.ScanValue GetNext(string oid);
 
         /// <summary>
         /// Performs SNMP GetNext operation, with EngId and EngBoot counters.
         /// </summary>
         /// <param name="oid">SNMP OID</param>
         /// <returns>Object SNMPPACKET</returns>
-        Edge.Common.Objects.Snmp.SNMPPACKET GetNextEx(string oid);
+        AuditExport.ScanValue GetNextEx(string oid);
 
 
         /// <summary>
@@ -54,8 +55,9 @@ namespace IXMEBEX.Fallback.Onsite.Common.Models
         /// <param name="metersTable">resulting DataTable</param>
         /// <param name="columnName">matches in case variant</param>
         /// <param name="valueType">SNMP Packet value type</param>
+        /// <param name="cancellationToken">Triggers when the process is canceled.</param>
         /// <returns>indexes of updated rows</returns>
-        List<int> GetEntireColumn(string startOid, string prefix, ref DataTable metersTable, string columnName, string valueType);
+        List<int> GetEntireColumn(string startOid, string prefix, ref DataTable metersTable, string columnName, string valueType, CancellationToken cancellationToken);
 
         /// <summary>
         /// Performs BUlk SNMP Get operation to retrieve specified rows.
@@ -65,6 +67,7 @@ namespace IXMEBEX.Fallback.Onsite.Common.Models
         /// <param name="columnIndex">SNMP OID</param>
         /// <param name="metersTable">resulting DataTable</param>
         /// <param name="selectedRowIndexes">indexes of metersTable rows to be updated</param>
-        void GetSelectiveColumn(string startOid, string prefix, string columnIndex, ref DataTable metersTable, List<int> selectedRowIndexes);
+        /// <param name="cancellationToken">Triggers when the process is canceled.</param>
+        void GetSelectiveColumn(string startOid, string prefix, string columnIndex, ref DataTable metersTable, List<int> selectedRowIndexes, CancellationToken cancellationToken);
     }
 }

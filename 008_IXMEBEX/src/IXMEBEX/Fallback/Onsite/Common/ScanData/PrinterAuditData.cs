@@ -28,6 +28,47 @@ namespace IXMEBEX.Fallback.Onsite.Common.ScanData
 
         private readonly Dictionary<AuditGroup, PrinterAuditData[]> subGroups = new Dictionary<AuditGroup, PrinterAuditData[]>();
 
+        static PrinterAuditData()
+        {
+            AllKeys = (AuditField[])Enum.GetValues(typeof(AuditField));
+            keyTypes = Array.ConvertAll(AllKeys, KeyType);
+            FieldTypes = keyTypes;
+            // a leading byte order mark read as three single-byte characters
+            prefixPattern = new Regex("^\u00EF\u00BB\u00BF");
+            SuffixPattern = prefixPattern;
+        }
+
+        private static Type KeyType(AuditField field)
+        {
+            switch (field)
+            {
+                case AuditField.InstallationDate:
+                case AuditField.CartridgeManufacturingDate:
+                case AuditField.CartridgeInstallDate:
+                    return typeof(DateTime);
+                case AuditField.IsColor:
+                case AuditField.IsDuplex:
+                    return typeof(bool);
+                case AuditField.ContinuousSquareFeet:
+                case AuditField.ContinuousSquareMeters:
+                case AuditField.LinearFeet:
+                    return typeof(double);
+                case AuditField.InstalledMemory:
+                case AuditField.ConsumableType:
+                case AuditField.AlertCode:
+                    return typeof(int);
+            }
+            string name = field.ToString();
+            if (name.StartsWith("Cov"))
+            {
+                return typeof(double);
+            }
+            bool text = field < AuditField.DoubleClickTotal || field == AuditField.MeterGroup1 || field == AuditField.MeterGroup2 || field >= AuditField.ExternalDeviceID && field <= AuditField.SuppliesSource
+                || field == AuditField.ToshibaData || name.EndsWith("Manufacturer") || name.EndsWith("Model") || name.EndsWith("SerialNumber") || name.EndsWith("Name")
+                || name.EndsWith("Status") || name.EndsWith("Colorant") || name.EndsWith("Vendor") || name.EndsWith("Number") || name == "SKU" || name == "AlertDescription";
+            return text ? typeof(string) : typeof(int);
+        }
+
         public PrinterAuditData(AuditField[] fieldKeys)
         {
             keys = fieldKeys;
