@@ -132,7 +132,7 @@ Seed: """"
         protected Stream Stream { get; }
 
         public bool IsWritable() => Stream.CanWrite;
-        void IDisposable.Dispose() => Stream.Dispose();
+        public void Dispose() => Stream.Dispose();
 
         protected static FileStream OpenConfigFileStream(ILogger logger, IHostPlatform hostPlatform, string overrideFilepath, bool tryCreate, out string configFilePath) {
             var fileAccess = tryCreate ? FileAccess.ReadWrite : FileAccess.Read;
@@ -210,7 +210,7 @@ Seed: """"
                     exception.Message + " Check that the current user has " +
                     (writable ? "write" : "read") +
                     $" permission to this file, or explicitly specify a config file path using the --config parameter.",
-                    writable ? ExitCode.ConfigFileReadOnly : ExitCode.ConfigFileCannotOpenReadOnly, exception);
+                    writable ? ExitCode.ConfigFileWriteAccessDenied : ExitCode.ConfigFileReadAccessDenied, exception);
 
             }
 
