@@ -8,7 +8,7 @@ namespace DataConversion
         {
         }
 
-        public static bool HasKeyword(string value)
+        public static bool IsAutoSense(string value)
         {
             if (!value.IsNullOrWhiteSpace())
             {

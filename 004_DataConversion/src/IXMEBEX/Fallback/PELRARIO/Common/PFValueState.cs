@@ -12,7 +12,14 @@ namespace IXMEBEX.Fallback.PELRARIO.Common
             Timeout,
             Incomplete,
             NotExist,
-            Masked
+            Masked,
+            None,
+            Success,
+            Failed,
+            Voiding,
+            Ignore,
+            NoError,
+            EndOfMib
         }
     }
 }

@@ -1,4 +1,3 @@
-using IXMEBEX.Edge.Common.Logging;
 using IXMEBEX.Fallback.PELRARIO.Common.ScanData;
 using IXMEBEX.Fallback.PELRARIO.Common.Vendors;
 using System;

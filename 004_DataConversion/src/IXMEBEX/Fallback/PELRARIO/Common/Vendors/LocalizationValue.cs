@@ -3,9 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Text;
 using IXMEBEX.Edge.Common.Helpers;
-using IXMEBEX.Edge.Common;
 using IXMEBEX.Edge.Engine;
-using IXMEBEX.Edge.Engine.Services;
 using IXMEBEX.Fallback.PELRARIO.Common.Helpers;
 using DataConversion;
 
