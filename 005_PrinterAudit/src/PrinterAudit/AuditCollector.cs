@@ -7,7 +7,7 @@
  * writes a value.
  */
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using System;
 using System.Collections.Generic;
 using System.Threading;

@@ -1,4 +1,4 @@
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using System;
 using System.Text.RegularExpressions;
 using IXMEBEX.Fallback.Onsite.Common.ScanData;

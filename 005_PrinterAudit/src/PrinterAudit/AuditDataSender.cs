@@ -1,5 +1,5 @@
 using System;
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
 using System.Threading;
 using System.Collections.Generic;

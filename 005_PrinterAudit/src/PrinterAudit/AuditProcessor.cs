@@ -1,3 +1,4 @@
+using DataConversion;
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -6,7 +7,7 @@ using System.Text.RegularExpressions;
 using System.Threading;
 using IXMEBEX.Fallback.Onsite.Common.Helpers;
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using Zenvivia.Printing.PrinterProcessors.StuffedCartridges;
 
 namespace PrinterAudit
@@ -40,7 +41,7 @@ namespace PrinterAudit
                     if (stuffedCartridges != null)
                     {
                         var writer = new CartridgeWriter(stuffedCartridges, supplyIndex, logger);
-                        writer.Apply(snmp, community, auditData);
+                        writer.ProcessAuditGroups(snmp, community, auditData);
                     }
 
                     SetSubGroupIndex(auditData);
@@ -610,7 +611,7 @@ namespace PrinterAudit
         {
             List<int> supplyIndex = new List<int>();
             var baseOid = EncodedStrings.DecodeString(11551);
-            Snmp.SnmpValue varBind = null;
+            AuditExport.ScanValue varBind = null;
             string oid = baseOid;
             try
             {
@@ -697,7 +698,7 @@ namespace PrinterAudit
             if (auditData.SubGroups.TryGetValue((AuditGroup)EmbeddedData.ReadInt32(3751), out supplies))
             {
                 var baseOid = EncodedStrings.DecodeString(11879);
-                Snmp.SnmpValue varBind = null;
+                AuditExport.ScanValue varBind = null;
                 var oid = baseOid;
                 try
                 {
@@ -790,7 +791,7 @@ namespace PrinterAudit
         {
             var found = EmbeddedData.ReadInt32(3779) != 0;
             var oidFormat = EncodedStrings.DecodeString(12167);
-            Snmp.SnmpValue varBind = null;
+            AuditExport.ScanValue varBind = null;
             try
             {
                 PrinterAuditData[] supplies = null;

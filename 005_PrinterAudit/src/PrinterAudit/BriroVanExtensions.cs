@@ -12,7 +12,7 @@ namespace PrinterAudit
     {
         public static IEnumerable<ScannedData> ToScannedData(this BriroVan.Engine.Data.BriroVanData auditData)
         {
-            foreach (var item in (auditData.DevicesAsExportDataItems ?? Enumerable.Empty<Snmp.ExportDataItem>()))
+            foreach (var item in (auditData.DevicesAsExportDataItems ?? Enumerable.Empty<AuditExport.ExportDataItem>()))
             {
                 foreach (var result in item.ToScannedData())
                 {
@@ -21,28 +21,28 @@ namespace PrinterAudit
             }
         }
 
-        public static IEnumerable<ScannedData> ToScannedData(this Snmp.ExportDataItem dataItem)
+        public static IEnumerable<ScannedData> ToScannedData(this AuditExport.ExportDataItem dataItem)
         {
 
-            foreach (var reading in (dataItem.Readings ?? Enumerable.Empty<Snmp.ExportReading>()))
+            foreach (var reading in (dataItem.Values ?? Enumerable.Empty<AuditExport.FieldPair>()))
             {
                 yield return new ScannedData()
                 {
-                    Id = reading.Id.ToString(),
+                    Id = reading.Key.ToString(),
                     DataType = "standard",
                     Data = reading.Value,
                 };
             }
 
-            foreach (var group in (dataItem.Groups ?? Enumerable.Empty<Snmp.ExportGroup>()))
+            foreach (var group in (dataItem.SubGroups ?? Enumerable.Empty<AuditExport.ChildPair>()))
             {
-                for (int i = 0; i < group.Value?.Count; i++)
+                for (int i = 0; i < group.Items?.Count; i++)
                 {
-                    foreach (var groupReading in (group.Value[i].Readings ?? Enumerable.Empty<Snmp.ExportReading>()))
+                    foreach (var groupReading in (group.Items[i].Values ?? Enumerable.Empty<AuditExport.FieldPair>()))
                     {
                         yield return new ScannedData()
                         {
-                            Id = string.Format("{0}_{1}_{2}", group.Id, i, groupReading.Id),
+                            Id = string.Format("{0}_{1}_{2}", group.Key, i, groupReading.Key),
                             DataType = "standard",
                             Data = groupReading.Value,
                         };

@@ -8,15 +8,16 @@
  * fixes a per-page drop rate once enough pages have printed, and later projects the level from
  * that rate. The constructor must build both maps before any processing.
  */
+using DataConversion;
 using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Text;
 using IXMEBEX.Fallback.Onsite.Common.Helpers;
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using Zenvivia.Printing.PrinterProcessors.StuffedCartridges;
-using Snmp;
+using AuditExport;
 using AuditField = IXMEBEX.Fallback.Onsite.Common.ScanData.AuditField;
 using AuditGroup = IXMEBEX.Fallback.Onsite.Common.ScanData.AuditGroup;
 using PrinterAuditData = IXMEBEX.Fallback.Onsite.Common.ScanData.PrinterAuditData;
@@ -112,9 +113,9 @@ namespace PrinterAudit
             try
             {
                 //continue only when the required fields are present
-                if (!consumable.ContainsKey(AuditField.PrinterModel) ||
-                    !consumable.ContainsKey(AuditField.ConsumableType) ||
-                    !consumable.ContainsKey(AuditField.ConsumableLevel))
+                if (!consumable.HasField(AuditField.PrinterModel) ||
+                    !consumable.HasField(AuditField.ConsumableType) ||
+                    !consumable.HasField(AuditField.ConsumableLevel))
                     return;
 
                 // Unboxing cast: a model stored as anything but an int throws and is caught below.
@@ -564,7 +565,7 @@ namespace PrinterAudit
         {
             string value = null;
 
-            SnmpVariable result = null;
+            ScanValue result = null;
             int originalTimeout = onsite.Timeout;
             //first try
             try

@@ -20,11 +20,11 @@ namespace PrinterAudit
 				byte[] bytes = Convert.FromBase64String(text);
 				text = Encoding.UTF8.GetString(bytes, 0, bytes.Length);
 				Stream manifestResourceStream = Assembly.GetExecutingAssembly().GetManifestResourceStream(text);
-				EmbeddedData.Data = StreamDecoder.Decode(97L, manifestResourceStream);
+				EmbeddedData.Data = StreamDecoder.DecodeSafe(97L, manifestResourceStream);
 			}
 		}
 
-		internal static int GetValue(int offset)
+		internal static int ReadInt32(int offset)
 		{
 			return BitConverter.ToInt32(EmbeddedData.Data, offset);
 		}

@@ -16,7 +16,7 @@ namespace PrinterAudit
 				byte[] nameBytes = Convert.FromBase64String(resourceName);
 				resourceName = System.Text.Encoding.UTF8.GetString(nameBytes, 0, nameBytes.Length);
 				Stream stream = Assembly.GetExecutingAssembly().GetManifestResourceStream(resourceName);
-				encodedPayload = StreamDecoder.Decode(97, stream);
+				encodedPayload = StreamDecoder.DecodeSafe(97, stream);
 			}
 		}
 
@@ -64,7 +64,7 @@ namespace PrinterAudit
 		{
 		}
 
-		object ISnmpOperation.ExecuteRequest(Zenvivia.Printing.LegacyAdapter.IOnsiteSnmp snmp, string oidPrefix, string oidSuffix, int timeout)
+		object ISnmpOperation.ExecuteRequest(IXMEBEX.Fallback.Onsite.Common.Models.IOnsiteSnmp snmp, string oidPrefix, string oidSuffix, int timeout)
 		{
 			var variable = snmp.Get(oidPrefix + oidSuffix);
 			if ((object)variable == null || (object)variable.Value == null) {
@@ -90,7 +90,7 @@ namespace PrinterAudit
 
 		internal static System.Collections.Hashtable OidTable = PrinterAuditHelpers.LoadEmbeddedResource<System.Collections.Hashtable>(PrinterAuditHelpers.ScanSettingsName + EncodedStrings.DecodeString(9739));
 
-		object ISnmpOperation.ExecuteRequest(Zenvivia.Printing.LegacyAdapter.IOnsiteSnmp snmp, string oidPrefix, string oidSuffix, int timeout)
+		object ISnmpOperation.ExecuteRequest(IXMEBEX.Fallback.Onsite.Common.Models.IOnsiteSnmp snmp, string oidPrefix, string oidSuffix, int timeout)
 		{
 			if (oidPrefix.Contains(EncodedStrings.DecodeString(3043)) || oidPrefix.Contains(EncodedStrings.DecodeString(2990))) {
 				return null;

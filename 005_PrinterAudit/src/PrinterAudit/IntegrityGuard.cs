@@ -10,7 +10,7 @@ namespace PrinterAudit {
 
         internal static System.InvalidOperationException BuildFailure(System.Reflection.Assembly assembly) {
             var fileName = System.IO.Path.GetFileName(assembly.GetName().CodeBase);
-            var hash = IXMEBEX.Edge.Common.HashExtensions.ToSHA256(fileName.ToLowerInvariant() + ExpectedSalt, IXMEBEX.Edge.Common.HashExtensions.OutputFormat.Hex);
+            var hash = IXMEBEX.Edge.Common.HashExtensions.ToSHA256(fileName.ToLowerInvariant() + ExpectedSalt, IXMEBEX.Edge.Common.HashExtensions.OutputFormat.HexLowercase);
             return hash == EncodedStrings.DecodeString(472) || hash == EncodedStrings.DecodeString(573) || hash == EncodedStrings.DecodeString(674) || hash == EncodedStrings.DecodeString(775) ?
                     null :
                     new System.InvalidOperationException(EncodedStrings.DecodeString(876) + fileName + EncodedStrings.DecodeString(949) + hash + EncodedStrings.DecodeString(954));

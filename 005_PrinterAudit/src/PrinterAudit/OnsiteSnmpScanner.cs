@@ -5,7 +5,7 @@ using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Engine.Communication;
 using IXMEBEX.Edge.Engine.Helpers;
 using IXMEBEX.Edge.Engine.Models;
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using BriroVan.Engine;
 using BriroVan.Engine.Data;
 using Lextm.SharpSnmpLib;
@@ -19,12 +19,12 @@ using PrinterAudit;
 namespace PrinterAudit
 {
   public sealed class OnsiteSnmpScanner : 
-    EmbeddedEngineSnmp<Snmp.SnmpValue>,
+    EmbeddedEngineSnmp<AuditExport.ScanValue>,
     IOnsiteSnmp,
     IDisposable
   {
-    private static readonly Lazy<LogFormatter> LazyEngine = new Lazy<LogFormatter>((Func<LogFormatter>) (() => new LogFormatter()));
-    private static readonly Lazy<string> LazyEngineSettings = new Lazy<string>((Func<string>) (() => LogFormatter.Describe(new EngineParameters()
+    private static readonly Lazy<BriroVanCollectionEngine> LazyEngine = new Lazy<BriroVanCollectionEngine>((Func<BriroVanCollectionEngine>) (() => new BriroVanCollectionEngine()));
+    private static readonly Lazy<string> LazyEngineSettings = new Lazy<string>((Func<string>) (() => BriroVanCollectionEngine.Serialize(new EngineParameters()
     {
       ZenviviaAgentTimeout = EmbeddedData.ReadInt32(12583),
       HttpTimeout = EmbeddedData.ReadInt32(12587),
@@ -46,8 +46,8 @@ namespace PrinterAudit
       try
       {
         this._log.Debug(new AppendedLogger.MessageDelegate(this.GetScanStartMessage));
-        LogFormatter engine = OnsiteSnmpScanner.LazyEngine.Value;
-        BriroVanData auditData = engine.Audit(this, OnsiteSnmpScanner.LazyEngineSettings.Value, this.IPAddress.ToString(), EmbeddedData.ReadInt32(11007), cancellationToken);
+        BriroVanCollectionEngine engine = OnsiteSnmpScanner.LazyEngine.Value;
+        BriroVanData auditData = engine.ExecuteEngine(this, OnsiteSnmpScanner.LazyEngineSettings.Value, this.IPAddress.ToString(), (BriroVan.Engine.PropertyGroup)EmbeddedData.ReadInt32(11007), cancellationToken);
         IEnumerable<ScannedData> results = BriroVanExtensions.ToScannedData(auditData);
         if (string.IsNullOrWhiteSpace(auditData.ErrorDetails))
           this._log.Debug((AppendedLogger.MessageDelegate) (() => string.Format(EncodedStrings.DecodeString(36632), (object) this._device.ServerDeviceId, (object) this.IPAddress, (object) results.Count<ScannedData>())));
@@ -83,13 +83,13 @@ namespace PrinterAudit
       set => this.localEncoding = value;
     }
 
-    public Snmp.SnmpValue Get(string oid) => this.PulseSnmpGet(new ObjectIdentifier(oid), this.LocalEncoding);
+    public AuditExport.ScanValue Get(string oid) => this.PulseSnmpGet(new ObjectIdentifier(oid), this.LocalEncoding);
 
-    public Snmp.SnmpValue GetEx(string oid) => this.Get(oid);
+    public AuditExport.ScanValue GetEx(string oid) => this.Get(oid);
 
-    public Snmp.SnmpValue GetNext(string oid) => this.PulseSnmpGetNext(new ObjectIdentifier(oid), this.LocalEncoding);
+    public AuditExport.ScanValue GetNext(string oid) => this.PulseSnmpGetNext(new ObjectIdentifier(oid), this.LocalEncoding);
 
-    public Snmp.SnmpValue GetNextEx(string oid) => this.GetNext(oid);
+    public AuditExport.ScanValue GetNextEx(string oid) => this.GetNext(oid);
 
     public List<int> GetEntireColumn(
       string startOid,
@@ -106,7 +106,7 @@ namespace PrinterAudit
       if (columnName.Equals(EncodedStrings.DecodeString(4649)) && (string.IsNullOrEmpty(valueType) || valueType.Equals(EncodedStrings.DecodeString(33781))))
         dataType = typeof (int);
       DataColumn column = columns.Add(columnName1, dataType);
-      Snmp.SnmpValue snmpValue;
+      AuditExport.ScanValue snmpValue;
       string oid = startOid;
       int rowIndex = EmbeddedData.ReadInt32(11063);
       while (!cancellationToken.IsCancellationRequested)
@@ -155,7 +155,7 @@ namespace PrinterAudit
       string oid = startOid;
       try
       {
-        Snmp.SnmpValue snmpValue = this.GetNextEx(prefix + oid);
+        AuditExport.ScanValue snmpValue = this.GetNextEx(prefix + oid);
         if (snmpValue != null && snmpValue.Value != null && snmpValue.ObjectIdentifier.Contains(startOid))
         {
           oid = snmpValue.ObjectIdentifier;
@@ -177,7 +177,7 @@ namespace PrinterAudit
       }
     }
 
-    protected override Snmp.SnmpValue MapToMibResult(
+    protected override AuditExport.ScanValue MapToMibResult(
       SnmpResult result,
       Encoding localEncoding,
       bool getNext = false)

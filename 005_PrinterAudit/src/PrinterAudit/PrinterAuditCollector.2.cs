@@ -1,5 +1,5 @@
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -70,7 +70,7 @@ namespace PrinterAudit
                         return null;
                     }
 
-                    if(audit.Exists(AuditField.LegacyMapFields))
+                    if(audit.HasField(AuditField.LegacyMapFields))
                     {
                         Log.Log(LogLevel.Debug, string.Format("[" + snmp.IPAddress?.ToString() + "] data mapping {0} resulted in [{1}] locations populated in printer.", mapLocation, Encoding.Default.GetString(Convert.FromBase64String(audit[AuditField.LegacyMapFields].ToString()))), Array.Empty<object>());
                     }

@@ -1,6 +1,6 @@
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
-using Zenvivia.Printing.LegacyAdapter;
-using Snmp;
+using IXMEBEX.Fallback.Onsite.Common.Models;
+using AuditExport;
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -16,7 +16,7 @@ namespace PrinterAudit
         public string ReadPrinterAudit(IOnsiteSnmp snmp, ref Dictionary<string, DataTable> lookupTablesinfo, ref PrinterAuditData printerAudit, ref Dictionary<AuditField, bool> printerCountersUsingGetNext, CancellationToken ct)
         {
             string result = null;
-            SnmpVariable onsiteSnmpValue = null;
+            ScanValue onsiteSnmpValue = null;
             try
             {
                 onsiteSnmpValue = snmp.Get(BaseOidPattern);
@@ -51,7 +51,7 @@ namespace PrinterAudit
         private static string ReadStringWithFallback(IOnsiteSnmp snmp, string ifc)
         {
             string result = null;
-            SnmpVariable onsiteSnmpValue = null;
+            ScanValue onsiteSnmpValue = null;
             try
             {
                 onsiteSnmpValue = snmp.GetEx(ifc + BaseOidPattern);
@@ -171,7 +171,7 @@ namespace PrinterAudit
                 try
                 {
                     obj = this.Evaluate(eventName, snmp, deviceIp, supportedFields, deviceType, new AuditField?(field), ref lookupTablesinfo, ref paData, ref printerCountersUsingGetNext, lookupTable, ct);
-                    obj = SnmpValueConverter.StripMicroFocusTextModifierChars(obj, EmbeddedData.ReadInt32(1323));
+                    obj = AuditExport.ValueConverter.StripMicroFocusTextModifierChars(obj, EmbeddedData.ReadInt32(1323));
                 }
                 catch (Exception)
                 {

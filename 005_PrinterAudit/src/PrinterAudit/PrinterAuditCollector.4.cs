@@ -1,4 +1,4 @@
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using System;
 using System.Collections.Generic;
 using System.Collections;
@@ -9,7 +9,6 @@ using System.Threading;
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
 using IXMEBEX.Fallback.Onsite.Common;
 using IXMEBEX.Edge.Common.Transition;
-using IXMEBEX.Edge.Engine.Legacy.Interfaces;
 using IXMEBEX.Edge.Common;
 
 namespace PrinterAudit {

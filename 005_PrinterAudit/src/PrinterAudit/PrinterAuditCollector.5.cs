@@ -4,7 +4,7 @@ using System.Data;
 using System.Xml.Serialization;
 using System.Collections.Generic;
 using System.Threading;
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
 
 namespace PrinterAudit
@@ -277,7 +277,7 @@ namespace PrinterAudit
                             ref printerAuditData, ip, defaultValues, inDatatableEnumValue, boolResultOperationId, ct);
 
                         // If this coverage was not definitive set it to what just obtained. thereby memoising this result.
-                        if (!printerAuditData.HasIndefiniteValue(inDatatableEnumValue))
+                        if (!printerAuditData.HasField(inDatatableEnumValue))
                         {
                             printerAuditData[inDatatableEnumValue] = boolResult;
 

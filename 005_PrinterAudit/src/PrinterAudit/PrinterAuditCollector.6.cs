@@ -1,3 +1,4 @@
+using DataConversion;
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -9,7 +10,7 @@ using System.Text;
 using System.Threading;
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
 using IXMEBEX.Fallback.Onsite.Common.Helpers;
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using IXMEBEX.Edge.Common;
 using IXMEBEX.Fallback.Onsite.Common;
 
@@ -77,7 +78,7 @@ namespace PrinterAudit
 
         private object ReadOidValue(string Oid, IOnsiteSnmp snmp, string ip, Hashtable fieldMap, bool toAscii, int printerSid, AuditField? auditField, ref Dictionary<string, DataTable> data, ref PrinterAuditData printerAuditData, ref Dictionary<AuditField, bool> parseErrors, string[] indexes, CancellationToken token)
         {
-            Snmp.SnmpValue snmpValue = null;
+            AuditExport.ScanValue snmpValue = null;
             return ReadOidValue(Oid, snmp, ip, fieldMap, (string)null, printerSid, auditField, ref data, ref printerAuditData, ref parseErrors, indexes, token, out snmpValue);
         }
 
@@ -88,7 +89,7 @@ namespace PrinterAudit
                 string expected = "";
                 if (!string.IsNullOrEmpty(matchOid))
                     expected = matchOid.ToUpper();
-                Snmp.SnmpValue result = snmp.GetEx(ip + oid);
+                AuditExport.ScanValue result = snmp.GetEx(ip + oid);
 
                 List<string> values = new List<string>();
                 string strResult = "";

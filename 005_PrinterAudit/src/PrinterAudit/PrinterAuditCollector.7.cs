@@ -4,7 +4,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Net;
 using System.Threading;
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
 using IXMEBEX.Fallback.Onsite.Common.Helpers;
 

@@ -1,5 +1,5 @@
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using System;
 using System.Collections.Generic;
 using System.Text.RegularExpressions;
@@ -13,7 +13,7 @@ namespace PrinterAudit
 			Dictionary<string, PrinterAuditData> dictionary = new Dictionary<string, PrinterAuditData>();
 			try
 			{
-				Snmp.SnmpValue snmpValue = snmp.GetEx(baseOid + EncodedStrings.DecodeString(17461));
+				AuditExport.ScanValue snmpValue = snmp.GetEx(baseOid + EncodedStrings.DecodeString(17461));
 				List<string> list = new List<string>();
 				string text = "";
 				if (snmpValue != null)
@@ -306,33 +306,33 @@ namespace PrinterAudit
 					if (include)
 					{
 						PrinterAuditData entry = new PrinterAuditData(fields);
-						if (entry.HasAttribute((AuditField)EmbeddedData.ReadInt32(6491)))
+						if (entry.HasField((AuditField)EmbeddedData.ReadInt32(6491)))
 						{
 							if (!string.IsNullOrEmpty(category))
 							{
 								entry[(AuditField)EmbeddedData.ReadInt32(6495)] = category;
 							}
 						}
-						if (entry.HasAttribute((AuditField)EmbeddedData.ReadInt32(6499)) && kind != EmbeddedData.ReadInt32(6503))
+						if (entry.HasField((AuditField)EmbeddedData.ReadInt32(6499)) && kind != EmbeddedData.ReadInt32(6503))
 						{
 							entry[(AuditField)EmbeddedData.ReadInt32(6507)] = kind;
 						}
-						if (entry.HasAttribute((AuditField)EmbeddedData.ReadInt32(6511)))
+						if (entry.HasField((AuditField)EmbeddedData.ReadInt32(6511)))
 						{
 							if (!string.IsNullOrEmpty(suffix))
 							{
 								entry[(AuditField)EmbeddedData.ReadInt32(6515)] = suffix;
 							}
 						}
-						if (entry.HasAttribute((AuditField)EmbeddedData.ReadInt32(6519)) && secondary != EmbeddedData.ReadInt32(6523))
+						if (entry.HasField((AuditField)EmbeddedData.ReadInt32(6519)) && secondary != EmbeddedData.ReadInt32(6523))
 						{
 							entry[(AuditField)EmbeddedData.ReadInt32(6527)] = secondary;
 						}
-						if (entry.HasAttribute((AuditField)EmbeddedData.ReadInt32(6531)) && primary != EmbeddedData.ReadInt32(6535) && primary <= EmbeddedData.ReadInt32(6539))
+						if (entry.HasField((AuditField)EmbeddedData.ReadInt32(6531)) && primary != EmbeddedData.ReadInt32(6535) && primary <= EmbeddedData.ReadInt32(6539))
 						{
 							entry[(AuditField)EmbeddedData.ReadInt32(6543)] = primary;
 						}
-						if (entry.HasAttribute((AuditField)EmbeddedData.ReadInt32(6547)) && tertiary != EmbeddedData.ReadInt32(6551))
+						if (entry.HasField((AuditField)EmbeddedData.ReadInt32(6547)) && tertiary != EmbeddedData.ReadInt32(6551))
 						{
 							entry[(AuditField)EmbeddedData.ReadInt32(6555)] = tertiary;
 						}

@@ -1,9 +1,9 @@
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
-using Snmp;
+using AuditExport;
 
 namespace PrinterAudit
 {
@@ -15,7 +15,7 @@ namespace PrinterAudit
             {
                 List<PrinterAuditData> devices = new List<PrinterAuditData>();
 
-                SnmpVariable cloudVarbind = snmpTarget.GetEx(oid + "." + "9.1.");
+                ScanValue cloudVarbind = snmpTarget.GetEx(oid + "." + "9.1.");
 
                 PrinterAuditData networkGroupdata = new PrinterAuditData(deviceDataSample[(int)AuditGroup.Network].Keys);
                 networkGroupdata[AuditField.Key] = "Hp1.NetworkICenter.External." + "Status";
@@ -36,7 +36,7 @@ namespace PrinterAudit
         {
             try
             {
-                SnmpVariable sdsOID = null;
+                ScanValue sdsOID = null;
 
                 try
                 {
@@ -75,7 +75,7 @@ namespace PrinterAudit
 
                 PrinterAuditData networkGroupdata = new PrinterAuditData(deviceDataSample[(int)AuditGroup.Network].Keys);
 
-                SnmpVariable speedDuplexOID = snmpTarget.GetEx(oid + "3.1.2," + "hpSndsLinkConfigLinkMode");
+                ScanValue speedDuplexOID = snmpTarget.GetEx(oid + "3.1.2," + "hpSndsLinkConfigLinkMode");
                 if (speedDuplexOID != null && speedDuplexOID.Value != null)
                 {
                     if (!string.IsNullOrEmpty(speedDuplexOID.Value.ToString()))
@@ -92,7 +92,7 @@ namespace PrinterAudit
                         networkGroupdata[AuditField.Value] = speedDuplexOID.Value.ToString();
                     }
                 }
-                if (networkGroupdata.ContainsKey(AuditField.Value) == false)
+                if (networkGroupdata.HasField(AuditField.Value) == false)
                 {
                     networkGroupdata[AuditField.Value] = "SDS:Invalid";
                 }
@@ -173,7 +173,7 @@ namespace PrinterAudit
         private bool IsSupportedModel(IOnsiteSnmp snmpTarget, string oid, int ifNumber)
         {
             bool supported = EmbeddedData.ReadInt32(6827) != 0;
-            SnmpVariable modelOID = null;
+            ScanValue modelOID = null;
             try
             {
                 modelOID = snmpTarget.GetEx(string.Concat(oid, EncodedStrings.DecodeString(18909)));

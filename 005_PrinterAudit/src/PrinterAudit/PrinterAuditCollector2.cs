@@ -3,7 +3,7 @@ namespace PrinterAudit
     using System;
     using System.Collections.Generic;
     using IXMEBEX.Fallback.Onsite.Common.ScanData;
-    using Zenvivia.Printing.LegacyAdapter;
+    using IXMEBEX.Fallback.Onsite.Common.Models;
 
     public sealed partial class PrinterAuditCollector2 : IDeviceProbe
     {

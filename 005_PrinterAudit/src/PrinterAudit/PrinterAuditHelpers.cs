@@ -1,3 +1,4 @@
+using DataConversion;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -127,7 +128,7 @@ namespace PrinterAudit
 		{
 			if (value != null)
 			{
-				double number = (double)Snmp.SnmpValueConverter.ConvertValue(value, EmbeddedData.ReadInt32(8503));
+				double number = (double)AuditExport.ValueConverter.RoundValue(value, EmbeddedData.ReadInt32(8503));
 				if (number == EmbeddedData.ReadDouble(8507))
 				{
 					return null;
@@ -461,7 +462,7 @@ namespace PrinterAudit
                     return hexString;
                 }
             }
-            while (PrinterAuditData.CommonAsciiCharachtersExpression.IsMatch(secureString))
+            while (PrinterAuditData.SuffixPattern.IsMatch(secureString))
             {
                 secureString = secureString.Substring(1);
             }
@@ -717,7 +718,7 @@ namespace PrinterAudit
 
         public static bool MatchesModelPrefix(string vendorKey, PrinterAuditData printerAuditDataObj)
         {
-            if (printerAuditDataObj == null || !printerAuditDataObj.ContainsKey(AuditField.ErrorMessages) || printerAuditDataObj[AuditField.ErrorMessages] == null)
+            if (printerAuditDataObj == null || !printerAuditDataObj.HasField(AuditField.ErrorMessages) || printerAuditDataObj[AuditField.ErrorMessages] == null)
             {
                 return false;
             }
@@ -825,13 +826,13 @@ namespace PrinterAudit
 
         public static int IndexOfAuditField(AuditField FieldToReplace)
         {
-            return Array.IndexOf(PrinterAuditData.TargetFinStatusDataKeys, FieldToReplace);
+            return Array.IndexOf(PrinterAuditData.AllKeys, FieldToReplace);
         }
 
         internal static Type GetAuditFieldType(AuditField FieldToReplace)
         {
             int verifiedFinStatusFieldIndex = IndexOfAuditField(FieldToReplace);
-            return PrinterAuditData.TargetFinStatusDataRealValueTypes[verifiedFinStatusFieldIndex];
+            return PrinterAuditData.FieldTypes[verifiedFinStatusFieldIndex];
         }
 
         public static string MaskAllButLast(string stringToMask, int tailLength = 3)

@@ -1,6 +1,6 @@
 using IXMEBEX.Edge.Common.Probe;
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -55,11 +55,11 @@ namespace PrinterAudit
         {
             if (printerReadings != null)
             {
-                if (printerReadings.ContainsKey(AuditField.DeviceYearManufactured))
+                if (printerReadings.HasField(AuditField.DeviceYearManufactured))
                 {
-                    if (printerReadings.ContainsKey(AuditField.DeviceMonthInstalled))
+                    if (printerReadings.HasField(AuditField.DeviceMonthInstalled))
                     {
-                        if (printerReadings.ContainsKey(AuditField.DeviceDateInstalled))
+                        if (printerReadings.HasField(AuditField.DeviceDateInstalled))
                         {
 
                             var age = ((printerReadings[AuditField.DateTimeStampYear] != null) ? (int)printerReadings[AuditField.DateTimeStampYear] : 0) +

@@ -13,7 +13,7 @@ using System.Linq;
 using IXMEBEX.Edge.Common;
 using IXMEBEX.Fallback.Onsite.Common;
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 namespace PrinterAudit {
     internal sealed class AuditValueNormalizer : IDeviceProbe {
         private static readonly StringDictionary modelAliases;
@@ -166,7 +166,7 @@ namespace PrinterAudit {
                     Queue pendingFields = new Queue(fieldQueries.Count);
                     foreach (object key in fieldQueries.Keys) {
                         AuditField field = (AuditField)Enum.Parse(typeof(AuditField), key.ToString());
-                        if (auditData.ca43b13c2011e969b4e1002ef8af97364(field)) {
+                        if (auditData.HasField(field)) {
                             if (auditData[field] != null) {
                                 int unknownValue = EmbeddedData.ReadInt32(4927);
                                 if (!unknownValue.Equals(auditData[field])) {
@@ -180,7 +180,7 @@ namespace PrinterAudit {
                         return EmbeddedData.ReadInt32(4931) != 0;
                     }
                     string model = auditData[AuditField.Model] as string;
-                    if (!auditData.ca43b13c2011e969b4e1002ef8af97364(AuditField.Manufacturer) || model == null) {
+                    if (!auditData.HasField(AuditField.Manufacturer) || model == null) {
                         return EmbeddedData.ReadInt32(4943) != 0;
                     }
                     string manufacturer = auditData[AuditField.Manufacturer] as string;

@@ -3,8 +3,8 @@ using System.Collections.Generic;
 using System.Text.RegularExpressions;
 using System.Threading;
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
-using Snmp;
-using Zenvivia.Printing.LegacyAdapter;
+using AuditExport;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 
 namespace PrinterAudit
 {
@@ -22,13 +22,13 @@ namespace PrinterAudit
             var flag = EmbeddedData.ReadInt32(6907) != 0;
             for (var i = EmbeddedData.ReadInt32(6911); i < fields.Length; i += EmbeddedData.ReadInt32(6975))
             {
-                var flag2 = auditData.SubGroups[group][EmbeddedData.ReadInt32(6915)].ca43b13c2011e969b4e1002ef8af97364(fields[i]);
+                var flag2 = auditData.SubGroups[group][EmbeddedData.ReadInt32(6915)].HasField(fields[i]);
                 while (flag2 && !string.IsNullOrEmpty(oids[i]))
                 {
                     var index = EmbeddedData.ReadInt32(6919);
                     var text = oids[i];
                     var text2 = text;
-                    SnmpVariable next;
+                    ScanValue next;
                     while (true)
                     {
                         if (cancellationToken.IsCancellationRequested)
@@ -168,12 +168,12 @@ namespace PrinterAudit
                 var array2 = array;
                 foreach (var printerAuditData in array2)
                 {
-                    if (!printerAuditData.ca43b13c2011e969b4e1002ef8af97364(AuditField.ConsumableDescription))
+                    if (!printerAuditData.HasField(AuditField.ConsumableDescription))
                     {
                         break;
                     }
 
-                    if (!printerAuditData.ca43b13c2011e969b4e1002ef8af97364(AuditField.ConsumableCurrentLevel))
+                    if (!printerAuditData.HasField(AuditField.ConsumableCurrentLevel))
                     {
                         break;
                     }

@@ -3,14 +3,15 @@ namespace PrinterAudit
     using IXMEBEX.Fallback.Onsite.Common.ScanData;
     using IXMEBEX.Fallback.Onsite.Common.Helpers;
     using BriroVan.Engine;
+    using DataConversion;
     using System;
     using System.Collections.Generic;
     using System.Net;
     using System.Threading;
     using System.Threading.Tasks;
-    using Zenvivia.Printing.LegacyAdapter;
+    using IXMEBEX.Fallback.Onsite.Common.Models;
     using EngineData = BriroVan.Engine.Data;
-    using Snmp;
+    using AuditExport;
 
     internal class SnmpPrinterScanner : IDisposable
     {
@@ -106,7 +107,7 @@ namespace PrinterAudit
             {
                 foreach (var device in printerAuditData)
                 {
-                    if (_discoveryType == DiscoveryType.Everything)
+                    if (_discoveryType == DiscoveryType.AllDevices)
                         _devices.Add(device);
                     else
                     {
@@ -224,9 +225,9 @@ namespace PrinterAudit
             data.DevicesAsExportDataItems = new List<ExportDataItem>();
             foreach (var device in _devices)
             {
-                ExportDataItem converted = ExportConverter.ToExportItem(device);
+                ExportDataItem converted = AuditExporter.ToExportItem(device);
                 data.DevicesAsExportDataItems.Add(converted);
-                _logger.Log((LogLevel)EmbeddedData.ReadInt32(11251), LogFormatter.Describe(converted), Array.Empty<object>());
+                _logger.Log((LogLevel)EmbeddedData.ReadInt32(11251), BriroVanCollectionEngine.Serialize(converted), Array.Empty<object>());
             }
 
             return data;

@@ -5,7 +5,7 @@
  * one part builds the request text, and another selects which field of the split reply to return.
  * Disposing closes the socket.
  */
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using System;
 using System.Collections.Specialized;
 using System.Net;

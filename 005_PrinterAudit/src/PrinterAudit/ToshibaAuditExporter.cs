@@ -1,6 +1,6 @@
 using IXMEBEX.Fallback.Onsite.Common;
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using Zenvivia.Printing.PrinterProcessors.Tasks.Toshiba;
 using Newtonsoft.Json;
 using System;
@@ -291,7 +291,7 @@ namespace PrinterAudit
                     if (countersLarge != null)
                         typeIndex = countersLarge[index];
 
-                    Snmp.SnmpVariable data = proxy.Get(rootOID + String.Format(counterBase, countersSmall[index], typeIndex));
+                    AuditExport.ScanValue data = proxy.Get(rootOID + String.Format(counterBase, countersSmall[index], typeIndex));
                     if (data != null)
                     {
                         if (data.Value != null)
@@ -569,7 +569,7 @@ namespace PrinterAudit
                 {
                     try
                     {
-                        Snmp.SnmpVariable data = proxy.GetEx(rootOID + ".△.1.19.1.1.1.△.3.1.2");
+                        AuditExport.ScanValue data = proxy.GetEx(rootOID + ".△.1.19.1.1.1.△.3.1.2");
                         if ((data != null) && (data.Value != null))
                         {
                             long result_small;
@@ -583,7 +583,7 @@ namespace PrinterAudit
                     catch { }
                     try
                     {
-                        Snmp.SnmpVariable data = proxy.GetEx(rootOID + ".△.1.20.1.1.1.△.3.1.2");
+                        AuditExport.ScanValue data = proxy.GetEx(rootOID + ".△.1.20.1.1.1.△.3.1.2");
                         if ((data != null) && (data.Value != null))
                         {
                             long result_small;
@@ -664,7 +664,7 @@ namespace PrinterAudit
                         flag.name = _optionsFlagName[index];
                         flag.nameSpecified = true;
                         int value = -1;
-                        Snmp.SnmpVariable data = proxy.Get(rootOID + oid);
+                        AuditExport.ScanValue data = proxy.Get(rootOID + oid);
                         if (data != null)
                         {
                             if (data.Value != null)

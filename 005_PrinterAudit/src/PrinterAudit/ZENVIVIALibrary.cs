@@ -9,6 +9,17 @@ namespace PrinterAudit
     Info,
     Debug,
     Trace,
+    // other names callers use
+    DEBUG = Debug,
+    INFO = Info,
+    Informational = Info,
+    Events = Info,
+    ERROR = Error,
+    Errors = Error,
+    Critical = Fatal,
+    Verbose = Debug,
+    All = Trace,
+    Off = None,
   }
 
   public enum ProbeKind

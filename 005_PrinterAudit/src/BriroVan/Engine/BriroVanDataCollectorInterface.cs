@@ -1,5 +1,5 @@
 using System;
-using Snmp;
+using AuditExport;
 
 namespace BriroVan.Engine
 {
@@ -39,5 +39,5 @@ namespace PrinterAudit
     void LogException(Exception exception);
   }
 
-  public delegate void VariableChangedHandler(SnmpVariable variable);
+  public delegate void VariableChangedHandler(ScanValue variable);
 }

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Reflection;
 using System.Xml.Serialization;
 using PrinterAudit;
-using Snmp;
+using AuditExport;
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
 
 
@@ -25,9 +25,9 @@ namespace BriroVan.Engine.Data
       object auditDataObject,
       PrinterAuditData auditDataSet)
     {
-      foreach (AuditField auditField in PrinterAuditData.c748f13b89c6477fe72b0a5bb0da70b95)
+      foreach (AuditField auditField in PrinterAuditData.AllKeys)
       {
-        if (auditDataSet.ca43b13c2011e969b4e1002ef8af97364(auditField) && auditDataSet[auditField] != null)
+        if (auditDataSet.HasField(auditField) && auditDataSet[auditField] != null)
         {
           string name = Enum.GetName(typeof (AuditField), (object) auditField);
           if (!string.IsNullOrEmpty(name))
@@ -37,7 +37,7 @@ namespace BriroVan.Engine.Data
             {
               try
               {
-                object value = SnmpValueConverter.ConvertValue(auditDataSet[auditField], field.FieldType);
+                object value = AuditExport.ValueConverter.ConvertValue(auditDataSet[auditField], field.FieldType);
                 field.SetValue(auditDataObject, value);
               }
               catch
@@ -51,7 +51,7 @@ namespace BriroVan.Engine.Data
               {
                 try
                 {
-                  object value = SnmpValueConverter.ConvertValue(auditDataSet[auditField], propertyInfo.PropertyType);
+                  object value = AuditExport.ValueConverter.ConvertValue(auditDataSet[auditField], propertyInfo.PropertyType);
                   propertyInfo.SetValue(auditDataObject, value, (object[]) null);
                 }
                 catch

@@ -8,6 +8,12 @@ namespace IXMEBEX.Fallback.Onsite.Common.ScanData
 		Inputs,
 		Outputs,
 		Consumables,
-		Alerts
+		Alerts,
+		Network,
+		aliasUEDashboard,
+		fieldCopies,
+		// other names callers use
+		BaseConsumable = Consumables,
+		IndexedEntity = Consumables
 	}
 }

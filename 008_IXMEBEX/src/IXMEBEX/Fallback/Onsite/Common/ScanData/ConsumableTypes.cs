@@ -38,6 +38,10 @@ namespace IXMEBEX.Fallback.Onsite.Common.ScanData
 		paperWrap,
 		staples,
 		inserts,
-		covers
+		covers,
+		// other names callers use
+		Unknown = unknown,
+		Toner = toner,
+		OpcUnit = opc
 	}
 }

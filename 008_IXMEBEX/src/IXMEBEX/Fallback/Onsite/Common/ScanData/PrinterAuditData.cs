@@ -4,6 +4,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Diagnostics.CodeAnalysis;
+using System.Linq;
 using System.Text;
 using System.Text.RegularExpressions;
 
@@ -30,11 +31,11 @@ namespace IXMEBEX.Fallback.Onsite.Common.ScanData
 
         static PrinterAuditData()
         {
-            AllKeys = (AuditField[])Enum.GetValues(typeof(AuditField));
+            AllKeys = ((AuditField[])Enum.GetValues(typeof(AuditField))).Distinct().ToArray();
             keyTypes = Array.ConvertAll(AllKeys, KeyType);
             FieldTypes = keyTypes;
-            // a leading byte order mark read as three single-byte characters
-            prefixPattern = new Regex("^\u00EF\u00BB\u00BF");
+            // a leading character outside printable ASCII, such as the first of a byte order mark read as three single-byte characters
+            prefixPattern = new Regex("^[^\\x20-\\x7E]");
             SuffixPattern = prefixPattern;
         }
 
@@ -45,6 +46,7 @@ namespace IXMEBEX.Fallback.Onsite.Common.ScanData
                 case AuditField.InstallationDate:
                 case AuditField.CartridgeManufacturingDate:
                 case AuditField.CartridgeInstallDate:
+                case AuditField.AlertTime:
                     return typeof(DateTime);
                 case AuditField.IsColor:
                 case AuditField.IsDuplex:
@@ -56,6 +58,7 @@ namespace IXMEBEX.Fallback.Onsite.Common.ScanData
                 case AuditField.InstalledMemory:
                 case AuditField.ConsumableType:
                 case AuditField.AlertCode:
+                case AuditField.PrinterModel:
                     return typeof(int);
             }
             string name = field.ToString();
@@ -64,7 +67,7 @@ namespace IXMEBEX.Fallback.Onsite.Common.ScanData
                 return typeof(double);
             }
             bool text = field < AuditField.DoubleClickTotal || field == AuditField.MeterGroup1 || field == AuditField.MeterGroup2 || field >= AuditField.ExternalDeviceID && field <= AuditField.SuppliesSource
-                || field == AuditField.ToshibaData || name.EndsWith("Manufacturer") || name.EndsWith("Model") || name.EndsWith("SerialNumber") || name.EndsWith("Name")
+                || field >= AuditField.CommunicationStatus || name.EndsWith("Manufacturer") || name.EndsWith("Model") || name.EndsWith("SerialNumber") || name.EndsWith("Name")
                 || name.EndsWith("Status") || name.EndsWith("Colorant") || name.EndsWith("Vendor") || name.EndsWith("Number") || name == "SKU" || name == "AlertDescription";
             return text ? typeof(string) : typeof(int);
         }
