@@ -5,6 +5,10 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Text;
 using System.Data;
+using IXMEBEX.Edge.Common.Helpers;
+using IXMEBEX.Edge.Common.Communication;
+using IXMEBEX.Edge.Engine.Communication;
+using Lextm.SharpSnmpLib;
 
 namespace PrinterAudit
 {
@@ -49,6 +53,56 @@ namespace PrinterAudit
                     }
                 }
             }
+        }
+
+        // One SNMP result as the collection engine reads it: joined from the engine's OnsiteSnmpWrapper.MapToMibResult.
+        internal static AuditExport.ScanValue ToSnmpValue(SnmpResult result, Encoding localEncoding, AppendedLogger log, bool getNext)
+        {
+            if (result == null)
+                throw new System.ArgumentNullException(nameof(result), "Empty SnmpResult");
+
+            var outOid = result.RequestedOid?.ToString();
+            var value = new AuditExport.ScanValue
+            {
+                Type = result.ResultType.Equals(SnmpType.ObjectIdentifier) ? result.Result.ToString().Trim('.') : result.ResultType.ToString(),
+                ObjectIdentifier = getNext ? result.ResponseOid?.ToString() ?? outOid : outOid,
+            };
+
+            if (result is SnmpErrorResult && ((SnmpErrorResult)result).Exception is SnmpTimeoutException)
+            {
+                value.Value = string.Empty;
+                return value;
+            }
+
+            switch (result.ResultType)
+            {
+                case SnmpType.EndMarker:
+                case SnmpType.Null:
+                case SnmpType.EndOfMibView:
+                case SnmpType.NoSuchInstance:
+                case SnmpType.NoSuchObject:
+                    value.Value = null;
+                    break;
+
+                case SnmpType.OctetString:
+                case SnmpType.ObjectIdentifier:
+                    value.Type = result.ResultType.ToString();
+                    if (OctetStringData.TryParse(result.Result, out OctetStringData o))
+                    {
+                        value.ValueByte = (byte[])o;
+                        value.Value = DecodeText(value.ValueByte, localEncoding);
+                    }
+                    break;
+
+                default:
+                    value.Type = result.ResultType.ToString();
+                    value.Value = result.Result.ToString();
+                    break;
+            }
+
+            if (log.IsTraceEnabled)
+                log.Trace($"Onsite SNMP processed result for Request[{(getNext ? "GETNEXT" : "GET")}:{outOid}] => {value.Value}");
+            return value;
         }
 
         internal static string DecodeText(byte[] data, Encoding encoding)

@@ -128,7 +128,7 @@ namespace PrinterAudit
                 String colorantStr = GetColorantString(onsite, ipAddress + string.Format(HP_LEVEL_PERCENTAGE_OID, printerModel + 2));
                 int consumableType = LookUpColorant(colorantStr, consumable);
 
-                if (IsValidConsumable(colorantStr, consumable, printer))
+                if (CheckIfValidCartridge(colorantStr, consumable, printer))
                 {
                     consumable[AuditField.ConsumableName] = "Stuffed";
                     // A zero type leaves the audit's original ConsumableType in place.

@@ -171,7 +171,7 @@ namespace PrinterAudit
                 try
                 {
                     obj = this.Evaluate(eventName, snmp, deviceIp, supportedFields, deviceType, new AuditField?(field), ref lookupTablesinfo, ref paData, ref printerCountersUsingGetNext, lookupTable, ct);
-                    obj = AuditExport.ValueConverter.StripMicroFocusTextModifierChars(obj, EmbeddedData.ReadInt32(1323));
+                    obj = AuditExport.ValueConverter.RoundValue(obj, EmbeddedData.ReadInt32(1323));
                 }
                 catch (Exception)
                 {

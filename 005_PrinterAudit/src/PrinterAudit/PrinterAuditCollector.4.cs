@@ -69,7 +69,7 @@ namespace PrinterAudit {
             if (match.Success) {
                 bool hasValue = EmbeddedData.ReadInt32(1459) != 0;
                 double total = EmbeddedData.ReadDouble(1463);
-                object first = EvaluateTerm(match.Groups[EncodedStrings.DecodeString(4506)].Value, snmp, address, values, timeout, ref tables, ref auditData, ref fieldFlags, tableNames, cancellationToken);
+                object first = Evaluate(match.Groups[EncodedStrings.DecodeString(4506)].Value, snmp, address, values, timeout, null, ref tables, ref auditData, ref fieldFlags, tableNames, cancellationToken);
                 if (first != null) {
                     hasValue = EmbeddedData.ReadInt32(1471) != 0;
                     total += Convert.ToDouble(first);
@@ -77,7 +77,7 @@ namespace PrinterAudit {
                 CaptureCollection operators = match.Groups[EncodedStrings.DecodeString(4517)].Captures;
                 CaptureCollection operands = match.Groups[EncodedStrings.DecodeString(4524)].Captures;
                 for (int i = EmbeddedData.ReadInt32(1475); i < operators.Count; i += EmbeddedData.ReadInt32(1483)) {
-                    object operand = EvaluateTerm(operands[i].Value, snmp, address, values, timeout, ref tables, ref auditData, ref fieldFlags, tableNames, cancellationToken);
+                    object operand = Evaluate(operands[i].Value, snmp, address, values, timeout, null, ref tables, ref auditData, ref fieldFlags, tableNames, cancellationToken);
                     if (operators[i].Value == EncodedStrings.DecodeString(6)) {
                         if (!hasValue || operand == null) {
                             return null;
