@@ -68,7 +68,7 @@ namespace IXMEBEX.Fallback.Onsite.Common.ScanData
             }
             bool text = field < AuditField.DoubleClickTotal || field == AuditField.MeterGroup1 || field == AuditField.MeterGroup2 || field >= AuditField.ExternalDeviceID && field <= AuditField.SuppliesSource
                 || field >= AuditField.CommunicationStatus || name.EndsWith("Manufacturer") || name.EndsWith("Model") || name.EndsWith("SerialNumber") || name.EndsWith("Name")
-                || name.EndsWith("Status") || name.EndsWith("Colorant") || name.EndsWith("Vendor") || name.EndsWith("Number") || name == "SKU" || name == "AlertDescription";
+                || name.EndsWith("Status") || name.EndsWith("Colorant") || name.EndsWith("Vendor") || name.EndsWith("Number") || name.EndsWith("SKU") || name.EndsWith("Description");
             return text ? typeof(string) : typeof(int);
         }
 
