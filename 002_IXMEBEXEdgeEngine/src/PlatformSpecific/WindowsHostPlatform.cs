@@ -136,22 +136,5 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
             var programData = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData);
             yield return new RuntimeFilePath(new[] { programData }, new[] { "PRIVILIX IXMEBEX" }, ConfigFilename);
         }
-
-        /// <summary>
-        /// The proxy settings the ICE client keeps under the registry key <paramref name="key"/>
-        /// </summary>
-        public override IceProxyConfig ReadIceProxyConfig(string key)
-        {
-            string Value(string name) => WindowsRegistryHelper.TryGetRegistryValue(Logger, key, name, out var value) ? value : null;
-
-            return new IceProxyConfig
-            {
-                ProxyType = int.TryParse(Value(nameof(IceProxyConfig.ProxyType)), out var type) ? (ICEProxyType)type : ICEProxyType.iceptNoProxy,
-                ProxyAddress = Value(nameof(IceProxyConfig.ProxyAddress)),
-                ProxyAuthenticate = Value(nameof(IceProxyConfig.ProxyAuthenticate)) == "1",
-                ProxyLogin = Value(nameof(IceProxyConfig.ProxyLogin)),
-                ProxyPassword = Value(nameof(IceProxyConfig.ProxyPassword)),
-            };
-        }
     }
 }
