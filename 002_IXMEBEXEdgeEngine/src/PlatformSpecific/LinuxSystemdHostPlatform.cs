@@ -20,6 +20,11 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
 
         private string ServiceFile => Path.Combine(UnixRootDirectory, "etc", "systemd", "system", ServiceName + ".service");
 
+        /// <summary>The main executable, through the Mono runtime where it is a .NET .exe.</summary>
+        private string ExecutableCommand
+            => GetMainExecutablePath(Logger) is string path && path.EndsWith(".exe", System.StringComparison.OrdinalIgnoreCase) && MonoRuntime != null
+                ? $"/usr/bin/mono {EscapeShellArg(path)}" : path;
+
         public override ExitCode InstallService(string configFilePath)
         {
             var script = "[Unit]\n" +
@@ -27,7 +32,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
                          "After=network-online.target\n\n" +
                          "[Service]\n" +
                          GetUserLine(Logger, "User=") + "\n" +
-                         $"ExecStart={GetMainExecutablePath(Logger)} {GetExecParameters(configFilePath)}\n" +
+                         $"ExecStart={ExecutableCommand} {GetExecParameters(configFilePath)}\n" +
                          "Restart=always\n" +
                          "LimitNOFILE=90000\n\n" +
                          "[Install]\n" +
