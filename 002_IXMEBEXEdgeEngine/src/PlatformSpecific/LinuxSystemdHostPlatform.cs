@@ -22,8 +22,13 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
 
         /// <summary>The main executable, through the Mono runtime where it is a .NET .exe.</summary>
         private string ExecutableCommand
-            => GetMainExecutablePath(Logger) is string path && path.EndsWith(".exe", System.StringComparison.OrdinalIgnoreCase) && MonoRuntime != null
-                ? $"/usr/bin/mono {EscapeShellArg(path)}" : path;
+        {
+            get
+            {
+                var path = GetMainExecutablePath(Logger);
+                return path.EndsWith(".exe", System.StringComparison.OrdinalIgnoreCase) && MonoRuntime != null ? "/usr/bin/mono " + EscapeShellArg(path) : path;
+            }
+        }
 
         public override ExitCode InstallService(string configFilePath)
         {
