@@ -7,7 +7,7 @@ Friend Class DeviceAlertList
     ''' <summary>
     ''' Clearing first means a repeat call replaces the rows rather than appending to them.
     ''' </summary>
-    Public Sub LoadFromSnmp(ByVal ipAddress As String, ByVal community As String, ByVal timeout As Integer, ByRef snmp As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient)
+    Public Sub LoadFromSnmp(ByVal ipAddress As String, ByVal community As String, ByVal timeout As Integer, ByRef snmp As ISnmpClient)
 
         Me.Clear()
 

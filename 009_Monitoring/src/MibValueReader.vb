@@ -23,7 +23,7 @@ Friend Class MibValueReader
     Public Shared Function ReadDataValue(ByVal address As String _
                                          , ByVal community As String _
                                          , ByVal port As Integer _
-                                         , ByRef client As LegacyAdapter.ISnmpClient) As PFDataValue
+                                         , ByRef client As ISnmpClient) As PFDataValue
 
         Dim mibValue As String = client.GetMIBValue(address _
                                                     , StringTable.ReadString(76888) _

@@ -13,7 +13,7 @@ Friend Class PfStatusReader
     ''' </summary>
     Private _pfState As PFValueState.[Enum] = CType(EmbeddedResource.ReadInt32(22628), PFValueState.[Enum])
 
-    Public Sub New(model As String, machineName As String, vendorOid As Integer, ByRef client As LegacyAdapter.ISnmpClient)
+    Public Sub New(model As String, machineName As String, vendorOid As Integer, ByRef client As ISnmpClient)
         MyBase.New(client)
         Dim slotList As List(Of String)
         Dim typeList As List(Of String)

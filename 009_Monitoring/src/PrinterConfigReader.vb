@@ -9,7 +9,7 @@ Friend Class PrinterConfigReader
     Private _community As String
     Private _version As Integer
 
-    Public Sub New(ByVal deviceIp As String, ByVal community As String, ByVal version As Integer, ByRef snmpHelper As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient, ByVal extendedCounters As Boolean)
+    Public Sub New(ByVal deviceIp As String, ByVal community As String, ByVal version As Integer, ByRef snmpHelper As ISnmpClient, ByVal extendedCounters As Boolean)
         MyBase.New(snmpHelper)
 
         _deviceIp = deviceIp

@@ -6,7 +6,7 @@
 Friend Class PrinterDataCollector
     Inherits SnmpScanner
 
-    Public Sub New(ByVal modelName As String, ByVal ipAddress As String, ByVal community As String, ByVal timeout As Integer, ByRef client As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient)
+    Public Sub New(ByVal modelName As String, ByVal ipAddress As String, ByVal community As String, ByVal timeout As Integer, ByRef client As ISnmpClient)
         MyBase.New(client)
 
 

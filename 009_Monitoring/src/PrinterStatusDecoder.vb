@@ -49,7 +49,7 @@ Friend Class PrinterStatusDecoder
         readcloset3 = &H40A
     End Enum
 
-    Public Sub New(ByVal ipAddress As String, ByVal community As String, ByVal timeout As Integer, ByRef client As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient)
+    Public Sub New(ByVal ipAddress As String, ByVal community As String, ByVal timeout As Integer, ByRef client As ISnmpClient)
         MyBase.New(client)
 
 

@@ -4,7 +4,7 @@
 Friend Class SingleValueReader2
     Inherits SnmpScanner
 
-    Public Sub New(ByVal ipAddress As String, ByVal community As String, ByVal timeout As Integer, ByRef client As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient)
+    Public Sub New(ByVal ipAddress As String, ByVal community As String, ByVal timeout As Integer, ByRef client As ISnmpClient)
         MyBase.New(client)
 
 

@@ -1,6 +1,6 @@
 Friend Class SnmpCounterLoader
     Inherits SnmpScanner
-    Public Sub New(ByVal hostAddress As String, ByVal community As String, ByVal port As Integer, ByVal timeout As Integer, ByRef client As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient)
+    Public Sub New(ByVal hostAddress As String, ByVal community As String, ByVal port As Integer, ByVal timeout As Integer, ByRef client As ISnmpClient)
         MyBase.New(client)
 
         Dim results As New Support.MergeableDictionary(Of String, String)

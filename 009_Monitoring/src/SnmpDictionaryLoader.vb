@@ -11,7 +11,7 @@ Friend Class SnmpDictionaryLoader
     Public Sub New(ByVal address As String _
                     , ByVal community As String _
                     , ByVal port As Integer _
-                    , ByRef client As LegacyAdapter.ISnmpClient)
+                    , ByRef client As ISnmpClient)
 
         ' The client goes to the base. Address, community and port are passed to each call and not
         ' kept.

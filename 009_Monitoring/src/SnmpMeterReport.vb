@@ -47,7 +47,7 @@ Friend Class SnmpMeterReport
             For Each namedEntry In scanner.NamedMeters
                 ' Blank names or missing entries are skipped so they never produce an unnamed
                 ' report line.
-                If namedEntry.Key.IsNullOrWhiteSpace() OrElse namedEntry.Value Is Nothing Then
+                If HelperExtensions.IsNullOrWhiteSpace(namedEntry.Key) OrElse namedEntry.Value Is Nothing Then
                     Continue For
                 End If
 

@@ -12,9 +12,9 @@ Friend Class SnmpPoller
     ''' for the brief time before the constructor body runs.
     ''' </summary>
     Private _vendorOid As Integer = EmbeddedResource.ReadInt32(22616)
-    Private _snmpClient As LegacyAdapter.ISnmpClient
+    Private _snmpClient As ISnmpClient
 
-    Public Sub New(model As String, machineName As String, vendorOid As Integer, ByRef client As LegacyAdapter.ISnmpClient)
+    Public Sub New(model As String, machineName As String, vendorOid As Integer, ByRef client As ISnmpClient)
         _model = model
         _machineName = machineName
         _vendorOid = vendorOid
@@ -63,7 +63,7 @@ Friend Class SnmpPoller
     Private Class PrimaryValueQuery
         Inherits SnmpScanner
 
-        Public Sub New(model As String, machineName As String, vendorOid As Integer, ByRef client As LegacyAdapter.ISnmpClient)
+        Public Sub New(model As String, machineName As String, vendorOid As Integer, ByRef client As ISnmpClient)
             MyBase.New(client)
             ' Each reading passes its own four flags from the resource table to GetMIBValue,
             ' so each reading is configured separately from the others.
@@ -83,7 +83,7 @@ Friend Class SnmpPoller
     Private Class SecondaryValueQuery
         Inherits SnmpScanner
 
-        Public Sub New(model As String, machineName As String, vendorOid As Integer, ByRef client As LegacyAdapter.ISnmpClient)
+        Public Sub New(model As String, machineName As String, vendorOid As Integer, ByRef client As ISnmpClient)
             MyBase.New(client)
             AddToDictionaryIfNotNull(StringTable.ReadString(133329), client.GetMIBValue(model, StringTable.ReadString(133348), machineName, vendorOid, EmbeddedResource.ReadInt32(35096) <> 0, EmbeddedResource.ReadInt32(35100) <> 0, EmbeddedResource.ReadInt32(35104) <> 0, EmbeddedResource.ReadInt32(35108) <> 0), ResultCache)
             AddToDictionaryIfNotNull(StringTable.ReadString(133419), client.GetMIBValue(model, StringTable.ReadString(133446), machineName, vendorOid, EmbeddedResource.ReadInt32(35112) <> 0, EmbeddedResource.ReadInt32(35116) <> 0, EmbeddedResource.ReadInt32(35120) <> 0, EmbeddedResource.ReadInt32(35124) <> 0), ResultCache)

@@ -1,7 +1,7 @@
 Friend Class SnmpRequestReader
     Inherits SnmpScanner
 
-    Public Sub New(ipAddress As String, community As String, timeout As Integer, ByRef client As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient)
+    Public Sub New(ipAddress As String, community As String, timeout As Integer, ByRef client As ISnmpClient)
 
         MyBase.New(client)
 

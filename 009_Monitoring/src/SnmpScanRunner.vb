@@ -18,7 +18,7 @@ Public Class SnmpScanRunner
 		_asyncSnmp = asyncSnmp
 	End Sub
 
-	Public Function Execute(device As IXMEBEX.Edge.Common.Models.Device, cancellationToken As CancellationToken) As Task(Of IEnumerable(Of ScannedData)) Implements IScanRunner.Execute
+	Public Function Execute(device As IXMEBEX.Edge.Common.Models.Device, Optional cancellationToken As CancellationToken = Nothing) As Task(Of IEnumerable(Of ScannedData)) Implements IScanRunner.Execute
 		' The type must match exactly, so a subclass of SnmpDevice is rejected here rather than
 		' scanned.
 		If device.[GetType]() Is GetType(IXMEBEX.Edge.Engine.Models.SnmpDevice) Then

@@ -9,7 +9,7 @@ Friend Class SnmpTable
 
     Public ReadOnly Entries As Dictionary(Of String, String)
 
-    Public Sub New(ip As String, snmpReadCommunity As String, snmpRetries As Integer, ByRef snmpClient As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient)
+    Public Sub New(ip As String, snmpReadCommunity As String, snmpRetries As Integer, ByRef snmpClient As ISnmpClient)
 
         Me.Entries = New Dictionary(Of String, String)
 

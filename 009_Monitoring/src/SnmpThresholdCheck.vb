@@ -10,7 +10,7 @@ Friend Class SnmpThresholdCheck
     Public Sub New(ByVal address As String _
                     , ByVal community As String _
                     , ByVal port As Integer _
-                    , ByRef client As LegacyAdapter.ISnmpClient)
+                    , ByRef client As ISnmpClient)
 
         MyBase.New(client)
         Dim counterValue As Double

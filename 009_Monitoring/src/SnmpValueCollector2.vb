@@ -11,7 +11,7 @@ Friend Class SnmpValueCollector2
     Public ReadOnly State As PFValueState.Enum = PFValueState.Enum.NotConfigured
     Public ReadOnly Entries As New List(Of IndexedValue)
     
-    Private Shared ReadOnly Logger As AppendedLogger = AppendedLogger.GetLogger()
+    Private Shared ReadOnly Logger As AppendedLogger = AppendedLogger.GetLogger(NameOf(SnmpValueCollector2))
     
 #Region " Instance Lifecycle "
     Public Sub New(ByVal host As String, ByVal community As String, ByVal port As Integer, _

@@ -9,7 +9,7 @@ Friend Class SnmpValueCollector3
     ''' </summary>
     Public Values As Dictionary(Of String, String)
 
-    Public Sub New(ipAddress As String, community As String, timeout As Integer, ByRef client As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient)
+    Public Sub New(ipAddress As String, community As String, timeout As Integer, ByRef client As ISnmpClient)
 
         ' Add throws ArgumentException on a repeated key, so all thirteen key strings must differ
         ' or construction stops partway.

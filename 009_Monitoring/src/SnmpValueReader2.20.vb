@@ -3,7 +3,6 @@ Imports IXMEBEX.Fallback.PELRARIO.Common
 Imports Support
 
 Partial Friend Class SnmpValueReader2 : Implements IDisposable
-    Public ValueStates As Dictionary(Of String, PFValueState.[Enum])
 
     ''' <summary>
     ''' Builds the summary text from the device's tree values plus model-specific fallbacks and

@@ -4,7 +4,6 @@ Imports IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter
 Partial Friend Class SnmpValueReader2
     Implements IDisposable
 
-    Public ValueStates As Dictionary(Of String, PFValueState.Enum)
 
     ''' <summary>
     ''' Merges four sources into one summary, then fills in the total and adds per-category

@@ -5,7 +5,6 @@ Imports IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter
 Partial Friend Class SnmpValueReader2
     Implements IDisposable
 
-    Public ValueStates As Dictionary(Of String, PFValueState.Enum)
 
     ''' <summary>
     ''' Must run before CollectSessionValues, which reads aliases and state from this table; if it

@@ -8,7 +8,6 @@ Imports Support
 Friend Partial Class SnmpValueReader2
     Implements IDisposable
 
-    Public ValueStates As Dictionary(Of String, PFValueState.[Enum])
 
 
     Public Function FormatMibValues(ByVal ipaddress As String, ByVal RO_Community As String, ByVal SNMPVer As Int32, ByVal DevName As String, ByVal GetName As Boolean) As String

@@ -4,7 +4,6 @@ Imports Support
 Partial Friend Class SnmpValueReader2
     Implements IDisposable
 
-    Public ValueStates As Dictionary(Of String, PFValueState.[Enum])
     Private Function ReadMibValue(ByVal description As String, ByVal kind As Long, ByVal ipAddress As String, ByVal community As String, ByVal timeout As Integer) As String
         Dim result As String = ""
         Try

@@ -50,7 +50,7 @@ Partial Friend Class SnmpValueReader2
             ' The generic total is read before any vendor logic. Vendor branches replace it
             ' only with a value above their threshold, so a weak vendor-specific reading never
             ' hides a good generic one.
-            totalCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(10598), community, snmpVersion, EmbeddedResource.ReadInt32(4820), EmbeddedResource.ReadInt32(4824), EmbeddedResource.ReadInt32(4828), EmbeddedResource.ReadInt32(4832)).Trim
+            totalCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(10598), community, snmpVersion, EmbeddedResource.ReadInt32(4820) <> 0, EmbeddedResource.ReadInt32(4824) <> 0, EmbeddedResource.ReadInt32(4828) <> 0, EmbeddedResource.ReadInt32(4832) <> 0).Trim
 
             ' And/Or do not short-circuit here, so model and vendor are both evaluated and
             ' must not be Nothing.
@@ -120,23 +120,23 @@ Partial Friend Class SnmpValueReader2
 
                 Case StringTable.ReadString(10768), StringTable.ReadString(10779)
                     If model.ToUpper.IndexOf(StringTable.ReadString(15487)) > EmbeddedResource.ReadInt32(5104) Then
-                        co_upper = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15510), community, snmpVersion, EmbeddedResource.ReadInt32(5108), EmbeddedResource.ReadInt32(5112), EmbeddedResource.ReadInt32(5116), EmbeddedResource.ReadInt32(5120))
+                        co_upper = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15510), community, snmpVersion, EmbeddedResource.ReadInt32(5108) <> 0, EmbeddedResource.ReadInt32(5112) <> 0, EmbeddedResource.ReadInt32(5116) <> 0, EmbeddedResource.ReadInt32(5120) <> 0)
                         ' The model decides which OID group applies.
                         If Support.TextHelper.ToNumber(co_upper) > EmbeddedResource.ReadInt32(5124) Then totalCount = co_upper
-                        monoCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15583), community, snmpVersion, EmbeddedResource.ReadInt32(5128), EmbeddedResource.ReadInt32(5132), EmbeddedResource.ReadInt32(5136), EmbeddedResource.ReadInt32(5140))
+                        monoCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15583), community, snmpVersion, EmbeddedResource.ReadInt32(5128) <> 0, EmbeddedResource.ReadInt32(5132) <> 0, EmbeddedResource.ReadInt32(5136) <> 0, EmbeddedResource.ReadInt32(5140) <> 0)
                         ' Low readings are replaced with the string table's sentinel value
                         ' instead of being left empty. The same sentinel is what the co_all
                         ' check below rejects.
                         If Support.TextHelper.ToNumber(monoCount) <= EmbeddedResource.ReadInt32(5144) Then monoCount = StringTable.ReadString(11121)
-                        colorCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15658), community, snmpVersion, EmbeddedResource.ReadInt32(5148), EmbeddedResource.ReadInt32(5152), EmbeddedResource.ReadInt32(5156), EmbeddedResource.ReadInt32(5160))
+                        colorCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15658), community, snmpVersion, EmbeddedResource.ReadInt32(5148) <> 0, EmbeddedResource.ReadInt32(5152) <> 0, EmbeddedResource.ReadInt32(5156) <> 0, EmbeddedResource.ReadInt32(5160) <> 0)
                         If Support.TextHelper.ToNumber(colorCount) <= EmbeddedResource.ReadInt32(5164) Then colorCount = StringTable.ReadString(11121)
                     Else
                         If model.ToUpper.Contains(StringTable.ReadString(15733)) Then
-                            co_upper = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15760), community, snmpVersion, EmbeddedResource.ReadInt32(5168), EmbeddedResource.ReadInt32(5172), EmbeddedResource.ReadInt32(5176), EmbeddedResource.ReadInt32(5180))
+                            co_upper = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15760), community, snmpVersion, EmbeddedResource.ReadInt32(5168) <> 0, EmbeddedResource.ReadInt32(5172) <> 0, EmbeddedResource.ReadInt32(5176) <> 0, EmbeddedResource.ReadInt32(5180) <> 0)
                             If Support.TextHelper.ToNumber(co_upper) > EmbeddedResource.ReadInt32(5184) Then totalCount = co_upper
-                            monoCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15837), community, snmpVersion, EmbeddedResource.ReadInt32(5188), EmbeddedResource.ReadInt32(5192), EmbeddedResource.ReadInt32(5196), EmbeddedResource.ReadInt32(5200))
+                            monoCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15837), community, snmpVersion, EmbeddedResource.ReadInt32(5188) <> 0, EmbeddedResource.ReadInt32(5192) <> 0, EmbeddedResource.ReadInt32(5196) <> 0, EmbeddedResource.ReadInt32(5200) <> 0)
                             If Support.TextHelper.ToNumber(monoCount) <= EmbeddedResource.ReadInt32(5204) Then monoCount = StringTable.ReadString(11121)
-                            colorCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15914), community, snmpVersion, EmbeddedResource.ReadInt32(5208), EmbeddedResource.ReadInt32(5212), EmbeddedResource.ReadInt32(5216), EmbeddedResource.ReadInt32(5220))
+                            colorCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15914), community, snmpVersion, EmbeddedResource.ReadInt32(5208) <> 0, EmbeddedResource.ReadInt32(5212) <> 0, EmbeddedResource.ReadInt32(5216) <> 0, EmbeddedResource.ReadInt32(5220) <> 0)
                             If Support.TextHelper.ToNumber(colorCount) <= EmbeddedResource.ReadInt32(5224) Then colorCount = StringTable.ReadString(11121)
                         Else
                             ' CollectTreeValues supplies the OID suffixes appended to one base
@@ -144,18 +144,18 @@ Partial Friend Class SnmpValueReader2
                             ' ret5 colour copy, ret6 mono print, ret7 colour print and ret8
                             ' fax. A suffix left empty queries the bare base OID.
                             CollectTreeValues(ipAddress, ret, ret2, ret3, ret4, ret5, ret6, ret7, ret8, community, snmpVersion)
-                            co_upper = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret, community, snmpVersion, EmbeddedResource.ReadInt32(5228), EmbeddedResource.ReadInt32(5232), EmbeddedResource.ReadInt32(5236), EmbeddedResource.ReadInt32(5240))
+                            co_upper = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret, community, snmpVersion, EmbeddedResource.ReadInt32(5228) <> 0, EmbeddedResource.ReadInt32(5232) <> 0, EmbeddedResource.ReadInt32(5236) <> 0, EmbeddedResource.ReadInt32(5240) <> 0)
                             If Support.TextHelper.ToNumber(co_upper) > EmbeddedResource.ReadInt32(5244) Then totalCount = co_upper
-                            monoCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret2, community, snmpVersion, EmbeddedResource.ReadInt32(5248), EmbeddedResource.ReadInt32(5252), EmbeddedResource.ReadInt32(5256), EmbeddedResource.ReadInt32(5260))
-                            monoCopyCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret4, community, snmpVersion, EmbeddedResource.ReadInt32(5264), EmbeddedResource.ReadInt32(5268), EmbeddedResource.ReadInt32(5272), EmbeddedResource.ReadInt32(5276))
-                            monoPrintCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret6, community, snmpVersion, EmbeddedResource.ReadInt32(5280), EmbeddedResource.ReadInt32(5284), EmbeddedResource.ReadInt32(5288), EmbeddedResource.ReadInt32(5292))
-                            faxCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret8, community, snmpVersion, EmbeddedResource.ReadInt32(5296), EmbeddedResource.ReadInt32(5300), EmbeddedResource.ReadInt32(5304), EmbeddedResource.ReadInt32(5308))
+                            monoCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret2, community, snmpVersion, EmbeddedResource.ReadInt32(5248) <> 0, EmbeddedResource.ReadInt32(5252) <> 0, EmbeddedResource.ReadInt32(5256) <> 0, EmbeddedResource.ReadInt32(5260) <> 0)
+                            monoCopyCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret4, community, snmpVersion, EmbeddedResource.ReadInt32(5264) <> 0, EmbeddedResource.ReadInt32(5268) <> 0, EmbeddedResource.ReadInt32(5272) <> 0, EmbeddedResource.ReadInt32(5276) <> 0)
+                            monoPrintCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret6, community, snmpVersion, EmbeddedResource.ReadInt32(5280) <> 0, EmbeddedResource.ReadInt32(5284) <> 0, EmbeddedResource.ReadInt32(5288) <> 0, EmbeddedResource.ReadInt32(5292) <> 0)
+                            faxCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret8, community, snmpVersion, EmbeddedResource.ReadInt32(5296) <> 0, EmbeddedResource.ReadInt32(5300) <> 0, EmbeddedResource.ReadInt32(5304) <> 0, EmbeddedResource.ReadInt32(5308) <> 0)
                             ' Colour counters are read only when isDoubleSidedFeeder is True.
                             ' Otherwise they stay empty.
                             If isDoubleSidedFeeder Then
-                                colorCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret3, community, snmpVersion, EmbeddedResource.ReadInt32(5312), EmbeddedResource.ReadInt32(5316), EmbeddedResource.ReadInt32(5320), EmbeddedResource.ReadInt32(5324))
-                                colorCopyCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret5, community, snmpVersion, EmbeddedResource.ReadInt32(5328), EmbeddedResource.ReadInt32(5332), EmbeddedResource.ReadInt32(5336), EmbeddedResource.ReadInt32(5340))
-                                colorPrintCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret7, community, snmpVersion, EmbeddedResource.ReadInt32(5344), EmbeddedResource.ReadInt32(5348), EmbeddedResource.ReadInt32(5352), EmbeddedResource.ReadInt32(5356))
+                                colorCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret3, community, snmpVersion, EmbeddedResource.ReadInt32(5312) <> 0, EmbeddedResource.ReadInt32(5316) <> 0, EmbeddedResource.ReadInt32(5320) <> 0, EmbeddedResource.ReadInt32(5324) <> 0)
+                                colorCopyCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret5, community, snmpVersion, EmbeddedResource.ReadInt32(5328) <> 0, EmbeddedResource.ReadInt32(5332) <> 0, EmbeddedResource.ReadInt32(5336) <> 0, EmbeddedResource.ReadInt32(5340) <> 0)
+                                colorPrintCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15991) & ret7, community, snmpVersion, EmbeddedResource.ReadInt32(5344) <> 0, EmbeddedResource.ReadInt32(5348) <> 0, EmbeddedResource.ReadInt32(5352) <> 0, EmbeddedResource.ReadInt32(5356) <> 0)
                             End If
                             ' The IsTraceEnabled guard avoids building the argument arrays
                             ' when tracing is off.
@@ -195,18 +195,18 @@ Partial Friend Class SnmpValueReader2
                 ' Each OID is tried only when the one before it gave nothing above the
                 ' threshold. Mono has three sources and colour has three.
                 Case StringTable.ReadString(13197)
-                    monoCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(16921), community, snmpVersion, EmbeddedResource.ReadInt32(5460), EmbeddedResource.ReadInt32(5464), EmbeddedResource.ReadInt32(5468), EmbeddedResource.ReadInt32(5472))
-                    If Support.TextHelper.ToNumber(monoCount) <= EmbeddedResource.ReadInt32(5476) Then monoCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(16984), community, snmpVersion, EmbeddedResource.ReadInt32(5480), EmbeddedResource.ReadInt32(5484), EmbeddedResource.ReadInt32(5488), EmbeddedResource.ReadInt32(5492))
-                    If Support.TextHelper.ToNumber(monoCount) <= EmbeddedResource.ReadInt32(5496) Then monoCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15837), community, snmpVersion, EmbeddedResource.ReadInt32(5500), EmbeddedResource.ReadInt32(5504), EmbeddedResource.ReadInt32(5508), EmbeddedResource.ReadInt32(5512))
-                    colorCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17051), community, snmpVersion, EmbeddedResource.ReadInt32(5516), EmbeddedResource.ReadInt32(5520), EmbeddedResource.ReadInt32(5524), EmbeddedResource.ReadInt32(5528))
-                    If Support.TextHelper.ToNumber(colorCount) <= EmbeddedResource.ReadInt32(5532) Then colorCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17114), community, snmpVersion, EmbeddedResource.ReadInt32(5536), EmbeddedResource.ReadInt32(5540), EmbeddedResource.ReadInt32(5544), EmbeddedResource.ReadInt32(5548))
+                    monoCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(16921), community, snmpVersion, EmbeddedResource.ReadInt32(5460) <> 0, EmbeddedResource.ReadInt32(5464) <> 0, EmbeddedResource.ReadInt32(5468) <> 0, EmbeddedResource.ReadInt32(5472) <> 0)
+                    If Support.TextHelper.ToNumber(monoCount) <= EmbeddedResource.ReadInt32(5476) Then monoCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(16984), community, snmpVersion, EmbeddedResource.ReadInt32(5480) <> 0, EmbeddedResource.ReadInt32(5484) <> 0, EmbeddedResource.ReadInt32(5488) <> 0, EmbeddedResource.ReadInt32(5492) <> 0)
+                    If Support.TextHelper.ToNumber(monoCount) <= EmbeddedResource.ReadInt32(5496) Then monoCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15837), community, snmpVersion, EmbeddedResource.ReadInt32(5500) <> 0, EmbeddedResource.ReadInt32(5504) <> 0, EmbeddedResource.ReadInt32(5508) <> 0, EmbeddedResource.ReadInt32(5512) <> 0)
+                    colorCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17051), community, snmpVersion, EmbeddedResource.ReadInt32(5516) <> 0, EmbeddedResource.ReadInt32(5520) <> 0, EmbeddedResource.ReadInt32(5524) <> 0, EmbeddedResource.ReadInt32(5528) <> 0)
+                    If Support.TextHelper.ToNumber(colorCount) <= EmbeddedResource.ReadInt32(5532) Then colorCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17114), community, snmpVersion, EmbeddedResource.ReadInt32(5536) <> 0, EmbeddedResource.ReadInt32(5540) <> 0, EmbeddedResource.ReadInt32(5544) <> 0, EmbeddedResource.ReadInt32(5548) <> 0)
 
                     If Support.TextHelper.ToNumber(colorCount) <= EmbeddedResource.ReadInt32(5552) Then
-                        colorCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15914), community, snmpVersion, EmbeddedResource.ReadInt32(5556), EmbeddedResource.ReadInt32(5560), EmbeddedResource.ReadInt32(5564), EmbeddedResource.ReadInt32(5568))
+                        colorCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15914), community, snmpVersion, EmbeddedResource.ReadInt32(5556) <> 0, EmbeddedResource.ReadInt32(5560) <> 0, EmbeddedResource.ReadInt32(5564) <> 0, EmbeddedResource.ReadInt32(5568) <> 0)
                     End If
 
                 Case StringTable.ReadString(15449)
-                    Dim co_all As String = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15510), community, snmpVersion, EmbeddedResource.ReadInt32(5572), EmbeddedResource.ReadInt32(5576), EmbeddedResource.ReadInt32(5580), EmbeddedResource.ReadInt32(5584))
+                    Dim co_all As String = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15510), community, snmpVersion, EmbeddedResource.ReadInt32(5572) <> 0, EmbeddedResource.ReadInt32(5576) <> 0, EmbeddedResource.ReadInt32(5580) <> 0, EmbeddedResource.ReadInt32(5584) <> 0)
 
                     ' An empty reading and the sentinel value both leave the generic total in
                     ' place.
@@ -214,34 +214,34 @@ Partial Friend Class SnmpValueReader2
                         If co_all <> StringTable.ReadString(11121) Then totalCount = co_all
                     End If
 
-                    monoCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15583), community, snmpVersion, EmbeddedResource.ReadInt32(5596), EmbeddedResource.ReadInt32(5600), EmbeddedResource.ReadInt32(5604), EmbeddedResource.ReadInt32(5608))
-                    monoCopyCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17181), community, snmpVersion, EmbeddedResource.ReadInt32(5612), EmbeddedResource.ReadInt32(5616), EmbeddedResource.ReadInt32(5620), EmbeddedResource.ReadInt32(5624))
-                    monoPrintCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17254), community, snmpVersion, EmbeddedResource.ReadInt32(5628), EmbeddedResource.ReadInt32(5632), EmbeddedResource.ReadInt32(5636), EmbeddedResource.ReadInt32(5640))
-                    faxCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17331), community, snmpVersion, EmbeddedResource.ReadInt32(5644), EmbeddedResource.ReadInt32(5648), EmbeddedResource.ReadInt32(5652), EmbeddedResource.ReadInt32(5656))
+                    monoCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15583), community, snmpVersion, EmbeddedResource.ReadInt32(5596) <> 0, EmbeddedResource.ReadInt32(5600) <> 0, EmbeddedResource.ReadInt32(5604) <> 0, EmbeddedResource.ReadInt32(5608) <> 0)
+                    monoCopyCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17181), community, snmpVersion, EmbeddedResource.ReadInt32(5612) <> 0, EmbeddedResource.ReadInt32(5616) <> 0, EmbeddedResource.ReadInt32(5620) <> 0, EmbeddedResource.ReadInt32(5624) <> 0)
+                    monoPrintCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17254), community, snmpVersion, EmbeddedResource.ReadInt32(5628) <> 0, EmbeddedResource.ReadInt32(5632) <> 0, EmbeddedResource.ReadInt32(5636) <> 0, EmbeddedResource.ReadInt32(5640) <> 0)
+                    faxCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17331), community, snmpVersion, EmbeddedResource.ReadInt32(5644) <> 0, EmbeddedResource.ReadInt32(5648) <> 0, EmbeddedResource.ReadInt32(5652) <> 0, EmbeddedResource.ReadInt32(5656) <> 0)
 
                     ' As in the tree-based branch, colour figures are read only for devices
                     ' where isDoubleSidedFeeder is True.
                     If isDoubleSidedFeeder Then
-                        colorCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17406), community, snmpVersion, EmbeddedResource.ReadInt32(5660), EmbeddedResource.ReadInt32(5664), EmbeddedResource.ReadInt32(5668), EmbeddedResource.ReadInt32(5672))
-                        colorCopyCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15658), community, snmpVersion, EmbeddedResource.ReadInt32(5676), EmbeddedResource.ReadInt32(5680), EmbeddedResource.ReadInt32(5684), EmbeddedResource.ReadInt32(5688))
-                        colorPrintCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17481), community, snmpVersion, EmbeddedResource.ReadInt32(5692), EmbeddedResource.ReadInt32(5696), EmbeddedResource.ReadInt32(5700), EmbeddedResource.ReadInt32(5704))
+                        colorCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17406), community, snmpVersion, EmbeddedResource.ReadInt32(5660) <> 0, EmbeddedResource.ReadInt32(5664) <> 0, EmbeddedResource.ReadInt32(5668) <> 0, EmbeddedResource.ReadInt32(5672) <> 0)
+                        colorCopyCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(15658), community, snmpVersion, EmbeddedResource.ReadInt32(5676) <> 0, EmbeddedResource.ReadInt32(5680) <> 0, EmbeddedResource.ReadInt32(5684) <> 0, EmbeddedResource.ReadInt32(5688) <> 0)
+                        colorPrintCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17481), community, snmpVersion, EmbeddedResource.ReadInt32(5692) <> 0, EmbeddedResource.ReadInt32(5696) <> 0, EmbeddedResource.ReadInt32(5700) <> 0, EmbeddedResource.ReadInt32(5704) <> 0)
                     End If
 
                 Case StringTable.ReadString(13216)
                     ' CDbl throws on a value CleanNumber cannot turn into a number, which
                     ' sends the whole read into the Catch. The copy count is the sum of two
                     ' OIDs, for example 1200 + 300 = 1500.
-                    monoCopyCount = CStr(CDbl(Support.TextHelper.CleanNumber(SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17560), community, snmpVersion, EmbeddedResource.ReadInt32(5708), EmbeddedResource.ReadInt32(5712), EmbeddedResource.ReadInt32(5716), EmbeddedResource.ReadInt32(5720)))) + Support.TextHelper.ToNumber(SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17611), community, snmpVersion, EmbeddedResource.ReadInt32(5724), EmbeddedResource.ReadInt32(5728), EmbeddedResource.ReadInt32(5732), EmbeddedResource.ReadInt32(5736))))
-                    monoPrintCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17662), community, snmpVersion, EmbeddedResource.ReadInt32(5740), EmbeddedResource.ReadInt32(5744), EmbeddedResource.ReadInt32(5748), EmbeddedResource.ReadInt32(5752))
-                    faxCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17713), community, snmpVersion, EmbeddedResource.ReadInt32(5756), EmbeddedResource.ReadInt32(5760), EmbeddedResource.ReadInt32(5764), EmbeddedResource.ReadInt32(5768))
-                    extraCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17764), community, snmpVersion, EmbeddedResource.ReadInt32(5772), EmbeddedResource.ReadInt32(5776), EmbeddedResource.ReadInt32(5780), EmbeddedResource.ReadInt32(5784))
+                    monoCopyCount = CStr(CDbl(Support.TextHelper.CleanNumber(SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17560), community, snmpVersion, EmbeddedResource.ReadInt32(5708) <> 0, EmbeddedResource.ReadInt32(5712) <> 0, EmbeddedResource.ReadInt32(5716) <> 0, EmbeddedResource.ReadInt32(5720) <> 0))) + Support.TextHelper.ToNumber(SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17611), community, snmpVersion, EmbeddedResource.ReadInt32(5724) <> 0, EmbeddedResource.ReadInt32(5728) <> 0, EmbeddedResource.ReadInt32(5732) <> 0, EmbeddedResource.ReadInt32(5736) <> 0)))
+                    monoPrintCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17662), community, snmpVersion, EmbeddedResource.ReadInt32(5740) <> 0, EmbeddedResource.ReadInt32(5744) <> 0, EmbeddedResource.ReadInt32(5748) <> 0, EmbeddedResource.ReadInt32(5752) <> 0)
+                    faxCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17713), community, snmpVersion, EmbeddedResource.ReadInt32(5756) <> 0, EmbeddedResource.ReadInt32(5760) <> 0, EmbeddedResource.ReadInt32(5764) <> 0, EmbeddedResource.ReadInt32(5768) <> 0)
+                    extraCount = SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17764), community, snmpVersion, EmbeddedResource.ReadInt32(5772) <> 0, EmbeddedResource.ReadInt32(5776) <> 0, EmbeddedResource.ReadInt32(5780) <> 0, EmbeddedResource.ReadInt32(5784) <> 0)
 
                 Case StringTable.ReadString(13231)
                     ' CInt throws on an empty or non-numeric value, and so does an Integer sum
                     ' above 2,147,483,647. Either way the Catch blanks all the breakdown
                     ' counters. Each copy count is the sum of two OIDs.
-                    colorCopyCount = CStr(CInt(SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17813), community, snmpVersion, EmbeddedResource.ReadInt32(5788), EmbeddedResource.ReadInt32(5792), EmbeddedResource.ReadInt32(5796), EmbeddedResource.ReadInt32(5800))) + CInt(SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17880), community, snmpVersion, EmbeddedResource.ReadInt32(5804), EmbeddedResource.ReadInt32(5808), EmbeddedResource.ReadInt32(5812), EmbeddedResource.ReadInt32(5816))))
-                    monoCopyCount = CStr(CInt(SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17947), community, snmpVersion, EmbeddedResource.ReadInt32(5820), EmbeddedResource.ReadInt32(5824), EmbeddedResource.ReadInt32(5828), EmbeddedResource.ReadInt32(5832))) + CInt(SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(18014), community, snmpVersion, EmbeddedResource.ReadInt32(5836), EmbeddedResource.ReadInt32(5840), EmbeddedResource.ReadInt32(5844), EmbeddedResource.ReadInt32(5848))))
+                    colorCopyCount = CStr(CInt(SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17813), community, snmpVersion, EmbeddedResource.ReadInt32(5788) <> 0, EmbeddedResource.ReadInt32(5792) <> 0, EmbeddedResource.ReadInt32(5796) <> 0, EmbeddedResource.ReadInt32(5800) <> 0)) + CInt(SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17880), community, snmpVersion, EmbeddedResource.ReadInt32(5804) <> 0, EmbeddedResource.ReadInt32(5808) <> 0, EmbeddedResource.ReadInt32(5812) <> 0, EmbeddedResource.ReadInt32(5816) <> 0)))
+                    monoCopyCount = CStr(CInt(SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(17947), community, snmpVersion, EmbeddedResource.ReadInt32(5820) <> 0, EmbeddedResource.ReadInt32(5824) <> 0, EmbeddedResource.ReadInt32(5828) <> 0, EmbeddedResource.ReadInt32(5832) <> 0)) + CInt(SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(18014), community, snmpVersion, EmbeddedResource.ReadInt32(5836) <> 0, EmbeddedResource.ReadInt32(5840) <> 0, EmbeddedResource.ReadInt32(5844) <> 0, EmbeddedResource.ReadInt32(5848) <> 0)))
 
                 ' Unknown vendors keep only the generic total. monoCount is derived from it
                 ' below.

@@ -7,7 +7,6 @@ Partial Friend Class SnmpValueReader2
 
 #Region "Declarations"
 
-    Public ValueStates As Dictionary(Of String, PFValueState.Enum)
 
 #End Region
 

@@ -2,7 +2,7 @@ Partial Friend Class SnmpValueReader2
     Implements IDisposable
     Private _enableLogging As Boolean
     Private _mibTimeout As Integer
-    Public SnmpClient As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient
+    Public SnmpClient As ISnmpClient
     Private _formatter As FieldParser
     Private _gateway As PjlConnector = New PjlConnector()
     Private _resolver As AddressFormatter = New AddressFormatter()
@@ -49,7 +49,7 @@ Partial Friend Class SnmpValueReader2
 
     Private Shared ReadOnly _logger As IXMEBEX.Edge.Common.Helpers.AppendedLogger = IXMEBEX.Edge.Common.Helpers.AppendedLogger.GetLogger(StringTable.ReadString(54116))
 
-    Public Sub New(ByVal enableLogging As Boolean, ByVal client As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient, ByVal timeout As Integer)
+    Public Sub New(ByVal enableLogging As Boolean, ByVal client As ISnmpClient, ByVal timeout As Integer)
         Me._enableLogging = enableLogging
         Me._mibTimeout = timeout
         Me._formatter = New FieldParser(Me._mibTimeout)

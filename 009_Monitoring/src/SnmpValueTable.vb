@@ -11,7 +11,7 @@ Friend Class SnmpValueTable
     Public ReadOnly _counts As Dictionary(Of String, Decimal?) = New Dictionary(Of String, Decimal?)
     Public ReadOnly _rows As List(Of Reading) = New List(Of Reading)
 
-    Public Sub New(ByVal deviceESCL_name As String, ByVal deviceSNMP_community As String, ByVal deviceSNMP_port As Integer, ByRef deviceSNMP_DDH As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient)
+    Public Sub New(ByVal deviceESCL_name As String, ByVal deviceSNMP_community As String, ByVal deviceSNMP_port As Integer, ByRef deviceSNMP_DDH As ISnmpClient)
 
         Dim list_FeatureName As New List(Of String)
         Dim list_pjl As New List(Of String)

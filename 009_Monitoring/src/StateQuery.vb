@@ -3,7 +3,7 @@ Friend Class StateQuery
     
 #Region " Instance Lifecycle "
     Public Sub New(ByVal host As String, ByVal community As String, ByVal port As Integer, _
-                ByRef client As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient)
+                ByRef client As ISnmpClient)
         MyBase.New(client)
         Dim status = client _
                                     .GetMIBValue(host, "1.3.6.1.4.1.1.128.3.38.1.25.1", community, port, False, False, False, False) _

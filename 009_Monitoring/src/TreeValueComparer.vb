@@ -5,7 +5,7 @@
 Friend Class TreeValueComparer
     Inherits SnmpScanner
 
-    Public Sub New(ByVal deviceIp As String, ByVal community As String, ByVal version As Integer, ByRef snmpHelper As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient)
+    Public Sub New(ByVal deviceIp As String, ByVal community As String, ByVal version As Integer, ByRef snmpHelper As ISnmpClient)
 
         MyBase.New(snmpHelper)
 

@@ -28,7 +28,7 @@ Friend Class VendorLookup
                 ' compared as stored, so the match is case-sensitive against the list.
                 If kvp.Value.Contains(vendorText.ToUpper()) Then Return kvp.Key
 
-                For Each str In kvp.Value
+                For Each str As String In kvp.Value
                     ' Create a list for splitted data
                     Dim ATMSubStrings As List(Of String) = vendorText.ToUpper().Split({"-"c}).ToList()
                     If ATMSubStrings IsNot Nothing Then

@@ -82,7 +82,7 @@ Public Class cls_ScanController
     ''' <param name="snmp">Injected instance of SNMP Drivers</param>
     ''' <param name="snmpCommunities">Array of SNMP Strings</param>
     ''' <returns>Datavalue Dictionary</returns>
-    Public Shared Function Scan_IP(IPAddress As System.Net.IPAddress, snmp As LegacyAdapter.ISnmpClient, snmpCommunities As String()) As Dictionary(Of String, PFDataValue)
+    Public Shared Function Scan_IP(IPAddress As System.Net.IPAddress, snmp As ISnmpClient, snmpCommunities As String()) As Dictionary(Of String, PFDataValue)
 
 
         Dim bExclude As Boolean
