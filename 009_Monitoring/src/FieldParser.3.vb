@@ -52,12 +52,7 @@ Partial Friend Class FieldParser
     ParseFields(content, field1, field2, field3, field4, field5, field6, field7, field8)
   End Sub
 
-  Public Function Parse(ByVal hostAddress As String) As Dictionary(Of String, String)
-    Support.HiddenLiteral.Missing("FieldParser.Parse")
-    Return Nothing
-  End Function
-
-  Public Function Parse(ByVal query As String, ByVal strict As Boolean) As String
+  Public Function Parse(ByVal query As String, Optional ByVal strict As Boolean = False) As String
     Return Support.HiddenLiteral.Missing("FieldParser.Parse")
   End Function
 

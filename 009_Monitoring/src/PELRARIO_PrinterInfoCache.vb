@@ -91,7 +91,7 @@ Friend Class SnmpPageReader
                 Dim paperSize As PaperSizeNames.Enum = CType(CInt(System.Enum.Parse(GetType(PaperSizeNames.Enum), sizeText)), PaperSizeNames.Enum)
                 Dim jobType As Integer = CInt(System.Enum.Parse(GetType(JobTypeLabels.Enum), jobTypeText))
                 Dim sizeName As String = PaperSizeNames.GetPaperSizeName(paperSize)
-                Dim jobTypeName As String = JobTypeLabels.GetJobTypeLabel(CType(jobType, JobTypeLabels.Enum))
+                Dim jobTypeName As String = JobTypeLabels.GetLabel(CType(jobType, JobTypeLabels.Enum))
                 ' Rows whose size or job type has no readable name are only traced and
                 ' skipped. State is left unchanged.
                 If sizeName Is Nothing OrElse jobTypeName Is Nothing Then

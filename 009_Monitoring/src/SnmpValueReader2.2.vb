@@ -84,9 +84,9 @@ Partial Friend Class SnmpValueReader2
                 Case StringTable.ReadString(4293)
                     dicReturn = New Dictionary(Of String, String)
                     If _mibDefinitions IsNot Nothing Then
-                        If _mibDefinitions.objProvDeviceInfo.dicPeerNEList IsNot Nothing Then
-                            If _mibDefinitions.objProvDeviceInfo.dicPeerNEList.Count > EmbeddedResource.ReadInt32(3352) Then
-                                For Each myItem As KeyValuePair(Of String, List(Of String)) In _mibDefinitions.objProvDeviceInfo.dicPeerNEList
+                        If _mibDefinitions.DeviceInfo IsNot Nothing Then
+                            If _mibDefinitions.DeviceInfo.Count > EmbeddedResource.ReadInt32(3352) Then
+                                For Each myItem As KeyValuePair(Of String, List(Of String)) In _mibDefinitions.DeviceInfo
                                     If Not dicReturn.ContainsKey(myItem.Key) Then
                                         dicReturn.Add(myItem.Key, CStr(PFDataValue.Create(CType(EmbeddedResource.ReadInt32(3356), PFValueState.Enum), FirstNonEmpty(myItem.Value))))
                                     Else

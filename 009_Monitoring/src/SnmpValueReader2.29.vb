@@ -42,7 +42,7 @@ Partial Friend Class SnmpValueReader2
                     Dim collector As New SnmpReportCollector(_enableLogging, modelName, includeDetails, host, SnmpClient, community)
                     result += collector.BuildReport()
                 Case StringTable.ReadString(4572)
-                    For Each entry As KeyValuePair(Of String, String) In New SnmpSummaryReader(host, community, timeout, SnmpClient).Results
+                    For Each entry As KeyValuePair(Of String, String) In New SnmpSummaryReader(host, community, timeout, SnmpClient).Values
                         ' Entries with a null value are skipped before the placeholder comparison.
                         If entry.Value IsNot Nothing Then
                             If entry.Value = StringTable.ReadString(11121) OrElse entry.Value = "" Then Continue For

@@ -31,7 +31,7 @@ Partial Friend Class SnmpValueReader2
                     If Not String.IsNullOrWhiteSpace(statusValue) Then
                         Dim collector As New SnmpValueCollector2(deviceIPAddress.ToString(), password, snmpVersion, SnmpClient)
                         sSNMPValues = collector(statusValue)
-                        Errors.AddIfNotNull(StringTable.ReadString(50033), collector.Details(statusValue), collector.State)
+                        Errors.AddIfNotNull(StringTable.ReadString(50033), collector.ValueDetails(statusValue), collector.State)
                     End If
                     If MatchesKnownPrefix(sysDesc) Then
                         Dim statusReader As New PrinterStatusReader2(deviceIPAddress, _mibTimeout)

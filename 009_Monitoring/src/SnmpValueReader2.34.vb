@@ -40,7 +40,7 @@ Partial Friend Class SnmpValueReader2
         _mibDefinitions = New MibDefinitionSet()
         ' Each call replaces the previous definition set with one built from this client's last
         ' reply.
-        _mibDefinitions.LoadFromReply(client.LastReply)
+        _mibDefinitions.Populate(client.LastReply)
     End Sub
 
     Private Function FirstNonEmpty(values As List(Of String)) As String

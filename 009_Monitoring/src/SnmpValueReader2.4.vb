@@ -49,7 +49,7 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
 
                     Dim l_sValue As String
                     If o.Trim = "" AndAlso _mibDefinitions IsNot Nothing Then
-                        l_sValue = FirstNonEmpty(_mibDefinitions.Entries("VALIDIEMESOUEST"))
+                        l_sValue = FirstNonEmpty(_mibDefinitions.AllValues("VALIDIEMESOUEST"))
                         If Not String.IsNullOrEmpty(l_sValue) Then
                             o = l_sValue
                         End If

@@ -172,8 +172,8 @@ Partial Friend Class SnmpValueReader2
                     If String.IsNullOrEmpty(result) AndAlso Me._mibDefinitions IsNot Nothing Then
 
                         ' When _mibDefinitions is Nothing, this stage is skipped entirely.
-                        If Me._mibDefinitions.Definitions.ContainsKey(valueKey) Then
-                            Dim storedValue As String = Me.FirstNonEmpty(Me._mibDefinitions.Definitions(valueKey))
+                        If Me._mibDefinitions.AllValues.ContainsKey(valueKey) Then
+                            Dim storedValue As String = Me.FirstNonEmpty(Me._mibDefinitions.AllValues(valueKey))
 
                             If Not String.IsNullOrEmpty(storedValue) Then
                                 result = storedValue
