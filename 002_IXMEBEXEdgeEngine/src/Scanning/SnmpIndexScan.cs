@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using System.Text.RegularExpressions;
+using IXMEBEX.Edge.Common;
 using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Common.Scanning;
 using IXMEBEX.Edge.Engine.Communication;
@@ -64,9 +65,8 @@ namespace IXMEBEX.Edge.Engine.Scanning
 			}
 
 			var newOid = new ObjectIdentifier(arr);
-			newOid.Append(maxArcValue);
 
-			return newOid;
+			return newOid.Append(maxArcValue);
 		}
 
 		public class SnmpIndexScanFactory : IScanRunnerFactory
