@@ -90,7 +90,7 @@ Partial Friend Class SnmpValueReader2
     ' Nothing here catches errors, so SNMP failures reach the caller.
     res5 = SnmpClient.GetBulk("1.3.6.1.2.1.43.11.1.1.6.1", community)
     For Each vb In res5
-      If vb.ValueState = PFValueState.Enum.Complete Then
+      If vb.ValueState = PFValueState.Enum.NoError Then
         Dim pofunout As New KeyValuePair(Of String, Single)
         If vb.HexValue IsNot Nothing Then
           ' Rows whose hex value fails to parse are skipped silently.

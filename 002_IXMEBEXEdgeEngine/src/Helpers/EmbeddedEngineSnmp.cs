@@ -71,7 +71,7 @@ namespace IXMEBEX.Edge.Engine.Helpers
             _requestCache = null;
         }
 
-        public abstract IEnumerable<ScannedData> Scan(CancellationToken cancellationToken);
+        public virtual IEnumerable<ScannedData> Scan(CancellationToken cancellationToken) => throw new NotSupportedException(GetType().Name + " does not scan by itself.");
 
         protected abstract T MapToMibResult(SnmpResult result, Encoding localEncoding, bool getNext = false);
 

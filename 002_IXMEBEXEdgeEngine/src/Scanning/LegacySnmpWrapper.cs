@@ -1,7 +1,6 @@
 using IXMEBEX.Edge.Common;
 using IXMEBEX.Edge.Common.Communication;
 using IXMEBEX.Edge.Common.Models;
-using IXMEBEX.Edge.Common.Vendors;
 using IXMEBEX.Edge.Engine.Communication;
 using IXMEBEX.Edge.Engine.Helpers;
 using IXMEBEX.Edge.Engine.Models;

@@ -1,5 +1,18 @@
 ' Collections of the Support namespace, written from their callers in this library.
 Namespace Global.Support
+    ''' <summary>Reading one row of a walk's results by its OID.</summary>
+    Public Module MibResultsExtensions
+        ''' <summary>The value read for oid (with or without its leading dot), or defaultValue where the walk holds no such row.</summary>
+        <Runtime.CompilerServices.Extension>
+        Public Function ValueIfPresent(results As IXMEBEX.Fallback.PELRARIO.Common.ScanData.MibResults, oid As String, defaultValue As String) As String
+            Dim wanted As String = oid.TrimStart("."c)
+            For Each result In results
+                If result.OidString IsNot Nothing AndAlso result.OidString.TrimStart("."c) = wanted Then Return result.ReturnedValue
+            Next
+            Return defaultValue
+        End Function
+    End Module
+
     ''' <summary>
     ''' A dictionary that takes whole dictionaries. Add refuses a dictionary whose keys it already
     ''' holds (with other values) and hands the refused dictionary back in the exception; Merge

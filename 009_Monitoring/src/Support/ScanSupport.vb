@@ -15,7 +15,7 @@ Namespace Global.Support
             MyBase.New(asyncSnmp, device)
         End Sub
 
-        Public MustOverride Function Scan(cancellationToken As Threading.CancellationToken) As IEnumerable(Of ScannedData)
+        Public MustOverride Overrides Function Scan(cancellationToken As Threading.CancellationToken) As IEnumerable(Of ScannedData)
     End Class
 
     Public NotInheritable Class ScanLib

@@ -19,7 +19,19 @@ namespace IXMEBEX.Fallback.PELRARIO.Common
             Voiding,
             Ignore,
             NoError,
-            EndOfMib
+            EndOfMib,
+            ErrorStatus,
+            SocketError,
+            Valid,
+            Invalid,
+            OK,
+            NOT_OK,
+            VALID_VALUE,
+            Error,
+            SNMP_ERROR,
+            SUBTREEERROR,
+            NotConfigured,
+            NOT_ACCESSIBLE
         }
     }
 }

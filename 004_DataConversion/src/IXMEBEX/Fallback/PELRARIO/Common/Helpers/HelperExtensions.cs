@@ -26,7 +26,7 @@ namespace IXMEBEX.Fallback.PELRARIO.Common.Helpers
 
             return new IPAddress(broadcastAddress);
         }
-        internal static bool IsLocalAddress(this IPAddress ipAddress)
+        public static bool IsLocalAddress(this IPAddress ipAddress)
         {
             return GetUnicastInfo().Any(unicatIpInfo => ipAddress.IsOnSubnet(unicatIpInfo.Address, unicatIpInfo.IPv4Mask));
         }
@@ -45,7 +45,7 @@ namespace IXMEBEX.Fallback.PELRARIO.Common.Helpers
                     yield return unicast;
             }
         }
-        internal static bool IsNullOrWhiteSpace(this string testString)
+        public static bool IsNullOrWhiteSpace(this string testString)
         {
             return (testString ?? "").Trim().Length == 0;
         }

@@ -1,6 +1,6 @@
 namespace IXMEBEX.Fallback.PELRARIO.Common.ScanData
 {
-    internal enum MeterKey
+    public enum MeterKey
     {
         CopierColor,
         CopierColorFull,
