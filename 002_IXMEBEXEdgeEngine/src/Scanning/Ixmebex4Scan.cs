@@ -4,6 +4,7 @@ using IXMEBEX.Edge.Engine.Communication;
 using IXMEBEX.Edge.Engine.Helpers;
 using IXMEBEX.Edge.Engine.Models;
 using IXMEBEX.Fallback.PELRARIO.NORVEVO;
+using DataConversion;
 using NLog;
 using System;
 using System.Collections.Generic;
@@ -51,7 +52,7 @@ namespace IXMEBEX.Edge.Engine.Scanning
                     {
                         var pulseData = cls_ScanController.Scan_IP(device.IpAddress, wrapper, new string[] { device.SnmpProperties.V1Community });
 
-                        return pulseData.ToPulseData();
+                        return pulseData.ToScannedData();
                     }
                     catch (Exception ex)
                     {

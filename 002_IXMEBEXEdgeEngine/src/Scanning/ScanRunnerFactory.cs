@@ -16,6 +16,7 @@ namespace IXMEBEX.Edge.Engine.Scanning
 		{
 			var container = new Container();
 			container.Options.ResolveUnregisteredConcreteTypes = true; // factories may take concrete helpers such as SnmpWrapperFactory
+			container.Options.DefaultLifestyle = Lifestyle.Singleton; // such a helper lives as long as the singleton factories holding it
 
 			container.Register(() => snmpSocket, Lifestyle.Singleton);
 			container.Register(() => proxy, Lifestyle.Singleton);

@@ -1,9 +1,8 @@
 using IXMEBEX.Fallback.PELRARIO.Common.Models;
-using IXMEBEX.Fallback.Onsite.Common.Models;
 
 namespace IXMEBEX.Edge.Engine.Scanning
 {
-    public class SnmpWrapperFactory
+    public partial class SnmpWrapperFactory
     {
         public SnmpWrapperFactory(Communication.IAsyncSnmp snmp)
         {
@@ -18,14 +17,6 @@ namespace IXMEBEX.Edge.Engine.Scanning
                 return null;
 
             return new LegacySnmpWrapper(Snmp, device);
-        }
-
-        public IOnsiteSnmp CreateOnsiteSnmp(Models.SnmpDevice device)
-        {
-            if (device == null)
-                return null;
-
-            return new OnsiteSnmpWrapper(Snmp, device);
         }
     }
 }
