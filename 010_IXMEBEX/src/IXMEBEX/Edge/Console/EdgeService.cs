@@ -54,8 +54,8 @@ namespace IXMEBEX.Edge.Console
                 HostPlatform = HostPlatformFactory.GetHostPlatform(startOptions.HostPlatformOverride);
                 Engine = EdgeEngine
                     .StartAsync(HostPlatform, configFile, effectiveOptions,
-                        typeof(DE.NORVEVOFallbackMarker).Assembly,
-                        typeof(FE.NORVEVOFallbackMarker).Assembly
+                        typeof(IXMEBEX.Edge.Engine.Scanning.Ixmebex4ScanFactory).Assembly,
+                        typeof(Monitoring.SnmpScanRunnerFactory).Assembly
                     )
                     .WaitSynchronously(15.Seconds(), "Engine is taking too long to load or create");
 

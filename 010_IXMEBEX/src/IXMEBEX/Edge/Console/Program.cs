@@ -78,8 +78,8 @@ namespace IXMEBEX.Edge.Console {
 					Logger.Fatal("Cannot load IXMEBEX.Fallback.PELRARIO.NORVEVO!");
 				}
 				// loads assemblies for check, checks they're fully obfuscated
-				obfuscationStatus = ObfuscationCheck.CheckAll(Logger, new FallbackObfuscationChecks(), new EngineObfuscationCheck(),
-					new NorvevoCheck(), new OnsiteCheck());
+				obfuscationStatus = ObfuscationCheck.CheckAll(Logger, new DataConversion.TypeNameCheck(), new EngineObfuscationCheck(),
+					new Monitoring.TypeNameObfuscationCheck(), new AuditExport.TypeNameCheck());
 
 				OnsiteIntegrityCheck
 					.ThrowIfInvalid(); // make sure DLL's haven't been swapped - edge is active at this point
@@ -98,7 +98,7 @@ namespace IXMEBEX.Edge.Console {
 					Logger.Info($"Engine {EdgeEngine.Version} initializing..");
 					Logger.Debug($"HostPlatform = {hostPlatform.OsPlatformName}");
 
-					EdgeEngine engine = await EdgeEngine.StartAsync(hostPlatform, configFile, runOptions, new [] { typeof(Nseparser.Library).Assembly
+					EdgeEngine engine = await EdgeEngine.StartAsync(hostPlatform, configFile, runOptions, new [] { typeof(IXMEBEX.Edge.Engine.Scanning.Ixmebex4ScanFactory).Assembly
 																												 , typeof(IXMEBEX.Fallback.Onsite.Engine.Library).Assembly }).ConfigureAwait(false);
 
 					System.Console.WriteLine("Press Ctrl+C to stop.");
