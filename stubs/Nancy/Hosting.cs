@@ -136,7 +136,8 @@ namespace Nancy.Hosting.Self
                 HostName = r.Url.Host,
                 Port = r.Url.Port,
                 BasePath = "",
-                Path = string.IsNullOrEmpty(r.Url.AbsolutePath) ? "/" : r.Url.AbsolutePath,
+                // the raw path: an escaped '/' stays inside its segment and is unescaped as a route parameter
+                Path = string.IsNullOrEmpty(r.RawUrl) || !r.RawUrl.StartsWith("/") ? r.Url.AbsolutePath : r.RawUrl.Split('?')[0],
                 Query = r.Url.Query,
             };
             return new Request(r.HttpMethod.ToUpperInvariant(), url, r.InputStream, headers, r.RemoteEndPoint?.Address.ToString());

@@ -26,7 +26,7 @@ namespace IXMEBEX.Edge.Engine.WebInterface
 					},
 					new
 					{
-						isrunning = (globalStatus.DiscoveryCurrentStats != default(DiscoveryStats)) && !globalStatus.DiscoveryCurrentStats.OverallStatus.Equals("stopped", StringComparison.OrdinalIgnoreCase),
+						isrunning = (globalStatus.DiscoveryCurrentStats != default(DiscoveryStats)) && !globalStatus.DiscoveryCurrentStats.EndTime.HasValue,
 						status = globalStatus.DiscoveryCurrentStats?.OverallStatus ?? "Not Started"
 					},
 					"discovery",

@@ -79,7 +79,7 @@ namespace IXMEBEX.Edge.Engine.WebInterface
 					new
 					{
 						File = configFile.Filepath,
-						IncludeRange = String.Join(", ", config.ForceScanRange),
+						IncludeRange = config.ForceScanRange.Join(", "),
 						HostedUrl = GetHostPart(config.AutoUpdateUrl),
 						HasRemoteConfig = globalStatus?.ServerConfigUrl != null,
 						RemoteConfig = globalStatus?.ServerConfigUrl
