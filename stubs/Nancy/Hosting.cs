@@ -17,7 +17,7 @@ namespace Nancy.Hosting.Self
 
     public class HostConfiguration
     {
-        /// <summary>Listen on every address ("+") when a base URI names localhost.</summary>
+        /// <summary>Nancy listens on every address ("+") when a base URI names localhost; the stand-in keeps to loopback.</summary>
         public bool RewriteLocalhost { get; set; } = true;
         public Action<Exception> UnhandledExceptionCallback { get; set; } = ex => { };
         public bool AllowChunkedEncoding { get; set; } = true;
@@ -42,11 +42,12 @@ namespace Nancy.Hosting.Self
             _bootstrapper.Initialise();
         }
 
-        private IEnumerable<string> Prefixes => _baseUris.Select(uri =>
+        // Nancy rewrites localhost to "+" (every address); this stand-in stays on loopback: localhost and 127.0.0.1.
+        private IEnumerable<string> Prefixes => _baseUris.SelectMany(uri =>
         {
-            var host = _configuration.RewriteLocalhost && uri.Host.Equals("localhost", StringComparison.OrdinalIgnoreCase) ? "+" : uri.Host;
+            var hosts = uri.Host.Equals("localhost", StringComparison.OrdinalIgnoreCase) ? new[] { "localhost", "127.0.0.1" } : new[] { uri.Host };
             var path = uri.AbsolutePath.EndsWith("/") ? uri.AbsolutePath : uri.AbsolutePath + "/";
-            return $"{uri.Scheme}://{host}:{uri.Port}{path}";
+            return hosts.Select(host => $"{uri.Scheme}://{host}:{uri.Port}{path}");
         }).ToList();
 
         public void Start()

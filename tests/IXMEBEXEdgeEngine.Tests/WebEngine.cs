@@ -1,0 +1,60 @@
+using System;
+using System.Net;
+using System.Net.Http;
+using System.Net.Sockets;
+using System.Threading.Tasks;
+using IXMEBEX.Edge.Engine;
+using IXMEBEX.Edge.Engine.Configuration;
+using IXMEBEX.Edge.Engine.Models;
+using IXMEBEX.Edge.Engine.PlatformSpecific;
+
+namespace IXMEBEXEdgeEngine.Tests
+{
+    /// <summary>An engine started as `run --local-web-port PORT` on a free port, next to a hub stand-in.</summary>
+    public sealed class WebEngine : IDisposable
+    {
+        public WebEngine()
+        {
+            Hub = new HubStandIn();
+            Port = FreePort();
+            ConfigFile = RunningEngine.NewConfigFile("Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: " + SharedKey + "\n");
+            var options = new IxmebexConfig { ForceServer = Hub.Url, AllowUnsecureHubConnections = true, LocalWebPort = Port.ToString() };
+            Engine = EdgeEngine.StartAsync(HostPlatformFactory.GetHostPlatform(), ConfigFile, options).Result;
+            Engine.EnvironmentExitAction = code => { };
+            Hub.WaitFor(line => line.Contains("validKey=True"), TimeSpan.FromSeconds(60));
+        }
+
+        public const string SharedKey = "07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c";
+
+        public HubStandIn Hub { get; }
+        public EdgeEngine Engine { get; }
+        public int Port { get; }
+        public string ConfigFile { get; }
+
+        public static int FreePort()
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            try { return ((IPEndPoint)listener.LocalEndpoint).Port; }
+            finally { listener.Stop(); }
+        }
+
+        /// <summary>GETs a path as the tray program (JSON) or a browser (HTML) asks for it.</summary>
+        public async Task<(HttpStatusCode status, string type, string body)> Get(string path, bool json)
+        {
+            using (var client = new HttpClient())
+            {
+                var request = new HttpRequestMessage(HttpMethod.Get, $"http://127.0.0.1:{Port}{path}");
+                request.Headers.TryAddWithoutValidation("Accept", json ? "application/json" : "text/html,application/xhtml+xml,application/xml;q=0.9,*/*;q=0.8");
+                var response = await client.SendAsync(request);
+                return (response.StatusCode, response.Content.Headers.ContentType?.MediaType, await response.Content.ReadAsStringAsync());
+            }
+        }
+
+        public void Dispose()
+        {
+            Engine.EndProcess(new EngineShutdown("test over", ExitCode.Success, TimeSpan.FromSeconds(5)));
+            Hub.Dispose();
+        }
+    }
+}
