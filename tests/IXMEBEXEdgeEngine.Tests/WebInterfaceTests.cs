@@ -74,7 +74,7 @@ namespace IXMEBEXEdgeEngine.Tests
         {
             _web.Hub.Send("UpdateConfig [{\"ScanRange\":{\"Hosts\":[\"127.0.0.1\"],\"Interval\":\"00:30:00\"},\"MeterInterval\":\"00:00:02\"}]");
             _web.Hub.WaitFor(line => line.Contains("\"method\":\"FoundDevice\""), TimeSpan.FromSeconds(30));
-            _web.Hub.Send("DeviceScanInstructions [{\"Key\":\"127.0.0.1:161\",\"ServerDeviceId\":\"d1\",\"Scan\":[{\"Id\":\"snmp;1.3.6.1.2.1.1.5.0\",\"Interval\":\"Standard\"}]}]");
+            _web.Hub.Send("DeviceScanInstructions [{\"Key\":\"127.0.0.1:161\",\"ServerDeviceId\":\"d1\",\"Scan\":[{\"Id\":\"snmp;1.3.6.1.2.1.1.5.0\",\"Interval\":\"Standard\"},{\"Id\":\"snmp;1.3.6.1.2.1.1.99.0\",\"Interval\":\"Standard\"}]}]");
             _web.Hub.WaitFor(line => line.Contains("\"method\":\"DataValueScanned\""), TimeSpan.FromSeconds(30));
 
             var device = (await Json("/devices")).Single(d => (string)d["Key"] == "127.0.0.1:161");
@@ -85,6 +85,7 @@ namespace IXMEBEXEdgeEngine.Tests
             Assert.Equal("127.0.0.1:161", (string)snapshot["Key"]);
             var value = snapshot["Data"].Single(d => (string)d["ScanInstructionId"] == "snmp;1.3.6.1.2.1.1.5.0");
             Assert.Equal("4E.50.49.30.45.44.47.45.30.31", (string)value["Data"]); // NPI0EDGE01, as hex
+            Assert.Equal("NoSuchName", (string)snapshot["Data"].Single(d => (string)d["ScanInstructionId"] == "snmp;1.3.6.1.2.1.1.99.0")["Data"]);
             Assert.Contains("<td>4E.50.49.30.45.44.47.45.30.31</td>", await Html("/devices/127.0.0.1"));
         }
 

@@ -75,7 +75,7 @@ namespace IXMEBEX.Edge.Engine.Helpers
                             ScanIntervalType = d.ScanIntervalTypes,
                             Id = v?.Id,
                             DataType = v?.DataType,
-                            Data = v?.ApplyEncoding(OctetStringEncoding.Hex)
+                            Data = v?.ApplyEncoding(OctetStringEncoding.Hex, null, ScannedDataExtensions.ApplyEncodingErrorHandling.ReturnErrorText)
                         });
 
                         if( viewModels == null ) {

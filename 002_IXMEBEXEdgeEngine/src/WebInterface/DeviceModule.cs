@@ -66,7 +66,7 @@ namespace IXMEBEX.Edge.Engine.WebInterface
                                                             LastUpdated = (d.LastUpdated != DateTimeOffset.MinValue ? (DateTimeOffset?)d.LastUpdated : null),
                                                             Id = v?.Id,
                                                             DataType = v?.DataType,
-                                                            Data = v?.ApplyEncoding(OctetStringEncoding.Hex)
+                                                            Data = v?.ApplyEncoding(OctetStringEncoding.Hex, null, ScannedDataExtensions.ApplyEncodingErrorHandling.ReturnErrorText)
                                                         })
                                         ?? new List<DataViewModel>
                                         {
