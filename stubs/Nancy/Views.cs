@@ -201,7 +201,7 @@ namespace Nancy.ViewEngines
             if (value is string s) return s;
             if (value is IFormattable || value.GetType().IsPrimitive || value is Enum) return value.ToString();
             var str = value.ToString();
-            return str == value.GetType().ToString() ? JsonConvert.SerializeObject(value) : str;
+            return str == value.GetType().ToString() ? JsonConvert.SerializeObject(value, Formatting.Indented, new Newtonsoft.Json.Converters.StringEnumConverter()) : str;
         }
 
         private static bool IsTrue(object value)
