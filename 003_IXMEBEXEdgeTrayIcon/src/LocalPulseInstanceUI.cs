@@ -157,7 +157,7 @@ namespace IXMEBEX.Edge.TrayIcon
         }
 
         protected string LogsFolder
-            => host.GetPreferredLogFilePaths().FirstOrDefault(x => x.Exists(Logger))?.FullPath;
+            => host.GetPreferredLogFilePaths(null).FirstOrDefault(x => x.Exists(Logger))?.FullPath;
 
         protected override void ViewLogsClick(object sender, EventArgs args)
         {

@@ -3,6 +3,7 @@ using System.IO;
 using System.Text;
 using IXMEBEX.Edge.Common;
 using IXMEBEX.Edge.Common.Helpers;
+using IXMEBEX.Edge.Engine.Configuration;
 using Hjson;
 
 namespace IXMEBEX.Edge.TrayIcon.Configuration
@@ -80,7 +81,7 @@ namespace IXMEBEX.Edge.TrayIcon.Configuration
 
         public bool? RemoteEnabled
         {
-            get => ConfigJson.Qb("RemoteEnabled", false);
+            get => ConfigJson.Qnb("RemoteEnabled");
             set
             {
                 ConfigJson["RemoteEnabled"] = value.HasValue ? (JsonValue)value.Value : null;
