@@ -122,6 +122,11 @@ namespace IXMEBEX.Edge.TrayIcon
                     }
                 }
             }
+            catch (NotImplementedException) // no WMI here (Mono): the service counts as not installed; a running engine answers on its web port
+            {
+                status.OverallStatus = "Service not installed";
+                queryWeb = true;
+            }
             catch (Exception e)
             {
                 status.OverallStatus = "Error getting service status: " + e.GetBaseException().Message;

@@ -1,4 +1,5 @@
 using System;
+using System.ComponentModel;
 using System.Linq;
 using System.ServiceProcess;
 using System.Threading.Tasks;
@@ -14,7 +15,11 @@ namespace IXMEBEX.Edge.TrayIcon.LocalServices
                 Service = new ServiceController(serviceName);
                 var _ = Service.ServiceName; // Force initialization
             }
-            catch (InvalidOperationException e) when (e.Message.Contains("was not found"))
+            catch (InvalidOperationException e) when (e.Message.Contains("was not found") || (e.InnerException as Win32Exception)?.NativeErrorCode == 1060) // ERROR_SERVICE_DOES_NOT_EXIST
+            {
+                Service = null;
+            }
+            catch (NotImplementedException) // no service manager here (Mono): no service installed
             {
                 Service = null;
             }
