@@ -27,7 +27,7 @@ namespace IXMEBEX.Edge.TrayIcon
             TrayIcon.MouseUp += (sender, args) => {
                 if (args.Button == MouseButtons.Left) {
                     typeof(NotifyIcon)
-                        .GetMethod("ShowContextMenu", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(TrayIcon,
+                        .GetMethod("ShowContextMenu", BindingFlags.Instance | BindingFlags.NonPublic)?.Invoke(TrayIcon,
                                                                                                              null);
                 }
             };
