@@ -5,7 +5,6 @@ Imports IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter
 Partial Friend Class SnmpValueReader2
     Implements IDisposable
 
-    Public ValueStates As Dictionary(Of String, PFValueState.Enum)
 
     ''' <summary>
     ''' Must run before CollectSessionValues, which reads aliases and state from this table; if it
@@ -41,7 +40,7 @@ Partial Friend Class SnmpValueReader2
         _mibDefinitions = New MibDefinitionSet()
         ' Each call replaces the previous definition set with one built from this client's last
         ' reply.
-        _mibDefinitions.LoadFromReply(client.LastReply)
+        _mibDefinitions.Populate(client.LastReply)
     End Sub
 
     Private Function FirstNonEmpty(values As List(Of String)) As String

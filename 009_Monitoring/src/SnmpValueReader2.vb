@@ -2,7 +2,7 @@ Partial Friend Class SnmpValueReader2
     Implements IDisposable
     Private _enableLogging As Boolean
     Private _mibTimeout As Integer
-    Public SnmpClient As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient
+    Public SnmpClient As ISnmpClient
     Private _formatter As FieldParser
     Private _gateway As PjlConnector = New PjlConnector()
     Private _resolver As AddressFormatter = New AddressFormatter()
@@ -49,7 +49,7 @@ Partial Friend Class SnmpValueReader2
 
     Private Shared ReadOnly _logger As IXMEBEX.Edge.Common.Helpers.AppendedLogger = IXMEBEX.Edge.Common.Helpers.AppendedLogger.GetLogger(StringTable.ReadString(54116))
 
-    Public Sub New(ByVal enableLogging As Boolean, ByVal client As IXMEBEX.Fallback.PELRARIO.Common.LegacyAdapter.ISnmpClient, ByVal timeout As Integer)
+    Public Sub New(ByVal enableLogging As Boolean, ByVal client As ISnmpClient, ByVal timeout As Integer)
         Me._enableLogging = enableLogging
         Me._mibTimeout = timeout
         Me._formatter = New FieldParser(Me._mibTimeout)
@@ -172,8 +172,8 @@ Partial Friend Class SnmpValueReader2
                     If String.IsNullOrEmpty(result) AndAlso Me._mibDefinitions IsNot Nothing Then
 
                         ' When _mibDefinitions is Nothing, this stage is skipped entirely.
-                        If Me._mibDefinitions.Definitions.ContainsKey(valueKey) Then
-                            Dim storedValue As String = Me.FirstNonEmpty(Me._mibDefinitions.Definitions(valueKey))
+                        If Me._mibDefinitions.AllValues.ContainsKey(valueKey) Then
+                            Dim storedValue As String = Me.FirstNonEmpty(Me._mibDefinitions.AllValues(valueKey))
 
                             If Not String.IsNullOrEmpty(storedValue) Then
                                 result = storedValue

@@ -15,6 +15,8 @@ namespace IXMEBEX.Edge.Engine.Scanning
 		public ScanRunnerFactory(IAsyncSnmp snmpSocket, IWebProxy proxy, IEnumerable<Assembly> extraAssemblies)
 		{
 			var container = new Container();
+			container.Options.ResolveUnregisteredConcreteTypes = true; // factories may take concrete helpers such as SnmpWrapperFactory
+			container.Options.DefaultLifestyle = Lifestyle.Singleton; // such a helper lives as long as the singleton factories holding it
 
 			container.Register(() => snmpSocket, Lifestyle.Singleton);
 			container.Register(() => proxy, Lifestyle.Singleton);
