@@ -2,6 +2,7 @@ using System;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Forms;
+using IXMEBEX.Edge.Common.Helpers;
 using IXMEBEX.Edge.Common.Models.Web;
 using IXMEBEX.Edge.Engine.Models;
 using IXMEBEX.Edge.TrayIcon;
@@ -50,6 +51,20 @@ namespace TrayIcon.Tests
             Assert.Null(status.ActivationPin);
             Assert.False(Item(ui, "PIN").Available);
             Assert.NotNull(ui.LastSeen);
+        }
+
+        [Fact]
+        public void Engine_up_to_1_3_2_gets_its_config_url_made_from_the_hub_url()
+        {
+            _engine.Status = EngineStatus("Activated", "Connected to 127.0.0.1");
+            _engine.Status.Version = "1.3.1.7";
+            _engine.Status.GlobalStatus.ServerUrl = new IxmebexHubServerUri("http://127.0.0.1:9/dcahub");
+            var ui = _tray.AddRemote(_engine.Uri, null);
+
+            var status = Task.Run(() => ui.RefreshStatus()).Result;
+
+            Assert.Equal(new Uri("http://127.0.0.1:9/app/#!/dcas/edge-1/config"), status.ServerConfigUrl);
+            Assert.True(Item(ui, "&Configure").Available);
         }
 
         [Fact]
