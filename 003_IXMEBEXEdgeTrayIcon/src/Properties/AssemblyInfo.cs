@@ -3,8 +3,6 @@
  */
 using System.Reflection;
 
-[assembly: AssemblyTitle("PRIVILIX IXMEBEX Service Monitor")]
 [assembly: AssemblyProduct("PRIVILIX IXMEBEX Service Monitor")]
-[assembly: AssemblyCompany("PRIVILIX")]
 [assembly: AssemblyVersion("1.0.0.0")]
 [assembly: AssemblyFileVersion("1.0.0.0")]
