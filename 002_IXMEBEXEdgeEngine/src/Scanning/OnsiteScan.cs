@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading;
 using System.Threading.Tasks;
+using IXMEBEX.Edge.Common;
 using IXMEBEX.Edge.Common.Scanning;
 using IXMEBEX.Edge.Common.Models;
 using BriroVan.Engine;
@@ -27,9 +28,9 @@ namespace IXMEBEX.Edge.Engine.Scanning
                 ThreadsLimit = 1
             }));
 
-        private const PropertyGroup _propertyGroups = PropertyGroup.Toners |
-                                                      PropertyGroup.GeneralInformation |
-                                                      PropertyGroup.PageCounts;
+        private const PropertyGroup _propertyGroups = PropertyGroup.Supplies |
+                                                      PropertyGroup.Identity | PropertyGroup.Attributes |
+                                                      PropertyGroup.Meters;
 
         private static readonly Logger Logger = LogManager.GetLogger("OnsiteScanRunner");
 
@@ -53,7 +54,7 @@ namespace IXMEBEX.Edge.Engine.Scanning
         /// </summary>
         public static void ThrowIfOnsiteValidationFails()
         {
-            BriroVanOnsiteCompatibilityCheck.ThrowIfInvalid();
+            PrinterAudit.IntegrityGuard.ThrowIfInvalid();
         }
 
         /// <summary>

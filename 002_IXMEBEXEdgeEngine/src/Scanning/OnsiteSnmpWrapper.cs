@@ -13,6 +13,8 @@ using System.Collections.Generic;
 using System.Data;
 using System.Linq;
 using System.Text;
+using System.Threading;
+using MibOidData = AuditExport.ScanValue;
 
 namespace IXMEBEX.Edge.Engine.Scanning
 {
@@ -60,7 +62,7 @@ namespace IXMEBEX.Edge.Engine.Scanning
             return GetNext(oid);
         }
 
-        public List<int> GetEntireColumn(string startOid, string prefix, ref DataTable metersTable, string columnName, string valueType)
+        public List<int> GetEntireColumn(string startOid, string prefix, ref DataTable metersTable, string columnName, string valueType, CancellationToken cancellationToken = default)
         {
             List<int> outputCollection = new List<int>();
             metersTable.Columns.Add(columnName, columnName.Equals("ValueColumn") && (string.IsNullOrEmpty(valueType) || valueType.Equals("int")) ? typeof(int) : typeof(string));
@@ -103,7 +105,7 @@ namespace IXMEBEX.Edge.Engine.Scanning
             return outputCollection;
         }
 
-        public void GetSelectiveColumn(string startOid, string prefix, string columnIndex, ref DataTable metersTable, List<int> selectedRowIndexes)
+        public void GetSelectiveColumn(string startOid, string prefix, string columnIndex, ref DataTable metersTable, List<int> selectedRowIndexes, CancellationToken cancellationToken = default)
         {
             string columnName = "Column" + columnIndex;
             metersTable.Columns.Add(columnName, typeof(string));

@@ -81,7 +81,7 @@ namespace IXMEBEX.Edge.Console {
 				obfuscationStatus = ObfuscationCheck.CheckAll(Logger, new DataConversion.TypeNameCheck(), new EngineObfuscationCheck(),
 					new Monitoring.TypeNameObfuscationCheck(), new AuditExport.TypeNameCheck());
 
-				OnsiteIntegrityCheck
+				PrinterAudit.IntegrityGuard
 					.ThrowIfInvalid(); // make sure DLL's haven't been swapped - edge is active at this point
 			}
 
@@ -98,8 +98,8 @@ namespace IXMEBEX.Edge.Console {
 					Logger.Info($"Engine {EdgeEngine.Version} initializing..");
 					Logger.Debug($"HostPlatform = {hostPlatform.OsPlatformName}");
 
-					EdgeEngine engine = await EdgeEngine.StartAsync(hostPlatform, configFile, runOptions, new [] { typeof(IXMEBEX.Edge.Engine.Scanning.Ixmebex4ScanFactory).Assembly
-																												 , typeof(IXMEBEX.Fallback.Onsite.Engine.Library).Assembly }).ConfigureAwait(false);
+					EdgeEngine engine = await EdgeEngine.StartAsync(hostPlatform, configFile, runOptions, new [] { typeof(Monitoring.SnmpScanRunnerFactory).Assembly
+																												 , typeof(IXMEBEX.Edge.Engine.Scanning.OnsiteScanFactory).Assembly }).ConfigureAwait(false);
 
 					System.Console.WriteLine("Press Ctrl+C to stop.");
 					await ctrlcPressed.Task.ConfigureAwait(false);
