@@ -7,7 +7,6 @@ using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Engine.Configuration;
 using IXMEBEX.Edge.Engine.Helpers;
 using IXMEBEX.Edge.Engine.Models;
-using IXMEBEX.Edge.Engine.Models.HpSdsIntegration;
 using IXMEBEX.Edge.Engine.PlatformSpecific;
 
 namespace IXMEBEX.Edge.Engine
@@ -36,21 +35,25 @@ namespace IXMEBEX.Edge.Engine
                 {
                     Logger.Error("HP JAM connector registration failed: " + ex.GetMessages());
                 }
-                await Bus.Publish(GetJamcInstallStatus(configFile)).ConfigureAwait(false);
+                await Bus.Publish(await GetJamcStatus(configFile).ConfigureAwait(false)).ConfigureAwait(false);
             });
 
             bus.Subscribe<HpJamcUninstallRequest>(async request =>
             {
+                await configFile.Modify(c => c.JamcApiKey = null).ConfigureAwait(false);
                 try
                 {
                     hostPlatform.UninstallHpJamC();
-                    await configFile.Modify(c => c.JamcApiKey = null).ConfigureAwait(false);
+                }
+                catch (NotImplementedException ex)
+                {
+                    Logger.Info(ex.Message);
                 }
                 catch (Exception ex)
                 {
                     Logger.Error("HP JAM connector uninstall failed: " + ex.GetMessages());
                 }
-                await Bus.Publish(GetJamcInstallStatus(configFile)).ConfigureAwait(false);
+                await Bus.Publish(await GetJamcStatus(configFile).ConfigureAwait(false)).ConfigureAwait(false);
             });
         }
 
@@ -58,7 +61,23 @@ namespace IXMEBEX.Edge.Engine
 
         /// <summary>Installed once the connector has given this IXMEBEX an API key.</summary>
         public static HpJamcStatus GetJamcInstallStatus(IIxmebexConfig config)
-            => string.IsNullOrWhiteSpace(config?.JamcApiKey) ? HpJamcStatus.NotInstalled : HpJamcStatus.Installed;
+            => new HpJamcStatus { InstallStatus = string.IsNullOrWhiteSpace(config?.JamcApiKey) ? HpJamcInstallStatus.NotInstalled : HpJamcInstallStatus.Installed };
+
+        /// <summary>The install status with the connector's state; the state stays null where the connector does not answer.</summary>
+        public async Task<HpJamcStatus> GetJamcStatus(IIxmebexConfig config)
+        {
+            var status = GetJamcInstallStatus(config);
+            try
+            {
+                using (var client = new HpJamConnectorClient(config.JamcApiKey))
+                    status.State = await client.GetJamcStatusAsync().ConfigureAwait(false);
+            }
+            catch (Exception ex)
+            {
+                Logger.Warn("HP JAM connector state not available: " + ex.GetMessages());
+            }
+            return status;
+        }
 
         protected override Task StartInternal() => Task.FromResult(true);
     }

@@ -24,6 +24,7 @@ namespace IXMEBEX.Edge.Engine
             GlobalStatus = globalStatus;
 
             bus.Subscribe<ManagedSoftwareUninstallRequest>(async request => await Bus.Publish(Uninstall(request)).ConfigureAwait(false));
+            bus.Subscribe<IIxmebexHubConnection>(async connection => await PublishHostInfo().ConfigureAwait(false));
         }
 
         public override string LoggerName => "LocalEnvironment";
@@ -41,20 +42,20 @@ namespace IXMEBEX.Edge.Engine
             };
         }
 
-        protected override async Task StartInternal()
+        protected override Task StartInternal() => PublishHostInfo();
+
+        /// <summary>Publishes the network info and the managed software list (at start and on each hub connection).</summary>
+        protected async Task PublishHostInfo()
         {
             GlobalStatus.NetworkInfo = HostPlatform.GetNetworkInfo();
             await Bus.Publish(GlobalStatus.NetworkInfo).ConfigureAwait(false);
 
             var software = GetInstalledManagedSoftware();
-            if (software != null)
-            {
-                GlobalStatus.InstalledManagedSoftware = software;
-                await Bus.Publish(software).ConfigureAwait(false);
-            }
+            GlobalStatus.InstalledManagedSoftware = software;
+            await Bus.Publish(software).ConfigureAwait(false);
         }
 
-        /// <summary>The platform's managed software, or null where the platform keeps no such list.</summary>
+        /// <summary>The platform's managed software, empty where the platform keeps no such list.</summary>
         protected IEnumerable<ManagedSoftware> GetInstalledManagedSoftware()
         {
             try
@@ -64,23 +65,23 @@ namespace IXMEBEX.Edge.Engine
             catch (NotImplementedException ex)
             {
                 Logger.Debug(ex.Message);
-                return null;
+                return new List<ManagedSoftware>();
             }
         }
 
         protected UninstallRequestResult Uninstall(ManagedSoftwareUninstallRequest request)
         {
             var result = new UninstallRequestResult { SoftwareName = request.Software, Version = request.Version, Context = request.Context };
-            var software = GetInstalledManagedSoftware()?.FirstOrDefault(x => x.Name == request.Software && (request.Version == null || x.Version == request.Version));
-            if (software == null)
-            {
-                result.RequestResult = UninstallRequestResultCode.Failed;
-                result.RequestResultMessage = $"{request.Software} {request.Version} is not installed managed software on {HostPlatform}";
-                return result;
-            }
-
             try
             {
+                var software = HostPlatform.GetAllInstalledManagedSoftware().FirstOrDefault(x => x.Name == request.Software && (request.Version == null || x.Version == request.Version));
+                if (software == null)
+                {
+                    result.RequestResult = UninstallRequestResultCode.Failed;
+                    result.RequestResultMessage = $"{request.Software} {request.Version} is not installed managed software on {HostPlatform}";
+                    return result;
+                }
+
                 result.ProcessResult = HostPlatform.UninstallManagedSoftware(software.UninstallString);
                 result.RequestResult = result.ProcessResult.ProcessExitCode == 0 ? UninstallRequestResultCode.Success : UninstallRequestResultCode.Failed;
             }

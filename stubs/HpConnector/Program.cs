@@ -9,7 +9,7 @@
  *   GET  /api/UpgradeVersions   needs header X-API-KEY = an issued ApiKey, else 401; -> JSON array of versions (read as a string).
  *   GET  /api/state             -> the current HpJamcState object (no auth, as the client sends none of its own).
  *   PUT|POST /api/state         body: a JSON object; it replaces the state returned by GET (a test sets it this way).
- * HpJamcState is defined nowhere in the project and no caller reads its members, so the default state is minimal:
+ * The default state has the members of HpJamcState (007_IXMEBEXEdgeCommon/src/Models/HpJamcState.cs):
  *   {"State":"Running","Registered":false|true,"Version":"..."} ("Registered" follows registrations until a state is set).
  * Usage: HpConnector.exe [port=12350]
  */

@@ -66,7 +66,7 @@ namespace IXMEBEX.Edge.Engine.Helpers
             
             // Only a WebProxy supplies proxy settings; any other IWebProxy, or null, leaves the
             // proxy fields unset and UseProxy false.
-            if (proxyObj != null)
+            if (proxyObj?.Address != null) // Mono's default proxy is a WebProxy without an address
             {
                 request.ProxyHost = proxyObj.Address.AbsoluteUri;
                 request.ProxyPort = proxyObj.Address.Port;

@@ -315,7 +315,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
 
         public abstract int InstallHpJamC(string installFile, string logFile);
 
-        public abstract HpJamcStatus DetectInstalledHpJamC();
+        public abstract HpJamcInstallStatus DetectInstalledHpJamC();
 
         public abstract int UninstallHpJamC();
 

@@ -50,7 +50,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
 
         int InstallHpJamC(string installFile, string logFile);
 
-        HpJamcStatus DetectInstalledHpJamC();
+        HpJamcInstallStatus DetectInstalledHpJamC();
 
         int UninstallHpJamC();
 

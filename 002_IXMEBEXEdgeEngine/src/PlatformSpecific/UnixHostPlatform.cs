@@ -292,9 +292,9 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
             throw new NotImplementedException("HP's JAMc cannot be installed on this machine, Unix operating systems are not supported.");
         }
 
-        public override HpJamcStatus DetectInstalledHpJamC()
+        public override HpJamcInstallStatus DetectInstalledHpJamC()
         {
-            return HpJamcStatus.NotInstalled;
+            return HpJamcInstallStatus.NotInstalled;
         }
 
         public override int UninstallHpJamC()

@@ -110,9 +110,9 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
         public override int InstallHpJamC(string installFile, string logFile)
             => ProcessHelper.ExecProcess(Logger, "msiexec.exe", $"/i \"{installFile}\" /qn /l*v \"{logFile}\"", logDetail: true).ExitCode;
 
-        public override HpJamcStatus DetectInstalledHpJamC()
+        public override HpJamcInstallStatus DetectInstalledHpJamC()
             => WindowsRegistryHelper.GetRegistryKeyBySubkeySearch(Logger, @"SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", "JAM", RegistryView.Registry64)?.GetEnumerator().MoveNext() == true
-                ? HpJamcStatus.Installed : HpJamcStatus.NotInstalled;
+                ? HpJamcInstallStatus.Installed : HpJamcInstallStatus.NotInstalled;
 
         public override int UninstallHpJamC() => throw new NotImplementedException("HP's JAMc uninstall is done through its own installer.");
 

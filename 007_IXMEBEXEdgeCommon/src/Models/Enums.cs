@@ -23,7 +23,7 @@ namespace IXMEBEX.Edge.Common.Models
 
     public enum BeamConnectionState { Connecting, Connected, Disconnected, PermissionDenied, ErrorLocalUnavailable, ErrorGeneral }
 
-    public enum HpJamcStatus { NotInstalled, Installed }
+    public enum HpJamcInstallStatus { NotInstalled, Installed }
 
     [Flags]
     public enum EdgeFeatures { None = 0 }

@@ -1,4 +1,4 @@
-namespace IXMEBEX.Edge.Engine.Models.HpSdsIntegration
+namespace IXMEBEX.Edge.Common.Models
 {
     /// <summary>The HP JAM connector's state as its /api/state answers it.</summary>
     public class HpJamcState

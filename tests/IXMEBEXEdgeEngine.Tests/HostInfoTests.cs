@@ -1,0 +1,163 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.IO;
+using System.Threading.Tasks;
+using IXMEBEX.Edge.Common.Helpers;
+using IXMEBEX.Edge.Common.Models;
+using IXMEBEX.Edge.Engine;
+using IXMEBEX.Edge.Engine.Configuration;
+using IXMEBEX.Edge.Engine.Models;
+using IXMEBEX.Edge.Engine.PlatformSpecific;
+using Newtonsoft.Json.Linq;
+using NLog;
+using Xunit;
+
+namespace IXMEBEXEdgeEngine.Tests
+{
+    /// <summary>Runs stubs/HpConnector on the connector's own port, localhost:12350.</summary>
+    public sealed class HpConnectorStandIn : IDisposable
+    {
+        private readonly Process _process;
+
+        public HpConnectorStandIn()
+        {
+            var exe = Path.Combine(Path.GetDirectoryName(typeof(HpConnectorStandIn).Assembly.Location), "..", "..", "..", "..", "stubs", "HpConnector", "bin", "Debug", "HpConnector.exe");
+            _process = Process.Start(new ProcessStartInfo("mono", $"\"{Path.GetFullPath(exe)}\" 12350") { UseShellExecute = false, RedirectStandardOutput = true });
+            while (!(_process.StandardOutput.ReadLine() ?? "listening").Contains("listening")) { }
+        }
+
+        public void Dispose()
+        {
+            try { _process.Kill(); _process.WaitForExit(); } catch (InvalidOperationException) { }
+            _process.Dispose();
+        }
+    }
+
+    /// <summary>The engine tells the hub stand-in about its host and answers its uninstall and HP SDS requests.</summary>
+    public class HostInfoHubTests : IClassFixture<RunningEngine>
+    {
+        private readonly HubStandIn _hub;
+
+        public HostInfoHubTests(RunningEngine running) => _hub = running.Hub;
+
+        private static JToken Args(HubStandIn hub, string method) =>
+            JObject.Parse(hub.WaitFor(line => line.Contains($"\"method\":\"{method}\""), TimeSpan.FromSeconds(30)))["args"];
+
+        [Fact]
+        public async Task SendsNetworkInfoAndManagedSoftwareOnConnect()
+        {
+            using (var hub = new HubStandIn())
+            {
+                var exited = new TaskCompletionSource<ExitCode>();
+                var engine = await RunningEngine.StartEngine(hub, RunningEngine.NewConfigFile("Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: 07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c\n"), exited);
+                var seen = new HashSet<string>();
+                hub.WaitFor(line => (line.Contains("\"method\":\"NetworkInfo\"") && seen.Add("NetworkInfo") || line.Contains("\"method\":\"InstalledManagedSoftwareUpdated\",\"args\":[[]]") && seen.Add("software")) && seen.Count == 2, TimeSpan.FromSeconds(60));
+                engine.EndProcess(new EngineShutdown("test over", ExitCode.Success, TimeSpan.FromSeconds(5)));
+                await exited.Task;
+            }
+        }
+
+        [Fact]
+        public void AnswersUninstallManagedSoftwareWithTheResult()
+        {
+            _hub.Send("UninstallManagedSoftware [{\"Software\":\"HP Jam\",\"Version\":\"1.0\",\"Context\":\"c1\"}]");
+            var result = Args(_hub, "RequestedUninstallResult")[0];
+            Assert.Equal("HP Jam", (string)result["SoftwareName"]);
+            Assert.Equal("c1", (string)result["Context"]);
+            Assert.Equal((int)UninstallRequestResultCode.Failed, (int)result["RequestResult"]);
+            Assert.Contains("not implemented", (string)result["RequestResultMessage"]);
+        }
+
+        [Fact]
+        public void InstallHpSdsRegistersAndSendsTheConnectorsState()
+        {
+            using (new HpConnectorStandIn())
+            {
+                _hub.Send($"InstallHpSds [{{\"RegistrationKey\":\"{Guid.NewGuid()}\"}}]");
+                var status = Args(_hub, "UpdateHpJamStatus")[0];
+                Assert.Equal((int)HpJamcInstallStatus.Installed, (int)status["InstallStatus"]);
+                Assert.Equal("Running", (string)status["State"]["State"]);
+                Assert.True((bool)status["State"]["Registered"]);
+            }
+        }
+
+        [Fact]
+        public void UninstallHpSdsLeavesTheConnector()
+        {
+            using (new HpConnectorStandIn())
+            {
+                _hub.Send($"InstallHpSds [{{\"RegistrationKey\":\"{Guid.NewGuid()}\"}}]");
+                Args(_hub, "UpdateHpJamStatus");
+                _hub.Send("UninstallHpSds []");
+                var status = Args(_hub, "UpdateHpJamStatus")[0];
+                Assert.Equal((int)HpJamcInstallStatus.NotInstalled, (int)status["InstallStatus"]);
+                Assert.Equal("Running", (string)status["State"]["State"]);
+            }
+        }
+    }
+
+    /// <summary>HpJamcController's status rules, on a bus of its own.</summary>
+    public class HpJamcStatusTests : IDisposable
+    {
+        private readonly MessageBus _bus = new MessageBus();
+        private readonly ApplicationExitingToken _exiting = new ApplicationExitingToken();
+        private readonly IIxmebexConfigFile _file;
+        private readonly TaskCompletionSource<HpJamcStatus> _published = new TaskCompletionSource<HpJamcStatus>();
+
+        public HpJamcStatusTests()
+        {
+            var platform = HostPlatformFactory.GetHostPlatform();
+            _file = IxmebexConfigFile.LoadOrCreate(LogManager.GetLogger("Test"), platform, RunningEngine.NewConfigFile("")).Result;
+            new HpJamcController(_exiting, _bus, _file, platform, null);
+            _bus.Subscribe<HpJamcStatus>(status => _published.TrySetResult(status));
+        }
+
+        public void Dispose()
+        {
+            _exiting.Signal();
+            _file.Dispose();
+        }
+
+        [Fact]
+        public void InstalledOnlyWithTheConnectorsApiKey()
+        {
+            Assert.Equal(HpJamcInstallStatus.Installed, HpJamcController.GetJamcInstallStatus(new IxmebexConfig { JamcApiKey = "k" }).InstallStatus);
+            Assert.Equal(HpJamcInstallStatus.NotInstalled, HpJamcController.GetJamcInstallStatus(new IxmebexConfig()).InstallStatus);
+            Assert.Null(HpJamcController.GetJamcInstallStatus(new IxmebexConfig()).State);
+        }
+
+        [Fact]
+        public async Task ConnectorNotRunningLeavesItNotInstalledWithoutState()
+        {
+            await _bus.Publish(new HpJamcRegistrationRequest { RegistrationKey = Guid.NewGuid().ToString() });
+            var status = await _published.Task;
+            Assert.Equal(HpJamcInstallStatus.NotInstalled, status.InstallStatus);
+            Assert.Null(status.State);
+            Assert.Null(_file.JamcApiKey);
+        }
+
+        [Fact]
+        public async Task UsedRegistrationKeyKeepsTheStatusItHad()
+        {
+            using (new HpConnectorStandIn())
+            {
+                var key = Guid.NewGuid().ToString();
+                var first = new TaskCompletionSource<HpJamcStatus>();
+                using (_bus.Subscribe<HpJamcStatus>(status => first.TrySetResult(status)))
+                {
+                    await _bus.Publish(new HpJamcRegistrationRequest { RegistrationKey = key });
+                    await first.Task;
+                }
+                var apiKey = _file.JamcApiKey;
+                var again = new TaskCompletionSource<HpJamcStatus>();
+                using (_bus.Subscribe<HpJamcStatus>(status => again.TrySetResult(status)))
+                {
+                    await _bus.Publish(new HpJamcRegistrationRequest { RegistrationKey = key });
+                    Assert.Equal(HpJamcInstallStatus.Installed, (await again.Task).InstallStatus);
+                }
+                Assert.Equal(apiKey, _file.JamcApiKey);
+            }
+        }
+    }
+}
