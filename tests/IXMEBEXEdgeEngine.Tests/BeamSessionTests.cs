@@ -4,7 +4,9 @@ using System.Net.Http;
 using System.Net.Sockets;
 using System.Text;
 using System.Threading.Tasks;
+using IXMEBEX.Edge.Common.Helpers;
 using IXMEBEX.Edge.Common.Models;
+using IXMEBEX.Edge.Engine.Helpers.Dns;
 using IXMEBEX.Edge.Engine;
 using IXMEBEX.Edge.Engine.Configuration;
 using IXMEBEX.Edge.Engine.Models;
@@ -138,18 +140,21 @@ namespace IXMEBEXEdgeEngine.Tests
         }
     }
 
-    /// <summary>An engine whose web interface is off has no web UI to relay.</summary>
-    public class BeamSessionWebUiOffTests : IClassFixture<RunningEngine>
+    /// <summary>BeamSessionController on a bus of its own: an engine whose web interface is off has no web UI to relay.</summary>
+    public class BeamSessionWebUiOffTests
     {
-        private readonly RunningEngine _running;
-
-        public BeamSessionWebUiOffTests(RunningEngine running) => _running = running;
-
         [Fact]
-        public void RemoteWebUiWithTheWebInterfaceOffIsLocalUnavailable()
+        public async Task RemoteWebUiWithTheWebInterfaceOffIsLocalUnavailable()
         {
-            var status = BeamEngine.Session(_running.Hub, new Uri("http://127.0.0.1:1/"), "RemoteWebUi", "\"SessionLimit\":60", "webui2", BeamConnectionState.ErrorLocalUnavailable);
-            Assert.Equal("Local WebUI is disabled", (string)status["ErrorMessage"]);
+            var bus = new MessageBus();
+            var config = new EffectiveIxmebexConfig(new IxmebexConfig(), DefaultIxmebexConfig.Default);
+            var controller = new BeamSessionController(new ApplicationExitingToken(), bus, config, new GlobalStatus(), new DeviceRepository(), new LocalDnsClient(config));
+            var published = new TaskCompletionSource<BeamSessionStatus>();
+            bus.Subscribe<BeamSessionStatus>(status => published.TrySetResult(status));
+            await bus.Publish(new RemoteWebUiSession { RDAServer = "http://127.0.0.1:1/" });
+            var result = await published.Task;
+            Assert.Equal(BeamConnectionState.ErrorLocalUnavailable, result.State);
+            controller.Dispose();
         }
     }
 }

@@ -34,28 +34,44 @@ namespace IXMEBEXEdgeEngine.Tests
         }
     }
 
-    /// <summary>The engine tells the hub stand-in about its host and answers its uninstall and HP SDS requests.</summary>
-    public class HostInfoHubTests : IClassFixture<RunningEngine>
+    /// <summary>A <see cref="RunningEngine"/> and the host info its hub stand-in heard once it connected.</summary>
+    public sealed class HostInfoEngine : IDisposable
     {
+        public HostInfoEngine()
+        {
+            Running = new RunningEngine();
+            var heard = new Dictionary<string, JToken>();
+            foreach (var method in new[] { "NetworkInfo", "InstalledManagedSoftwareUpdated" })
+                heard[method] = JObject.Parse(Running.Hub.WaitFor(line => line.Contains($"\"method\":\"{method}\""), TimeSpan.FromSeconds(60)))["args"];
+            HeardOnConnect = heard;
+        }
+
+        public RunningEngine Running { get; }
+        public IReadOnlyDictionary<string, JToken> HeardOnConnect { get; }
+
+        public void Dispose() => Running.Dispose();
+    }
+
+    /// <summary>The engine tells the hub stand-in about its host and answers its uninstall and HP SDS requests.</summary>
+    public class HostInfoHubTests : IClassFixture<HostInfoEngine>
+    {
+        private readonly HostInfoEngine _engine;
         private readonly HubStandIn _hub;
 
-        public HostInfoHubTests(RunningEngine running) => _hub = running.Hub;
+        public HostInfoHubTests(HostInfoEngine engine)
+        {
+            _engine = engine;
+            _hub = engine.Running.Hub;
+        }
 
         private static JToken Args(HubStandIn hub, string method) =>
             JObject.Parse(hub.WaitFor(line => line.Contains($"\"method\":\"{method}\""), TimeSpan.FromSeconds(30)))["args"];
 
         [Fact]
-        public async Task SendsNetworkInfoAndManagedSoftwareOnConnect()
+        public void SendsNetworkInfoAndManagedSoftwareOnConnect()
         {
-            using (var hub = new HubStandIn())
-            {
-                var exited = new TaskCompletionSource<ExitCode>();
-                var engine = await RunningEngine.StartEngine(hub, RunningEngine.NewConfigFile("Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: 07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c\n"), exited);
-                var seen = new HashSet<string>();
-                hub.WaitFor(line => (line.Contains("\"method\":\"NetworkInfo\"") && seen.Add("NetworkInfo") || line.Contains("\"method\":\"InstalledManagedSoftwareUpdated\",\"args\":[[]]") && seen.Add("software")) && seen.Count == 2, TimeSpan.FromSeconds(60));
-                engine.EndProcess(new EngineShutdown("test over", ExitCode.Success, TimeSpan.FromSeconds(5)));
-                await exited.Task;
-            }
+            Assert.NotEmpty(_engine.HeardOnConnect["NetworkInfo"][0]);
+            Assert.Empty(_engine.HeardOnConnect["InstalledManagedSoftwareUpdated"][0]);
         }
 
         [Fact]
