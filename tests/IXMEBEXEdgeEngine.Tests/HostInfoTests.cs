@@ -41,8 +41,13 @@ namespace IXMEBEXEdgeEngine.Tests
         {
             Running = new RunningEngine();
             var heard = new Dictionary<string, JToken>();
-            foreach (var method in new[] { "NetworkInfo", "InstalledManagedSoftwareUpdated" })
-                heard[method] = JObject.Parse(Running.Hub.WaitFor(line => line.Contains($"\"method\":\"{method}\""), TimeSpan.FromSeconds(60)))["args"];
+            Running.Hub.WaitFor(line =>
+            {
+                var method = line.StartsWith("{") ? (string)JObject.Parse(line)["method"] : null;
+                if (method == "NetworkInfo" || method == "InstalledManagedSoftwareUpdated")
+                    heard[method] = JObject.Parse(line)["args"];
+                return heard.Count == 2;
+            }, TimeSpan.FromSeconds(60));
             HeardOnConnect = heard;
         }
 
