@@ -4,6 +4,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Diagnostics.CodeAnalysis;
+using System.Linq;
 using System.Text;
 using System.Text.RegularExpressions;
 
@@ -27,6 +28,49 @@ namespace IXMEBEX.Fallback.Onsite.Common.ScanData
         public static AuditField[] DefaultKeys;
 
         private readonly Dictionary<AuditGroup, PrinterAuditData[]> subGroups = new Dictionary<AuditGroup, PrinterAuditData[]>();
+
+        static PrinterAuditData()
+        {
+            AllKeys = ((AuditField[])Enum.GetValues(typeof(AuditField))).Distinct().ToArray();
+            keyTypes = Array.ConvertAll(AllKeys, KeyType);
+            FieldTypes = keyTypes;
+            // a leading character outside printable ASCII, such as the first of a byte order mark read as three single-byte characters
+            prefixPattern = new Regex("^[^\\x20-\\x7E]");
+            SuffixPattern = prefixPattern;
+        }
+
+        private static Type KeyType(AuditField field)
+        {
+            switch (field)
+            {
+                case AuditField.InstallationDate:
+                case AuditField.CartridgeManufacturingDate:
+                case AuditField.CartridgeInstallDate:
+                case AuditField.AlertTime:
+                    return typeof(DateTime);
+                case AuditField.IsColor:
+                case AuditField.IsDuplex:
+                    return typeof(bool);
+                case AuditField.ContinuousSquareFeet:
+                case AuditField.ContinuousSquareMeters:
+                case AuditField.LinearFeet:
+                    return typeof(double);
+                case AuditField.InstalledMemory:
+                case AuditField.ConsumableType:
+                case AuditField.AlertCode:
+                case AuditField.PrinterModel:
+                    return typeof(int);
+            }
+            string name = field.ToString();
+            if (name.StartsWith("Cov"))
+            {
+                return typeof(double);
+            }
+            bool text = field < AuditField.DoubleClickTotal || field == AuditField.MeterGroup1 || field == AuditField.MeterGroup2 || field >= AuditField.ExternalDeviceID && field <= AuditField.SuppliesSource
+                || field >= AuditField.CommunicationStatus || name.EndsWith("Manufacturer") || name.EndsWith("Model") || name.EndsWith("SerialNumber") || name.EndsWith("Name")
+                || name.EndsWith("Status") || name.EndsWith("Colorant") || name.EndsWith("Vendor") || name.EndsWith("Number") || name.EndsWith("SKU") || name.EndsWith("Description");
+            return text ? typeof(string) : typeof(int);
+        }
 
         public PrinterAuditData(AuditField[] fieldKeys)
         {
