@@ -1,3 +1,10 @@
+using IXMEBEX.Edge.Common.Models;
+using IXMEBEX.Edge.Engine.Scanning;
+using IXMEBEX.Edge.Engine.Models;
+using IXMEBEX.Edge.Engine.Configuration;
+using System.Threading.Tasks;
+using System.Threading;
+using System.Net;
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -116,11 +123,16 @@ namespace Onsite.Tests
         }
 
         [Fact]
-        public void AnOnsiteAuditEndsWhereTheHiddenDataStopsIt()
+        public async Task AnOnsiteScanEndsWhereTheHiddenDataStopsIt()
         {
-            string settings = BriroVanCollectionEngine.Serialize(new EngineParameters { ZenviviaAgentTimeout = 2200, HttpTimeout = 4000, ThreadsLimit = 1 });
-
-            Assert.Throws<TypeInitializationException>(() => new BriroVanCollectionEngine().ExecuteEngine(null, settings, "127.0.0.1", PropertyGroup.Meters));
+            // as the engine reaches it: the console passes the fallback assembly to the scan-runner factory
+            using (var snmp = new AsyncSnmp(DefaultIxmebexConfig.Default))
+            {
+                var runner = new ScanRunnerFactory(snmp, WebRequest.DefaultWebProxy, new[] { typeof(OnsiteScanFactory).Assembly }).GetScanRunner("onsite;");
+                Assert.IsType<OnsiteScan>(runner);
+                var device = new SnmpDevice(SnmpEndpoint.CreateFromProperties(new IPEndPoint(IPAddress.Loopback, 161), new SnmpProperties { Version = SnmpVersion.V1, V1Community = "public" }));
+                Assert.Null(await runner.Execute(device, CancellationToken.None));
+            }
             Assert.Throws<TypeInitializationException>(() => IntegrityGuard.ThrowIfInvalid());
         }
     }
