@@ -110,9 +110,9 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
         public override int InstallHpJamC(string installFile, string logFile)
             => ProcessHelper.ExecProcess(Logger, "msiexec.exe", $"/i \"{installFile}\" /qn /l*v \"{logFile}\"", logDetail: true).ExitCode;
 
-        public override HpJamcStatus DetectInstalledHpJamC()
+        public override HpJamcInstallStatus DetectInstalledHpJamC()
             => WindowsRegistryHelper.GetRegistryKeyBySubkeySearch(Logger, @"SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", "JAM", RegistryView.Registry64)?.GetEnumerator().MoveNext() == true
-                ? HpJamcStatus.Installed : HpJamcStatus.NotInstalled;
+                ? HpJamcInstallStatus.Installed : HpJamcInstallStatus.NotInstalled;
 
         public override int UninstallHpJamC() => throw new NotImplementedException("HP's JAMc uninstall is done through its own installer.");
 
@@ -135,23 +135,6 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
 
             var programData = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData);
             yield return new RuntimeFilePath(new[] { programData }, new[] { "PRIVILIX IXMEBEX" }, ConfigFilename);
-        }
-
-        /// <summary>
-        /// The proxy settings the ICE client keeps under the registry key <paramref name="key"/>
-        /// </summary>
-        public override IceProxyConfig ReadIceProxyConfig(string key)
-        {
-            string Value(string name) => WindowsRegistryHelper.TryGetRegistryValue(Logger, key, name, out var value) ? value : null;
-
-            return new IceProxyConfig
-            {
-                ProxyType = int.TryParse(Value(nameof(IceProxyConfig.ProxyType)), out var type) ? (ICEProxyType)type : ICEProxyType.iceptNoProxy,
-                ProxyAddress = Value(nameof(IceProxyConfig.ProxyAddress)),
-                ProxyAuthenticate = Value(nameof(IceProxyConfig.ProxyAuthenticate)) == "1",
-                ProxyLogin = Value(nameof(IceProxyConfig.ProxyLogin)),
-                ProxyPassword = Value(nameof(IceProxyConfig.ProxyPassword)),
-            };
         }
     }
 }

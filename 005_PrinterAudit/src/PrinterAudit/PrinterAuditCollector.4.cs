@@ -1,4 +1,4 @@
-using Zenvivia.Printing.LegacyAdapter;
+using IXMEBEX.Fallback.Onsite.Common.Models;
 using System;
 using System.Collections.Generic;
 using System.Collections;
@@ -9,7 +9,6 @@ using System.Threading;
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
 using IXMEBEX.Fallback.Onsite.Common;
 using IXMEBEX.Edge.Common.Transition;
-using IXMEBEX.Edge.Engine.Legacy.Interfaces;
 using IXMEBEX.Edge.Common;
 
 namespace PrinterAudit {
@@ -70,7 +69,7 @@ namespace PrinterAudit {
             if (match.Success) {
                 bool hasValue = EmbeddedData.ReadInt32(1459) != 0;
                 double total = EmbeddedData.ReadDouble(1463);
-                object first = EvaluateTerm(match.Groups[EncodedStrings.DecodeString(4506)].Value, snmp, address, values, timeout, ref tables, ref auditData, ref fieldFlags, tableNames, cancellationToken);
+                object first = Evaluate(match.Groups[EncodedStrings.DecodeString(4506)].Value, snmp, address, values, timeout, null, ref tables, ref auditData, ref fieldFlags, tableNames, cancellationToken);
                 if (first != null) {
                     hasValue = EmbeddedData.ReadInt32(1471) != 0;
                     total += Convert.ToDouble(first);
@@ -78,7 +77,7 @@ namespace PrinterAudit {
                 CaptureCollection operators = match.Groups[EncodedStrings.DecodeString(4517)].Captures;
                 CaptureCollection operands = match.Groups[EncodedStrings.DecodeString(4524)].Captures;
                 for (int i = EmbeddedData.ReadInt32(1475); i < operators.Count; i += EmbeddedData.ReadInt32(1483)) {
-                    object operand = EvaluateTerm(operands[i].Value, snmp, address, values, timeout, ref tables, ref auditData, ref fieldFlags, tableNames, cancellationToken);
+                    object operand = Evaluate(operands[i].Value, snmp, address, values, timeout, null, ref tables, ref auditData, ref fieldFlags, tableNames, cancellationToken);
                     if (operators[i].Value == EncodedStrings.DecodeString(6)) {
                         if (!hasValue || operand == null) {
                             return null;

@@ -12,7 +12,26 @@ namespace IXMEBEX.Fallback.PELRARIO.Common
             Timeout,
             Incomplete,
             NotExist,
-            Masked
+            Masked,
+            None,
+            Success,
+            Failed,
+            Voiding,
+            Ignore,
+            NoError,
+            EndOfMib,
+            ErrorStatus,
+            SocketError,
+            Valid,
+            Invalid,
+            OK,
+            NOT_OK,
+            VALID_VALUE,
+            Error,
+            SNMP_ERROR,
+            SUBTREEERROR,
+            NotConfigured,
+            NOT_ACCESSIBLE
         }
     }
 }
