@@ -27,7 +27,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
         public override OsPlatformName OsPlatformName => OsPlatformName.Windows;
         public override AutoUpdatePlatformName AutoupdatePlatformName => AutoUpdatePlatformName.Windows;
         public override string WildcardIp => "+";
-        public override string ServiceName => "PrivilixIxmebex";
+        public override string ServiceName => "IXMEBEXPulse";
         public override string ServiceDisplayName => "PRIVILIX IXMEBEX";
 
         private static string WmiValue(string wmiClass, string property)
@@ -83,7 +83,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
         }
 
         public override ExitCode InstallService(string configFilePath)
-            => ServiceControl($"create {ServiceName} start= auto DisplayName= \"{ServiceDisplayName}\" binPath= \"\\\"{System.Reflection.Assembly.GetEntryAssembly().Location}\\\" --service --config \\\"{Path.GetFullPath(configFilePath)}\\\"\"",
+            => ServiceControl($"create {ServiceName} start= auto DisplayName= \"{ServiceDisplayName}\" binPath= \"\\\"{System.Reflection.Assembly.GetEntryAssembly().Location}\\\" --config \\\"{Path.GetFullPath(configFilePath)}\\\"\"",
                 60000, ExitCode.InstallServiceFailed);
 
         public override bool IsServiceInstalledAndRunning()
