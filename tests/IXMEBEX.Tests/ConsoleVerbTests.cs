@@ -62,7 +62,7 @@ namespace IXMEBEX.Tests
         public async Task ConfigRefusesAnEdgeIdOfAnotherMachine()
         {
             Assert.Equal(ExitCode.Success, await Run("config", "-c", _configFile, "--set", "{Debug: false}"));
-            File.WriteAllText(_configFile, File.ReadAllText(_configFile).Replace(Saved.EdgeId, "X" + Saved.EdgeId.Substring(1)));
+            File.WriteAllText(_configFile, File.ReadAllText(_configFile).Replace(Saved.EdgeId, (Saved.EdgeId[0] == 'X' ? "Y" : "X") + Saved.EdgeId.Substring(1)));
 
             var error = await Assert.ThrowsAsync<EdgeIdMismatchException>(() => Run("config", "-c", _configFile));
             Assert.Equal(ExitCode.ConfigFileEdgeIdMismatch, error.ExitCode);
