@@ -134,57 +134,7 @@ namespace IXMEBEX.Edge.Engine.Scanning
 
         protected override MibOidData MapToMibResult(SnmpResult result, Encoding localEncoding, bool getNext = false)
         {
-            if (result == null)
-                throw new ArgumentNullException(nameof(result), "Empty SnmpResult");
-
-            var outOid = result.RequestedOid?.ToString();
-            var responseOid = getNext ? result.ResponseOid?.ToString() ?? outOid : outOid;
-
-            MibOidData value = new MibOidData
-            {
-                Type = result.ResultType.Equals(SnmpType.ObjectIdentifier) ? result.Result.ToString().Trim('.') : result.ResultType.ToString(),
-                ObjectIdentifier = responseOid,
-            };
-
-            if (result is SnmpErrorResult && ((SnmpErrorResult)result).Exception is SnmpTimeoutException)
-            {
-                value.Value = string.Empty;
-                return value;
-            }
-
-            switch (result.ResultType)
-            {
-                case SnmpType.EndMarker:
-                case SnmpType.Null:
-                case SnmpType.EndOfMibView: // OID not increasing (possibly you used GET instead of GET NEXT or reached the end of the mib including +/-2 branches)
-                case SnmpType.NoSuchInstance: // Unknown value by your agent (maybe you requested a wrong OID?)
-                case SnmpType.NoSuchObject: // Unknown OID by your agent (maybe you requested a wrong OID?)
-                    value.Value = null;
-                    break;
-
-                case SnmpType.OctetString:
-                case SnmpType.ObjectIdentifier:
-                    value.Type = result.ResultType.ToString();
-                    if (OctetStringData.TryParse(result.Result, out OctetStringData o))
-                    {
-                        value.ValueByte = (byte[])o;
-                        value.Value = ByteDataToStringHpSafe(value.ValueByte, localEncoding);
-                    }
-                    break;
-
-                default:
-                    value.Type = result.ResultType.ToString();
-                    value.Value = result.Result.ToString();
-                    break;
-            }
-
-            string requestType = getNext ? "GETNEXT" : "GET";
-            if (_log.IsTraceEnabled)
-            {
-                _log.Trace($"Onsite SNMP processed result for Request[{requestType}:{outOid}] => {value.Value}");
-            }
-
-            return value;
+            return PrinterAudit.BriroVanExtensions.ToSnmpValue(result, localEncoding, _log, getNext, ByteDataToStringHpSafe);
         }
 
         internal static string ByteDataToStringHpSafe(byte[] data, Encoding encoding)

@@ -55,8 +55,9 @@ namespace PrinterAudit
             }
         }
 
-        // One SNMP result as the collection engine reads it: joined from the engine's OnsiteSnmpWrapper.MapToMibResult.
-        internal static AuditExport.ScanValue ToSnmpValue(SnmpResult result, Encoding localEncoding, AppendedLogger log, bool getNext)
+        // One SNMP result as an onsite engine reads it, its text decoded by decode (the engine's OnsiteSnmpWrapper and
+        // this engine's OnsiteSnmpScanner both map their results here).
+        public static AuditExport.ScanValue ToSnmpValue(SnmpResult result, Encoding localEncoding, AppendedLogger log, bool getNext, System.Func<byte[], Encoding, string> decode)
         {
             if (result == null)
                 throw new System.ArgumentNullException(nameof(result), "Empty SnmpResult");
@@ -90,7 +91,7 @@ namespace PrinterAudit
                     if (OctetStringData.TryParse(result.Result, out OctetStringData o))
                     {
                         value.ValueByte = (byte[])o;
-                        value.Value = DecodeText(value.ValueByte, localEncoding);
+                        value.Value = decode(value.ValueByte, localEncoding);
                     }
                     break;
 

@@ -182,7 +182,7 @@ namespace PrinterAudit
       Encoding localEncoding,
       bool getNext = false)
     {
-      return BriroVanExtensions.ToSnmpValue(result, localEncoding, this._log, getNext);
+      return BriroVanExtensions.ToSnmpValue(result, localEncoding, this._log, getNext, BriroVanExtensions.DecodeText);
     }
 
     private string GetScanStartMessage() => string.Format(EncodedStrings.DecodeString(33888), (object) this._device.ServerDeviceId, (object) this.IPAddress);
