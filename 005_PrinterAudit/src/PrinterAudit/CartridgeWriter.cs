@@ -113,9 +113,9 @@ namespace PrinterAudit
             try
             {
                 //continue only when the required fields are present
-                if (!consumable.HasField(AuditField.PrinterModel) ||
-                    !consumable.HasField(AuditField.ConsumableType) ||
-                    !consumable.HasField(AuditField.ConsumableLevel))
+                if (!consumable.ContainsKey(AuditField.PrinterModel) ||
+                    !consumable.ContainsKey(AuditField.ConsumableType) ||
+                    !consumable.ContainsKey(AuditField.ConsumableLevel))
                     return;
 
                 // Unboxing cast: a model stored as anything but an int throws and is caught below.

@@ -20,14 +20,16 @@ namespace PrinterAudit
 				byte[] bytes = Convert.FromBase64String(text);
 				text = Encoding.UTF8.GetString(bytes, 0, bytes.Length);
 				Stream manifestResourceStream = Assembly.GetExecutingAssembly().GetManifestResourceStream(text);
-				EmbeddedData.Data = StreamDecoder.DecodeSafe(97L, manifestResourceStream);
+				EmbeddedData.Data = StreamDecoder.Decode(97L, manifestResourceStream);
 			}
 		}
 
-		internal static int ReadInt32(int offset)
+		internal static int GetValue(int offset)
 		{
 			return BitConverter.ToInt32(EmbeddedData.Data, offset);
 		}
+
+		internal static int ReadInt32(int offset) => GetValue(offset);
 
 		internal static long ReadInt64(int offset)
 		{

@@ -16,7 +16,7 @@ namespace PrinterAudit
 				byte[] nameBytes = Convert.FromBase64String(resourceName);
 				resourceName = System.Text.Encoding.UTF8.GetString(nameBytes, 0, nameBytes.Length);
 				Stream stream = Assembly.GetExecutingAssembly().GetManifestResourceStream(resourceName);
-				encodedPayload = StreamDecoder.DecodeSafe(97, stream);
+				encodedPayload = StreamDecoder.Decode(97, stream);
 			}
 		}
 
@@ -56,6 +56,8 @@ namespace PrinterAudit
 			string text = System.Text.Encoding.Unicode.GetString(encodedPayload, offset, length);
 			return string.Intern(text);
 		}
+
+		internal static string GetString2(int offset) => DecodeString(offset);
 	}
 
 	internal sealed class TimestampValueReader : ISnmpOperation, System.IDisposable

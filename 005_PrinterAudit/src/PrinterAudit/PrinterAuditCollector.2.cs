@@ -70,7 +70,7 @@ namespace PrinterAudit
                         return null;
                     }
 
-                    if(audit.HasField(AuditField.LegacyMapFields))
+                    if(audit.Exists(AuditField.LegacyMapFields))
                     {
                         Log.Log(LogLevel.Debug, string.Format("[" + snmp.IPAddress?.ToString() + "] data mapping {0} resulted in [{1}] locations populated in printer.", mapLocation, Encoding.Default.GetString(Convert.FromBase64String(audit[AuditField.LegacyMapFields].ToString()))), Array.Empty<object>());
                     }

@@ -1,5 +1,6 @@
 using IXMEBEX.Fallback.Onsite.Common.ScanData;
 using IXMEBEX.Fallback.Onsite.Common.Models;
+using Snmp;
 using AuditExport;
 using System;
 using System.Collections;
@@ -171,7 +172,7 @@ namespace PrinterAudit
                 try
                 {
                     obj = this.Evaluate(eventName, snmp, deviceIp, supportedFields, deviceType, new AuditField?(field), ref lookupTablesinfo, ref paData, ref printerCountersUsingGetNext, lookupTable, ct);
-                    obj = AuditExport.ValueConverter.RoundValue(obj, EmbeddedData.ReadInt32(1323));
+                    obj = SnmpValueConverter.StripMicroFocusTextModifierChars(obj, EmbeddedData.ReadInt32(1323));
                 }
                 catch (Exception)
                 {

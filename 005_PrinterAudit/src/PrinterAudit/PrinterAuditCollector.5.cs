@@ -277,7 +277,7 @@ namespace PrinterAudit
                             ref printerAuditData, ip, defaultValues, inDatatableEnumValue, boolResultOperationId, ct);
 
                         // If this coverage was not definitive set it to what just obtained. thereby memoising this result.
-                        if (!printerAuditData.HasField(inDatatableEnumValue))
+                        if (!printerAuditData.HasIndefiniteValue(inDatatableEnumValue))
                         {
                             printerAuditData[inDatatableEnumValue] = boolResult;
 

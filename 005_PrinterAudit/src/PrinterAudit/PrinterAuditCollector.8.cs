@@ -27,7 +27,7 @@ namespace PrinterAudit
 					bool isKnownName = nameVariable != null && nameVariable.Value != null && PrinterAuditHelpers.FieldGroups.ContainsKey(nameVariable.Value.ToString());
 					if (isKnownName)
 					{
-						encodingName = PrinterAuditHelpers.FieldGroups[nameVariable.Value.ToString()][EmbeddedData.ReadInt32(2515)];
+						encodingName = PrinterAuditHelpers.FieldGroups[nameVariable.Value.ToString()][EmbeddedData.GetValue(2515)];
 					}
 					encoding = Encoding.GetEncoding(encodingName);
 					bool hasEncoding = encoding != null;
@@ -35,7 +35,7 @@ namespace PrinterAudit
 					{
 						try
 						{
-							Log.Log((LogLevel)EmbeddedData.ReadInt32(2519), EncodedStrings.DecodeString(8167) + encoding.EncodingName, new object[0]);
+							Log.Log((LogLevel)EmbeddedData.GetValue(2519), EncodedStrings.DecodeString(8167) + encoding.EncodingName, new object[0]);
 						}
 						catch
 						{
@@ -51,7 +51,7 @@ namespace PrinterAudit
 
 		public void Dispose()
 		{
-			Log.Log((LogLevel)EmbeddedData.ReadInt32(2523), EncodedStrings.DecodeString(8196), new object[0]);
+			Log.Log((LogLevel)EmbeddedData.GetValue(2523), EncodedStrings.DecodeString(8196), new object[0]);
 		}
 	}
 
@@ -77,7 +77,7 @@ namespace PrinterAudit
 
 		private object syncRoot = new object();
 
-		private int timeout = EmbeddedData.ReadInt32(2767);
+		private int timeout = EmbeddedData.GetValue(2767);
 
 		private ILogger logger;
 
@@ -131,10 +131,10 @@ namespace PrinterAudit
 
 		private void Run()
 		{
-			bool skipHandler = (byte)EmbeddedData.ReadInt32(2719) != 0;
+			bool skipHandler = (byte)EmbeddedData.GetValue(2719) != 0;
 			PrinterAuditData[] array = null;
 			string text = "";
-			bool allFields = this.auditFields.Length == EmbeddedData.ReadInt32(2723);
+			bool allFields = this.auditFields.Length == EmbeddedData.GetValue(2723);
 			if (allFields)
 			{
 				text = EncodedStrings.DecodeString(9768);
@@ -143,7 +143,7 @@ namespace PrinterAudit
 			{
 				text = EncodedStrings.DecodeString(9799);
 			}
-			this.logger.Log((LogLevel)EmbeddedData.ReadInt32(2727), string.Format(EncodedStrings.DecodeString(9810), text, this.ipAddress.ToString()), new object[0]);
+			this.logger.Log((LogLevel)EmbeddedData.GetValue(2727), string.Format(EncodedStrings.DecodeString(9810), text, this.ipAddress.ToString()), new object[0]);
 			DateTime now = DateTime.Now;
 			try
 			{
@@ -153,10 +153,10 @@ namespace PrinterAudit
 				{
 					cacheItem = this.cache[this.ipAddress];
 				}
-				this.timer = new Timer(new TimerCallback(this.OnTimerTick), null, this.timeout, EmbeddedData.ReadInt32(2731));
-				CancellationTokenSource cancellationTokenSource = new CancellationTokenSource(EmbeddedData.ReadInt32(2735));
+				this.timer = new Timer(new TimerCallback(this.OnTimerTick), null, this.timeout, EmbeddedData.GetValue(2731));
+				CancellationTokenSource cancellationTokenSource = new CancellationTokenSource(EmbeddedData.GetValue(2735));
 				array = this.collector.CollectPrinterAudits(this.ipAddress, this.auditFields, ref cacheItem, this.updateCache, this.timer, cancellationTokenSource.Token);
-				this.logger.Log((LogLevel)EmbeddedData.ReadInt32(2739), string.Format(EncodedStrings.DecodeString(9881), this.ipAddress, text ?? EncodedStrings.DecodeString(3356), (DateTime.Now - now).ToString() ?? EncodedStrings.DecodeString(3356)), new object[0]);
+				this.logger.Log((LogLevel)EmbeddedData.GetValue(2739), string.Format(EncodedStrings.DecodeString(9881), this.ipAddress, text ?? EncodedStrings.DecodeString(3356), (DateTime.Now - now).ToString() ?? EncodedStrings.DecodeString(3356)), new object[0]);
 				bool storeInCache = this.updateCache && array != null && array.Length != 0;
 				if (storeInCache)
 				{
@@ -168,13 +168,13 @@ namespace PrinterAudit
 			}
 			catch (ThreadAbortException ex)
 			{
-				this.logger.Log((LogLevel)EmbeddedData.ReadInt32(2747), string.Format(EncodedStrings.DecodeString(9954), this.ipAddress, this.timeout), new object[0]);
-				this.logger.Log((LogLevel)EmbeddedData.ReadInt32(2751), string.Format(EncodedStrings.DecodeString(10059), this.ipAddress, ex.StackTrace), new object[0]);
-				skipHandler = (byte)EmbeddedData.ReadInt32(2755) != 0;
+				this.logger.Log((LogLevel)EmbeddedData.GetValue(2747), string.Format(EncodedStrings.DecodeString(9954), this.ipAddress, this.timeout), new object[0]);
+				this.logger.Log((LogLevel)EmbeddedData.GetValue(2751), string.Format(EncodedStrings.DecodeString(10059), this.ipAddress, ex.StackTrace), new object[0]);
+				skipHandler = (byte)EmbeddedData.GetValue(2755) != 0;
 			}
 			catch (Exception ex2)
 			{
-				this.logger.Log((LogLevel)EmbeddedData.ReadInt32(2759), string.Format(EncodedStrings.DecodeString(10162), this.ipAddress, ex2.Message, ex2.StackTrace), new object[0]);
+				this.logger.Log((LogLevel)EmbeddedData.GetValue(2759), string.Format(EncodedStrings.DecodeString(10162), this.ipAddress, ex2.Message, ex2.StackTrace), new object[0]);
 			}
 			finally
 			{
@@ -199,7 +199,7 @@ namespace PrinterAudit
 				}
 				catch (Exception ex3)
 				{
-					this.logger.Log((LogLevel)EmbeddedData.ReadInt32(2763), string.Format(EncodedStrings.DecodeString(10211), this.ipAddress, text, ex3.StackTrace), new object[0]);
+					this.logger.Log((LogLevel)EmbeddedData.GetValue(2763), string.Format(EncodedStrings.DecodeString(10211), this.ipAddress, text, ex3.StackTrace), new object[0]);
 				}
 				this.doneEvent.Set();
 			}

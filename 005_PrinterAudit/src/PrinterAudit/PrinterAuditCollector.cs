@@ -15,34 +15,34 @@ namespace PrinterAudit
         {
             if (encodedData != null)
             {
-                if (encodedData.ContainsKey((RuntimeDataFile)EmbeddedData.ReadInt32(759)))
+                if (encodedData.ContainsKey((RuntimeDataFile)EmbeddedData.GetValue(759)))
                 {
-                    if (encodedData[(RuntimeDataFile)EmbeddedData.ReadInt32(763)] != null)
+                    if (encodedData[(RuntimeDataFile)EmbeddedData.GetValue(763)] != null)
                     {
                         Queue receivedQueue = null;
 
                         try
                         {
-                            receivedQueue = PrinterAuditHelpers.DeserializeBytes<Queue>(encodedData[(RuntimeDataFile)EmbeddedData.ReadInt32(767)]);
+                            receivedQueue = PrinterAuditHelpers.DeserializeBytes<Queue>(encodedData[(RuntimeDataFile)EmbeddedData.GetValue(767)]);
                         }
                         catch (Exception)
                         {
-                            throw new InvalidDataException(EncodedStrings.DecodeString(1022));
+                            throw new InvalidDataException(EncodedStrings.GetString2(1022));
                         }
 
                         if (receivedQueue != null)
                         {
-                            if (receivedQueue.Count > EmbeddedData.ReadInt32(771))
+                            if (receivedQueue.Count > EmbeddedData.GetValue(771))
                             {
                                 MappingQueue = receivedQueue;
 
                                 AliasTable = BuildOidTable();
 
-                                Log.Log((LogLevel)EmbeddedData.ReadInt32(775), string.Format(EncodedStrings.DecodeString(1089) + ((RuntimeDataFile)EmbeddedData.ReadInt32(779)).ToString(), System.Array.Empty<object>()), System.Array.Empty<object>());
+                                Log.Log((LogLevel)EmbeddedData.GetValue(775), string.Format(EncodedStrings.GetString2(1089) + ((RuntimeDataFile)EmbeddedData.GetValue(779)).ToString(), System.Array.Empty<object>()), System.Array.Empty<object>());
                             }
                         }
 
-                        bool IsDeleted = encodedData.Remove((RuntimeDataFile)EmbeddedData.ReadInt32(783));
+                        bool IsDeleted = encodedData.Remove((RuntimeDataFile)EmbeddedData.GetValue(783));
                     }
                 }
             }
@@ -52,32 +52,32 @@ namespace PrinterAudit
         {
             if (encodedData != null)
             {
-                if (encodedData.ContainsKey((RuntimeDataFile)EmbeddedData.ReadInt32(787)))
+                if (encodedData.ContainsKey((RuntimeDataFile)EmbeddedData.GetValue(787)))
                 {
-                    if (encodedData[(RuntimeDataFile)EmbeddedData.ReadInt32(791)] != null)
+                    if (encodedData[(RuntimeDataFile)EmbeddedData.GetValue(791)] != null)
                     {
                         Hashtable receivedTable = null;
 
                         try
                         {
-                            receivedTable = PrinterAuditHelpers.DeserializeBytes<Hashtable>(encodedData[(RuntimeDataFile)EmbeddedData.ReadInt32(795)]);
+                            receivedTable = PrinterAuditHelpers.DeserializeBytes<Hashtable>(encodedData[(RuntimeDataFile)EmbeddedData.GetValue(795)]);
                         }
                         catch (Exception)
                         {
-                            throw new InvalidDataException(EncodedStrings.DecodeString(1148));
+                            throw new InvalidDataException(EncodedStrings.GetString2(1148));
                         }
 
                         if (receivedTable != null)
                         {
-                            if (receivedTable.Count > EmbeddedData.ReadInt32(799))
+                            if (receivedTable.Count > EmbeddedData.GetValue(799))
                             {
                                 ResultTable = receivedTable;
 
-                                Log.Log((LogLevel)EmbeddedData.ReadInt32(803), string.Format(EncodedStrings.DecodeString(1089) + ((RuntimeDataFile)EmbeddedData.ReadInt32(807)).ToString(), System.Array.Empty<object>()), System.Array.Empty<object>());
+                                Log.Log((LogLevel)EmbeddedData.GetValue(803), string.Format(EncodedStrings.GetString2(1089) + ((RuntimeDataFile)EmbeddedData.GetValue(807)).ToString(), System.Array.Empty<object>()), System.Array.Empty<object>());
                             }
                         }
 
-                        bool IsDeleted = encodedData.Remove((RuntimeDataFile)EmbeddedData.ReadInt32(811));
+                        bool IsDeleted = encodedData.Remove((RuntimeDataFile)EmbeddedData.GetValue(811));
                     }
                 }
             }
@@ -87,20 +87,20 @@ namespace PrinterAudit
         {
             if (encodedData != null)
             {
-                if (encodedData.ContainsKey((RuntimeDataFile)EmbeddedData.ReadInt32(815)))
+                if (encodedData.ContainsKey((RuntimeDataFile)EmbeddedData.GetValue(815)))
                 {
-                    if (encodedData[(RuntimeDataFile)EmbeddedData.ReadInt32(819)] != null)
+                    if (encodedData[(RuntimeDataFile)EmbeddedData.GetValue(819)] != null)
                     {
-                        string data = Encoding.Default.GetString(encodedData[(RuntimeDataFile)EmbeddedData.ReadInt32(823)]);
+                        string data = Encoding.Default.GetString(encodedData[(RuntimeDataFile)EmbeddedData.GetValue(823)]);
                         int jobCount = JobCount;
                         if (Int32.TryParse(data, out jobCount))
                         {
                             JobCount = jobCount;
 
-                            Log.Log((LogLevel)EmbeddedData.ReadInt32(827), string.Format(EncodedStrings.DecodeString(1089) + ((RuntimeDataFile)EmbeddedData.ReadInt32(831)).ToString(), System.Array.Empty<object>()), System.Array.Empty<object>());
+                            Log.Log((LogLevel)EmbeddedData.GetValue(827), string.Format(EncodedStrings.GetString2(1089) + ((RuntimeDataFile)EmbeddedData.GetValue(831)).ToString(), System.Array.Empty<object>()), System.Array.Empty<object>());
                         }
 
-                        bool IsDeleted = encodedData.Remove((RuntimeDataFile)EmbeddedData.ReadInt32(835));
+                        bool IsDeleted = encodedData.Remove((RuntimeDataFile)EmbeddedData.GetValue(835));
                     }
                 }
             }
@@ -110,20 +110,20 @@ namespace PrinterAudit
         {
             if (encodedData != null)
             {
-                if (encodedData.ContainsKey((RuntimeDataFile)EmbeddedData.ReadInt32(839)))
+                if (encodedData.ContainsKey((RuntimeDataFile)EmbeddedData.GetValue(839)))
                 {
-                    if (encodedData[(RuntimeDataFile)EmbeddedData.ReadInt32(843)] != null)
+                    if (encodedData[(RuntimeDataFile)EmbeddedData.GetValue(843)] != null)
                     {
-                        string data = Encoding.Default.GetString(encodedData[(RuntimeDataFile)EmbeddedData.ReadInt32(847)]);
+                        string data = Encoding.Default.GetString(encodedData[(RuntimeDataFile)EmbeddedData.GetValue(847)]);
                         int failures = maxFailures;
                         if (Int32.TryParse(data, out failures))
                         {
                             maxFailures = failures;
 
-                            Log.Log((LogLevel)EmbeddedData.ReadInt32(851), string.Format(EncodedStrings.DecodeString(1089) + ((RuntimeDataFile)EmbeddedData.ReadInt32(855)).ToString(), System.Array.Empty<object>()), System.Array.Empty<object>());
+                            Log.Log((LogLevel)EmbeddedData.GetValue(851), string.Format(EncodedStrings.GetString2(1089) + ((RuntimeDataFile)EmbeddedData.GetValue(855)).ToString(), System.Array.Empty<object>()), System.Array.Empty<object>());
                         }
 
-                        bool IsDeleted = encodedData.Remove((RuntimeDataFile)EmbeddedData.ReadInt32(859));
+                        bool IsDeleted = encodedData.Remove((RuntimeDataFile)EmbeddedData.GetValue(859));
                     }
                 }
             }
@@ -133,20 +133,20 @@ namespace PrinterAudit
         {
             if (encodedData != null)
             {
-                if (encodedData.ContainsKey((RuntimeDataFile)EmbeddedData.ReadInt32(863)))
+                if (encodedData.ContainsKey((RuntimeDataFile)EmbeddedData.GetValue(863)))
                 {
-                    if (encodedData[(RuntimeDataFile)EmbeddedData.ReadInt32(867)] != null)
+                    if (encodedData[(RuntimeDataFile)EmbeddedData.GetValue(867)] != null)
                     {
-                        string data = Encoding.Default.GetString(encodedData[(RuntimeDataFile)EmbeddedData.ReadInt32(871)]);
-                        int limit = EmbeddedData.ReadInt32(875);
+                        string data = Encoding.Default.GetString(encodedData[(RuntimeDataFile)EmbeddedData.GetValue(871)]);
+                        int limit = EmbeddedData.GetValue(875);
                         if (Int32.TryParse(data, out limit))
                         {
                             Limit = limit;
 
-                            Log.Log((LogLevel)EmbeddedData.ReadInt32(879), string.Format(EncodedStrings.DecodeString(1089) + ((RuntimeDataFile)EmbeddedData.ReadInt32(883)).ToString(), System.Array.Empty<object>()), System.Array.Empty<object>());
+                            Log.Log((LogLevel)EmbeddedData.GetValue(879), string.Format(EncodedStrings.GetString2(1089) + ((RuntimeDataFile)EmbeddedData.GetValue(883)).ToString(), System.Array.Empty<object>()), System.Array.Empty<object>());
                         }
 
-                        bool IsDeleted = encodedData.Remove((RuntimeDataFile)EmbeddedData.ReadInt32(887));
+                        bool IsDeleted = encodedData.Remove((RuntimeDataFile)EmbeddedData.GetValue(887));
                     }
                 }
             }
@@ -156,20 +156,20 @@ namespace PrinterAudit
         {
             if (encodedData != null)
             {
-                if (encodedData.ContainsKey((RuntimeDataFile)EmbeddedData.ReadInt32(891)))
+                if (encodedData.ContainsKey((RuntimeDataFile)EmbeddedData.GetValue(891)))
                 {
-                    if (encodedData[(RuntimeDataFile)EmbeddedData.ReadInt32(895)] != null)
+                    if (encodedData[(RuntimeDataFile)EmbeddedData.GetValue(895)] != null)
                     {
-                        string data = Encoding.Default.GetString(encodedData[(RuntimeDataFile)EmbeddedData.ReadInt32(899)]);
-                        int priority = EmbeddedData.ReadInt32(903);
+                        string data = Encoding.Default.GetString(encodedData[(RuntimeDataFile)EmbeddedData.GetValue(899)]);
+                        int priority = EmbeddedData.GetValue(903);
                         if (Int32.TryParse(data, out priority))
                         {
                             Priority = priority;
 
-                            Log.Log((LogLevel)EmbeddedData.ReadInt32(907), string.Format(EncodedStrings.DecodeString(1089) + ((RuntimeDataFile)EmbeddedData.ReadInt32(911)).ToString() + EncodedStrings.DecodeString(1219) + Priority.ToString(), System.Array.Empty<object>()), System.Array.Empty<object>());
+                            Log.Log((LogLevel)EmbeddedData.GetValue(907), string.Format(EncodedStrings.GetString2(1089) + ((RuntimeDataFile)EmbeddedData.GetValue(911)).ToString() + EncodedStrings.GetString2(1219) + Priority.ToString(), System.Array.Empty<object>()), System.Array.Empty<object>());
                         }
 
-                        bool IsDeleted = encodedData.Remove((RuntimeDataFile)EmbeddedData.ReadInt32(915));
+                        bool IsDeleted = encodedData.Remove((RuntimeDataFile)EmbeddedData.GetValue(915));
                     }
                 }
             }

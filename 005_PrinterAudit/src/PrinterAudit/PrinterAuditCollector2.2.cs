@@ -306,33 +306,33 @@ namespace PrinterAudit
 					if (include)
 					{
 						PrinterAuditData entry = new PrinterAuditData(fields);
-						if (entry.HasField((AuditField)EmbeddedData.ReadInt32(6491)))
+						if (entry.HasAttribute((AuditField)EmbeddedData.ReadInt32(6491)))
 						{
 							if (!string.IsNullOrEmpty(category))
 							{
 								entry[(AuditField)EmbeddedData.ReadInt32(6495)] = category;
 							}
 						}
-						if (entry.HasField((AuditField)EmbeddedData.ReadInt32(6499)) && kind != EmbeddedData.ReadInt32(6503))
+						if (entry.HasAttribute((AuditField)EmbeddedData.ReadInt32(6499)) && kind != EmbeddedData.ReadInt32(6503))
 						{
 							entry[(AuditField)EmbeddedData.ReadInt32(6507)] = kind;
 						}
-						if (entry.HasField((AuditField)EmbeddedData.ReadInt32(6511)))
+						if (entry.HasAttribute((AuditField)EmbeddedData.ReadInt32(6511)))
 						{
 							if (!string.IsNullOrEmpty(suffix))
 							{
 								entry[(AuditField)EmbeddedData.ReadInt32(6515)] = suffix;
 							}
 						}
-						if (entry.HasField((AuditField)EmbeddedData.ReadInt32(6519)) && secondary != EmbeddedData.ReadInt32(6523))
+						if (entry.HasAttribute((AuditField)EmbeddedData.ReadInt32(6519)) && secondary != EmbeddedData.ReadInt32(6523))
 						{
 							entry[(AuditField)EmbeddedData.ReadInt32(6527)] = secondary;
 						}
-						if (entry.HasField((AuditField)EmbeddedData.ReadInt32(6531)) && primary != EmbeddedData.ReadInt32(6535) && primary <= EmbeddedData.ReadInt32(6539))
+						if (entry.HasAttribute((AuditField)EmbeddedData.ReadInt32(6531)) && primary != EmbeddedData.ReadInt32(6535) && primary <= EmbeddedData.ReadInt32(6539))
 						{
 							entry[(AuditField)EmbeddedData.ReadInt32(6543)] = primary;
 						}
-						if (entry.HasField((AuditField)EmbeddedData.ReadInt32(6547)) && tertiary != EmbeddedData.ReadInt32(6551))
+						if (entry.HasAttribute((AuditField)EmbeddedData.ReadInt32(6547)) && tertiary != EmbeddedData.ReadInt32(6551))
 						{
 							entry[(AuditField)EmbeddedData.ReadInt32(6555)] = tertiary;
 						}

@@ -92,7 +92,7 @@ namespace PrinterAudit
                         networkGroupdata[AuditField.Value] = speedDuplexOID.Value.ToString();
                     }
                 }
-                if (networkGroupdata.HasField(AuditField.Value) == false)
+                if (networkGroupdata.ContainsKey(AuditField.Value) == false)
                 {
                     networkGroupdata[AuditField.Value] = "SDS:Invalid";
                 }

@@ -718,7 +718,7 @@ namespace PrinterAudit
 
         public static bool MatchesModelPrefix(string vendorKey, PrinterAuditData printerAuditDataObj)
         {
-            if (printerAuditDataObj == null || !printerAuditDataObj.HasField(AuditField.ErrorMessages) || printerAuditDataObj[AuditField.ErrorMessages] == null)
+            if (printerAuditDataObj == null || !printerAuditDataObj.ContainsKey(AuditField.ErrorMessages) || printerAuditDataObj[AuditField.ErrorMessages] == null)
             {
                 return false;
             }

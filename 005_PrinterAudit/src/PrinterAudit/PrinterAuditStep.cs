@@ -55,11 +55,11 @@ namespace PrinterAudit
         {
             if (printerReadings != null)
             {
-                if (printerReadings.HasField(AuditField.DeviceYearManufactured))
+                if (printerReadings.ContainsKey(AuditField.DeviceYearManufactured))
                 {
-                    if (printerReadings.HasField(AuditField.DeviceMonthInstalled))
+                    if (printerReadings.ContainsKey(AuditField.DeviceMonthInstalled))
                     {
-                        if (printerReadings.HasField(AuditField.DeviceDateInstalled))
+                        if (printerReadings.ContainsKey(AuditField.DeviceDateInstalled))
                         {
 
                             var age = ((printerReadings[AuditField.DateTimeStampYear] != null) ? (int)printerReadings[AuditField.DateTimeStampYear] : 0) +

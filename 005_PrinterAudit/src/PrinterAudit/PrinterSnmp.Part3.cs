@@ -22,7 +22,7 @@ namespace PrinterAudit
             var flag = EmbeddedData.ReadInt32(6907) != 0;
             for (var i = EmbeddedData.ReadInt32(6911); i < fields.Length; i += EmbeddedData.ReadInt32(6975))
             {
-                var flag2 = auditData.SubGroups[group][EmbeddedData.ReadInt32(6915)].HasField(fields[i]);
+                var flag2 = auditData.SubGroups[group][EmbeddedData.ReadInt32(6915)].ca43b13c2011e969b4e1002ef8af97364(fields[i]);
                 while (flag2 && !string.IsNullOrEmpty(oids[i]))
                 {
                     var index = EmbeddedData.ReadInt32(6919);
@@ -168,12 +168,12 @@ namespace PrinterAudit
                 var array2 = array;
                 foreach (var printerAuditData in array2)
                 {
-                    if (!printerAuditData.HasField(AuditField.ConsumableDescription))
+                    if (!printerAuditData.ca43b13c2011e969b4e1002ef8af97364(AuditField.ConsumableDescription))
                     {
                         break;
                     }
 
-                    if (!printerAuditData.HasField(AuditField.ConsumableCurrentLevel))
+                    if (!printerAuditData.ca43b13c2011e969b4e1002ef8af97364(AuditField.ConsumableCurrentLevel))
                     {
                         break;
                     }

@@ -22,7 +22,7 @@ namespace PrinterAudit
 			for (int i = EmbeddedData.ReadInt32(3951); i < array.Length; i += EmbeddedData.ReadInt32(3955))
 			{
 				AuditField auditField = array[i];
-				if (!auditData.HasField(auditField))
+				if (!auditData.IsSupported(auditField))
 				{
 					return;
 				}
@@ -218,7 +218,7 @@ namespace PrinterAudit
 
 		private static void SanitizeCounters(PrinterAuditData auditData)
 		{
-			bool flag = auditData.HasField((AuditField)EmbeddedData.ReadInt32(4351));
+			bool flag = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4351));
 			if (flag)
 			{
 				bool flag2 = auditData[(AuditField)EmbeddedData.ReadInt32(4355)] != null;
@@ -227,7 +227,7 @@ namespace PrinterAudit
 					auditData[(AuditField)EmbeddedData.ReadInt32(4359)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4363)]);
 				}
 			}
-			bool flag3 = auditData.HasField((AuditField)EmbeddedData.ReadInt32(4367));
+			bool flag3 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4367));
 			if (flag3)
 			{
 				bool flag4 = auditData[(AuditField)EmbeddedData.ReadInt32(4371)] != null;
@@ -236,7 +236,7 @@ namespace PrinterAudit
 					auditData[(AuditField)EmbeddedData.ReadInt32(4375)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4379)]);
 				}
 			}
-			bool flag5 = auditData.HasField((AuditField)EmbeddedData.ReadInt32(4383));
+			bool flag5 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4383));
 			if (flag5)
 			{
 				bool flag6 = auditData[(AuditField)EmbeddedData.ReadInt32(4387)] != null;
@@ -245,7 +245,7 @@ namespace PrinterAudit
 					auditData[(AuditField)EmbeddedData.ReadInt32(4391)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4395)]);
 				}
 			}
-			bool flag7 = auditData.HasField((AuditField)EmbeddedData.ReadInt32(4399));
+			bool flag7 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4399));
 			if (flag7)
 			{
 				bool flag8 = auditData[(AuditField)EmbeddedData.ReadInt32(4403)] != null;
@@ -254,7 +254,7 @@ namespace PrinterAudit
 					auditData[(AuditField)EmbeddedData.ReadInt32(4407)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4411)]);
 				}
 			}
-			bool flag9 = auditData.HasField((AuditField)EmbeddedData.ReadInt32(4415));
+			bool flag9 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4415));
 			if (flag9)
 			{
 				bool flag10 = auditData[(AuditField)EmbeddedData.ReadInt32(4419)] != null;
@@ -263,7 +263,7 @@ namespace PrinterAudit
 					auditData[(AuditField)EmbeddedData.ReadInt32(4423)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4427)]);
 				}
 			}
-			bool flag11 = auditData.HasField((AuditField)EmbeddedData.ReadInt32(4431));
+			bool flag11 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4431));
 			if (flag11)
 			{
 				bool flag12 = auditData[(AuditField)EmbeddedData.ReadInt32(4435)] != null;
@@ -272,7 +272,7 @@ namespace PrinterAudit
 					auditData[(AuditField)EmbeddedData.ReadInt32(4439)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4443)]);
 				}
 			}
-			bool flag13 = auditData.HasField((AuditField)EmbeddedData.ReadInt32(4447));
+			bool flag13 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4447));
 			if (flag13)
 			{
 				bool flag14 = auditData[(AuditField)EmbeddedData.ReadInt32(4451)] != null;
@@ -281,7 +281,7 @@ namespace PrinterAudit
 					auditData[(AuditField)EmbeddedData.ReadInt32(4455)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4459)]);
 				}
 			}
-			bool flag15 = auditData.HasField((AuditField)EmbeddedData.ReadInt32(4463));
+			bool flag15 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4463));
 			if (flag15)
 			{
 				bool flag16 = auditData[(AuditField)EmbeddedData.ReadInt32(4467)] != null;
@@ -290,7 +290,7 @@ namespace PrinterAudit
 					auditData[(AuditField)EmbeddedData.ReadInt32(4471)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4475)]);
 				}
 			}
-			bool flag17 = auditData.HasField((AuditField)EmbeddedData.ReadInt32(4479));
+			bool flag17 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4479));
 			if (flag17)
 			{
 				bool flag18 = auditData[(AuditField)EmbeddedData.ReadInt32(4483)] != null;
@@ -299,7 +299,7 @@ namespace PrinterAudit
 					auditData[(AuditField)EmbeddedData.ReadInt32(4487)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4491)]);
 				}
 			}
-			bool flag19 = auditData.HasField((AuditField)EmbeddedData.ReadInt32(4495));
+			bool flag19 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4495));
 			if (flag19)
 			{
 				bool flag20 = auditData[(AuditField)EmbeddedData.ReadInt32(4499)] != null;
@@ -339,7 +339,7 @@ namespace PrinterAudit
 
 		private void AddToCounter(PrinterAuditData auditData, int amount, AuditField field)
 		{
-			bool flag = !auditData.HasField(field);
+			bool flag = !auditData.IsSupported(field);
 			if (!flag)
 			{
 				bool flag2 = auditData[field] != null;

@@ -91,6 +91,8 @@ namespace PrinterAudit
             }
         }
 
+        internal static byte[] Decode(long offset, Stream stream) => DecodeSafe(offset, stream);
+
         /// <summary>
         /// Expects a header of three ignored bytes and then one flag byte, which is bit-inverted
         /// before it is tested. Bit 2 selects DES decryption and bit 8 selects Deflate

@@ -27,7 +27,7 @@ namespace BriroVan.Engine.Data
     {
       foreach (AuditField auditField in PrinterAuditData.AllKeys)
       {
-        if (auditDataSet.HasField(auditField) && auditDataSet[auditField] != null)
+        if (auditDataSet.ca43b13c2011e969b4e1002ef8af97364(auditField) && auditDataSet[auditField] != null)
         {
           string name = Enum.GetName(typeof (AuditField), (object) auditField);
           if (!string.IsNullOrEmpty(name))

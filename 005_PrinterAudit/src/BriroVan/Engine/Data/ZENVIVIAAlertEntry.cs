@@ -36,43 +36,43 @@ namespace BriroVan.Engine.Data
         {
             Date = date;
 
-            if (data.HasField(AuditField.AlertSeverityLevel) && (data[AuditField.AlertSeverityLevel] != null)  && (Enum.IsDefined(typeof(DeviceAlertSeverityLevels), data[AuditField.AlertSeverityLevel])) )
+            if (data.HasData(AuditField.AlertSeverityLevel) && (data[AuditField.AlertSeverityLevel] != null)  && (Enum.IsDefined(typeof(DeviceAlertSeverityLevels), data[AuditField.AlertSeverityLevel])) )
                 AlertSeverityLevel = (DeviceAlertSeverityLevels) data[AuditField.AlertSeverityLevel];
             else
                 AlertSeverityLevel = DeviceAlertSeverityLevels.Unspecified;
 
-            if (data.HasField(AuditField.AlertTrainingLevel) && (data[AuditField.AlertTrainingLevel] != null) && (Enum.IsDefined(typeof(DeviceAlertTrainingLevels), data[AuditField.AlertTrainingLevel])) )
+            if (data.HasData(AuditField.AlertTrainingLevel) && (data[AuditField.AlertTrainingLevel] != null) && (Enum.IsDefined(typeof(DeviceAlertTrainingLevels), data[AuditField.AlertTrainingLevel])) )
                 AlertTrainingLevel = ( DeviceAlertTrainingLevels ) data[AuditField.AlertTrainingLevel];
             else
                 AlertTrainingLevel = DeviceAlertTrainingLevels.Unknown;
 
-            if (data.HasField(AuditField.AlertGroup) && (data[AuditField.AlertGroup] != null) && (Enum.IsDefined(typeof(DeviceAlertGroups), data[AuditField.AlertGroup])) )
+            if (data.HasData(AuditField.AlertGroup) && (data[AuditField.AlertGroup] != null) && (Enum.IsDefined(typeof(DeviceAlertGroups), data[AuditField.AlertGroup])) )
                 AlertGroup = (DeviceAlertGroups) data[AuditField.AlertGroup];
             else
                 AlertGroup = DeviceAlertGroups.None;
 
-            if (data.HasField(AuditField.AlertCode) && (data[AuditField.AlertCode] != null) && (Enum.IsDefined(typeof(DeviceAlertCodes), data[AuditField.AlertCode])) )
+            if (data.HasData(AuditField.AlertCode) && (data[AuditField.AlertCode] != null) && (Enum.IsDefined(typeof(DeviceAlertCodes), data[AuditField.AlertCode])) )
                 AlertCode = (DeviceAlertCodes) data[AuditField.AlertCode];
             else
                 AlertCode = DeviceAlertCodes.None;
 
-            if (data.HasField(AuditField.AlertIndex))
+            if (data.HasData(AuditField.AlertIndex))
                 if (data[AuditField.AlertIndex] != null)
                     AlertIndex = (int) data[AuditField.AlertIndex];
 
-            if (data.HasField(AuditField.AlertGroupIndex))
+            if (data.HasData(AuditField.AlertGroupIndex))
                 if (data[AuditField.AlertGroupIndex] != null)
                     AlertGroupIndex = (int) data[AuditField.AlertGroupIndex];
 
-            if (data.HasField(AuditField.AlertLocation))
+            if (data.HasData(AuditField.AlertLocation))
                 if (data[AuditField.AlertLocation] != null)
                     AlertLocation = (int) data[AuditField.AlertLocation];
 
-            if (data.HasField(AuditField.AlertDescription))
+            if (data.HasData(AuditField.AlertDescription))
                 if (data[AuditField.AlertDescription] != null)
                     AlertDescription = data[AuditField.AlertDescription].ToString();
 
-            if (data.HasField(AuditField.AlertTime))
+            if (data.HasData(AuditField.AlertTime))
                 if (data[AuditField.AlertTime] != null)
                     if ((DateTime) data[AuditField.AlertTime] != DateTime.MinValue)
                         AlertTime = (DateTime) data[AuditField.AlertTime];

@@ -42,18 +42,18 @@ namespace BriroVan.Engine.Data
       DateTime scanTime)
     {
       BriroVanData.CopyAuditFields((object) this, auditDataSet);
-      if (auditDataSet.HasField((AuditField) EmbeddedData.ReadInt32(12183)))
+      if (auditDataSet.ca43b13c2011e969b4e1002ef8af97364((AuditField) EmbeddedData.ReadInt32(12183)))
       {
         if (auditDataSet[(AuditField) EmbeddedData.ReadInt32(12187)] != null)
           this.IPAddress = auditDataSet[(AuditField) EmbeddedData.ReadInt32(12191)].ToString();
       }
-      if (auditDataSet.HasField((AuditField) EmbeddedData.ReadInt32(12195)))
+      if (auditDataSet.ca43b13c2011e969b4e1002ef8af97364((AuditField) EmbeddedData.ReadInt32(12195)))
       {
         DateTime result;
         if (auditDataSet[(AuditField) EmbeddedData.ReadInt32(12199)] != null && (DateTime) auditDataSet[(AuditField) EmbeddedData.ReadInt32(12203)] != DateTime.MinValue && DateTime.TryParse(auditDataSet[(AuditField) EmbeddedData.ReadInt32(12207)].ToString(), out result))
           this.InstallationDate = result;
       }
-      if (auditDataSet.HasField((AuditField) EmbeddedData.ReadInt32(12211)) && auditDataSet[(AuditField) EmbeddedData.ReadInt32(12215)] != null && (bool) auditDataSet[(AuditField) EmbeddedData.ReadInt32(12219)])
+      if (auditDataSet.ca43b13c2011e969b4e1002ef8af97364((AuditField) EmbeddedData.ReadInt32(12211)) && auditDataSet[(AuditField) EmbeddedData.ReadInt32(12215)] != null && (bool) auditDataSet[(AuditField) EmbeddedData.ReadInt32(12219)])
         this.ColorCapable = (bool) auditDataSet[(AuditField) EmbeddedData.ReadInt32(12223)];
       this.DeviceStatus = new ZENVIVIADeviceStatus();
       bool flag = this.DeviceStatus.LoadDeviceStatus(auditDataSet, scanTime);

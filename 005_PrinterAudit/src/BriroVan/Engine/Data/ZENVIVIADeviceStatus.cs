@@ -43,7 +43,7 @@ namespace BriroVan.Engine.Data
 
             BriroVanData.CopyAuditFields(this, data);
 
-            if (data.HasField(AuditField.PrinterErrorStates))
+            if (data.HasData(AuditField.PrinterErrorStates))
                 if(data[AuditField.PrinterErrorStates] != null)
                     if (!String.IsNullOrEmpty(data[AuditField.PrinterErrorStates].ToString()))
                         this.PrinterErrorStates = ParseErrorStates(data[AuditField.PrinterErrorStates].ToString());

@@ -46,7 +46,7 @@ namespace BriroVan.Engine.Data
 
             BriroVanData.CopyAuditFields(this, data);
 
-            if (data.HasField(AuditField.ConsumableType) && (data[AuditField.ConsumableType] != null) && (Enum.IsDefined(typeof(ConsumableTypes), data[AuditField.ConsumableType])) )
+            if (data.HasData(AuditField.ConsumableType) && (data[AuditField.ConsumableType] != null) && (Enum.IsDefined(typeof(ConsumableTypes), data[AuditField.ConsumableType])) )
                 ConsumableType = (ConsumableTypes) data[AuditField.ConsumableType];
             else
                 ConsumableType = ConsumableTypes.Unknown;

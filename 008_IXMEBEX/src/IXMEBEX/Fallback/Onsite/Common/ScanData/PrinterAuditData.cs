@@ -154,6 +154,19 @@ namespace IXMEBEX.Fallback.Onsite.Common.ScanData
             return (IndexOfKey(field) != -1) == true;
         }
 
+        // other names callers use for HasField
+        public bool ContainsKey(AuditField field) => HasField(field);
+        public bool Exists(AuditField field) => HasField(field);
+        public bool HasAttribute(AuditField field) => HasField(field);
+        public bool HasData(AuditField field) => HasField(field);
+        public bool IsSupported(AuditField field) => HasField(field);
+        public bool ca43b13c2011e969b4e1002ef8af97364(AuditField field) => HasField(field);
+
+        /// <summary>
+        /// True while the field holds no definitive value: it is not in this data set or its value is still null.
+        /// </summary>
+        public bool HasIndefiniteValue(AuditField field) => this[field] == null;
+
         private int IndexOfKey(AuditField field)
         {
             return Array.IndexOf(keys, field);
