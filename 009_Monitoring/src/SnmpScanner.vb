@@ -35,8 +35,8 @@ Friend Class SnmpScanner
         Dim valueResults As IXMEBEX.Fallback.PELRARIO.Common.ScanData.MibResults
         Try
 
-            keyResults = SnmpClient.GetBulk(keyOid, community, forceBulkPdu)
-            valueResults = SnmpClient.GetBulk(valueOid, community, forceBulkPdu)
+            keyResults = SnmpClient.GetBulk(keyOid, 64, forceBulkPdu)
+            valueResults = SnmpClient.GetBulk(valueOid, 64, forceBulkPdu)
 
 
             For Each item In keyResults
@@ -60,7 +60,7 @@ Friend Class SnmpScanner
     Friend Function WalkMultiColumns(ipAddress As String, community As String, port As Integer, indexOid As String, ParamArray columnOids() As String) As MultiValueScanResult
         Dim result As New MultiValueScanResult
         Dim bulkResults As IXMEBEX.Fallback.PELRARIO.Common.ScanData.MibResults
-        bulkResults = SnmpClient.GetBulk(indexOid, community, True)
+        bulkResults = SnmpClient.GetBulk(indexOid, 64, True)
         For Each item In bulkResults
             Dim suffix As String = item.OidString.Replace(indexOid, "")
             Dim columnValues As New List(Of String)
@@ -87,7 +87,7 @@ Friend Class SnmpScanner
             Return result
         Else
             Try
-                Dim bulkResults = SnmpClient.GetBulk(columnOid, community, True)
+                Dim bulkResults = SnmpClient.GetBulk(columnOid, 64, True)
                 For Each item In bulkResults
                     result.Values.Add(If(item.ReturnedValue, String.Empty))
                 Next

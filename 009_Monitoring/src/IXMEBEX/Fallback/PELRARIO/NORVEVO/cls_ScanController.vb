@@ -88,7 +88,7 @@ Public Class cls_ScanController
         Dim bExclude As Boolean
         Dim bSuccess As Boolean
         Dim iSNMPVersion As Integer = 0
-        Dim sscanData As SnmpValueReader2 = Nothing
+        Dim sscanData As New SnmpValueReader2(False, snmp, 0)
         Dim myScanStruc As New SCAN_STRUC
         myScanStruc.Const_IPAddress = IPAddress.ToString()
         Dim sScanDatetime As System.DateTime
@@ -140,7 +140,6 @@ Public Class cls_ScanController
 
 
         Try
-            sscanData = New SnmpValueReader2(False, snmp, 0)
 
             If _log.IsTraceEnabled Then _log.Trace($"[ScanController.Scan_IP] Enter {IPAddress}")
 
@@ -401,12 +400,12 @@ Public Class cls_ScanController
 
             ' This runs on success and failure alike, so a PJL connection opened during the scan
             ' is closed before the reader is disposed.
-            If (sscanData?.PjlClient IsNot Nothing) Then
+            If (sscanData.PjlClient IsNot Nothing) Then
                 _log.Info("[ScanController.Scan_IP] Closing open PJL connection as part of doing inventory of " & IPAddress.ToString())
                 sscanData.PjlClient.Close()
             End If
 
-            sscanData?.Dispose()
+            sscanData.Dispose()
         End Try
 
         If _log.IsTraceEnabled Then _log.Trace($"[ScanController.Scan_IP] Scanned IP - Complete => {IPAddress}")

@@ -10,6 +10,9 @@ namespace IXMEBEX.Fallback.PELRARIO.Common.Helpers
 {
     public static class HelperExtensions
     {
+        // The bulk read as the legacy collection library calls it; the client walks the sub-tree with PDUs of its own choosing.
+        public static ScanData.MibResults GetBulk(this Models.ILegacySnmp snmp, string rootOid, int maxRepetitions, bool forceBulkPdu) => snmp.GetBulk(rootOid);
+
         internal static IPAddress GetNetworkAddress(this IPAddress address, IPAddress subnetMask)
         {
             var ipAdressBytes = address.GetAddressBytes();
