@@ -79,9 +79,9 @@ namespace PrinterAudit
             {
                 case SnmpType.EndMarker:
                 case SnmpType.Null:
-                case SnmpType.EndOfMibView:
-                case SnmpType.NoSuchInstance:
-                case SnmpType.NoSuchObject:
+                case SnmpType.EndOfMibView: // OID not increasing (possibly you used GET instead of GET NEXT or reached the end of the mib including +/-2 branches)
+                case SnmpType.NoSuchInstance: // Unknown value by your agent (maybe you requested a wrong OID?)
+                case SnmpType.NoSuchObject: // Unknown OID by your agent (maybe you requested a wrong OID?)
                     value.Value = null;
                     break;
 
