@@ -11,7 +11,7 @@ namespace IXMEBEX.Fallback.PELRARIO.Common
     {
         #region Declarations
 
-        readonly AppendedLogger _log = AppendedLogger.GetLogger(typeof(BaseLegacySnmp));
+        readonly AppendedLogger _log = AppendedLogger.GetLogger(typeof(BaseLegacySnmp).Name);
 
         #endregion
 
@@ -162,5 +162,14 @@ namespace IXMEBEX.Fallback.PELRARIO.Common
             return mibs;
         }
         #endregion
+    }
+
+    // The SNMP operations each legacy SNMP client supplies.
+    public abstract partial class BaseLegacySnmp
+    {
+        public abstract MibResult Get(string rootOid, string communityString = "public", bool includeEmptyAndNull = false);
+        public abstract MibResults GetBulk(string rootOid, string communityString = "public", bool includeEmptyAndNull = false);
+        public abstract MibResult GetNext(string oid, string communityString = "public", bool includeEmptyAndNull = false);
+        public abstract void Dispose();
     }
 }

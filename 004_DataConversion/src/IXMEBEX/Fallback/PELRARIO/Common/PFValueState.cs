@@ -31,7 +31,16 @@ namespace IXMEBEX.Fallback.PELRARIO.Common
             SNMP_ERROR,
             SUBTREEERROR,
             NotConfigured,
-            NOT_ACCESSIBLE
+            NOT_ACCESSIBLE,
+            // the states of a legacy SNMP read or write
+            ReadSuccess,
+            ReadFailNetwork,
+            ReadFailAuthorization,
+            ReadFailOidDoesNotExist,
+            WriteFailAuthorization,
+            WriteFailOidDoesNotExist,
+            WriteFailOidIsReadOnlyType,
+            WriteFailValueViolation
         }
     }
 }
