@@ -46,16 +46,18 @@ Public Class ScanTests
     End Sub
 
     <Fact>
-    Public Sub PelrarioScanEndsInScanIpsOwnErrorPath()
+    Public Sub PelrarioScanFailsWhereScanIpReadsTheHiddenStringTable()
         ' The scan runner comes from the join assembly the console passes; Scan_IP's reader needs the
-        ' hidden string table, so the scan ends in Scan_IP's Catch: the fixed entries, no values.
+        ' hidden string table, whose exception reaches Ixmebex4Scan's Catch: a failed scan (Nothing).
+        Dim log As New NLog.Targets.MemoryTarget With {.Layout = "${logger}|${exception:format=ToString}"}
+        NLog.Config.SimpleConfigurator.ConfigureForTargetLogging(log, NLog.LogLevel.Error)
         Dim runner = _snmpd.Scans(GetType(Ixmebex4ScanFactory).Assembly).GetScanRunner("pelrario;127.0.0.1")
         Assert.IsType(Of Ixmebex4Scan)(runner)
-        Dim result = runner.Execute(SnmpdStandIn.Device(), CancellationToken.None).Result.ToDictionary(Function(d) d.Id)
-        Assert.Equal("N", result("IsHP").Data)
-        Assert.Null(result("MACAddress").Data)
-        Assert.False(result.ContainsKey("Errors"))
-        Assert.False(result.ContainsKey("DeviceDescr"))
+        Assert.Null(runner.Execute(SnmpdStandIn.Device(), CancellationToken.None).Result)
+        Dim failure = Assert.Single(log.Logs)
+        Assert.StartsWith("Ixmebex4ScanRunner|System.TypeInitializationException", failure)
+        Assert.Contains("The type initializer for 'Monitoring.StringTable' threw", failure)
+        Assert.Contains("cls_ScanController.Scan_IP", failure)
     End Sub
 
     <Fact>

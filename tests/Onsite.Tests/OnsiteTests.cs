@@ -131,9 +131,13 @@ namespace Onsite.Tests
                 var runner = new ScanRunnerFactory(snmp, WebRequest.DefaultWebProxy, new[] { typeof(OnsiteScanFactory).Assembly }).GetScanRunner("onsite;");
                 Assert.IsType<OnsiteScan>(runner);
                 var device = new SnmpDevice(SnmpEndpoint.CreateFromProperties(new IPEndPoint(IPAddress.Loopback, 161), new SnmpProperties { Version = SnmpVersion.V1, V1Community = "public" }));
+                var log = new NLog.Targets.MemoryTarget { Layout = "${logger}|${exception:format=ToString}" };
+                NLog.Config.SimpleConfigurator.ConfigureForTargetLogging(log, NLog.LogLevel.Error);
                 Assert.Null(await runner.Execute(device, CancellationToken.None));
+                Assert.StartsWith("OnsiteScanRunner|System.TypeInitializationException: The type initializer for 'PrinterAudit.EncodedStrings' threw", Assert.Single(log.Logs));
             }
-            Assert.Throws<TypeInitializationException>(() => IntegrityGuard.ThrowIfInvalid());
+            var check = Assert.Throws<TypeInitializationException>(() => IntegrityGuard.ThrowIfInvalid());
+            Assert.Equal("PrinterAudit.EncodedStrings", ((TypeInitializationException)check.InnerException).TypeName);
         }
     }
 }
