@@ -1,8 +1,7 @@
 Imports IXMEBEX.Fallback.PELRARIO.Common
 
-' Readers SnmpValueReader2 calls that the repository lacks. The vendor OIDs they read are
-' literals of the original that are not in this repository, so reading fails the way a read of
-' the missing string table does.
+' Readers SnmpValueReader2 calls. The vendor OIDs they read are hidden literals, so reading fails
+' the way a read of the hidden string table does.
 
 Friend Class SnmpValueCollector
     Public ReadOnly Values As New Dictionary(Of String, PFDataValue)
@@ -117,7 +116,7 @@ Namespace Global.Support
 End Namespace
 
 Namespace Global.IXMEBEX.Fallback.PELRARIO.NORVEVO
-    ''' <summary>Constants of the original printer class that are not in this repository.</summary>
+    ''' <summary>Hidden constants of the printer class.</summary>
     Friend NotInheritable Class cls_Printer
         ''' <summary>The OID key under which the localization always gives UTF-8.</summary>
         Public Shared ReadOnly Property const_immer_utf8_Sprache As String

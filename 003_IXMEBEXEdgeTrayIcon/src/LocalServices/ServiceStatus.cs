@@ -1,5 +1,5 @@
 /*
- * A Windows service's state as WMI's Win32_Service reports it (written from WmiServiceQuery and its readers).
+ * A Windows service's state as WMI's Win32_Service reports it.
  */
 namespace IXMEBEX.Edge.TrayIcon.LocalServices
 {

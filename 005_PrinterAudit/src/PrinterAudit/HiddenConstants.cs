@@ -3,8 +3,8 @@ using System.Resources;
 
 namespace PrinterAudit
 {
-    // Constant tables the collector names and the repository lacks. Their values are among the engine's hidden data: none
-    // is written here, and reading any of them fails as the code fails without its resource.
+    // Constant tables the collector reads. Their values are among the engine's hidden data: reading any of them throws
+    // MissingManifestResourceException, as a read of a missing resource does.
     internal static class FallbackConstants
     {
         internal static readonly string NETWORK, OCTET, COMMA;

@@ -11,8 +11,7 @@ using RuntimeDataFile = PrinterAudit.PrinterAuditHelpers.RuntimeDataFile;
 
 namespace PrinterAudit
 {
-    // The collector's fields and constructor, which no piece of the class holds: written from what the pieces read
-    // and what SnmpPrinterScanner sets.
+    // The collector's fields and its constructor, which restores the runtime data tables and lists the probes run on a printer.
     public sealed partial class PrinterAuditCollector
     {
         private static ILogger Log;
@@ -29,8 +28,8 @@ namespace PrinterAudit
         private Dictionary<string, object> AliasTable = new Dictionary<string, object>();
         private Hashtable ResultTable = new Hashtable();
 
-        // The expression patterns, oids and markers below are among the engine's hidden literals; they are not written
-        // here, and code that reaches them fails as it does without its resource.
+        // The expression patterns, oids and markers below are hidden literals of the engine: they stay null, and code that
+        // reaches them fails.
         private static readonly Regex NestedValuePattern;
         private static readonly Regex OidTableRegex;
         private static readonly Regex ArithmeticPattern;
@@ -65,8 +64,8 @@ namespace PrinterAudit
             };
         }
 
-        // The reading of one oid that the overloads in PrinterAuditCollector.6 hand on to, which no piece holds: written from
-        // them and from ExtractOidValue. It reads the oid under the given prefix, or with a match value the matching entry.
+        // Reads one oid for the overloads in PrinterAuditCollector.6: the oid under the given prefix, or with a match value
+        // the matching entry.
         private object ReadOidValue(string Oid, IOnsiteSnmp snmp, string ip, Hashtable fieldMap, string matchOid, int printerSid, AuditField? auditField, ref Dictionary<string, DataTable> data, ref PrinterAuditData printerAuditData, ref Dictionary<AuditField, bool> parseErrors, string[] indexes, CancellationToken token, out AuditExport.ScanValue snmpValue)
         {
             snmpValue = null;

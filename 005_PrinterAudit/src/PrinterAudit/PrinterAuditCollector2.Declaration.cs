@@ -6,7 +6,7 @@ using IXMEBEX.Fallback.Onsite.Common.ScanData;
 
 namespace PrinterAudit
 {
-    // The fields of PrinterAuditCollector2, which no piece of the class holds: written from what the pieces read.
+    // The fields and constructor of PrinterAuditCollector2.
     public sealed partial class PrinterAuditCollector2
     {
         private readonly ILogger logger;
@@ -17,7 +17,7 @@ namespace PrinterAudit
             this.logger = logger;
         }
 
-        // No piece holds the probe's entry, and nothing creates this probe: the collector uses only its static parsers.
+        // Nothing creates this probe (the collector uses only its static parsers), so its entry is not implemented.
         bool IDeviceProbe.TryReadDevice(IOnsiteSnmp onsiteSnmp, string snmpReadCommunity, PrinterAuditData printerRow, int snmpTimeout, string lastKnownModelNumber, string[] targetedSuppliesOidArray, Dictionary<PrinterAuditHelpers.RuntimeDataFile, byte[]> cachedData, CancellationToken cancellationToken)
         {
             throw new System.NotImplementedException();

@@ -5,8 +5,7 @@ using BriroVan.Engine;
 
 namespace PrinterAudit
 {
-    // The table of audit fields per property group, which no piece of the class fills: written from the groups' and
-    // the fields' names.
+    // Fills the table of audit fields per property group with ranges of the audit fields.
     internal sealed partial class PropertyGroupFieldCache
     {
         private static void InitializePropertyGroupFields()

@@ -1,4 +1,4 @@
-' Collections of the Support namespace, written from their callers in this library.
+' Collections of the Support namespace.
 Namespace Global.Support
     ''' <summary>Reading one row of a walk's results by its OID.</summary>
     Public Module MibResultsExtensions

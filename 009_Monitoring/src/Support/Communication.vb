@@ -1,4 +1,4 @@
-' Datagram transport of the Support namespace (Support.Communication), written from PrinterClient's calls.
+' Datagram transport of the Support namespace (Support.Communication), as PrinterClient uses it.
 Imports System.Net
 Imports System.Net.Sockets
 

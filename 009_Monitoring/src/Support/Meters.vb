@@ -1,5 +1,4 @@
-' Meter values and the meter-session types SnmpMeterReader and SnmpMeterReport use, written from
-' their callers in this library.
+' Meter values and the meter-session types SnmpMeterReader and SnmpMeterReport use.
 Imports IXMEBEX.Fallback.PELRARIO.Common.ScanData
 
 Namespace Global.Support

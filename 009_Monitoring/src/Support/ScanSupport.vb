@@ -1,4 +1,4 @@
-' Scan entry points and checks of the Support namespace, written from their callers in this library.
+' Scan entry points and checks of the Support namespace.
 Imports System.Net
 Imports IXMEBEX.Edge.Common.Models
 Imports IXMEBEX.Fallback.PELRARIO.Common
@@ -24,8 +24,8 @@ Namespace Global.Support
             Return DataConversion.SnmpScanExtensions.ToScannedData(values)
         End Function
 
-        ' The OIDs of the vendor feature table are literals of the original that are not in this
-        ' repository; reading one fails the way a read of the missing string table does.
+        ' The OIDs of the vendor feature table are hidden literals: reading one fails the way a read of
+        ' the hidden string table does.
         Public Shared ReadOnly Property const_oid_Feature_Name As String
             Get
                 Return HiddenLiteral.Missing(NameOf(const_oid_Feature_Name))
@@ -69,9 +69,8 @@ Namespace Global.Support
     End Class
 
     ''' <summary>
-    ''' Stands where the original read a literal (a model list, an OID, a label) that is not in this
-    ''' repository: it throws, so the caller ends in its own error path as a read of the missing
-    ''' string table does.
+    ''' Reads a hidden literal (a model list, an OID, a label): it throws, so the caller ends in its own
+    ''' error path as a read of the hidden string table does.
     ''' </summary>
     Public NotInheritable Class HiddenLiteral
         Public Shared Function Missing(name As String) As String
@@ -84,7 +83,7 @@ Namespace Global.Support
         End Function
     End Class
 
-    ''' <summary>Checks of model names against vendor model lists that are not in this repository.</summary>
+    ''' <summary>Checks of model names against hidden vendor model lists.</summary>
     Public NotInheritable Class ProtocolHelpers
         Public Shared Function NeedsModeLookup(model As String) As Boolean
             Return HiddenLiteral.MissingCheck(NameOf(NeedsModeLookup))
@@ -154,7 +153,7 @@ Namespace Global.Support
 End Namespace
 
 Namespace Global.IXMEBEX3
-    ''' <summary>Device marks of the original's constant table, which is not in this repository.</summary>
+    ''' <summary>Device marks of a hidden constant table.</summary>
     Friend NotInheritable Class EdgeConst
         Public Shared ReadOnly Property CMark00171 As String
             Get

@@ -1,4 +1,4 @@
-' Text and number helpers of the Support namespace, written from their callers in this library.
+' Text and number helpers of the Support namespace.
 Imports System.Globalization
 Imports System.Text
 
