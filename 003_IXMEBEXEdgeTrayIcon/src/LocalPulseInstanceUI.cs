@@ -174,6 +174,8 @@ namespace IXMEBEX.Edge.TrayIcon
             using var p = new Process();
             p.StartInfo.UseShellExecute = true;
             p.StartInfo.FileName = filename;
+            if (Environment.OSVersion.Platform == PlatformID.Unix) // Mono's shell execute fails for a URL or folder: xdg-open opens it
+                p.StartInfo = new ProcessStartInfo("xdg-open", $"\"{filename}\"") { UseShellExecute = false };
             p.Start();
         }
 

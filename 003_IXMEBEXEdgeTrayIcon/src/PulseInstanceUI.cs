@@ -102,6 +102,8 @@ namespace IXMEBEX.Edge.TrayIcon
                 using var p = new System.Diagnostics.Process();
                 p.StartInfo.UseShellExecute = true;
                 p.StartInfo.FileName = filename;
+                if (Environment.OSVersion.Platform == PlatformID.Unix) // Mono's shell execute fails for a URL: xdg-open opens it
+                    p.StartInfo = new System.Diagnostics.ProcessStartInfo("xdg-open", $"\"{filename}\"") { UseShellExecute = false };
                 p.Start();
             }
             else

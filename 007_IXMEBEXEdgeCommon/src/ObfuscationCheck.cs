@@ -12,22 +12,12 @@ namespace IXMEBEX.Edge.Common
 
         public abstract string FriendlyName { get; }
 
-        /// <summary>The friendly name, or the class name where the friendly name cannot be read.</summary>
-        private string Name
-        {
-            get
-            {
-                try { return FriendlyName; }
-                catch (Exception) { return GetType().FullName; }
-            }
-        }
-
         public static ObfuscationStatus CheckAll(ILogger log, params ObfuscationCheck[] obfuscationChecks)
         {
             if (obfuscationChecks.Length == 0)
                 return ObfuscationStatus.ObfuscationOk;
 
-            var statusDict = obfuscationChecks.ToDictionary(key => key.Name, value => value.Check(log));
+            var statusDict = obfuscationChecks.ToDictionary(key => key.FriendlyName, value => value.Check(log));
 
             if (statusDict.All(x => x.Value == ObfuscationStatus.ObfuscationOk))
             {
@@ -60,7 +50,7 @@ namespace IXMEBEX.Edge.Common
             }
             catch (Exception ex)
             {
-                logger.Error(string.Format("Obfuscation failure in {0}: {1}", Name, ex));
+                logger.Error(string.Format("Obfuscation failure in {0}: {1}", FriendlyName, ex));
                 return ObfuscationStatus.ObfuscationBroken;
             }
         }

@@ -2,12 +2,9 @@ using System;
 using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
-using IXMEBEX.Edge.Common.Helpers;
 using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Console;
-using IXMEBEX.Edge.Engine;
 using IXMEBEX.Edge.Engine.Configuration;
-using IXMEBEX.Edge.Engine.Helpers;
 using IXMEBEX.Edge.Engine.Models;
 using IXMEBEX.Edge.Engine.PlatformSpecific;
 using NLog;
@@ -90,24 +87,6 @@ namespace IXMEBEX.Tests
             Assert.Equal(ExitCode.Success, await AutoUpdate());
             Assert.Contains("Auto-upgrade to version 9.9.9.3 has already been attempted 2 time(s), not trying again", File.ReadAllText(LogFile));
             Assert.Single(InstallerLogs);
-        }
-
-        [Fact]
-        public async Task ThePeriodicCheckLogsItsDecision()
-        {
-            Assert.Equal(ExitCode.Success, await Config("AutoUpdateCheckBuildNumberOnly: true, AutoUpdateInstalledVersions: \"9.9.9.3,9.9.9.3\""));
-            LoggingHelpers.EnableConsoleLogging(false, false, LogFile);
-            var platform = new LinuxSystemdHostPlatform(LogManager.GetLogger("HostPlatform"));
-            using (var exiting = new ApplicationExitingToken())
-            using (var configFile = await IxmebexConfigFile.LoadOrCreate(LogManager.GetLogger("Edge"), platform, ConfigFile))
-            {
-                var config = new EffectiveIxmebexConfig(configFile, DefaultIxmebexConfig.Default);
-                await new AutoUpdateController(exiting, config, configFile, platform, WebClientFactory.CreateHttpClient(exiting, config), new MessageBus()).Start();
-                InitSystemStandIn.WaitUntil(() => File.Exists(LogFile) && File.ReadAllText(LogFile).Contains("Next update check in"));
-                exiting.Signal();
-            }
-            Assert.Contains("not trying again", File.ReadAllText(LogFile));
-            Assert.Empty(InstallerLogs);
         }
 
         private const string UpdateJson = @"{

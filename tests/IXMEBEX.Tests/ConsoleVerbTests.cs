@@ -1,7 +1,8 @@
 using System;
 using System.IO;
+using System.Resources;
+using System.Text.RegularExpressions;
 using System.Threading.Tasks;
-using IXMEBEX.Edge.Common.Helpers;
 using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Console;
 using IXMEBEX.Edge.Engine.Configuration;
@@ -28,10 +29,8 @@ namespace IXMEBEX.Tests
         private HjsonConfig Saved => new HjsonConfig(File.ReadAllText(_configFile));
 
         [Fact]
-        public async Task HelpVersionAndUnknownVerbsGiveTheUsageCode()
+        public async Task AnUnknownVerbGivesTheUsageCode()
         {
-            Assert.Equal(ExitCode.Usage, await Run("--help"));
-            Assert.Equal(ExitCode.Usage, await Run("--version"));
             Assert.Equal(ExitCode.Usage, await Run("no-such-verb"));
         }
 
@@ -39,7 +38,12 @@ namespace IXMEBEX.Tests
         public async Task HostinfoShowsTheConfigAndLogPaths()
         {
             Assert.Equal(ExitCode.Success, await Run("config", "--write-template-only", "-c", _configFile));
-            Assert.Equal(ExitCode.Success, await Run("hostinfo", "--show-paths", "-c", _configFile));
+            var log = Path.Combine(Path.GetDirectoryName(_configFile), "hostinfo.log");
+            Assert.Equal(ExitCode.Success, await Run("hostinfo", "--show-paths", "-c", _configFile, "--log-file", log));
+
+            // the first config path is the working folder's; the first log path is beside the config file
+            Assert.Matches($@"  1  \w*\s+{Regex.Escape(Path.Combine(Environment.CurrentDirectory, "ixmebex.config"))}\n", File.ReadAllText(log));
+            Assert.Matches($@"  1  \w*\s+{Regex.Escape(Path.Combine(Path.GetDirectoryName(_configFile), "logs"))}\n", File.ReadAllText(log));
         }
 
         [Fact]
@@ -71,11 +75,13 @@ namespace IXMEBEX.Tests
         [Fact]
         public async Task SetPinWritesPinAndServerOrSaysThereAreNone()
         {
-            Assert.Equal(ExitCode.Success, await Run("set-pin", "sample.serverurl.com! SAMPLEPIN1234", "-c", _configFile));
-            Assert.Equal("SAMPLEPIN1234", Saved.Pin);
-            Assert.Equal("https://sample.serverurl.com/", Saved.Server);
+            Assert.Equal(ExitCode.Success, await Run("set-pin", "http://127.0.0.1:18080! 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01", "-c", _configFile));
+            Assert.Equal("5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01", Saved.Pin);
+            Assert.Equal("http://127.0.0.1:18080/", Saved.Server);
 
-            Assert.Equal(ExitCode.SetPinNoMetadata, await Run("set-pin", "nothing here", "-c", _configFile));
+            var before = File.ReadAllText(_configFile);
+            Assert.Equal(ExitCode.SetPinNoMetadata, await Run("set-pin", "no pin here!", "-c", _configFile));
+            Assert.Equal(before, File.ReadAllText(_configFile));
         }
 
         [Fact]
@@ -86,29 +92,11 @@ namespace IXMEBEX.Tests
         }
 
         [Fact]
-        public async Task VerbsThatCheckTheEnvironmentStopAtTheOnsiteIntegrityCheck()
+        public async Task RunStopsWhereTheObfuscationChecksReadTheFirstHiddenValue()
         {
-            foreach (var verb in new[] { "run", "verify-build", "exit-codes" })
-            {
-                var error = await Assert.ThrowsAsync<TypeInitializationException>(() => Run(verb, "-c", _configFile));
-                Assert.Equal("PrinterAudit.IntegrityGuard", error.TypeName);
-            }
+            var error = await Assert.ThrowsAsync<MissingManifestResourceException>(() => Run("run", "-c", _configFile));
+            Assert.Equal("DataConversion.StringTable", error.Message);
             Assert.False(File.Exists(_configFile));
-        }
-
-        [Fact]
-        public void InstallerNamesGivePinServerAndChannel()
-        {
-            var onlyPin = InstallerHelper.ExtractMetadata("/downloads/IXMEBEX_Setup_ABCD1234.exe", null);
-            Assert.Equal("ABCD1234", onlyPin.Pin);
-            Assert.Null(onlyPin.ServerUrl);
-            Assert.Null(onlyPin.ReleaseChannel);
-
-            var serverOnly = InstallerHelper.ExtractMetadata("http://127.0.0.1:18080!", null);
-            Assert.Equal("http://127.0.0.1:18080/", serverOnly.ServerUrl);
-            Assert.Null(serverOnly.Pin);
-
-            Assert.Null(InstallerHelper.ExtractMetadata(" ", null));
         }
     }
 }

@@ -32,7 +32,7 @@ namespace IXMEBEX.Tests
         public string ServiceLog => Path.Combine(State, "dcapulse.log");
         public string Pid => File.Exists(Path.Combine(State, "dcapulse.pid")) ? File.ReadAllText(Path.Combine(State, "dcapulse.pid")).Trim() : null;
 
-        /// <summary>A unit whose command keeps running: the engine's own `run` stops at the onsite integrity check.</summary>
+        /// <summary>A unit whose command keeps running: the engine's own `run` stops at the environment check.</summary>
         public void WriteLongRunningUnit() => File.WriteAllText(UnitFile, "[Service]\nExecStart=/bin/sleep 300\n");
 
         public static void WaitUntil(Func<bool> condition)
@@ -62,10 +62,7 @@ namespace IXMEBEX.Tests
 
         public UpdateServerStandIn()
         {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            Port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
+            Port = FreePort();
             var exe = Path.Combine(Stubs, "UpdateServer", "bin", "Debug", "UpdateServer.exe");
             _process = Process.Start(new ProcessStartInfo("mono", $"\"{exe}\" {Port}") { UseShellExecute = false, RedirectStandardOutput = true });
             var listening = new ManualResetEventSlim();
@@ -77,6 +74,15 @@ namespace IXMEBEX.Tests
         public int Port { get; }
         public string UpdateUrl => $"http://127.0.0.1:{Port}/ixmebex-pulse/latest.json";
         public string InstallerUrl => $"http://127.0.0.1:{Port}/ixmebex-pulse/installer.sh";
+
+        public static int FreePort()
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            var port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            return port;
+        }
 
         public void Dispose()
         {

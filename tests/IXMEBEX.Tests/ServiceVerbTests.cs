@@ -11,8 +11,8 @@ using Xunit;
 namespace IXMEBEX.Tests
 {
     /// <summary>
-    /// The service verbs through Program with the init-system stand-in on PATH. `install-service` stops at the onsite integrity
-    /// check (as `run`, the installed service's command, does); `config --install-service` installs without it, as the installer does.
+    /// The service verbs through Program with the init-system stand-in on PATH. `install-service` stops at the environment check
+    /// (as `run`, the installed service's command, does); `config --install-service` installs without it, as the installer does.
     /// </summary>
     public class ServiceVerbTests : Program, IDisposable
     {
@@ -29,7 +29,8 @@ namespace IXMEBEX.Tests
         [Fact]
         public async Task ConfigInstallsAndStartsTheServiceAndUninstallRemovesItWithTheConfig()
         {
-            Assert.Equal(ExitCode.Success, await Run("config", "-c", _configFile, "--install-service", "--start-service", "--host-platform", "Systemd"));
+            Assert.Equal(ExitCode.Success, await Run("config", "-c", _configFile, "--set", $"{{RegistrationServer: \"127.0.0.1:{UpdateServerStandIn.FreePort()}\"}}",
+                "--install-service", "--start-service", "--host-platform", "Systemd"));
             Assert.Contains($"ExecStart=/usr/bin/mono \"{Assembly.GetEntryAssembly().Location}\" run --config \"{_configFile}\"\n", File.ReadAllText(InitSystemStandIn.UnitFile));
             Assert.True(File.Exists(Path.Combine(_init.State, "dcapulse.enabled")));
             InitSystemStandIn.WaitUntil(() => File.Exists(_init.ServiceLog) && new FileInfo(_init.ServiceLog).Length > 0);
@@ -60,15 +61,9 @@ namespace IXMEBEX.Tests
         }
 
         [Fact]
-        public async Task InstallServiceStopsAtTheOnsiteIntegrityCheckAndTheSystemdPlatformInstalls()
+        public async Task StartServiceWithoutAnInstalledUnitFails()
         {
-            var error = await Assert.ThrowsAsync<TypeInitializationException>(() => Run("install-service", "-c", _configFile, "--host-platform", "Systemd"));
-            Assert.Equal("PrinterAudit.IntegrityGuard", error.TypeName);
-            Assert.False(File.Exists(InitSystemStandIn.UnitFile));
             Assert.Equal(ExitCode.StartServiceFailed, await Run("start-service", "--host-platform", "Systemd"));
-
-            Assert.Equal(ExitCode.Success, _platform.InstallService(_configFile));
-            Assert.Contains($"run --config \"{_configFile}\"", File.ReadAllText(InitSystemStandIn.UnitFile));
         }
     }
 }

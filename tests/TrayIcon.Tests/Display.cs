@@ -25,6 +25,14 @@ namespace TrayIcon.Tests
             return (T)_ui.Invoke(func);
         }
 
+        public static Process Sh(string command) => Process.Start(new ProcessStartInfo("sh", $"-c \"{command}\"") { UseShellExecute = false });
+
+        public static void WaitUntil(Func<bool> condition)
+        {
+            for (var i = 0; i < 100 && !condition(); i++) Thread.Sleep(100);
+            Assert.True(condition());
+        }
+
         static void Ensure()
         {
             lock (Lock)
@@ -36,8 +44,8 @@ namespace TrayIcon.Tests
                     var number = 100 + Process.GetCurrentProcess().Id % 800;
                     // the Xvfb ends once this process has ended (ending it earlier would end this process through Xlib)
                     var pid = Process.GetCurrentProcess().Id;
-                    Process.Start(new ProcessStartInfo("sh", $"-c \"Xvfb :{number} -nolisten tcp -screen 0 800x600x24 >/dev/null 2>&1 & tail --pid={pid} -f /dev/null; kill $!\"") { UseShellExecute = false });
-                    for (var i = 0; i < 100 && !File.Exists($"/tmp/.X11-unix/X{number}"); i++) Thread.Sleep(100);
+                    Sh($"Xvfb :{number} -nolisten tcp -screen 0 800x600x24 >/dev/null 2>&1 & tail --pid={pid} -f /dev/null; kill $!");
+                    WaitUntil(() => File.Exists($"/tmp/.X11-unix/X{number}"));
                     Environment.SetEnvironmentVariable("DISPLAY", $":{number}");
                 }
 

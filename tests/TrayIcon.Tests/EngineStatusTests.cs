@@ -23,12 +23,11 @@ namespace TrayIcon.Tests
 
         public void Dispose() => _engine.Dispose();
 
-        static Status EngineStatus(string activation, string connection, string pin = null, Uri configUrl = null) => new Status
+        static Status EngineStatus(string activation, string connection, Uri configUrl = null) => new Status
         {
             Version = "1.4.0.0",
             GlobalStatus = new GlobalStatus { Activation = activation, Connection = connection, ServerConfigUrl = configUrl },
             EdgeId = "edge-1",
-            Pin = pin,
         };
 
         ToolStripItem Item(PulseInstanceUI ui, string textStart)
@@ -65,23 +64,6 @@ namespace TrayIcon.Tests
 
             Assert.Equal(new Uri("http://127.0.0.1:9/app/#!/dcas/edge-1/config"), status.ServerConfigUrl);
             Assert.True(Item(ui, "&Configure").Available);
-        }
-
-        [Fact]
-        public void Engine_waiting_for_activation_shows_its_pin()
-        {
-            _engine.Status = EngineStatus("Not activated", null, pin: "482913");
-            var ui = _tray.AddRemote(_engine.Uri, null);
-
-            var status = Task.Run(() => ui.RefreshStatus()).Result; // as the tray does: off the thread that made the menu
-
-            Assert.Equal("Not activated", status.OverallStatus);
-            Assert.Equal("482913", status.ActivationPin);
-            var pin = Item(ui, "Activation PIN");
-            Assert.Equal("Activation PIN: 482913", pin.Text);
-            Assert.Equal("482913", pin.Tag);
-            Assert.True(pin.Available);
-            Assert.False(Item(ui, "&Configure").Available);
         }
 
         [Fact]

@@ -23,16 +23,6 @@ namespace TrayIcon.Tests
         public void Dispose() => _engine.Dispose();
 
         [Fact]
-        public void Answering_engine_is_discovered_with_its_hostname_and_version()
-        {
-            var found = RemotePulseScanner.DiscoverPulseInstanceAsync(IPAddress.Loopback, _engine.Port).Result;
-
-            Assert.Equal(_engine.Uri, found.Uri);
-            Assert.Equal("engine-host", found.Hostname);
-            Assert.Equal("1.4.0.0", found.Version);
-        }
-
-        [Fact]
         public void Scan_reports_only_the_answering_address()
         {
             var found = new List<RemotePulseScanner.DiscoveredRemote>();
@@ -41,7 +31,8 @@ namespace TrayIcon.Tests
                 new[] { IPAddress.Parse("127.0.0.2"), IPAddress.Loopback }, CancellationToken.None,
                 remote => { lock (found) found.Add(remote); }, _engine.Port).Wait();
 
-            Assert.Equal("127.0.0.1", Assert.Single(found).Uri.Host);
+            Assert.Equal(_engine.Uri, Assert.Single(found).Uri);
+            Assert.Equal("engine-host", found[0].Hostname);
         }
     }
 }

@@ -10,7 +10,8 @@ using Xunit;
 
 namespace TrayIcon.Tests
 {
-    // The tray's block for an engine started as `run --local-web-port PORT`, with no hub to reach: it shows the engine's state and PIN.
+    // The tray's block for an engine started as `run --local-web-port PORT`, with no hub, registry or update server to reach (one free
+    // port where nothing answers): it shows the engine's state and PIN.
     public class RunningEngineTests
     {
         [Fact]
@@ -21,7 +22,9 @@ namespace TrayIcon.Tests
             var configFile = Path.Combine(folder, "ixmebex.config");
             File.WriteAllText(configFile, "Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nLogPath: \"" + Path.Combine(folder, "logs") + "\"\n");
             var port = FakeEngine.FreePort();
-            var options = new IxmebexConfig { ForceServer = $"http://127.0.0.1:{FakeEngine.FreePort()}/", AllowUnsecureHubConnections = true, LocalWebPort = port.ToString() };
+            var silent = FakeEngine.FreePort();
+            var options = new IxmebexConfig { ForceServer = $"http://127.0.0.1:{silent}/", AllowUnsecureHubConnections = true, LocalWebPort = port.ToString(),
+                RegistrationServer = $"127.0.0.1:{silent}", AutoUpdateUrl = $"http://127.0.0.1:{silent}/" };
             var engine = EdgeEngine.StartAsync(HostPlatformFactory.GetHostPlatform(), configFile, options).Result;
             engine.EnvironmentExitAction = code => { };
             try

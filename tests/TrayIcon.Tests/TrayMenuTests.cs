@@ -1,4 +1,5 @@
 using System;
+using System.IO;
 using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Forms;
@@ -11,13 +12,24 @@ namespace TrayIcon.Tests
     public class TrayMenuTests
     {
         [Fact]
-        public void Menu_holds_the_local_block_then_remotes_and_exit()
+        public void Menu_holds_the_local_block_then_remotes_and_exit_and_the_status_item_opens_the_engines_page()
         {
             var tray = Display.OnUiThread(() => new PulseTrayIcon(false, showIcon: false));
             var local = tray.AddLocal("IXMEBEXPulse");
             var uri = new Uri("http://127.0.0.1:9");
 
             var remote = tray.AddRemote(uri, "other");
+
+            // the status item opens the engine's page through xdg-open: a recording one first on PATH
+            var folder = Path.Combine(Path.GetTempPath(), "xdg-open-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            File.WriteAllText(Path.Combine(folder, "xdg-open"), $"#!/bin/sh\necho \"$1\" > {folder}/opened\n");
+            Display.Sh($"chmod +x {folder}/xdg-open").WaitForExit();
+            var path = Environment.GetEnvironmentVariable("PATH");
+            Environment.SetEnvironmentVariable("PATH", folder + ":" + path);
+            Display.OnUiThread(() => { remote.DropDownItems[0].PerformClick(); return 0; });
+            Environment.SetEnvironmentVariable("PATH", path);
+            Display.WaitUntil(() => File.Exists(Path.Combine(folder, "opened")) && File.ReadAllText(Path.Combine(folder, "opened")) == uri + "\n");
 
             var items = tray.TrayIcon.ContextMenuStrip.Items.Cast<ToolStripItem>().ToList();
             Assert.Equal(Application.ProductName, items[0].Text);

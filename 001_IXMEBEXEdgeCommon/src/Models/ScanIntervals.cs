@@ -19,31 +19,31 @@ namespace IXMEBEX.Edge.Common.Models
         /// (Default: 1hr) Errors are collected at this rate (in seconds). If this value is &lt; 0,
         /// errors are never collected.
         /// </summary>
-        Actinic = 1 << 8,
+        Errors = 1 << 8,
 
         /// <summary>
         /// (Default: 12hr) Supplies are collected at this rate (in seconds).
         /// If this value is &lt; 0, supplies are never collected.
         /// </summary>
-        StandardFull = 1 << 9,
+        Supplies = 1 << 9,
 
         /// <summary>
         /// (Default: 12hrs) Meters are collected at this rate (in seconds). If this value
         /// is &lt; 0, meters are never collected.
         /// </summary>
-        Standard = 1 << 10,
+        Meters = 1 << 10,
 
         /// <summary>
         /// (Default: 12hrs) Attributes are collected at this rate (in seconds). If this
         /// value is &lt; 0, attributes are never collected.
         /// </summary>
-        ObjectScan = 1 << 11,
+        Attributes = 1 << 11,
 
         /// <summary>
         /// (Default: 1hr) Legacy printers are collected at this rate (in seconds).
         /// If this value is &lt; 0, excluded from collection.
         /// </summary>
-        LegacyMFDMonitoring = 1 << 12,
+        Legacy = 1 << 12,
 
         /// <summary>
         /// (Default: 24hr/Off) Onsite printers are collected at this rate (in seconds). Notifier and
@@ -51,7 +51,15 @@ namespace IXMEBEX.Edge.Common.Models
         /// is triggered and forces an interface update. If this value is &lt;0,
         /// excluded from collection.
         /// </summary>
-        OnsiteScan = 1 << 13,
+        Onsite = 1 << 13,
+
+        // The same intervals under the names the scan time tracker and the JSON converter use.
+        Actinic = Errors,
+        StandardFull = Supplies,
+        Standard = Meters,
+        ObjectScan = Attributes,
+        LegacyMFDMonitoring = Legacy,
+        OnsiteScan = Onsite,
 
         ActScan = Actinic | Standard,
 

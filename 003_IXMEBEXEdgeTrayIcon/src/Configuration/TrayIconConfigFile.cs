@@ -3,7 +3,6 @@ using System.IO;
 using System.Text;
 using IXMEBEX.Edge.Common;
 using IXMEBEX.Edge.Common.Helpers;
-using IXMEBEX.Edge.Engine.Configuration;
 using Hjson;
 
 namespace IXMEBEX.Edge.TrayIcon.Configuration
@@ -81,7 +80,7 @@ namespace IXMEBEX.Edge.TrayIcon.Configuration
 
         public bool? RemoteEnabled
         {
-            get => ConfigJson.Qnb("RemoteEnabled");
+            get => ConfigJson.Qb("RemoteEnabled", false);
             set
             {
                 ConfigJson["RemoteEnabled"] = value.HasValue ? (JsonValue)value.Value : null;
