@@ -47,6 +47,7 @@ namespace IXMEBEX.Edge.Engine.Helpers
 
                 IntervalTimes = Enum.GetValues( typeof(ScanIntervals) )
                                     .Cast<ScanIntervals>()
+                                    .Distinct()
                                     .Select( intervalType =>
                                     {
                                         var scanStatus = device?.GetScanStatus().FirstOrDefault( x => x.ScanIntervalType == intervalType );
