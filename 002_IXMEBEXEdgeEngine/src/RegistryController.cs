@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Net;
-using System.Runtime.CompilerServices;
 using System.Threading.Tasks;
 using IXMEBEX.Edge.Common;
 using IXMEBEX.Edge.Common.Helpers;
@@ -13,8 +12,6 @@ using IXMEBEX.Edge.Engine.Helpers.Dns;
 using IXMEBEX.Edge.Engine.Models;
 using IXMEBEX.Edge.Engine.RegistryActions;
 using Nito.AsyncEx;
-
-[assembly: InternalsVisibleTo("IXMEBEXEdgeEngine.Tests")]
 
 namespace IXMEBEX.Edge.Engine
 {
@@ -61,7 +58,7 @@ namespace IXMEBEX.Edge.Engine
             return Task.FromResult(true);
         }
 
-        internal async Task RegistryTask()
+        private async Task RegistryTask()
         {
             await PublishDnsServers(GlobalStatus.NetworkInfo).ConfigureAwait(false);
             while (!ApplicationExiting.IsCancellationRequested)
@@ -92,7 +89,7 @@ namespace IXMEBEX.Edge.Engine
         }
 
         /// <summary>One question to the registry; gives the time until the next.</summary>
-        internal async Task<TimeSpan> RegistryRunOnce()
+        private async Task<TimeSpan> RegistryRunOnce()
         {
             DnsRegistryResponse response;
             try

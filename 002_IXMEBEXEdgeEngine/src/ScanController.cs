@@ -66,8 +66,6 @@ namespace IXMEBEX.Edge.Engine
 
         public TimeSpan GracePeriod => (Config.DisconnectedDeviceGracePeriod ?? DefaultIxmebexConfig.DisconnectedDeviceGracePeriod).Milliseconds();
 
-        public int ScansInProgress => _scansInProgress;
-
         protected void SetInstructions(DeviceScanInstructions instructions)
         {
             if (!Devices.TryGetByKeyOrIP(instructions.KeyOrIp, out var device))

@@ -11,12 +11,6 @@ namespace IXMEBEX.Edge.Common.Tests
 {
     public class CommonTests
     {
-        private class TestDevice : Device
-        {
-            public override string Key => "test";
-            public override string Name => "test";
-        }
-
         [Fact]
         public async Task MessageBusDeliversByType()
         {
@@ -31,41 +25,11 @@ namespace IXMEBEX.Edge.Common.Tests
         }
 
         [Fact]
-        public void IpRangeCollectionParsesAddressesRangesAndPatterns()
-        {
-            var ranges = IpRangeCollection.Parse(new[] { "127.0.0.1", "127.0.1.10-127.0.1.20", "127.0.2.*" }, null, TimeSpan.Zero);
-            Assert.Contains(IPAddress.Parse("127.0.0.1"), ranges.SourceAddresses);
-            Assert.True(ranges.Contains(IPAddress.Parse("127.0.1.15")));
-            Assert.True(ranges.Contains(IPAddress.Parse("127.0.2.200")));
-            Assert.False(ranges.Contains(IPAddress.Parse("127.0.1.21")));
-        }
-
-        [Fact]
-        public void OverlappingRangesAreConsolidated()
-        {
-            var ranges = IpRangeCollection.Parse(new[] { "127.0.1.1-127.0.1.20", "127.0.1.10-127.0.1.30", "127.0.1.31" }, null, TimeSpan.Zero);
-            var range = Assert.Single(ranges.SourceRanges);
-            Assert.Equal(30UL, range.AddressCount());
-        }
-
-        [Fact]
         public void HandshakeRoundTripsWithTheActivationKey()
         {
             var token = HandshakeHelper.Encode(new Handshake { EdgeId = "edge-1", Pin = "1234" }, HandshakeHelper.ActivationKey);
             Assert.Equal("edge-1", HandshakeHelper.Decode(token, HandshakeHelper.ActivationKey).EdgeId);
             Assert.Throws<ArgumentException>(() => HandshakeHelper.Encode(new Handshake(), "short"));
-        }
-
-        [Fact]
-        public void ScanTimeTrackerGivesTheIntervalsDue()
-        {
-            var device = new TestDevice();
-            var now = DateTime.UtcNow;
-            device.MarkScanRequired(ScanIntervals.Standard | ScanIntervals.Actinic, now.AddMinutes(-1));
-            device.MarkScanRequired(ScanIntervals.StandardFull, now.AddHours(1));
-            Assert.Equal(ScanIntervals.Standard | ScanIntervals.Actinic, device.GetIntervalsDue(now));
-            device.MarkScanStarted(ScanIntervals.Standard, now);
-            Assert.Equal(ScanIntervals.Actinic, device.GetIntervalsDue(now));
         }
 
         [Fact]

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.Diagnostics;
 using System.IO;
 using System.IO.Compression;
 using System.Linq;
@@ -20,27 +19,18 @@ namespace IXMEBEX.Edge.Engine.Tests
     /// <summary>Runs stubs/PrinterWeb/start.sh (the printer's web pages on 127.0.0.1:80, needs root) while the tests of its class run.</summary>
     public sealed class PrinterWebStandIn : IDisposable
     {
-        private readonly Process _process;
+        private readonly StandIn _process = new StandIn("PrinterWeb/start.sh", "", null);
 
         public PrinterWebStandIn()
         {
-            var dir = new DirectoryInfo(Path.GetDirectoryName(typeof(PrinterWebStandIn).Assembly.Location));
-            while (!File.Exists(Path.Combine(dir.FullName, "stubs", "PrinterWeb", "start.sh"))) dir = dir.Parent;
-            _process = Process.Start(new ProcessStartInfo("sh", $"\"{Path.Combine(dir.FullName, "stubs", "PrinterWeb", "start.sh")}\"")
-            { UseShellExecute = false, RedirectStandardError = true, RedirectStandardOutput = true });
-            _process.BeginErrorReadLine();
-            _process.BeginOutputReadLine();
-            for (var i = 0; i < 50; i++)
-                try { new System.Net.WebClient().DownloadString("http://127.0.0.1/"); return; }
-                catch (System.Net.WebException) { Thread.Sleep(200); }
-            throw new TimeoutException("printer web page stand-in did not start (stubs/PrinterWeb/start.sh needs root and python3)");
+            StandIn.Until(() =>
+            {
+                try { new System.Net.WebClient().DownloadString("http://127.0.0.1/"); return true; }
+                catch (System.Net.WebException) { return false; }
+            }, TimeSpan.FromSeconds(10), "the printer web page stand-in (stubs/PrinterWeb/start.sh needs root and python3)");
         }
 
-        public void Dispose()
-        {
-            try { _process.Kill(); } catch (InvalidOperationException) { }
-            _process.Dispose();
-        }
+        public void Dispose() => _process.Dispose();
     }
 
     /// <summary>The ad-hoc scan's mibwalk file and web crawl against the snmpd and printer web page stand-ins.</summary>
@@ -61,7 +51,7 @@ namespace IXMEBEX.Edge.Engine.Tests
         }
 
         [Fact]
-        public async Task WebCrawlStoresEachPageOnceWithLocalLinksAndAReadme()
+        public async Task WebCrawlStoresEachPageOnceWithLinksToTheArchivesPathsAndAReadme()
         {
             var zip = new MemoryStream();
             using (var archive = new ZipArchive(zip, ZipArchiveMode.Create, true))
@@ -75,15 +65,6 @@ namespace IXMEBEX.Edge.Engine.Tests
             Assert.DoesNotContain("TIMED OUT", files["127.0.0.1-Readme.md"]);
             Assert.Equal("PNG", files["127.0.0.1/logo.png"].Substring(1, 3));
             Assert.Contains("color: #036", files["127.0.0.1/style.css"]);
-        }
-
-        [Fact]
-        public async Task WebCrawlRewritesLinksToTheArchivesPaths()
-        {
-            var zip = new MemoryStream();
-            using (var archive = new ZipArchive(zip, ZipArchiveMode.Create, true))
-                await new WebCrawl(new Uri("http://127.0.0.1/")).RunAsync(archive, new CancellationTokenSource(60_000));
-            var files = Entries(zip.ToArray());
 
             var index = files["127.0.0.1/index.html"];
             Assert.Contains("href=\"../127.0.0.1/status.html\"", index);

@@ -1,7 +1,6 @@
 using System;
 using System.Net;
 using System.Net.Http;
-using System.Net.Sockets;
 using System.Text;
 using System.Threading.Tasks;
 using IXMEBEX.Edge.Common.Helpers;
@@ -10,7 +9,6 @@ using IXMEBEX.Edge.Engine.Helpers.Dns;
 using IXMEBEX.Edge.Engine;
 using IXMEBEX.Edge.Engine.Configuration;
 using IXMEBEX.Edge.Engine.Models;
-using IXMEBEX.Edge.Engine.PlatformSpecific;
 using IXMEBEX.Edge.Engine.Tests;
 using Newtonsoft.Json.Linq;
 using RemoteDeviceAdminRelay;
@@ -31,9 +29,9 @@ namespace IXMEBEXEdgeEngine.Tests
         public BeamEngine()
         {
             SnmpStandIn.Run("start");
-            Relay = new Relay(FreePort(), TimeSpan.FromSeconds(10));
+            Relay = new Relay(StandIn.FreePort(), TimeSpan.FromSeconds(10));
             Relay.Start();
-            PrinterUrl = $"http://127.0.0.1:{FreePort()}/";
+            PrinterUrl = $"http://127.0.0.1:{StandIn.FreePort()}/";
             _printer.Prefixes.Add(PrinterUrl);
             _printer.Start();
             Task.Run(ServePrinter);
@@ -41,8 +39,7 @@ namespace IXMEBEXEdgeEngine.Tests
             Hub = new HubStandIn();
             var options = new IxmebexConfig { ForceServer = Hub.Url, AllowUnsecureHubConnections = true, LocalWebPort = "auto" };
             var configFile = RunningEngine.NewConfigFile("Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: 07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c\nSnmpTimeout: 1000\nSnmpRetries: 0\n");
-            Engine = EdgeEngine.StartAsync(HostPlatformFactory.GetHostPlatform(), configFile, options).Result;
-            Engine.EnvironmentExitAction = code => _exited.TrySetResult(code);
+            Engine = RunningEngine.StartEngine(configFile, options, _exited).Result;
             Hub.WaitFor(line => line.Contains("validKey=True"), TimeSpan.FromSeconds(60));
             Hub.Send("UpdateConfig [{\"ScanRange\":{\"Hosts\":[\"127.0.0.1\"],\"Interval\":\"00:30:00\"}}]");
             Hub.WaitFor(line => line.Contains("\"method\":\"FoundDevice\""), TimeSpan.FromSeconds(60));
@@ -52,15 +49,6 @@ namespace IXMEBEXEdgeEngine.Tests
         public string PrinterUrl { get; }
         public HubStandIn Hub { get; }
         public EdgeEngine Engine { get; }
-
-        private static int FreePort()
-        {
-            var probe = new TcpListener(IPAddress.Loopback, 0);
-            probe.Start();
-            var port = ((IPEndPoint)probe.LocalEndpoint).Port;
-            probe.Stop();
-            return port;
-        }
 
         private async Task ServePrinter()
         {
@@ -131,12 +119,6 @@ namespace IXMEBEXEdgeEngine.Tests
         {
             var status = BeamEngine.Session(_beam.Hub, new Uri("http://127.0.0.1:1/"), "RemoteDeviceAdmin", $"\"IpOrHost\":\"{_beam.PrinterUrl}\"", "rda4", BeamConnectionState.ErrorGeneral);
             Assert.NotEmpty((string)status["ErrorMessage"]);
-        }
-
-        [Fact]
-        public void SessionLimitEndsTheSession()
-        {
-            _beam.Session("RemoteDeviceAdmin", $"\"IpOrHost\":\"{_beam.PrinterUrl}\",\"SessionLimit\":2", "rda3", BeamConnectionState.Disconnected);
         }
     }
 

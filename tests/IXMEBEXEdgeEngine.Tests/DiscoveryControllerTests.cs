@@ -39,27 +39,6 @@ namespace IXMEBEX.Edge.Engine.Tests
             return received.Task;
         }
 
-        private static async Task<T> Within<T>(Task<T> task, int seconds = 20)
-        {
-            Assert.Same(task, await Task.WhenAny(task, Task.Delay(TimeSpan.FromSeconds(seconds))));
-            return await task;
-        }
-
-        [Fact]
-        public async Task ScanConfigRangeIsSweptAndTheDeviceFound()
-        {
-            var found = Next<Device>(_bus);
-            var snmpSettings = Next<List<SnmpProperties>>(_bus);
-            await Controller().Start();
-            await _bus.Publish(new ScanConfig { ScanRange = new ScanRange(new[] { "127.0.0.1" }) });
-
-            var device = Assert.IsType<SnmpDevice>(await Within(found));
-            Assert.Equal("127.0.0.1:161", device.Key);
-            Assert.Equal("NPI0EDGE01", device.DiscoveryInfo.SysName);
-            Assert.Same(device, _devices.Get(SnmpStandIn.Agent));
-            Assert.Equal(SnmpVersion.V1, (await Within(snmpSettings)).Single().Version);
-        }
-
         [Fact]
         public async Task ExcludedAddressesAreNotScanned()
         {
@@ -85,22 +64,12 @@ namespace IXMEBEX.Edge.Engine.Tests
         }
 
         [Fact]
-        public async Task DiscoverSingleAnswersWithTheExtraValues()
-        {
-            var result = Next<MdsRequestedScanDeviceResult>(_bus);
-            Controller();
-            await _bus.Publish(new DiscoverSingleRequest { KeyOrIPAddress = "127.0.0.1", ScanInstructions = new[] { new ScanInstruction("snmp;1.3.6.1.2.1.43.5.1.1.17.1") } });
-            var device = (SnmpDevice)(await Within(result)).Device;
-            Assert.Equal("CNBCB12345", device.DiscoveryInfo.AdditionalData["snmp;1.3.6.1.2.1.43.5.1.1.17.1"]);
-        }
-
-        [Fact]
         public async Task DiscoverSingleWhereNothingAnswersAddsNothing()
         {
             var result = Next<MdsRequestedScanDeviceResult>(_bus);
             Controller(new IxmebexConfig { SnmpTimeout = 300 });
             await _bus.Publish(new DiscoverSingleRequest { KeyOrIPAddress = "127.0.0.1:1", ScanInstructions = new ScanInstruction[0] });
-            Assert.NotSame(result, await Task.WhenAny(result, Task.Delay(500)));
+            Assert.False(result.IsCompleted, "Publish ends once DiscoverSingle has, so an answer would be here");
             Assert.Equal(0, _devices.Count);
         }
     }

@@ -7,7 +7,7 @@ using Xunit;
 
 namespace IXMEBEX.Edge.Engine.Tests
 {
-    /// <summary>The real engine against the hub stand-in and the snmpd stand-in: discovery, scheduled scans, disconnect and removal.</summary>
+    /// <summary>The real engine against the hub stand-in and the snmpd stand-in: discovery, scheduled scans, disconnect and removal after the grace period.</summary>
     [Collection("snmpd")]
     public class DiscoveryEngineTests
     {
@@ -23,7 +23,7 @@ namespace IXMEBEX.Edge.Engine.Tests
             {
                 var engine = await RunningEngine.StartEngine(hub, RunningEngine.NewConfigFile(
                     "Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: 07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c\n" +
-                    "SnmpTimeout: 1000\nSnmpRetries: 0\nDisconnectedDeviceGracePeriod: 2000\n"), new TaskCompletionSource<ExitCode>());
+                    "SnmpTimeout: 1000\nSnmpRetries: 0\nDisconnectedDeviceGracePeriod: 4000\n"), new TaskCompletionSource<ExitCode>());
                 try
                 {
                     hub.WaitFor(line => line.Contains("validKey=True"), TimeSpan.FromSeconds(60));
@@ -38,8 +38,11 @@ namespace IXMEBEX.Edge.Engine.Tests
                     Assert.Equal("CNBCB12345", (string)WaitFor(hub, "MdsRequestedScanDeviceResult")["args"][0]["Snmp"]["AdditionalData"]["snmp;1.3.6.1.2.1.43.5.1.1.17.1"]);
 
                     SnmpStandIn.Run("stop");
-                    Assert.Equal("d1", (string)WaitFor(hub, "DeviceConnectionUpdated")["args"][0]);
-                    Assert.Equal("127.0.0.1:161", (string)WaitFor(hub, "DeviceRemoved")["args"][0]["Key"]);
+                    var disconnected = WaitFor(hub, "DeviceConnectionUpdated");
+                    Assert.Equal("d1", (string)disconnected["args"][0]);
+                    var removed = WaitFor(hub, "DeviceRemoved");
+                    Assert.Equal("127.0.0.1:161", (string)removed["args"][0]["Key"]);
+                    Assert.InRange((DateTime)removed["time"] - (DateTime)disconnected["time"], TimeSpan.FromSeconds(3.5), TimeSpan.FromSeconds(30));
                 }
                 finally
                 {

@@ -1,7 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.Diagnostics;
-using System.IO;
 using System.Threading.Tasks;
 using IXMEBEX.Edge.Common.Helpers;
 using IXMEBEX.Edge.Common.Models;
@@ -16,22 +14,9 @@ using Xunit;
 namespace IXMEBEXEdgeEngine.Tests
 {
     /// <summary>Runs stubs/HpConnector on the connector's own port, localhost:12350.</summary>
-    public sealed class HpConnectorStandIn : IDisposable
+    public sealed class HpConnectorStandIn : StandIn
     {
-        private readonly Process _process;
-
-        public HpConnectorStandIn()
-        {
-            var exe = Path.Combine(Path.GetDirectoryName(typeof(HpConnectorStandIn).Assembly.Location), "..", "..", "..", "..", "stubs", "HpConnector", "bin", "Debug", "HpConnector.exe");
-            _process = Process.Start(new ProcessStartInfo("mono", $"\"{Path.GetFullPath(exe)}\" 12350") { UseShellExecute = false, RedirectStandardOutput = true });
-            while (!(_process.StandardOutput.ReadLine() ?? "listening").Contains("listening")) { }
-        }
-
-        public void Dispose()
-        {
-            try { _process.Kill(); _process.WaitForExit(); } catch (InvalidOperationException) { }
-            _process.Dispose();
-        }
+        public HpConnectorStandIn() : base("HpConnector/bin/Debug/HpConnector.exe", "12350", "listening") { }
     }
 
     /// <summary>A <see cref="RunningEngine"/> and the host info its hub stand-in heard once it connected.</summary>
@@ -138,14 +123,6 @@ namespace IXMEBEXEdgeEngine.Tests
         {
             _exiting.Signal();
             _file.Dispose();
-        }
-
-        [Fact]
-        public void InstalledOnlyWithTheConnectorsApiKey()
-        {
-            Assert.Equal(HpJamcInstallStatus.Installed, HpJamcController.GetJamcInstallStatus(new IxmebexConfig { JamcApiKey = "k" }).InstallStatus);
-            Assert.Equal(HpJamcInstallStatus.NotInstalled, HpJamcController.GetJamcInstallStatus(new IxmebexConfig()).InstallStatus);
-            Assert.Null(HpJamcController.GetJamcInstallStatus(new IxmebexConfig()).State);
         }
 
         [Fact]

@@ -19,7 +19,7 @@ namespace IXMEBEXEdgeEngine.Tests
     public class RegistryActionsTests : IDisposable
     {
         readonly string _dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "registry-actions-" + Guid.NewGuid().ToString("N"))).FullName;
-        readonly int _port = RegistryTests.FreeUdpPort();
+        readonly int _port = StandIn.FreePort();
         readonly RestartRecorder _platform = new RestartRecorder();
         RegistryDnsServer _registry;
 
@@ -91,7 +91,7 @@ namespace IXMEBEXEdgeEngine.Tests
             Assert.Equal(new[] { "Acknowledged" }, StatusesOf("5"));
 
             using (await Engine.Start(_platform, ConfigPath, _port))
-                await RegistryTests.Until(() => StatusesOf("5").Length == 2);
+                StandIn.Until(() => StatusesOf("5").Length == 2, TimeSpan.FromSeconds(10), "the completed restart");
             Assert.Equal(new[] { "Acknowledged", "Completed" }, StatusesOf("5"));
             Assert.DoesNotContain("Restart[5]", File.ReadAllText(ConfigPath));
         }
@@ -130,7 +130,7 @@ namespace IXMEBEXEdgeEngine.Tests
             _registry = RegistryTests.StartRegistry(_dir, _port);
 
             using (await Engine.Start(_platform, ConfigPath, _port))
-                await RegistryTests.Until(() => _registry.Statuses.Count == 2);
+                StandIn.Until(() => _registry.Statuses.Count == 2, TimeSpan.FromSeconds(10), "both statuses");
             Assert.Equal(new[] { "Completed" }, StatusesOf("7"));
             Assert.Equal(new[] { "Error" }, StatusesOf("8"));
             Assert.Empty(new HjsonConfig(File.ReadAllText(ConfigPath)).RegistryPendingActions ?? "");

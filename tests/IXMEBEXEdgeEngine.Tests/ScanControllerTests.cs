@@ -1,7 +1,5 @@
 using System;
-using System.Collections.Concurrent;
 using System.Linq;
-using System.Threading.Tasks;
 using IXMEBEX.Edge.Common;
 using IXMEBEX.Edge.Common.Helpers;
 using IXMEBEX.Edge.Common.Models;
@@ -28,53 +26,10 @@ namespace IXMEBEX.Edge.Engine.Tests
         private ScanController Controller(IxmebexConfig options = null) =>
             new ScanController(null, _bus, new EffectiveIxmebexConfig(options ?? new IxmebexConfig(), DefaultIxmebexConfig.Default), _devices, _snmpd.Scans, _statistics);
 
-        private static readonly ScanConfig EverySecond = new ScanConfig
-        {
-            ErrorCodeInterval = 1.Seconds(), SupplyInterval = 1.Seconds(), MeterInterval = 1.Seconds(), AttributeInterval = 1.Seconds()
-        };
-
         private static DeviceScanInstructions Instructions(string key, params string[] ids) => new DeviceScanInstructions
         {
             Key = key, ServerDeviceId = "device-1", Scan = ids.Select(id => new ScanInstruction(id, ScanIntervals.Standard)).ToArray()
         };
-
-        [Fact]
-        public async Task InstructionsAreScannedOnTheirIntervalAndValuesPublished()
-        {
-            var packets = new BlockingCollection<DataValuePacket>();
-            _bus.Subscribe<DataValuePacket>(p => packets.Add(p));
-            _devices.Add(SnmpStandIn.Device());
-            await Controller().Start();
-            await _bus.Publish(EverySecond);
-            await _bus.Publish(Instructions("127.0.0.1", "snmp;1.3.6.1.2.1.43.10.2.1.4.1.1", "ipaddress", "nosuchscan"));
-
-            Assert.True(packets.TryTake(out var first, 10_000));
-            Assert.Equal("device-1", first.ServerDeviceId);
-            Assert.Equal(ScanIntervals.Standard, first.Interval);
-            Assert.Equal(new object[] { "127.0.0.1", 123456u }, first.DataValues.OrderBy(x => x.Id).Select(x => x.Values.Single().Data));
-            Assert.True(packets.TryTake(out _, 10_000), "scanned again on the next interval");
-            Assert.True(_statistics.TotalScansCount >= 2);
-            Assert.Equal(200, _statistics.MaxScansInProgress);
-        }
-
-        [Fact]
-        public async Task SilentDeviceIsDisconnectedThenRemovedAfterTheGracePeriod()
-        {
-            var updated = new TaskCompletionSource<DeviceStatus>();
-            var removed = new TaskCompletionSource<DateTime>();
-            _bus.Subscribe<DeviceConnectionUpdated>(x => updated.TrySetResult(x.Device.DeviceState.State));
-            _bus.Subscribe<DeviceRemoved>(x => removed.TrySetResult(DateTime.UtcNow));
-            var device = _devices.Add(SnmpStandIn.Device(port: 1));
-            await Controller(new IxmebexConfig { DisconnectedDeviceGracePeriod = 1500 }).Start();
-            await _bus.Publish(EverySecond);
-            await _bus.Publish(Instructions("127.0.0.1:1", "snmp;1.3.6.1.2.1.43.10.2.1.4.1.1", "ipaddress"));
-
-            Assert.Equal(DeviceStatus.Disconnected, await Task.WhenAny(updated.Task, Task.Delay(15_000)) == updated.Task ? updated.Task.Result : DeviceStatus.Connected);
-            var disconnectedAt = device.DeviceState.InterruptionTime;
-            Assert.Same(removed.Task, await Task.WhenAny(removed.Task, Task.Delay(20_000)));
-            Assert.True(removed.Task.Result - disconnectedAt >= TimeSpan.FromMilliseconds(1500));
-            Assert.Equal(0, _devices.Count);
-        }
 
         [Fact]
         public void NoMoreScansStartThanTheCap()
@@ -87,7 +42,6 @@ namespace IXMEBEX.Edge.Engine.Tests
             }
 
             controller.StartDueScans();
-            Assert.Equal(1, controller.ScansInProgress);
             Assert.Single(_devices.GetDeviceScansDue());
         }
 

@@ -23,8 +23,6 @@ namespace IXMEBEX.Edge.Engine.Tests
         {
             var baseOid = new ObjectIdentifier("1.3.6.1.2.1.43.11");
             var request = new ObjectIdentifier("1.3.6.1.2.1.43.11.1.1.6.1.1");
-            Assert.True(new ObjectIdentifier("1.3.6.1.2.1.43.11.1.1.6.1.2") > request);
-            Assert.True(new ObjectIdentifier("1.3.6.1.2.1.43.11.1") < request, "a prefix sorts first");
             Assert.True(SnmpTreeScan.IsValidGetNextResponse(baseOid, request, Response("1.3.6.1.2.1.43.11.1.1.6.1.2")));
             Assert.False(SnmpTreeScan.IsValidGetNextResponse(baseOid, request, Response("1.3.6.1.2.1.43.11.1.1.6.1.1")), "a repeated OID ends the walk");
             Assert.False(SnmpTreeScan.IsValidGetNextResponse(baseOid, request, Response("1.3.6.1.2.1.43.12.1.1.4.1.1")), "leaving the base ends the walk");

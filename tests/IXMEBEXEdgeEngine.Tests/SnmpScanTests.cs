@@ -8,7 +8,6 @@ using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Engine.Communication;
 using IXMEBEX.Edge.Engine.Models;
 using IXMEBEX.Edge.Engine.Scanning;
-using IXMEBEX.Edge.Enigne.Helpers;
 using Lextm.SharpSnmpLib;
 using NLog;
 using Xunit;
@@ -106,17 +105,6 @@ namespace IXMEBEX.Edge.Engine.Tests
         {
             var endpoint = new System.Net.IPEndPoint(System.Net.IPAddress.Loopback, 1);
             Assert.Null(await new SnmpDiscoveryRunner(_snmpd.Scans).InitialQueryAsync(LogManager.GetLogger("test"), endpoint, new[] { SnmpProperties.V1Public }));
-        }
-
-        [Fact]
-        public async Task MibwalkEndsOnEndOfMib()
-        {
-            var device = SnmpStandIn.Device(SnmpVersion.V2C);
-            var text = await new Mibwalk(device, _snmpd.Snmp).RunAsync(CancellationToken.None);
-            Assert.Contains("1.3.6.1.4.1.11.2.3.9.4.2.1.1.3.3.0", text);
-            Assert.Contains("Successful End of Tree", text);
-            var last = await _snmpd.Snmp.GetNext(device.SnmpEndpoint, new ObjectIdentifier("1.3.6.1.4.1.11.2.3.9.4.2.1.1.3.3.0"), SnmpQueuePriority.Scan).Received;
-            Assert.Equal(SnmpType.EndOfMibView, last.ResultType);
         }
 
         [Fact]

@@ -1,6 +1,3 @@
-using System;
-using System.Diagnostics;
-using System.IO;
 using System.Net;
 using IXMEBEX.Edge.Common.Communication;
 using IXMEBEX.Edge.Common.Models;
@@ -8,6 +5,7 @@ using IXMEBEX.Edge.Engine.Communication;
 using IXMEBEX.Edge.Engine.Configuration;
 using IXMEBEX.Edge.Engine.Models;
 using IXMEBEX.Edge.Engine.Scanning;
+using IXMEBEXEdgeEngine.Tests;
 using Xunit;
 
 namespace IXMEBEX.Edge.Engine.Tests
@@ -27,15 +25,13 @@ namespace IXMEBEX.Edge.Engine.Tests
         public AsyncSnmp Snmp { get; }
         public ScanRunnerFactory Scans { get; }
 
-        public static SnmpDevice Device(SnmpVersion version = SnmpVersion.V1, int port = 161) =>
+        public static SnmpDevice Device(int port = 161) =>
             new SnmpDevice(SnmpEndpoint.CreateFromProperties(new IPEndPoint(IPAddress.Loopback, port),
-                new SnmpProperties { Version = version, V1Community = "public" }));
+                new SnmpProperties { Version = SnmpVersion.V1, V1Community = "public" }));
 
         public static void Run(string verb)
         {
-            var dir = new DirectoryInfo(Path.GetDirectoryName(typeof(SnmpStandIn).Assembly.Location));
-            while (!File.Exists(Path.Combine(dir.FullName, "stubs", "snmpd", "start.sh"))) dir = dir.Parent;
-            using (var process = Process.Start(new ProcessStartInfo("sh", $"\"{Path.Combine(dir.FullName, "stubs", "snmpd", "start.sh")}\" {verb}") { UseShellExecute = false }))
+            using (var process = StandIn.Start("snmpd/start.sh", verb, null))
             {
                 process.WaitForExit();
                 Assert.True(verb != "start" || process.ExitCode == 0, "snmpd stand-in did not start (stubs/snmpd/start.sh needs root and the snmpd package)");

@@ -1,12 +1,10 @@
 using System;
 using System.Net;
 using System.Net.Http;
-using System.Net.Sockets;
 using System.Threading.Tasks;
 using IXMEBEX.Edge.Engine;
 using IXMEBEX.Edge.Engine.Configuration;
 using IXMEBEX.Edge.Engine.Models;
-using IXMEBEX.Edge.Engine.PlatformSpecific;
 
 namespace IXMEBEXEdgeEngine.Tests
 {
@@ -16,11 +14,10 @@ namespace IXMEBEXEdgeEngine.Tests
         public WebEngine()
         {
             Hub = new HubStandIn();
-            Port = FreePort();
+            Port = StandIn.FreePort();
             ConfigFile = RunningEngine.NewConfigFile("Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: " + SharedKey + "\n");
             var options = new IxmebexConfig { ForceServer = Hub.Url, AllowUnsecureHubConnections = true, LocalWebPort = Port.ToString() };
-            Engine = EdgeEngine.StartAsync(HostPlatformFactory.GetHostPlatform(), ConfigFile, options).Result;
-            Engine.EnvironmentExitAction = code => { };
+            Engine = RunningEngine.StartEngine(ConfigFile, options, new TaskCompletionSource<ExitCode>()).Result;
             Hub.WaitFor(line => line.Contains("validKey=True"), TimeSpan.FromSeconds(60));
         }
 
@@ -30,14 +27,6 @@ namespace IXMEBEXEdgeEngine.Tests
         public EdgeEngine Engine { get; }
         public int Port { get; }
         public string ConfigFile { get; }
-
-        public static int FreePort()
-        {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            try { return ((IPEndPoint)listener.LocalEndpoint).Port; }
-            finally { listener.Stop(); }
-        }
 
         /// <summary>GETs a path as the tray program (JSON) or a browser (HTML) asks for it.</summary>
         public async Task<(HttpStatusCode status, string type, string body)> Get(string path, bool json)

@@ -1,9 +1,6 @@
 using System;
-using System.Diagnostics;
 using System.IO;
 using System.Linq;
-using System.Net;
-using System.Net.Sockets;
 using System.Threading.Tasks;
 using IXMEBEX.Edge.Engine.Models;
 using IXMEBEX.Edge.Engine.Scanning.Workflow;
@@ -16,33 +13,21 @@ namespace IXMEBEX.Edge.Engine.Tests
     /// <summary>Runs stubs/WorkflowServer on a free local port with API key "test-key" and its own copy of devices.json.</summary>
     public sealed class WorkflowStandIn : IDisposable
     {
-        private readonly Process _process;
+        private readonly StandIn _process;
 
         public WorkflowStandIn()
         {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            Port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            var bin = Path.Combine(Path.GetDirectoryName(typeof(WorkflowStandIn).Assembly.Location), "..", "..", "..", "..", "stubs", "WorkflowServer");
+            Port = StandIn.FreePort();
             DataFile = Path.Combine(Path.GetTempPath(), "workflow-" + Guid.NewGuid().ToString("N") + ".json");
-            File.Copy(Path.Combine(bin, "devices.json"), DataFile);
-            _process = Process.Start(new ProcessStartInfo("mono", $"\"{Path.GetFullPath(Path.Combine(bin, "bin", "Debug", "WorkflowServer.exe"))}\" {Port} \"{DataFile}\" test-key")
-            { UseShellExecute = false });
-            for (var i = 0; i < 100; i++)
-                try { using (new TcpClient("127.0.0.1", Port)) return; }
-                catch (SocketException) { System.Threading.Thread.Sleep(100); }
+            File.Copy(Path.Combine(StandIn.Stubs, "WorkflowServer", "devices.json"), DataFile);
+            _process = new StandIn("WorkflowServer/bin/Debug/WorkflowServer.exe", $"{Port} \"{DataFile}\" test-key", "listening");
         }
 
         public int Port { get; }
         public string DataFile { get; }
         public string Url => $"http://127.0.0.1:{Port}/";
 
-        public void Dispose()
-        {
-            try { _process.Kill(); _process.WaitForExit(); } catch (InvalidOperationException) { }
-            _process.Dispose();
-        }
+        public void Dispose() => _process.Dispose();
     }
 
     public class WorkflowTests
@@ -77,8 +62,8 @@ namespace IXMEBEX.Edge.Engine.Tests
             using (var hub = new HubStandIn())
             {
                 var exited = new TaskCompletionSource<ExitCode>();
-                var engine = await RunningEngine.StartEngine(hub, RunningEngine.NewConfigFile(
-                    "Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: 07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c\n"), exited);
+                var configFile = RunningEngine.NewConfigFile("Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: 07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c\n");
+                var engine = await RunningEngine.StartEngine(hub, configFile, exited);
                 try
                 {
                     var key = $"127.0.0.1.{server.Port}.";
@@ -99,11 +84,11 @@ namespace IXMEBEX.Edge.Engine.Tests
 
                     hub.Send($"UpdateConfig [{{\"WorkflowEndpoints\":{{\"Hosts\":[{{\"Url\":\"{server.Url}\",\"ApiKey\":\"wrong-key\"}}],\"Interval\":\"00:04:00\"}}}}]");
                     WaitFor(hub, "DeviceRemoved", key + "101");
-                    await RunningEngine.WaitForLog("401 (Unauthorized)", TimeSpan.FromSeconds(30));
+                    RunningEngine.WaitForLog(configFile, "401 (Unauthorized)", TimeSpan.FromSeconds(30));
 
                     server.Dispose();
                     hub.Send($"UpdateConfig [{{\"WorkflowEndpoints\":{{\"Hosts\":[{{\"Url\":\"{server.Url}\",\"ApiKey\":\"test-key\"}}],\"Interval\":\"00:04:00\"}}}}]");
-                    await RunningEngine.WaitForLog("Workflow: Failed during discovery: Connection refused", TimeSpan.FromSeconds(30));
+                    RunningEngine.WaitForLog(configFile, "Workflow: Failed during discovery: Connection refused", TimeSpan.FromSeconds(30));
                     Assert.False(exited.Task.IsCompleted);
                 }
                 finally
