@@ -17,7 +17,6 @@ namespace Abot.Poco
         public int MaxPageSizeInBytes { get; set; }
         public int MaxCrawlDepth { get; set; } = 100;
         public int MaxLinksPerPage { get; set; }
-        public int CrawlTimeoutSeconds { get; set; }
         public string UserAgentString { get; set; } = "Mozilla/5.0 (compatible; abot)";
         public string RobotsDotTextUserAgentString { get; set; } = "abot";   // accepted; robots.txt is not read
         public bool IsRespectRobotsDotTextEnabled { get; set; }                // accepted; robots.txt is not read
@@ -39,9 +38,9 @@ namespace Abot.Poco
         public bool IsForcedLinkParsingEnabled { get; set; }
         public int MaxRetryCount { get; set; }
         public int MinRetryDelayInMilliseconds { get; set; }
-        public bool IsAlwaysLogin { get; set; }
-        public string LoginUser { get; set; }
-        public string LoginPassword { get; set; }
+        public bool IsAlwaysLogin { get; set; }     // accepted; the stand-in does not log in
+        public string LoginUser { get; set; }       // accepted; the stand-in does not log in
+        public string LoginPassword { get; set; }   // accepted; the stand-in does not log in
         public bool UseDefaultCredentials { get; set; }
         public int MinCrawlDelayPerDomainMilliSeconds { get; set; }
     }

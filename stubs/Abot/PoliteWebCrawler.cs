@@ -5,7 +5,6 @@ using System.Diagnostics;
 using System.Linq;
 using System.Net;
 using System.Net.Http;
-using System.Net.Http.Headers;
 using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
@@ -33,40 +32,31 @@ namespace Abot.Crawler
         public event EventHandler<PageCrawlDisallowedArgs> PageCrawlDisallowedAsync;
         public event EventHandler<PageLinksCrawlDisallowedArgs> PageLinksCrawlDisallowedAsync;
 
-        public PoliteWebCrawler() : this(null, null, null, null, null, null, null, null, null) { }
-
         public PoliteWebCrawler(CrawlConfiguration crawlConfiguration, ICrawlDecisionMaker crawlDecisionMaker,
             IThreadManager threadManager, IScheduler scheduler, IPageRequester pageRequester,
             IHyperLinkParser hyperLinkParser, IMemoryManager memoryManager, IDomainRateLimiter domainRateLimiter,
             IRobotsDotTextFinder robotsDotTextFinder)
         {
-            _config = crawlConfiguration ?? new CrawlConfiguration();
-            _linkParser = hyperLinkParser ?? new HapHyperLinkParser();
+            _config = crawlConfiguration;
+            _linkParser = hyperLinkParser;
         }
-
-        public CrawlContext CrawlBag { get; private set; }
 
         public void ShouldCrawlPage(Func<PageToCrawl, CrawlContext, CrawlDecision> decisionMaker) => _shouldCrawlPage = decisionMaker;
         public void ShouldCrawlPageLinks(Func<CrawledPage, CrawlContext, CrawlDecision> decisionMaker) => _shouldCrawlPageLinks = decisionMaker;
 
-        public CrawlResult Crawl(Uri uri) => Crawl(uri, null);
         public CrawlResult Crawl(Uri uri, CancellationTokenSource cancellationTokenSource) =>
             CrawlAsync(uri, cancellationTokenSource).GetAwaiter().GetResult();
-        public Task<CrawlResult> CrawlAsync(Uri uri) => CrawlAsync(uri, null);
 
-        public async Task<CrawlResult> CrawlAsync(Uri uri, CancellationTokenSource cancellationTokenSource)
+        private async Task<CrawlResult> CrawlAsync(Uri uri, CancellationTokenSource cancellationTokenSource)
         {
-            if (uri == null) throw new ArgumentNullException(nameof(uri));
             var context = new CrawlContext
             {
                 RootUri = uri, CrawlConfiguration = _config, CrawlStartDate = DateTime.Now,
-                CancellationTokenSource = cancellationTokenSource ?? new CancellationTokenSource()
+                CancellationTokenSource = cancellationTokenSource
             };
-            CrawlBag = context;
             var result = new CrawlResult { RootUri = uri, CrawlContext = context };
             var watch = Stopwatch.StartNew();
             var token = context.CancellationTokenSource.Token;
-            if (_config.CrawlTimeoutSeconds > 0) context.CancellationTokenSource.CancelAfter(TimeSpan.FromSeconds(_config.CrawlTimeoutSeconds));
             if (_config.HttpServicePointConnectionLimit > 0) ServicePointManager.DefaultConnectionLimit = _config.HttpServicePointConnectionLimit;
 
             var queue = new Queue<PageToCrawl>();
@@ -198,9 +188,6 @@ namespace Abot.Crawler
             if (!string.IsNullOrWhiteSpace(_config.UserAgentString))
                 client.DefaultRequestHeaders.TryAddWithoutValidation("User-Agent", _config.UserAgentString);
             client.DefaultRequestHeaders.TryAddWithoutValidation("Accept", "*/*");
-            if (_config.IsAlwaysLogin && !string.IsNullOrEmpty(_config.LoginUser))
-                client.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Basic",
-                    Convert.ToBase64String(Encoding.UTF8.GetBytes(_config.LoginUser + ":" + _config.LoginPassword)));
             return client;
         }
 

@@ -1,7 +1,7 @@
 // Stand-in for the Hjson library (namespace Hjson), which NuGet does not serve: reading and writing.
 // HjsonValue loads/parses Hjson (quoteless keys and strings, # // /* */ comments, ''' multi-line strings,
-// optional commas, optional root braces; JSON is a subset) and saves Hjson; with HjsonOptions.KeepWsc the
-// comments are read into WscJsonObject/WscJsonArray and written back beside their keys.
+// optional commas, optional root braces; JSON is a subset) and saves Hjson; with HjsonOptions.KeepWsc an
+// object's comments are read into WscJsonObject and written back beside their keys.
 // JsonValue.ToString(Stringify.Plain/Formatted) writes JSON through Newtonsoft.Json.
 using System;
 using System.Globalization;
@@ -24,11 +24,6 @@ namespace Hjson
 
     public static class HjsonValue
     {
-        public static JsonValue Load(string path, HjsonOptions options = null)
-        {
-            using (var reader = new StreamReader(path, Encoding.UTF8, true)) return Load(reader, options);
-        }
-
         public static JsonValue Load(Stream stream, HjsonOptions options = null)
         {
             using (var reader = new StreamReader(stream, Encoding.UTF8, true, 4096, true)) return Load(reader, options);
@@ -37,27 +32,14 @@ namespace Hjson
         public static JsonValue Load(TextReader reader, HjsonOptions options = null)
             => Parse(reader.ReadToEnd(), options);
 
-        public static JsonValue LoadWsc(TextReader reader) => Load(reader, new HjsonOptions { KeepWsc = true });
-
         public static JsonValue Parse(string text, HjsonOptions options = null)
             => new HjsonParser(text ?? throw new ArgumentNullException(nameof(text)), options?.KeepWsc ?? false).Root();
 
-        public static void Save(JsonValue value, string path, HjsonOptions options = null)
-            => File.WriteAllText(path, SaveAsString(value, options) + Environment.NewLine, new UTF8Encoding(false));
-
         public static void Save(JsonValue value, Stream stream, HjsonOptions options = null)
         {
-            using (var writer = new StreamWriter(stream, new UTF8Encoding(false), 4096, true)) Save(value, writer, options);
+            using (var writer = new StreamWriter(stream, new UTF8Encoding(false), 4096, true))
+                writer.Write(SaveAsString(value, options) + Environment.NewLine);
         }
-
-        public static void Save(JsonValue value, TextWriter writer, HjsonOptions options = null)
-        {
-            writer.Write(SaveAsString(value, options));
-            writer.Write(Environment.NewLine);
-            writer.Flush();
-        }
-
-        public static void SaveWsc(JsonValue value, TextWriter writer) => Save(value, writer, new HjsonOptions { KeepWsc = true });
 
         public static string SaveAsString(JsonValue value, HjsonOptions options = null)
             => HjsonWriter.Write(value, options ?? new HjsonOptions());
@@ -229,16 +211,13 @@ namespace Hjson
         private JsonArray Array()
         {
             _p++;
-            var array = _wsc ? new WscJsonArray() : new JsonArray();
-            int from = _p;
+            var array = new JsonArray();
             SkipWhite();
-            (array as WscJsonArray)?.Comments.Add(Comment(from, _p, -1));
             while (Cur != ']')
             {
                 if (AtEnd) throw Error("End of input while parsing an array (missing ']')");
                 array.Add(Value());
-                var comment = AfterItem();
-                (array as WscJsonArray)?.Comments.Add(comment);
+                AfterItem();
             }
             _p++;
             return array;
@@ -356,8 +335,8 @@ namespace Hjson
                 case null: _sb.Append(space).Append("null"); break;
                 case JsonObject obj: _sb.Append(space).Append('{'); ObjectBody(obj, indent, rootless: false); break;
                 case JsonArray array: _sb.Append(space).Append('['); ArrayBody(array, indent); break;
-                case JsonPrimitive p when p.ToValue() is string s: String(s, indent, afterKey, noQuoteless); break;
-                case JsonPrimitive p: _sb.Append(space).Append(Scalar(p.ToValue())); break;
+                case JsonPrimitive p when p.Value is string s: String(s, indent, afterKey, noQuoteless); break;
+                case JsonPrimitive p: _sb.Append(space).Append(Scalar(p.Value)); break;
             }
         }
 
@@ -396,16 +375,12 @@ namespace Hjson
 
         private void ArrayBody(JsonArray array, string indent)
         {
-            var comments = _wsc ? (array as WscJsonArray)?.Comments : null;
             string inner = indent + Indent;
-            string CommentAt(int i) => comments != null && i < comments.Count ? comments[i] : null;
-            if (array.Count == 0 && string.IsNullOrEmpty(CommentAt(0))) { _sb.Append(']'); return; }
-            Comment(CommentAt(0), inner, sameLine: true);
-            for (int i = 0; i < array.Count; i++)
+            if (array.Count == 0) { _sb.Append(']'); return; }
+            foreach (var item in array)
             {
                 _sb.Append(NL).Append(inner);
-                Value(array[i], inner, afterKey: false, noQuoteless: SameLineText(CommentAt(i + 1)));
-                Comment(CommentAt(i + 1), inner, sameLine: true);
+                Value(item, inner, afterKey: false, noQuoteless: false);
             }
             _sb.Append(NL).Append(indent).Append(']');
         }
@@ -503,7 +478,7 @@ namespace Hjson
                     writer.WriteEndArray();
                     break;
                 default:
-                    var v = value.ToValue();
+                    var v = ((JsonPrimitive)value).Value;
                     if (v is double d && (double.IsNaN(d) || double.IsInfinity(d))) writer.WriteNull();
                     else writer.WriteValue(v);
                     break;

@@ -1,7 +1,7 @@
 // Stand-in for the Hjson library (namespace Hjson), which NuGet does not serve: the value model.
 // JsonValue (null stands for JSON null), JsonPrimitive, JsonObject (keys keep their order), JsonArray,
-// and WscJsonObject / WscJsonArray, which also carry the whitespace and comments read with
-// HjsonOptions.KeepWsc. Plus the JsonUtil query helpers (Qb, Qi, Ql, Qd, Qs, Qstr, Qv, Qo, Qa).
+// and WscJsonObject, which also carries the whitespace and comments read with HjsonOptions.KeepWsc.
+// Plus the JsonUtil query helpers (Qb, Qi, Qd, Qs, Qstr).
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -36,9 +36,6 @@ namespace Hjson
 
         public virtual bool ContainsKey(string key) => throw new InvalidOperationException("This value is not an object.");
 
-        /// <summary>The contained primitive (string, bool, long, double, decimal) for a JsonPrimitive.</summary>
-        public virtual object ToValue() => this;
-
         public override string ToString() => ToString(Stringify.Hjson);
 
         public string ToString(Stringify format)
@@ -50,28 +47,12 @@ namespace Hjson
             }
         }
 
-        public void Save(TextWriter writer, Stringify format = Stringify.Plain) => writer.Write(ToString(format));
-
-        public void Save(Stream stream, Stringify format = Stringify.Plain)
-        {
-            using (var writer = new StreamWriter(stream, new UTF8Encoding(false), 4096, true)) Save(writer, format);
-        }
-
-        /// <summary>Parses JSON (any Hjson is accepted as well).</summary>
-        public static JsonValue Parse(string text) => HjsonValue.Parse(text);
-
         public static implicit operator JsonValue(bool value) => new JsonPrimitive(value);
         public static implicit operator JsonValue(int value) => new JsonPrimitive(value);
         public static implicit operator JsonValue(long value) => new JsonPrimitive(value);
         public static implicit operator JsonValue(double value) => new JsonPrimitive(value);
         public static implicit operator JsonValue(decimal value) => new JsonPrimitive(value);
         public static implicit operator JsonValue(string value) => value == null ? null : new JsonPrimitive(value);
-
-        public static implicit operator bool(JsonValue value) => value.Qb();
-        public static implicit operator int(JsonValue value) => value.Qi();
-        public static implicit operator long(JsonValue value) => value.Ql();
-        public static implicit operator double(JsonValue value) => value.Qd();
-        public static implicit operator string(JsonValue value) => value?.Qs();
     }
 
     public class JsonPrimitive : JsonValue
@@ -87,8 +68,6 @@ namespace Hjson
 
         public override JsonType JsonType
             => Value is string ? JsonType.String : Value is bool ? JsonType.Boolean : JsonType.Number;
-
-        public override object ToValue() => Value;
     }
 
     public class JsonObject : JsonValue, IDictionary<string, JsonValue>
@@ -221,12 +200,6 @@ namespace Hjson
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
-    /// <summary>An array read with its comments: Comments[0] before the first item, Comments[i + 1] after item i.</summary>
-    public class WscJsonArray : JsonArray
-    {
-        public List<string> Comments { get; } = new List<string>();
-    }
-
     /// <summary>Query helpers: typed reads of values and of an object's keys.</summary>
     public static class JsonUtil
     {
@@ -240,31 +213,15 @@ namespace Hjson
         }
 
         public static int Qi(this JsonValue value) => Convert.ToInt32(Primitive(value), CultureInfo.InvariantCulture);
-        public static long Ql(this JsonValue value) => Convert.ToInt64(Primitive(value), CultureInfo.InvariantCulture);
         public static double Qd(this JsonValue value) => Convert.ToDouble(Primitive(value), CultureInfo.InvariantCulture);
 
         /// <summary>The string of a string value, or the Hjson text of any other value.</summary>
         public static string Qs(this JsonValue value)
             => value == null ? null : value is JsonPrimitive p && p.Value is string s ? s : HjsonValue.SaveAsString(value);
 
-        public static JsonObject Qo(this JsonValue value) => (JsonObject)value;
-        public static JsonArray Qa(this JsonValue value) => (JsonArray)value;
-
         public static bool Qb(this JsonObject obj, string key, bool defaultValue = false)
             => obj.TryGetValue(key, out var v) && v != null ? v.Qb() : defaultValue;
-        public static int Qi(this JsonObject obj, string key, int defaultValue = 0)
-            => obj.TryGetValue(key, out var v) && v != null ? v.Qi() : defaultValue;
-        public static long Ql(this JsonObject obj, string key, long defaultValue = 0)
-            => obj.TryGetValue(key, out var v) && v != null ? v.Ql() : defaultValue;
-        public static double Qd(this JsonObject obj, string key, double defaultValue = 0)
-            => obj.TryGetValue(key, out var v) && v != null ? v.Qd() : defaultValue;
-        public static string Qs(this JsonObject obj, string key, string defaultValue = null)
-            => obj.TryGetValue(key, out var v) && v != null ? v.Qs() : defaultValue;
         public static string Qstr(this JsonObject obj, string key, string defaultValue = "")
             => obj.TryGetValue(key, out var v) && v != null ? v.Qs() : defaultValue;
-        public static JsonValue Qv(this JsonObject obj, string key)
-            => obj.TryGetValue(key, out var v) ? v : null;
-        public static JsonObject Qo(this JsonObject obj, string key) => (JsonObject)obj.Qv(key);
-        public static JsonArray Qa(this JsonObject obj, string key) => (JsonArray)obj.Qv(key);
     }
 }

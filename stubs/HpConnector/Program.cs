@@ -5,12 +5,8 @@
  *   POST /api/settings/isv      body RegistrationRequest (camelCase: registrationKey, isvApiKey, useProxy, proxyHost, ...)
  *                               -> 200 {"ApiKey":"<new key>"} (RegistrationResponse); 400 if the registration key
  *                                  was already used or is missing (the client turns 400 into ArgumentException).
- *   GET  /api/settings/isv      -> the last registration request as received (for tests to inspect).
- *   GET  /api/UpgradeVersions   needs header X-API-KEY = an issued ApiKey, else 401; -> JSON array of versions (read as a string).
- *   GET  /api/state             -> the current HpJamcState object (no auth, as the client sends none of its own).
- *   PUT|POST /api/state         body: a JSON object; it replaces the state returned by GET (a test sets it this way).
- * The default state has the members of HpJamcState (007_IXMEBEXEdgeCommon/src/Models/HpJamcState.cs):
- *   {"State":"Running","Registered":false|true,"Version":"..."} ("Registered" follows registrations until a state is set).
+ *   GET  /api/state             -> the connector's HpJamcState (007_IXMEBEXEdgeCommon/src/Models/HpJamcState.cs):
+ *                                  {"State":"Running","Registered":true once a registration succeeded,"Version":"..."}.
  * Usage: HpConnector.exe [port=12350]
  */
 using System;
@@ -28,9 +24,6 @@ namespace HpConnector
         const string Version = "1.0.0.0";
         static readonly object Lock = new object();
         static readonly HashSet<string> UsedRegistrationKeys = new HashSet<string>();
-        static readonly HashSet<string> IssuedApiKeys = new HashSet<string>();
-        static JObject _lastRegistration;
-        static JObject _state; // null until a state is given
 
         public static int Main(string[] args)
         {
@@ -89,43 +82,17 @@ namespace HpConnector
                         else
                         {
                             UsedRegistrationKeys.Add(key);
-                            _lastRegistration = reg;
-                            string apiKey = Guid.NewGuid().ToString("N");
-                            IssuedApiKeys.Add(apiKey);
-                            body = new JObject { ["ApiKey"] = apiKey }.ToString(Formatting.None);
-                        }
-                    }
-                    else if (path == "/api/settings/isv" && method == "GET")
-                    {
-                        body = (_lastRegistration ?? new JObject()).ToString(Formatting.None);
-                    }
-                    else if (path == "/api/upgradeversions" && method == "GET")
-                    {
-                        string k = req.Headers["X-API-KEY"];
-                        if (k == null || !IssuedApiKeys.Contains(k))
-                        {
-                            status = 401;
-                            body = "{\"Message\":\"Invalid or missing X-API-KEY\"}";
-                        }
-                        else
-                        {
-                            body = new JArray(Version, "1.1.0.0").ToString(Formatting.None);
+                            body = new JObject { ["ApiKey"] = Guid.NewGuid().ToString("N") }.ToString(Formatting.None);
                         }
                     }
                     else if (path == "/api/state" && method == "GET")
                     {
-                        var s = _state ?? new JObject
+                        body = new JObject
                         {
                             ["State"] = "Running",
-                            ["Registered"] = IssuedApiKeys.Count > 0,
+                            ["Registered"] = UsedRegistrationKeys.Count > 0,
                             ["Version"] = Version
-                        };
-                        body = s.ToString(Formatting.None);
-                    }
-                    else if (path == "/api/state" && (method == "PUT" || method == "POST"))
-                    {
-                        _state = JObject.Parse(input);
-                        body = _state.ToString(Formatting.None);
+                        }.ToString(Formatting.None);
                     }
                     else
                     {

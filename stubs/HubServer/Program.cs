@@ -1,11 +1,12 @@
 // Stand-in for the IXMEBEX hub server: a minimal ASP.NET SignalR 2 server (JSON protocol, long-polling and
 // serverSentEvents transports) on System.Net.HttpListener, bound to 127.0.0.1 only, plain http.
 //   usage: mono HubServer.exe [port=18080] [uploadDir=./uploads]
-// Endpoints (under /dcahub, /dcahub/signalr or /signalr): negotiate, connect, reconnect, start, send, poll, abort, ping;
-// POST /dcahub/logupload and /dcahub/fileupload save the uploaded file into uploadDir.
+// Endpoints (under /dcahub/signalr): negotiate, connect, reconnect, start, send, poll, abort, ping;
+// POST /dcahub/logupload and /dcahub/fileupload save the uploaded file into uploadDir; GET /config is a plain page
+// listing the connected clients.
 // Hub "IxmebexHub": every client invocation is logged as one JSON line on stdout and acknowledged with {"I":id,"R":...};
-// "Handshake" is answered with a HandshakeResponse (result and "HandshakeResponse" client call), with a fresh
-// 40-hex-char SharedKey when the request carries a Pin and no valid shared key yet.
+// "Handshake" is answered with a HandshakeResponse (result and "HandshakeResponse" client call) whose ConfigUrl is
+// this server's /config, with a fresh 40-hex-char SharedKey when the request carries a Pin and no valid shared key yet.
 // Each stdin line "METHOD JSON-ARGS-ARRAY" (e.g. LogMessage ["hello"]) is sent to every connected client.
 using System;
 using System.Collections.Concurrent;
@@ -70,6 +71,7 @@ namespace HubServer
         static readonly ConcurrentDictionary<string, bool> IssuedKeys = new ConcurrentDictionary<string, bool>();
         static readonly object OutLock = new object();
         static string UploadDir;
+        static string ConfigUrl;
 
         static int Main(string[] args)
         {
@@ -79,6 +81,7 @@ namespace HubServer
             ThreadPool.SetMinThreads(64, 64);
             var listener = new HttpListener();
             listener.Prefixes.Add($"http://127.0.0.1:{port}/");
+            ConfigUrl = $"http://127.0.0.1:{port}/config";
             listener.Start();
             Log($"HubServer listening on http://127.0.0.1:{port}/dcahub, uploads -> {UploadDir}");
             new Thread(StdinLoop) { IsBackground = true }.Start();
@@ -139,12 +142,17 @@ namespace HubServer
             var res = ctx.Response;
             try
             {
-                var segs = req.Url.AbsolutePath.Trim('/').Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries);
-                var first = segs.Length > 0 ? segs[0].ToLowerInvariant() : "";
-                var action = segs.Length > 0 ? segs[segs.Length - 1].ToLowerInvariant() : "";
+                var path = req.Url.AbsolutePath.TrimEnd('/').ToLowerInvariant();
                 Log($"{req.HttpMethod} {req.Url.PathAndQuery}");
-                if (first != "dcahub" && first != "signalr" && action != "logupload" && action != "fileupload")
-                { Reply(res, 404, "{\"Error\":\"not found\"}"); return; }
+                if (path == "/config")
+                {
+                    var clients = string.Concat(Conns.Values.Where(c => !c.Closed).Select(c => $"<li>{c.Id} ({c.Transport})</li>"));
+                    Reply(res, 200, $"<!DOCTYPE html><html><head><title>Hub stand-in configuration</title></head><body><h1>Hub stand-in configuration</h1><p>Connected clients:</p><ul>{clients}</ul></body></html>", "text/html; charset=UTF-8");
+                    return;
+                }
+                var action = path.StartsWith("/dcahub/signalr/") ? path.Substring("/dcahub/signalr/".Length)
+                    : path == "/dcahub/logupload" || path == "/dcahub/fileupload" ? path.Substring("/dcahub/".Length) : null;
+                if (action == null) { Reply(res, 404, "{\"Error\":\"not found\"}"); return; }
                 var q = req.QueryString;
                 var transport = q["transport"] ?? "";
                 Conn conn = null;
@@ -159,7 +167,7 @@ namespace HubServer
                             Conns[tok] = new Conn { Id = id, Token = tok };
                             Reply(res, 200, new JObject
                             {
-                                ["Url"] = "/" + string.Join("/", segs.Take(segs.Length - 1)), ["ConnectionToken"] = tok, ["ConnectionId"] = id,
+                                ["Url"] = "/dcahub/signalr", ["ConnectionToken"] = tok, ["ConnectionId"] = id,
                                 ["KeepAliveTimeout"] = 20.0, ["DisconnectTimeout"] = 30.0, ["ConnectionTimeout"] = 110.0,
                                 ["TryWebSockets"] = false, ["ProtocolVersion"] = q["clientProtocol"] ?? "1.5",
                                 ["TransportConnectTimeout"] = 5.0, ["LongPollDelay"] = 0.0
@@ -217,11 +225,11 @@ namespace HubServer
             }
         }
 
-        static void Reply(HttpListenerResponse res, int status, string body)
+        static void Reply(HttpListenerResponse res, int status, string body, string contentType = "application/json; charset=UTF-8")
         {
             var bytes = Encoding.UTF8.GetBytes(body);
             res.StatusCode = status;
-            res.ContentType = "application/json; charset=UTF-8";
+            res.ContentType = contentType;
             res.Headers["Cache-Control"] = "no-cache";
             res.ContentLength64 = bytes.Length;
             res.OutputStream.Write(bytes, 0, bytes.Length);
@@ -273,19 +281,13 @@ namespace HubServer
         }
 
         // Engine form: Handshake(bool activationRequired, string jwt) - JWT (HS384) signed with the shared key, or with the
-        // default key when activating. Also accepts a plain object argument carrying Pin / SharedKey.
+        // default key when activating.
         static JObject Handshake(JArray a)
         {
             string pin = null; bool validKey = false;
             foreach (var arg in a)
             {
-                if (arg is JObject o)
-                {
-                    pin = pin ?? (string)(o.GetValue("Pin", StringComparison.OrdinalIgnoreCase));
-                    var k = (string)o.GetValue("SharedKey", StringComparison.OrdinalIgnoreCase);
-                    validKey |= !string.IsNullOrEmpty(k) && IssuedKeys.ContainsKey(k);
-                }
-                else if (arg.Type == JTokenType.String && ((string)arg).Count(ch => ch == '.') == 2)
+                if (arg.Type == JTokenType.String && ((string)arg).Count(ch => ch == '.') == 2)
                 {
                     var parts = ((string)arg).Split('.');
                     try
@@ -311,7 +313,7 @@ namespace HubServer
             return new JObject
             {
                 ["HubVersion"] = "2.4.2-stub", ["ErrorMessage"] = null, ["SharedKey"] = sharedKey,
-                ["ConfigUrl"] = null, ["DisconnectReason"] = null, ["Successful"] = true
+                ["ConfigUrl"] = ConfigUrl, ["DisconnectReason"] = null, ["Successful"] = true
             };
         }
 

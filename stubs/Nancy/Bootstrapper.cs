@@ -26,33 +26,22 @@ namespace Nancy.Bootstrapper
     {
         internal readonly List<Action<NancyContext>> Items = new List<Action<NancyContext>>();
         public void AddItemToEndOfPipeline(Action<NancyContext> item) => Items.Add(item);
-        public void AddItemToStartOfPipeline(Action<NancyContext> item) => Items.Insert(0, item);
-    }
-
-    public class BeforePipeline
-    {
-        internal readonly List<Func<NancyContext, Response>> Items = new List<Func<NancyContext, Response>>();
-        public void AddItemToEndOfPipeline(Func<NancyContext, Response> item) => Items.Add(item);
-        public void AddItemToStartOfPipeline(Func<NancyContext, Response> item) => Items.Insert(0, item);
     }
 
     public class ErrorPipeline
     {
         internal readonly List<Func<NancyContext, Exception, dynamic>> Items = new List<Func<NancyContext, Exception, dynamic>>();
         public void AddItemToEndOfPipeline(Func<NancyContext, Exception, dynamic> item) => Items.Add(item);
-        public void AddItemToStartOfPipeline(Func<NancyContext, Exception, dynamic> item) => Items.Insert(0, item);
     }
 
     public interface IPipelines
     {
-        BeforePipeline BeforeRequest { get; }
         AfterPipeline AfterRequest { get; }
         ErrorPipeline OnError { get; }
     }
 
     public class Pipelines : IPipelines
     {
-        public BeforePipeline BeforeRequest { get; } = new BeforePipeline();
         public AfterPipeline AfterRequest { get; } = new AfterPipeline();
         public ErrorPipeline OnError { get; } = new ErrorPipeline();
     }
@@ -66,9 +55,9 @@ namespace Nancy.Bootstrapper
 
         public static NancyInternalConfiguration Default => new NancyInternalConfiguration
         {
-            Serializers = new List<Type> { typeof(JsonNetSerializer), typeof(DefaultJsonSerializer) },
-            ResponseProcessors = new List<Type> { typeof(ResponseProcessor), typeof(ViewProcessor), typeof(JsonProcessor), typeof(XmlProcessor) },
-            ViewLocationProvider = typeof(FileSystemViewLocationProvider),
+            Serializers = new List<Type> { typeof(JsonNetSerializer) },
+            ResponseProcessors = new List<Type> { typeof(ResponseProcessor), typeof(ViewProcessor), typeof(JsonProcessor) },
+            ViewLocationProvider = typeof(ResourceViewLocationProvider),
         };
 
         public static NancyInternalConfiguration WithOverrides(Action<NancyInternalConfiguration> overrides)
@@ -112,16 +101,12 @@ namespace Nancy
         private DefaultResponseNegotiator _negotiator;
         private readonly object _lock = new object();
 
-        public TinyIoCContainer ApplicationContainer => _container;
-
         protected virtual NancyInternalConfiguration InternalConfiguration => NancyInternalConfiguration.Default;
         protected virtual byte[] FavIcon => null;
-        protected virtual string RootPath => AppDomain.CurrentDomain.BaseDirectory;
 
         protected virtual void ConfigureApplicationContainer(TinyIoCContainer container) { }
         protected virtual void ConfigureConventions(NancyConventions nancyConventions) { }
         protected virtual void ApplicationStartup(TinyIoCContainer container, IPipelines pipelines) { }
-        protected virtual void RequestStartup(TinyIoCContainer container, IPipelines pipelines, NancyContext context) { }
 
         public void Initialise()
         {
@@ -139,10 +124,7 @@ namespace Nancy
             var serializers = serializerTypes.Select(t => (ISerializer)_container.Construct(t, new HashSet<Type>())).ToArray();
             _container.Register(typeof(IEnumerable<ISerializer>), serializers);
 
-            var locationType = config.ViewLocationProvider ?? typeof(FileSystemViewLocationProvider);
-            var locator = (IViewLocationProvider)Activator.CreateInstance(locationType);
-            locator.RootPath = RootPath;
-            _container.Register(typeof(IViewLocationProvider), locator);
+            var locator = (IViewLocationProvider)Activator.CreateInstance(config.ViewLocationProvider);
             var renderer = new DefaultViewRenderer(locator);
             _container.Register(typeof(IViewRenderer), renderer);
 
@@ -151,11 +133,8 @@ namespace Nancy
             _container.Register(typeof(IEnumerable<IResponseProcessor>), processors);
 
             ConfigureConventions(_conventions);
-            _container.Register(typeof(NancyConventions), _conventions);
             _container.Register(typeof(AcceptHeaderCoercionConventions), _conventions.AcceptHeaderCoercionConventions);
-            _container.Register(typeof(StaticContentsConventions), _conventions.StaticContentsConventions);
             _negotiator = new DefaultResponseNegotiator(processors, _conventions.AcceptHeaderCoercionConventions);
-            _container.Register(typeof(IResponseNegotiator), _negotiator);
 
             ApplicationStartup(_container, _pipelines);
         }
@@ -182,9 +161,7 @@ namespace Nancy
             EnsureModules();
             try
             {
-                RequestStartup(_container, _pipelines, context);
-                context.Response = _pipelines.BeforeRequest.Items.Select(item => item(context)).FirstOrDefault(r => r != null)
-                                   ?? Dispatch(context);
+                context.Response = Dispatch(context);
             }
             catch (Exception ex)
             {
@@ -220,7 +197,7 @@ namespace Nancy
 
             foreach (var convention in _conventions.StaticContentsConventions)
             {
-                var staticResponse = convention(context, RootPath);
+                var staticResponse = convention(context, AppDomain.CurrentDomain.BaseDirectory);
                 if (staticResponse != null) return staticResponse;
             }
 

@@ -1,5 +1,5 @@
 // Stand-in for Nancy 1.x: the core request/response model (NancyContext, Request, Response,
-// HttpStatusCode, DynamicDictionary), NancyModule with its route indexers, and ISerializer.
+// HttpStatusCode, DynamicDictionary), NancyModule with its Get route indexer, and ISerializer.
 using System;
 using System.Collections.Generic;
 using System.Dynamic;
@@ -33,29 +33,11 @@ namespace Nancy
             set => _values[name] = value;
         }
 
-        public IEnumerable<string> Keys => _values.Keys;
-        public int Count => _values.Count;
-        public bool ContainsKey(string name) => _values.ContainsKey(name);
-
         public override bool TryGetMember(GetMemberBinder binder, out object result)
         {
             _values.TryGetValue(binder.Name, out result);
             return true;
         }
-
-        public override bool TrySetMember(SetMemberBinder binder, object value)
-        {
-            _values[binder.Name] = value;
-            return true;
-        }
-
-        public override bool TryGetIndex(GetIndexBinder binder, object[] indexes, out object result)
-        {
-            result = indexes.Length == 1 && indexes[0] is string s ? this[s] : null;
-            return true;
-        }
-
-        public override IEnumerable<string> GetDynamicMemberNames() => _values.Keys;
 
         public static DynamicDictionary FromQueryString(string query)
         {
@@ -76,33 +58,27 @@ namespace Nancy
         public string Scheme { get; set; } = "http";
         public string HostName { get; set; } = "";
         public int? Port { get; set; }
-        public string BasePath { get; set; } = "";
         public string Path { get; set; } = "/";
         public string Query { get; set; } = "";
 
         public override string ToString()
-            => $"{Scheme}://{HostName}{(Port.HasValue ? ":" + Port : "")}{BasePath}{Path}{Query}";
+            => $"{Scheme}://{HostName}{(Port.HasValue ? ":" + Port : "")}{Path}{Query}";
     }
 
     public class Request
     {
-        public Request(string method, Url url, Stream body = null, IDictionary<string, IEnumerable<string>> headers = null, string userHostAddress = null)
+        public Request(string method, Url url, IDictionary<string, IEnumerable<string>> headers)
         {
             Method = method;
             Url = url;
-            Body = body ?? Stream.Null;
-            Headers = headers ?? new Dictionary<string, IEnumerable<string>>(StringComparer.OrdinalIgnoreCase);
-            UserHostAddress = userHostAddress;
+            Headers = headers;
             Query = DynamicDictionary.FromQueryString(url.Query);
         }
 
         public string Method { get; }
         public Url Url { get; }
-        public string Path => Url.Path;
-        public dynamic Query { get; set; }
-        public Stream Body { get; }
+        public dynamic Query { get; }
         public IDictionary<string, IEnumerable<string>> Headers { get; }
-        public string UserHostAddress { get; }
 
         /// <summary>Accept header as (media range, quality) pairs, best first.</summary>
         public IEnumerable<Tuple<string, decimal>> Accept
@@ -146,10 +122,8 @@ namespace Nancy
         public string ContentType { get; set; }
         public Action<Stream> Contents { get; set; }
         public IDictionary<string, string> Headers { get; set; }
-        public string ReasonPhrase { get; set; }
 
         public static implicit operator Response(HttpStatusCode statusCode) => new Response { StatusCode = statusCode };
-        public static implicit operator Response(string contents) => new TextResponse(contents);
 
         public virtual void Dispose() { }
     }
@@ -167,10 +141,8 @@ namespace Nancy
 
     public class NancyContext : IDisposable
     {
-        public NancyContext() { }
         public Request Request { get; set; }
         public Response Response { get; set; }
-        public IDictionary<string, object> Items { get; } = new Dictionary<string, object>();
         public NegotiationContext NegotiationContext { get; set; } = new NegotiationContext();
         public void Dispose() { }
     }
@@ -178,7 +150,6 @@ namespace Nancy
     public interface ISerializer
     {
         bool CanSerialize(string contentType);
-        IEnumerable<string> Extensions { get; }
         void Serialize<TModel>(string contentType, TModel model, Stream outputStream);
     }
 
@@ -226,22 +197,11 @@ namespace Nancy
     {
         private readonly List<Route> _routes = new List<Route>();
 
-        protected NancyModule() : this("") { }
-
-        protected NancyModule(string modulePath)
-        {
-            ModulePath = (modulePath ?? "").TrimEnd('/');
-        }
-
-        public string ModulePath { get; }
         public IEnumerable<Route> Routes => _routes;
         public NancyContext Context { get; set; }
         public Request Request => Context?.Request;
 
         public RouteBuilder Get => new RouteBuilder("GET", this);
-        public RouteBuilder Post => new RouteBuilder("POST", this);
-        public RouteBuilder Put => new RouteBuilder("PUT", this);
-        public RouteBuilder Delete => new RouteBuilder("DELETE", this);
 
         /// <summary>A negotiator for the current request.</summary>
         public Negotiator Negotiate => new Negotiator(Context);
@@ -259,8 +219,7 @@ namespace Nancy
 
             public Func<dynamic, dynamic> this[string path]
             {
-                get => _module._routes.LastOrDefault(r => r.Method == _method && r.Path == _module.ModulePath + path)?.Action;
-                set => _module._routes.Add(new Route(_method, _module.ModulePath + path, value));
+                set => _module._routes.Add(new Route(_method, path, value));
             }
         }
     }

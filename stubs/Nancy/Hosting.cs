@@ -20,7 +20,6 @@ namespace Nancy.Hosting.Self
         /// <summary>Nancy listens on every address ("+") when a base URI names localhost; the stand-in keeps to loopback.</summary>
         public bool RewriteLocalhost { get; set; } = true;
         public Action<Exception> UnhandledExceptionCallback { get; set; } = ex => { };
-        public bool AllowChunkedEncoding { get; set; } = true;
     }
 
     public class NancyHost : IDisposable
@@ -31,13 +30,10 @@ namespace Nancy.Hosting.Self
         private HttpListener _listener;
         private volatile bool _running;
 
-        public NancyHost(params Uri[] baseUris) : this(new DefaultNancyBootstrapper(), new HostConfiguration(), baseUris) { }
-        public NancyHost(INancyBootstrapper bootstrapper, params Uri[] baseUris) : this(bootstrapper, new HostConfiguration(), baseUris) { }
-
         public NancyHost(INancyBootstrapper bootstrapper, HostConfiguration configuration, params Uri[] baseUris)
         {
             _bootstrapper = bootstrapper;
-            _configuration = configuration ?? new HostConfiguration();
+            _configuration = configuration;
             _baseUris = baseUris;
             _bootstrapper.Initialise();
         }
@@ -98,7 +94,6 @@ namespace Nancy.Hosting.Self
 
                 var output = ctx.Response;
                 output.StatusCode = (int)response.StatusCode;
-                if (response.ReasonPhrase != null) output.StatusDescription = response.ReasonPhrase;
                 if (response.ContentType != null) output.ContentType = response.ContentType;
                 foreach (var header in response.Headers)
                 {
@@ -113,7 +108,7 @@ namespace Nancy.Hosting.Self
                     return;
                 }
 
-                if (_configuration.AllowChunkedEncoding) output.SendChunked = true;
+                output.SendChunked = true;
                 using (var body = output.OutputStream)
                     response.Contents(body);
                 output.Close();
@@ -136,12 +131,11 @@ namespace Nancy.Hosting.Self
                 Scheme = r.Url.Scheme,
                 HostName = r.Url.Host,
                 Port = r.Url.Port,
-                BasePath = "",
                 // the raw path: an escaped '/' stays inside its segment and is unescaped as a route parameter
                 Path = string.IsNullOrEmpty(r.RawUrl) || !r.RawUrl.StartsWith("/") ? r.Url.AbsolutePath : r.RawUrl.Split('?')[0],
                 Query = r.Url.Query,
             };
-            return new Request(r.HttpMethod.ToUpperInvariant(), url, r.InputStream, headers, r.RemoteEndPoint?.Address.ToString());
+            return new Request(r.HttpMethod.ToUpperInvariant(), url, headers);
         }
 
         public void Stop()

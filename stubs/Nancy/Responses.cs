@@ -1,5 +1,5 @@
-// Stand-in for Nancy 1.x: file responses, the serializers (Nancy's default JSON one and
-// Nancy.Serialization.JsonNet's, both on Newtonsoft.Json) and content negotiation.
+// Stand-in for Nancy 1.x: file responses, Nancy.Serialization.JsonNet's serializer (on Newtonsoft.Json)
+// and content negotiation.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -27,52 +27,28 @@ namespace Nancy.Responses
             => Map.TryGetValue(Path.GetExtension(fileName ?? "") ?? "", out var type) ? type : "application/octet-stream";
     }
 
-    /// <summary>Sends a file from disk; rooted paths must lie under one of <see cref="SafePaths"/>.</summary>
+    /// <summary>Sends a file from disk that lies under one of <see cref="SafePaths"/>.</summary>
     public class GenericFileResponse : Response
     {
         public static IList<string> SafePaths { get; set; } = new List<string>();
-        public static string RootPath { get; set; } = AppDomain.CurrentDomain.BaseDirectory;
 
-        public GenericFileResponse(string filePath) : this(filePath, MimeTypes.GetMimeType(filePath)) { }
-        public GenericFileResponse(string filePath, NancyContext context) : this(filePath, MimeTypes.GetMimeType(filePath), context) { }
-
-        public GenericFileResponse(string filePath, string contentType, NancyContext context = null)
+        public GenericFileResponse(string filePath, string contentType, NancyContext context)
         {
             ContentType = contentType;
-            Filename = Path.GetFileName(filePath ?? "");
-            var fullPath = ResolveSafe(filePath);
-            if (fullPath == null || !File.Exists(fullPath))
+            var fullPath = Path.GetFullPath(filePath);
+            if (!SafePaths.Any(root => fullPath.StartsWith(Path.GetFullPath(root).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar, StringComparison.Ordinal))
+                || !File.Exists(fullPath))
             {
                 StatusCode = HttpStatusCode.NotFound;
                 return;
             }
 
-            var info = new FileInfo(fullPath);
-            Headers["Last-Modified"] = info.LastWriteTimeUtc.ToString("R");
-            Headers["ETag"] = "\"" + info.LastWriteTimeUtc.Ticks.ToString("x") + info.Length.ToString("x") + "\"";
             Contents = stream =>
             {
                 // other writers (e.g. a logger) may hold the file open
                 using (var file = new FileStream(fullPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite | FileShare.Delete))
                     file.CopyTo(stream);
             };
-        }
-
-        public string Filename { get; }
-
-        private static string ResolveSafe(string filePath)
-        {
-            if (string.IsNullOrEmpty(filePath)) return null;
-            string full;
-            try { full = Path.GetFullPath(Path.IsPathRooted(filePath) ? filePath : Path.Combine(RootPath, filePath)); }
-            catch { return null; }
-            var roots = Path.IsPathRooted(filePath) ? SafePaths ?? new List<string>() : new List<string> { RootPath };
-            foreach (var root in roots.Where(r => !string.IsNullOrEmpty(r)))
-            {
-                var rootFull = Path.GetFullPath(root).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;
-                if (full.StartsWith(rootFull, StringComparison.Ordinal)) return full;
-            }
-            return null;
         }
     }
 
@@ -110,19 +86,8 @@ namespace Nancy.Responses
         }
     }
 
-    /// <summary>JSON with Newtonsoft's default settings.</summary>
-    public class DefaultJsonSerializer : ISerializer
-    {
-        public IEnumerable<string> Extensions { get { yield return "json"; } }
-        public bool CanSerialize(string contentType) => JsonContent.IsJson(contentType);
-
-        public void Serialize<TModel>(string contentType, TModel model, Stream outputStream)
-        {
-            var writer = new StreamWriter(outputStream, new UTF8Encoding(false));
-            JsonSerializer.CreateDefault().Serialize(writer, model);
-            writer.Flush();
-        }
-    }
+    /// <summary>Nancy's default JSON serializer, named only where the engine removes it from the defaults; the stand-in's defaults leave it out.</summary>
+    public class DefaultJsonSerializer { }
 
     internal static class JsonContent
     {
@@ -144,7 +109,6 @@ namespace Nancy.Serialization.JsonNet
         public JsonNetSerializer() : this(JsonSerializer.CreateDefault()) { }
         public JsonNetSerializer(JsonSerializer serializer) { _serializer = serializer; }
 
-        public IEnumerable<string> Extensions { get { yield return "json"; } }
         public bool CanSerialize(string contentType) => Nancy.Responses.JsonContent.IsJson(contentType);
 
         public void Serialize<TModel>(string contentType, TModel model, Stream outputStream)
@@ -164,7 +128,6 @@ namespace Nancy.Responses.Negotiation
         public dynamic DefaultModel { get; set; }
         public string ViewName { get; set; }
         public HttpStatusCode? StatusCode { get; set; }
-        public IDictionary<string, string> Headers { get; } = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 
         public dynamic GetModelForMediaRange(string mediaRange)
             => MediaRangeModelMappings.TryGetValue(mediaRange, out var f) ? f() : DefaultModel;
@@ -182,12 +145,8 @@ namespace Nancy.Responses.Negotiation
         public NegotiationContext NegotiationContext { get; }
 
         public Negotiator WithMediaRangeModel(string range, Func<dynamic> modelFactory) { NegotiationContext.MediaRangeModelMappings[range] = modelFactory; return this; }
-        public Negotiator WithMediaRangeModel(string range, object model) => WithMediaRangeModel(range, () => model);
-        public Negotiator WithModel(dynamic model) { NegotiationContext.DefaultModel = model; return this; }
         public Negotiator WithView(string viewName) { NegotiationContext.ViewName = viewName; return this; }
         public Negotiator WithStatusCode(HttpStatusCode statusCode) { NegotiationContext.StatusCode = statusCode; return this; }
-        public Negotiator WithStatusCode(int statusCode) => WithStatusCode((HttpStatusCode)statusCode);
-        public Negotiator WithHeader(string name, string value) { NegotiationContext.Headers[name] = value; return this; }
     }
 
     public interface IResponseProcessor
@@ -243,27 +202,11 @@ namespace Nancy.Responses.Negotiation
             => _renderer.RenderView(context, context.NegotiationContext.ViewName, (object)model);
     }
 
-    /// <summary>XML made from the model's JSON form (via Newtonsoft's JSON→XML conversion).</summary>
-    public class XmlProcessor : IResponseProcessor
-    {
-        public bool CanProcess(string mediaRange, dynamic model, NancyContext context)
-            => mediaRange == "application/xml" || mediaRange == "text/xml" || mediaRange.EndsWith("+xml");
+    /// <summary>Nancy's XML processor, named only where the engine removes it from the defaults; the stand-in's defaults leave it out.</summary>
+    public class XmlProcessor { }
 
-        public Response Process(string mediaRange, dynamic model, NancyContext context)
-        {
-            var json = JsonConvert.SerializeObject(new { item = (object)model });
-            var xml = JsonConvert.DeserializeXmlNode(json, "response");
-            return new TextResponse(xml.OuterXml, "application/xml");
-        }
-    }
-
-    public interface IResponseNegotiator
-    {
-        Response NegotiateResponse(dynamic routeResult, NancyContext context);
-    }
-
-    /// <summary>Picks a processor by the request's Accept ranges (best first) and applies the negotiator's status and headers.</summary>
-    public class DefaultResponseNegotiator : IResponseNegotiator
+    /// <summary>Picks a processor by the request's Accept ranges (best first) and applies the negotiator's status code.</summary>
+    public class DefaultResponseNegotiator
     {
         private readonly IList<IResponseProcessor> _processors;
         private readonly AcceptHeaderCoercionConventions _coercion;
@@ -314,7 +257,6 @@ namespace Nancy.Responses.Negotiation
             }
 
             if (negotiation.StatusCode.HasValue) response.StatusCode = negotiation.StatusCode.Value;
-            foreach (var header in negotiation.Headers) response.Headers[header.Key] = header.Value;
             response.Headers["Vary"] = "Accept";
             return response;
         }

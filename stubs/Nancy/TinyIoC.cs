@@ -1,5 +1,5 @@
-// Stand-in for Nancy 1.x: TinyIoCContainer, a small container of registered instances and types
-// that builds concrete types by their greediest constructor whose parameters it can resolve.
+// Stand-in for Nancy 1.x: TinyIoCContainer, a small container of registered instances that builds
+// concrete types by their greediest constructor whose parameters it can resolve.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -21,31 +21,10 @@ namespace Nancy.TinyIoc
         public void Register<RegisterType>(RegisterType instance) where RegisterType : class
             => Register(typeof(RegisterType), instance);
 
-        public void Register(Type registerType, object instance)
+        internal void Register(Type registerType, object instance)
         {
             lock (_lock) _registrations[registerType] = () => instance;
         }
-
-        public void Register<RegisterType, RegisterImplementation>() where RegisterImplementation : RegisterType
-            => Register(typeof(RegisterType), typeof(RegisterImplementation));
-
-        /// <summary>Registers an implementation type as a singleton built on first use.</summary>
-        public void Register(Type registerType, Type implementationType)
-        {
-            var lazy = new Lazy<object>(() => Construct(implementationType, new HashSet<Type>()));
-            lock (_lock) _registrations[registerType] = () => lazy.Value;
-        }
-
-        public T Resolve<T>() where T : class => (T)Resolve(typeof(T));
-
-        public object Resolve(Type type)
-        {
-            if (!TryResolve(type, new HashSet<Type>(), out var result))
-                throw new TinyIoCResolutionException(type);
-            return result;
-        }
-
-        public bool CanResolve(Type type) => TryResolve(type, new HashSet<Type>(), out _);
 
         private bool TryResolve(Type type, HashSet<Type> building, out object result)
         {

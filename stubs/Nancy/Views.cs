@@ -1,5 +1,5 @@
-// Stand-in for Nancy 1.x: conventions, status-code handlers, view location (embedded resources or
-// files) and a small "super simple" view renderer (@Model, @Each/@Current, @If/@IfNot, @Partial, @Master/@Section).
+// Stand-in for Nancy 1.x: conventions, status-code handlers, view location (embedded resources)
+// and a small "super simple" view renderer (@Model, @Each/@Current, @If/@IfNot, @Master/@Section).
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -9,7 +9,6 @@ using System.Net;
 using System.Reflection;
 using System.Text;
 using System.Text.RegularExpressions;
-using Nancy.Responses;
 using Newtonsoft.Json;
 
 namespace Nancy.Conventions
@@ -20,18 +19,6 @@ namespace Nancy.Conventions
 
     public class NancyConventions
     {
-        public NancyConventions()
-        {
-            // default: files under {root}/Content served at /Content/...
-            StaticContentsConventions.Add((context, rootPath) =>
-            {
-                var path = context.Request.Url.Path;
-                if (!path.StartsWith("/Content/", StringComparison.OrdinalIgnoreCase)) return null;
-                var relative = Uri.UnescapeDataString(path.TrimStart('/')).Replace('/', Path.DirectorySeparatorChar);
-                return new GenericFileResponse(relative, context);
-            });
-        }
-
         public StaticContentsConventions StaticContentsConventions { get; set; } = new StaticContentsConventions();
         public AcceptHeaderCoercionConventions AcceptHeaderCoercionConventions { get; set; } = new AcceptHeaderCoercionConventions();
     }
@@ -50,7 +37,6 @@ namespace Nancy.ViewEngines
 {
     public interface IViewLocationProvider
     {
-        string RootPath { get; set; }
         /// <summary>The template text of the named view (path segments separated by '/'), or null.</summary>
         string GetViewTemplate(string viewName);
     }
@@ -64,7 +50,6 @@ namespace Nancy.ViewEngines
     public class ResourceViewLocationProvider : IViewLocationProvider
     {
         public static IDictionary<Assembly, string> RootNamespaces = new Dictionary<Assembly, string>();
-        public string RootPath { get; set; }
 
         public string GetViewTemplate(string viewName)
         {
@@ -85,27 +70,6 @@ namespace Nancy.ViewEngines
             }
             return null;
         }
-    }
-
-    /// <summary>Views as files under {root}/Views.</summary>
-    public class FileSystemViewLocationProvider : IViewLocationProvider
-    {
-        public string RootPath { get; set; } = AppDomain.CurrentDomain.BaseDirectory;
-
-        public string GetViewTemplate(string viewName)
-        {
-            foreach (var ext in ViewExtensions.All)
-            {
-                var path = Path.Combine(RootPath, "Views", viewName.Replace('/', Path.DirectorySeparatorChar) + "." + ext);
-                if (File.Exists(path)) return File.ReadAllText(path);
-            }
-            return null;
-        }
-    }
-
-    public class ViewNotFoundException : Exception
-    {
-        public ViewNotFoundException(string viewName) : base("Unable to locate view '" + viewName + "'") { }
     }
 
     public interface IViewRenderer
@@ -129,22 +93,19 @@ namespace Nancy.ViewEngines
                        + WebUtility.HtmlEncode(JsonConvert.SerializeObject(model, Formatting.Indented)) + "</pre></body></html>";
             }
             else
-                html = Render(template, model, 0);
+                html = Render(template, model);
             return new TextResponse(html, "text/html");
         }
 
         private static readonly Regex MasterRx = new Regex(@"@Master\['(?<name>[^']+)'\];?");
         private static readonly Regex SectionRx = new Regex(@"@Section\['(?<name>[^']+)'\];?(?<body>.*?)@EndSection;?", RegexOptions.Singleline);
         private static readonly Regex SectionSlotRx = new Regex(@"@Section\['(?<name>[^']+)'\];?");
-        private static readonly Regex PartialRx = new Regex(@"@Partial\['(?<name>[^']+)'(?:\s*,\s*(?<model>[\w.]+))?\];?");
         private static readonly Regex EachRx = new Regex(@"@Each(?:\.(?<path>[\w.]+))?;?(?<body>.*?)@EndEach;?", RegexOptions.Singleline);
         private static readonly Regex IfRx = new Regex(@"@(?<not>IfNot|If)\.(?<root>Model|Current)(?:\.(?<path>[\w.]+))?;?(?<body>.*?)@EndIf;?", RegexOptions.Singleline);
         private static readonly Regex ValueRx = new Regex(@"@(?<raw>!)?(?<root>Model|Current)(?:\.(?<path>\w+(?:\.\w+)*))?;?");
 
-        private string Render(string template, object model, int depth)
+        private string Render(string template, object model)
         {
-            if (depth > 10) return template;
-
             var master = MasterRx.Match(template);
             if (master.Success)
             {
@@ -153,14 +114,6 @@ namespace Nancy.ViewEngines
                 var masterTemplate = _locator.GetViewTemplate(master.Groups["name"].Value) ?? "";
                 template = SectionSlotRx.Replace(masterTemplate, m => sections.TryGetValue(m.Groups["name"].Value, out var body) ? body : "");
             }
-
-            template = PartialRx.Replace(template, m =>
-            {
-                var partial = _locator.GetViewTemplate(m.Groups["name"].Value);
-                if (partial == null) return "";
-                var partialModel = m.Groups["model"].Success ? Lookup(model, m.Groups["model"].Value.Split('.').Skip(1)) : model;
-                return Render(partial, partialModel, depth + 1);
-            });
 
             template = EachRx.Replace(template, m =>
             {

@@ -64,15 +64,14 @@ namespace Lextm.SharpSnmpLib
     /// <summary>SNMPv3 message header (msgGlobalData); v1/v2c messages carry <see cref="Empty"/>.</summary>
     public sealed class Header
     {
-        public static readonly Header Empty = new Header(0, 0, SecurityLevel.None);
-        public Header(int messageId, int maxMessageSize, SecurityLevel securityLevel)
+        public static readonly Header Empty = new Header(0, SecurityLevel.None);
+        public Header(int messageId, SecurityLevel securityLevel)
         {
-            MessageId = messageId; MaxSize = maxMessageSize; SecurityLevel = securityLevel;
+            MessageId = messageId; SecurityLevel = securityLevel;
         }
         public int MessageId { get; }
-        public int MaxSize { get; }
         public SecurityLevel SecurityLevel { get; }
-        public override string ToString() => $"msgId {MessageId}, max size {MaxSize}, {SecurityLevel}";
+        public override string ToString() => $"msgId {MessageId}, {SecurityLevel}";
     }
 
     /// <summary>USM security parameters. For v1/v2c only <see cref="UserName"/> is set: it holds the community.</summary>
@@ -131,7 +130,6 @@ namespace Lextm.SharpSnmpLib.Messaging
     {
         public static ISnmpPdu Pdu(this ISnmpMessage message) => message.Scope.Pdu;
         public static int RequestId(this ISnmpMessage message) => message.Scope.Pdu.RequestId.ToInt32();
-        public static int MessageId(this ISnmpMessage message) => message.Header.MessageId;
         public static IList<Variable> Variables(this ISnmpMessage message) => message.Scope.Pdu.Variables;
     }
 
@@ -154,7 +152,7 @@ namespace Lextm.SharpSnmpLib.Messaging
 
         /// <summary>v3: builds header, USM parameters (engine values from the discovery report) and scope; never encoded.</summary>
         internal SnmpMessageBase(VersionCode version, int messageId, OctetString userName, OctetString contextName, ISnmpPdu pdu,
-                                 IPrivacyProvider privacy, int maxMessageSize, ISnmpMessage report)
+                                 IPrivacyProvider privacy, ISnmpMessage report)
         {
             if (version != VersionCode.V3) throw new ArgumentException("This constructor is for v3 messages", nameof(version));
             if (privacy == null) throw new ArgumentNullException(nameof(privacy));
@@ -163,7 +161,7 @@ namespace Lextm.SharpSnmpLib.Messaging
             if (!(privacy is DefaultPrivacyProvider)) level |= SecurityLevel.Privacy;
             var engine = report?.Parameters;
             Version = version;
-            Header = new Header(messageId, maxMessageSize, level);
+            Header = new Header(messageId, level);
             Parameters = new SecurityParameters(engine?.EngineId ?? OctetString.Empty, engine?.EngineBoots ?? new Integer32(0),
                                                 engine?.EngineTime ?? new Integer32(0), userName ?? throw new ArgumentNullException(nameof(userName)),
                                                 OctetString.Empty, OctetString.Empty);
@@ -206,7 +204,7 @@ namespace Lextm.SharpSnmpLib.Messaging
         public GetRequestMessage(VersionCode version, int messageId, int requestId, OctetString userName, OctetString contextName,
                                  IList<Variable> variables, IPrivacyProvider privacy, int maxMessageSize, ISnmpMessage report)
             : base(version, messageId, userName, contextName, new PduData(SnmpType.GetRequestPdu, requestId, 0, 0, variables),
-                   privacy, maxMessageSize, report) { }
+                   privacy, report) { }
 
         internal GetRequestMessage(VersionCode version, OctetString community, ISnmpPdu pdu) : base(version, community, pdu) { }
     }
@@ -220,16 +218,13 @@ namespace Lextm.SharpSnmpLib.Messaging
         public GetNextRequestMessage(VersionCode version, int messageId, int requestId, OctetString userName, OctetString contextName,
                                      IList<Variable> variables, IPrivacyProvider privacy, int maxMessageSize, ISnmpMessage report)
             : base(version, messageId, userName, contextName, new PduData(SnmpType.GetNextRequestPdu, requestId, 0, 0, variables),
-                   privacy, maxMessageSize, report) { }
+                   privacy, report) { }
 
         internal GetNextRequestMessage(VersionCode version, OctetString community, ISnmpPdu pdu) : base(version, community, pdu) { }
     }
 
     public sealed class ResponseMessage : SnmpMessageBase
     {
-        public ResponseMessage(int requestId, VersionCode version, OctetString community, ErrorCode error, int index, IList<Variable> variables)
-            : base(version, community, new PduData(SnmpType.ResponsePdu, requestId, (int)error, index, variables)) { }
-
         internal ResponseMessage(VersionCode version, OctetString community, ISnmpPdu pdu) : base(version, community, pdu) { }
 
         public ErrorCode ErrorStatus => (ErrorCode)Scope.Pdu.ErrorStatus.ToInt32();
@@ -239,9 +234,6 @@ namespace Lextm.SharpSnmpLib.Messaging
     /// <summary>Report PDU (0xA8). Agents send it in v3; a v2c one is decoded too.</summary>
     public sealed class ReportMessage : SnmpMessageBase
     {
-        public ReportMessage(int requestId, VersionCode version, OctetString community, IList<Variable> variables)
-            : base(version, community, new PduData(SnmpType.ReportPdu, requestId, 0, 0, variables)) { }
-
         internal ReportMessage(VersionCode version, OctetString community, ISnmpPdu pdu) : base(version, community, pdu) { }
     }
 
@@ -254,21 +246,17 @@ namespace Lextm.SharpSnmpLib.Messaging
     {
         private readonly byte[] _packet;
 
-        public MalformedMessage(VersionCode version, OctetString community, int requestId, ISnmpData encryptedScope)
-            : this(version, community, requestId, encryptedScope, null) { }
-
         internal MalformedMessage(VersionCode version, OctetString community, int requestId, ISnmpData encryptedScope, byte[] packet)
             : base(version, community, new PduData(SnmpType.Unknown, requestId, 0, 0, new Variable[0]))
         {
-            EncryptedScope = encryptedScope ?? throw new ArgumentNullException(nameof(encryptedScope));
+            EncryptedScope = encryptedScope;
             _packet = packet;
         }
 
         public ISnmpData EncryptedScope { get; }
 
         /// <summary>The packet as received.</summary>
-        public override byte[] ToBytes() =>
-            (byte[])(_packet ?? throw new InvalidOperationException("This MalformedMessage was not parsed from a packet")).Clone();
+        public override byte[] ToBytes() => (byte[])_packet.Clone();
 
         public override string ToString() =>
             $"MalformedMessage {Version} community {Parameters.UserName}; request id {this.RequestId()}; undecoded PDU {EncryptedScope.ToBytes().Length} octets";

@@ -85,11 +85,6 @@ namespace Lextm.SharpSnmpLib.Security
             return this;
         }
 
-        public IPrivacyProvider Find(OctetString userName) =>
-            userName != null && _users.TryGetValue(userName, out var privacy) ? privacy : null;
-
-        public int Count => _users.Count;
-
         public override string ToString() =>
             $"{_users.Count} user(s)" + string.Concat(_users.Select(u => $"; {u.Key}: {u.Value.GetType().Name}/{u.Value.AuthenticationProvider.Name}"));
     }

@@ -2,7 +2,7 @@
 // (Host "localhost" accepted too), in place of the update host that AutoUpdateController
 // reaches through AutoUpdateUrl (default https://updates.example/ixmebex-pulse/latest.json).
 //
-//   GET /ixmebex-pulse/latest.json (also /latest.json, /update.json)
+//   GET /ixmebex-pulse/latest.json
 //        -> update.json from the folder, re-read per request, "{base}" replaced by http://127.0.0.1:PORT
 //   GET /<file> or /ixmebex-pulse/<file>
 //        -> that file from the folder (the installer(s) update.json names)
@@ -65,23 +65,23 @@ namespace UpdateServer
             try
             {
                 string path = Uri.UnescapeDataString(req.Url.AbsolutePath).TrimEnd('/');
-                if (req.HttpMethod != "GET" && req.HttpMethod != "HEAD")
+                if (req.HttpMethod != "GET")
                 {
                     status = 405;
-                    Send(resp, status, "text/plain", Encoding.UTF8.GetBytes("method not allowed\n"), req.HttpMethod == "HEAD");
+                    Send(resp, status, "text/plain", Encoding.UTF8.GetBytes("method not allowed\n"));
                     return;
                 }
-                if (path == "/ixmebex-pulse/latest.json" || path == "/latest.json" || path == "/update.json")
+                if (path == "/ixmebex-pulse/latest.json")
                 {
                     string file = Path.Combine(folder, "update.json");
                     if (!File.Exists(file))
                     {
                         status = 404;
-                        Send(resp, status, "text/plain", Encoding.UTF8.GetBytes("update.json not found\n"), req.HttpMethod == "HEAD");
+                        Send(resp, status, "text/plain", Encoding.UTF8.GetBytes("update.json not found\n"));
                         return;
                     }
                     string json = File.ReadAllText(file).Replace("{base}", baseUrl);
-                    Send(resp, status, "application/json; charset=utf-8", Encoding.UTF8.GetBytes(json), req.HttpMethod == "HEAD");
+                    Send(resp, status, "application/json; charset=utf-8", Encoding.UTF8.GetBytes(json));
                     return;
                 }
 
@@ -90,17 +90,17 @@ namespace UpdateServer
                     || !File.Exists(Path.Combine(folder, name)))
                 {
                     status = 404;
-                    Send(resp, status, "text/plain", Encoding.UTF8.GetBytes("not found\n"), req.HttpMethod == "HEAD");
+                    Send(resp, status, "text/plain", Encoding.UTF8.GetBytes("not found\n"));
                     return;
                 }
                 byte[] bytes = File.ReadAllBytes(Path.Combine(folder, name));
                 resp.AddHeader("Content-Disposition", "attachment; filename=\"" + name + "\"");
-                Send(resp, status, "application/octet-stream", bytes, req.HttpMethod == "HEAD");
+                Send(resp, status, "application/octet-stream", bytes);
             }
             catch (Exception ex)
             {
                 status = 500;
-                try { Send(resp, status, "text/plain", Encoding.UTF8.GetBytes(ex.Message + "\n"), false); } catch { }
+                try { Send(resp, status, "text/plain", Encoding.UTF8.GetBytes(ex.Message + "\n")); } catch { }
             }
             finally
             {
@@ -109,12 +109,12 @@ namespace UpdateServer
             }
         }
 
-        private static void Send(HttpListenerResponse resp, int status, string contentType, byte[] body, bool headOnly)
+        private static void Send(HttpListenerResponse resp, int status, string contentType, byte[] body)
         {
             resp.StatusCode = status;
             resp.ContentType = contentType;
             resp.ContentLength64 = body.Length;
-            if (!headOnly) resp.OutputStream.Write(body, 0, body.Length);
+            resp.OutputStream.Write(body, 0, body.Length);
             resp.OutputStream.Close();
         }
     }

@@ -3,10 +3,8 @@
  * 002_IXMEBEXEdgeEngine/src/Scanning/Workflow calls), on HttpListener bound to 127.0.0.1 only:
  *   GET  /Services/printapi/v1/localdevices/getlist                 -> {"DMLocalDeviceIds":[..],"SystemId":".."} (GetListResponse)
  *   GET  /Services/printapi/v1/localdevices/getdeviceinfo/?ids=N    -> device N's "Info" object (read as a JSON-path dictionary)
- * Any path prefix before "localdevices/" is accepted, so a server URI with a base path works too.
  * The data file is re-read on every request, so a test can edit it (e.g. drop a device) while it runs.
- * Auth: the client calls HttpClientWrapper.SetAuthorization(apiKey), i.e. the Authorization header. The key
- * is accepted as the whole header value or as the parameter after a scheme ("Bearer KEY", "ApiKey KEY");
+ * Auth: the client sends the key as "Authorization: Bearer KEY" (HttpClientWrapper.SetAuthorization);
  * anything else, or no header, gets 401.
  * Usage: WorkflowServer.exe [port=18090] [dataFile=devices.json beside the exe] [apiKey=test-key]
  */
@@ -50,15 +48,7 @@ namespace WorkflowServer
             return 0;
         }
 
-        static bool Authorized(HttpListenerRequest req)
-        {
-            var h = req.Headers["Authorization"];
-            if (string.IsNullOrEmpty(h)) return false;
-            h = h.Trim();
-            if (h == _apiKey) return true;
-            int sp = h.IndexOf(' ');
-            return sp > 0 && h.Substring(sp + 1).Trim() == _apiKey;
-        }
+        static bool Authorized(HttpListenerRequest req) => req.Headers["Authorization"] == "Bearer " + _apiKey;
 
         static void Handle(HttpListenerContext ctx)
         {
@@ -83,7 +73,7 @@ namespace WorkflowServer
                 {
                     var data = JObject.Parse(File.ReadAllText(_dataFile));
                     var devices = (data["Devices"] as JArray ?? new JArray()).OfType<JObject>().ToList();
-                    if (path.EndsWith("/localdevices/getlist"))
+                    if (path == "/services/printapi/v1/localdevices/getlist")
                     {
                         var resp = new JObject
                         {
@@ -92,7 +82,7 @@ namespace WorkflowServer
                         };
                         body = resp.ToString(Formatting.None);
                     }
-                    else if (path.EndsWith("/localdevices/getdeviceinfo"))
+                    else if (path == "/services/printapi/v1/localdevices/getdeviceinfo")
                     {
                         string ids = req.QueryString["ids"];
                         var dev = int.TryParse(ids, out int id) ? devices.FirstOrDefault(d => (int)d["Id"] == id) : null;

@@ -82,11 +82,11 @@ namespace IXMEBEX.Edge.Engine.Communication
                 HrDeviceDescr = result["snmp;" + IXMEBEX.Edge.Common.Communication.MibBase.mgmt.mib2.host.hrDevice.hrDeviceTable.hrDeviceEntry.hrDeviceDescr.ToStringTrimmed()],
                 HrDeviceID = result["snmp;" + IXMEBEX.Edge.Common.Communication.MibBase.mgmt.mib2.host.hrDevice.hrDeviceTable.hrDeviceEntry.hrDeviceId.ToStringTrimmed()],
                 EnterpriseNumbers = result["snmpindex;" + IXMEBEX.Edge.Common.Communication.MibBase.privateEnterprise.ToStringTrimmed()].Split('/')
-                    .Where(x => uint.TryParse(x, out _))
+                    .Where(x => !string.IsNullOrWhiteSpace(x))
                     .Select(uint.Parse)
                     .ToArray(),
-                LocaleLanguage = result.TryGetValue("language", out var language) ? language : null,
-                LocaleCharacterSet = result.TryGetValue("characterset", out var characterSet) && int.TryParse(characterSet, out var cs) ? cs : 0
+                LocaleLanguage = result["language"],
+                LocaleCharacterSet = int.Parse(result["characterset"])
             };
             log.Debug($"Discovery: Found device at {snmpEndpoint}: {SystemExtensions.NewLine}{device.DiscoveryInfo.ToString(true)}");
 
