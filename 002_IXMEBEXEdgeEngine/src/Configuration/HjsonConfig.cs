@@ -28,7 +28,7 @@ namespace IXMEBEX.Edge.Engine.Configuration
             Json = json ?? new WscJsonObject();
         }
 
-        protected JsonObject Json { get; }
+        protected JsonObject Json { get; private set; }
 
         private static JsonObject Load(Stream stream)
         {
@@ -51,7 +51,7 @@ namespace IXMEBEX.Edge.Engine.Configuration
         public string GetString(string propertyName)
         {
             var key = GetKey(propertyName);
-            return key == null ? null : Json[key]?.Qs();
+            return key == null ? null : Json.Qs(key);
         }
 
         private int? GetInt(string propertyName) => GetKey(propertyName) is string key ? Json.Qni(key) : null;
@@ -65,7 +65,7 @@ namespace IXMEBEX.Edge.Engine.Configuration
         public IxmebexHubConnection.TransportMethod? Transport => GetEnum<IxmebexHubConnection.TransportMethod>(nameof(Transport));
         public bool? AllowUnsecureHubConnections => GetBool(nameof(AllowUnsecureHubConnections));
         public IEnumerable<string> ForceScanRange
-            => GetKey(nameof(ForceScanRange)) is string key && Json[key] is JsonArray array ? array.Select(x => x.Qs()).ToList()
+            => GetKey(nameof(ForceScanRange)) is string key && Json.Qv(key) is JsonArray array ? array.Select(x => x.Qs()).ToList()
              : GetString(nameof(ForceScanRange))?.Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries).Select(x => x.Trim()).ToList();
         public int? SnmpTimeout => GetInt(nameof(SnmpTimeout));
         public int? SnmpRetries => GetInt(nameof(SnmpRetries));
@@ -112,11 +112,13 @@ namespace IXMEBEX.Edge.Engine.Configuration
             await _modifyLock.WaitAsync().ConfigureAwait(false);
             try
             {
-                var before = Json.ToString(Stringify.Plain);
-                await modify(new WritableHjsonConfigWrapper(Json)).ConfigureAwait(false);
-                if (Json.ToString(Stringify.Plain) == before)
+                // a copy is modified and then swapped in, so that readers never see the values change under them
+                var json = (JsonObject)HjsonValue.Parse(HjsonValue.SaveAsString(Json, new HjsonOptions { KeepWsc = true }), new HjsonOptions { KeepWsc = true });
+                await modify(new WritableHjsonConfigWrapper(json)).ConfigureAwait(false);
+                if (json.ToString(Stringify.Plain) == Json.ToString(Stringify.Plain))
                     return false;
 
+                Json = json;
                 await write(HjsonValue.SaveAsString(Json, new HjsonOptions { KeepWsc = true, EmitRootBraces = false })).ConfigureAwait(false);
                 return true;
             }

@@ -1,0 +1,33 @@
+using System;
+using System.IO;
+using System.Threading;
+using System.Threading.Tasks;
+using IXMEBEX.Edge.Engine.Configuration;
+using IXMEBEX.Edge.Engine.PlatformSpecific;
+using NLog;
+using Xunit;
+
+namespace IXMEBEXEdgeEngine.Tests
+{
+    /// <summary>The config file's values read while the same file is modified, as controllers read it during activation.</summary>
+    public class ConfigRaceTests
+    {
+        [Fact]
+        public async Task ValuesStayReadableWhileTheFileIsModified()
+        {
+            var folder = Path.Combine(Path.GetTempPath(), "ixmebex-race-" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            File.WriteAllText(Path.Combine(folder, "ixmebex.config"), "Pin: 9d2b7c1e-6a4f-4e1b-8c3d-5e7f9a1b2c3d\nLogPath: \"" + folder + "\"\n");
+            using (var file = await IxmebexConfigFile.LoadOrCreate(LogManager.GetLogger("Test"), HostPlatformFactory.GetHostPlatform(), Path.Combine(folder, "ixmebex.config")))
+            {
+                var done = 0;
+                var reader = Task.Run(() => { while (Volatile.Read(ref done) == 0) Assert.Equal("9d2b7c1e-6a4f-4e1b-8c3d-5e7f9a1b2c3d", file.Pin); });
+                for (var i = 0; i < 1000 && !reader.IsCompleted; i++)
+                    await file.Modify(c => c.SharedKey = i % 2 == 0 ? "07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c" : null);
+                Volatile.Write(ref done, 1);
+                await reader;
+            }
+            Directory.Delete(folder, true);
+        }
+    }
+}
