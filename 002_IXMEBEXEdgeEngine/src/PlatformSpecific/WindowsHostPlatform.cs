@@ -1,7 +1,9 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Management;
+using System.Text.RegularExpressions;
 using IXMEBEX.Edge.Common;
 using IXMEBEX.Edge.Common.Helpers;
 using IXMEBEX.Edge.Common.Models;
@@ -115,6 +117,32 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
                 ? HpJamcInstallStatus.Installed : HpJamcInstallStatus.NotInstalled;
 
         public override int UninstallHpJamC() => throw new NotImplementedException("HP's JAMc uninstall is done through its own installer.");
+
+        /// <summary>The entries with a display name under the uninstall key of both registry views; Type is the managed software type the name names.</summary>
+        public override IEnumerable<ManagedSoftware> GetAllInstalledManagedSoftware()
+        {
+            var types = new[] { ManagedSoftwareTypes.OnsiteJava, ManagedSoftwareTypes.Onsite, ManagedSoftwareTypes.PELRARIO, ManagedSoftwareTypes.ICE, ManagedSoftwareTypes.HPJAM };
+            var software = new List<ManagedSoftware>();
+            foreach (var view in new[] { RegistryView.Registry64, RegistryView.Registry32 })
+                using (var uninstall = WindowsRegistryHelper.GetRegistryKey(Logger, @"SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", view))
+                    foreach (var name in uninstall?.GetSubKeyNames() ?? new string[0])
+                        using (var entry = uninstall.OpenSubKey(name))
+                            if (entry?.GetValue("DisplayName") is string displayName)
+                                software.Add(new ManagedSoftware { Name = displayName, Version = entry.GetValue("DisplayVersion") as string, UninstallString = entry.GetValue("UninstallString") as string, Type = types.FirstOrDefault(displayName.Contains) });
+
+            // where the two views are one (a 32-bit system, or Mono), an entry is listed once
+            return software.GroupBy(x => new { x.Name, x.Version, x.UninstallString }).Select(x => x.First()).ToList();
+        }
+
+        /// <summary>Runs the uninstall command line ("program" or "\"program\"", then its arguments) and waits for it; exit code 3010 asks for a reboot.</summary>
+        public override UninstallProcessResult UninstallManagedSoftware(string uninstallString)
+        {
+            var commandLine = Regex.Match(uninstallString, @"^\s*(?:""(?<command>[^""]*)""|(?<command>\S+))\s*(?<arguments>.*)$");
+            var result = ProcessHelper.ExecProcess(Logger, commandLine.Groups["command"].Value, commandLine.Groups["arguments"].Value, logDetail: true);
+            if (result.ExitCode == 3010)
+                Logger.Warn($"{uninstallString} asks for a reboot to complete the uninstall (exit code 3010)");
+            return new UninstallProcessResult { ProcessExitCode = result.ExitCode, ProcessOutput = result.StandardOutput, ProcessErrorOutput = result.StandardError };
+        }
 
         public override bool IsAutoUpdatable(Action<string> failureReasonAction) => true;
 
