@@ -67,7 +67,8 @@ namespace IXMEBEXEdgeEngine.Tests
                 var exiting = new ApplicationExitingToken();
                 try
                 {
-                    hub.WaitFor(line => line.Contains("validKey=True"), TimeSpan.FromSeconds(60));
+                    // once the engine's own controller has sent its list, the connection is published and the new controller sends its list only from Start
+                    Args(hub, "InstalledManagedSoftwareUpdated", "");
                     await new LocalEnvironmentController(exiting, engine.Bus, HostPlatformFactory.GetHostPlatform(HostPlatformFactory.HostPlatformType.Windows), new GlobalStatus()).Start();
 
                     var listed = Args(hub, "InstalledManagedSoftwareUpdated", "Printer Tool")[0].Select(x => $"{x["Name"]}|{x["Version"]}|{x["Type"]}|{x["UninstallString"]}");
