@@ -51,7 +51,7 @@ namespace IXMEBEX.Edge.Engine.Configuration
         public string GetString(string propertyName)
         {
             var key = GetKey(propertyName);
-            return key == null ? null : Json.Qs(key);
+            return key == null ? null : Json.Qstr(key, null);
         }
 
         private int? GetInt(string propertyName) => GetKey(propertyName) is string key ? Json.Qni(key) : null;
@@ -65,7 +65,7 @@ namespace IXMEBEX.Edge.Engine.Configuration
         public IxmebexHubConnection.TransportMethod? Transport => GetEnum<IxmebexHubConnection.TransportMethod>(nameof(Transport));
         public bool? AllowUnsecureHubConnections => GetBool(nameof(AllowUnsecureHubConnections));
         public IEnumerable<string> ForceScanRange
-            => GetKey(nameof(ForceScanRange)) is string key && Json.Qv(key) is JsonArray array ? array.Select(x => x.Qs()).ToList()
+            => GetKey(nameof(ForceScanRange)) is string key && Json.TryGetValue(key, out var value) && value is JsonArray array ? array.Select(x => x.Qs()).ToList()
              : GetString(nameof(ForceScanRange))?.Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries).Select(x => x.Trim()).ToList();
         public int? SnmpTimeout => GetInt(nameof(SnmpTimeout));
         public int? SnmpRetries => GetInt(nameof(SnmpRetries));
