@@ -15,10 +15,8 @@ namespace IXMEBEXEdgeEngine.Tests
         [Fact]
         public async Task ValuesStayReadableWhileTheFileIsModified()
         {
-            var folder = Path.Combine(Path.GetTempPath(), "ixmebex-race-" + Guid.NewGuid().ToString("N"));
-            Directory.CreateDirectory(folder);
-            File.WriteAllText(Path.Combine(folder, "ixmebex.config"), "Pin: 9d2b7c1e-6a4f-4e1b-8c3d-5e7f9a1b2c3d\nLogPath: \"" + folder + "\"\n");
-            using (var file = await IxmebexConfigFile.LoadOrCreate(LogManager.GetLogger("Test"), HostPlatformFactory.GetHostPlatform(), Path.Combine(folder, "ixmebex.config")))
+            var configFile = RunningEngine.NewConfigFile("Pin: 9d2b7c1e-6a4f-4e1b-8c3d-5e7f9a1b2c3d\n");
+            using (var file = await IxmebexConfigFile.LoadOrCreate(LogManager.GetLogger("Test"), HostPlatformFactory.GetHostPlatform(), configFile))
             {
                 var done = 0;
                 var reader = Task.Run(() => { while (Volatile.Read(ref done) == 0) Assert.Equal("9d2b7c1e-6a4f-4e1b-8c3d-5e7f9a1b2c3d", file.Pin); });
@@ -27,7 +25,7 @@ namespace IXMEBEXEdgeEngine.Tests
                 Volatile.Write(ref done, 1);
                 await reader;
             }
-            Directory.Delete(folder, true);
+            Directory.Delete(Path.GetDirectoryName(configFile), true);
         }
     }
 }
