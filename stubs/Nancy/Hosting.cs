@@ -17,7 +17,7 @@ namespace Nancy.Hosting.Self
 
     public class HostConfiguration
     {
-        /// <summary>Nancy listens on every address ("+") when a base URI names localhost; the stand-in keeps to loopback.</summary>
+        /// <summary>A base URI that names localhost listens on every address ("+"); false keeps it to loopback.</summary>
         public bool RewriteLocalhost { get; set; } = true;
         public Action<Exception> UnhandledExceptionCallback { get; set; } = ex => { };
     }
@@ -38,10 +38,11 @@ namespace Nancy.Hosting.Self
             _bootstrapper.Initialise();
         }
 
-        // Nancy rewrites localhost to "+" (every address); this stand-in stays on loopback: localhost and 127.0.0.1.
+        // localhost becomes "+" (every address) with RewriteLocalhost, else localhost and 127.0.0.1.
         private IEnumerable<string> Prefixes => _baseUris.SelectMany(uri =>
         {
-            var hosts = uri.Host.Equals("localhost", StringComparison.OrdinalIgnoreCase) ? new[] { "localhost", "127.0.0.1" } : new[] { uri.Host };
+            var hosts = !uri.Host.Equals("localhost", StringComparison.OrdinalIgnoreCase) ? new[] { uri.Host }
+                : _configuration.RewriteLocalhost ? new[] { "+" } : new[] { "localhost", "127.0.0.1" };
             var path = uri.AbsolutePath.EndsWith("/") ? uri.AbsolutePath : uri.AbsolutePath + "/";
             return hosts.Select(host => $"{uri.Scheme}://{host}:{uri.Port}{path}");
         }).ToList();

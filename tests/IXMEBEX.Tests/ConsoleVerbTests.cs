@@ -60,6 +60,13 @@ namespace IXMEBEX.Tests
             Assert.False(string.IsNullOrEmpty(config.Seed));
             Assert.False(string.IsNullOrEmpty(config.EdgeId));
             Assert.Contains("// Activation PIN", File.ReadAllText(_configFile));
+
+            // a name with its folder keeps its server and whole PIN; a GUID cut short gives no PIN
+            Assert.Equal(ExitCode.Success, await Run("config", "-c", _configFile, "--installer", "/tmp/dl/127.0.0.1!5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01.exe"));
+            Assert.Equal("5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01", Saved.Pin);
+            Assert.Equal("https://127.0.0.1/", Saved.Server);
+            Assert.Equal(ExitCode.Success, await Run("config", "-c", _configFile, "--installer", "/tmp/dl/5f0c8a52-3c55-4a8e-9d3c.exe"));
+            Assert.Equal("5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01", Saved.Pin);
         }
 
         [Fact]
@@ -78,6 +85,9 @@ namespace IXMEBEX.Tests
             Assert.Equal(ExitCode.Success, await Run("set-pin", "http://127.0.0.1:18080! 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01", "-c", _configFile));
             Assert.Equal("5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01", Saved.Pin);
             Assert.Equal("http://127.0.0.1:18080/", Saved.Server);
+            var written = File.ReadAllText(_configFile);
+            Assert.Equal(ExitCode.Success, await Run("set-pin", "http://127.0.0.1:18080! 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01", "-c", _configFile));
+            Assert.Equal(written, File.ReadAllText(_configFile));
 
             var before = File.ReadAllText(_configFile);
             Assert.Equal(ExitCode.SetPinNoMetadata, await Run("set-pin", "no pin here!", "-c", _configFile));

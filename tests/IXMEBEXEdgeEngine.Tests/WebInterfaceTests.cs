@@ -44,6 +44,8 @@ namespace IXMEBEXEdgeEngine.Tests
             Assert.True(status.HasActivation);
             Assert.Equal(_web.Port, status.GlobalStatus.WebUiPort);
             Assert.Equal("Not Started", status.DiscoveryCurrentStatus);
+            using (var client = new WebClient())   // every address listens, not 127.0.0.1 alone
+                Assert.Contains(status.EdgeId, client.DownloadString($"http://127.0.0.2:{_web.Port}/"));
 
             var html = await Html("/overview");
             Assert.Contains($"<title>{status.Version}</title>", html);

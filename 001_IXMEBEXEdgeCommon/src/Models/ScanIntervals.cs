@@ -19,31 +19,31 @@ namespace IXMEBEX.Edge.Common.Models
         /// (Default: 1hr) Errors are collected at this rate (in seconds). If this value is &lt; 0,
         /// errors are never collected.
         /// </summary>
-        Errors = 1 << 8,
+        Actinic = 1 << 8,
 
         /// <summary>
         /// (Default: 12hr) Supplies are collected at this rate (in seconds).
         /// If this value is &lt; 0, supplies are never collected.
         /// </summary>
-        Supplies = 1 << 9,
+        StandardFull = 1 << 9,
 
         /// <summary>
         /// (Default: 12hrs) Meters are collected at this rate (in seconds). If this value
         /// is &lt; 0, meters are never collected.
         /// </summary>
-        Meters = 1 << 10,
+        Standard = 1 << 10,
 
         /// <summary>
         /// (Default: 12hrs) Attributes are collected at this rate (in seconds). If this
         /// value is &lt; 0, attributes are never collected.
         /// </summary>
-        Attributes = 1 << 11,
+        ObjectScan = 1 << 11,
 
         /// <summary>
         /// (Default: 1hr) Legacy printers are collected at this rate (in seconds).
         /// If this value is &lt; 0, excluded from collection.
         /// </summary>
-        Legacy = 1 << 12,
+        LegacyMFDMonitoring = 1 << 12,
 
         /// <summary>
         /// (Default: 24hr/Off) Onsite printers are collected at this rate (in seconds). Notifier and
@@ -51,15 +51,7 @@ namespace IXMEBEX.Edge.Common.Models
         /// is triggered and forces an interface update. If this value is &lt;0,
         /// excluded from collection.
         /// </summary>
-        Onsite = 1 << 13,
-
-        // The same intervals under the names the scan time tracker and the JSON converter use.
-        Actinic = Errors,
-        StandardFull = Supplies,
-        Standard = Meters,
-        ObjectScan = Attributes,
-        LegacyMFDMonitoring = Legacy,
-        OnsiteScan = Onsite,
+        OnsiteScan = 1 << 13,
 
         ActScan = Actinic | Standard,
 

@@ -114,9 +114,10 @@ namespace IXMEBEX.Edge.Engine.Configuration
             {
                 // a copy is modified and then swapped in, so that readers never see the values change under them
                 var json = (JsonObject)HjsonValue.Parse(HjsonValue.SaveAsString(Json, new HjsonOptions { KeepWsc = true }), new HjsonOptions { KeepWsc = true });
+                var before = json.ToString(Stringify.Plain);
                 await modify(new WritableHjsonConfigWrapper(json)).ConfigureAwait(false);
-                if (json.ToString(Stringify.Plain) == Json.ToString(Stringify.Plain))
-                    return false;
+                if (json.ToString(Stringify.Plain) == before)
+                    return true;   // nothing to write is no failure
 
                 Json = json;
                 await write(HjsonValue.SaveAsString(Json, new HjsonOptions { KeepWsc = true, EmitRootBraces = false })).ConfigureAwait(false);

@@ -47,7 +47,6 @@ namespace IXMEBEX.Edge.Engine.Helpers
 
                 IntervalTimes = Enum.GetValues( typeof(ScanIntervals) )
                                     .Cast<ScanIntervals>()
-                                    .Distinct()
                                     .Select( intervalType =>
                                     {
                                         var scanStatus = device?.GetScanStatus().FirstOrDefault( x => x.ScanIntervalType == intervalType );

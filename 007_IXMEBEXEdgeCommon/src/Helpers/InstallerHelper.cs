@@ -7,14 +7,14 @@ namespace IXMEBEX.Edge.Common.Helpers
 {
     public static class InstallerHelper
     {
-        private static readonly Regex ServerAndPin = new Regex(@"(?<=^|_)(?<server>(?:https?://)?[a-z0-9][a-z0-9.\-]*(?::\d+)?/?)!\s*(?<pin>[a-z0-9]+(?:-[a-z0-9]+)*)?", RegexOptions.IgnoreCase);
-        private static readonly Regex PinOnly = new Regex(@"(?:^|[\s_()\[\]-])(?<pin>[0-9a-f]{8}(?:-[0-9a-f]{4}){3}-[0-9a-f]{12}|(?=[a-z0-9]*\d)[a-z0-9]{8,})(?:$|[\s_()\[\]-])", RegexOptions.IgnoreCase);
+        private static readonly Regex ServerAndPin = new Regex(@"(?<=^|[_/\\])(?<server>(?:https?://)?[a-z0-9][a-z0-9.\-]*(?::\d+)?/?)!\s*(?<pin>[a-z0-9]+(?:-[a-z0-9]+)*)?", RegexOptions.IgnoreCase);
+        private static readonly Regex PinOnly = new Regex(@"(?:^|[\s_()\[\]-])(?<pin>[0-9a-f]{8}(?:-[0-9a-f]{4}){3}-[0-9a-f]{12}|(?=[a-z0-9]*\d)[a-z0-9]{8,}(?!-[0-9a-f]{4}(?:-|$)))(?:$|[\s_()\[\]-])", RegexOptions.IgnoreCase);
         private static readonly Regex Beta = new Regex(@"(?:^|[\s_()\[\].-])beta(?:$|[\s_()\[\].-])", RegexOptions.IgnoreCase);
 
         /// <summary>
         /// The activation PIN, hub server and release channel held in an installer's file name or a set-pin value,
         /// written "server.url! PIN" (either part may be missing; the server is the whole text before "!", in an installer's name
-        /// the text after its last "_", and only a host name or URL); a "beta" part selects the beta channel.
+        /// the text after its last "_", "/" or "\\", and only a host name or URL); a "beta" part selects the beta channel.
         /// </summary>
         public static ExtractMetadataResult ExtractMetadata(string input, Action<string> log)
         {

@@ -138,7 +138,7 @@ namespace IXMEBEX.Edge.Common.Helpers
                 return Task.FromResult<object>(null);
             }
 
-            return Task.WhenAll(list.Cast<Func<T, Task>>().ToList().Select(sub => sub(value)));
+            return Task.WhenAll(list.Cast<Func<T, Task>>().ToList().Select(sub => sub(value) ?? Task.CompletedTask));
         }
     }
 }
