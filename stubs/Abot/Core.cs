@@ -46,7 +46,6 @@ namespace Abot.Core
                 if (uri.Scheme != Uri.UriSchemeHttp && uri.Scheme != Uri.UriSchemeHttps) continue;
                 if (!links.Contains(uri)) links.Add(uri);
             }
-            crawledPage.ParsedLinks = links;
             return links;
         }
 

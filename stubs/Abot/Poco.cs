@@ -49,8 +49,6 @@ namespace Abot.Poco
     {
         public bool Allow { get; set; }
         public string Reason { get; set; } = "";
-        public bool ShouldStopCrawl { get; set; }
-        public bool ShouldHardStopCrawl { get; set; }
     }
 
     public class PageToCrawl
@@ -61,8 +59,6 @@ namespace Abot.Poco
         public Uri ParentUri { get; set; }
         public bool IsInternal { get; set; }
         public bool IsRoot { get; set; }
-        public bool IsRetry { get; set; }
-        public int RetryCount { get; set; }
         public int CrawlDepth { get; set; }
         public override string ToString() => Uri?.AbsoluteUri;
     }
@@ -70,7 +66,6 @@ namespace Abot.Poco
     public class PageContent
     {
         public byte[] Bytes { get; set; }
-        public string Charset { get; set; }
         public Encoding Encoding { get; set; }
         public string Text { get; set; } = "";
     }
@@ -79,15 +74,9 @@ namespace Abot.Poco
     public class HttpWebResponseWrapper
     {
         public HttpStatusCode StatusCode { get; set; }
-        public string StatusDescription { get; set; }
         public string ContentType { get; set; } = "";
         public long ContentLength { get; set; } = -1;
-        public string ContentEncoding { get; set; }
-        public string CharacterSet { get; set; }
-        public string Method { get; set; } = "GET";
         public Uri ResponseUri { get; set; }
-        public Version ProtocolVersion { get; set; }
-        public DateTime LastModified { get; set; }
         public WebHeaderCollection Headers { get; set; } = new WebHeaderCollection();
     }
 
@@ -101,10 +90,6 @@ namespace Abot.Poco
         public HttpWebResponseWrapper HttpWebResponse { get; set; }
         public WebException WebException { get; set; }
         public PageContent Content { get; set; } = new PageContent();
-        public DateTime RequestStarted { get; set; }
-        public DateTime RequestCompleted { get; set; }
-        public double Elapsed => (RequestCompleted - RequestStarted).TotalMilliseconds;
-        public System.Collections.Generic.IEnumerable<Uri> ParsedLinks { get; set; }
 
         /// <summary>The content text parsed by AngleSharp, on first use.</summary>
         public IHtmlDocument AngleSharpHtmlDocument
@@ -130,7 +115,6 @@ namespace Abot.Poco
         public Uri RootUri { get; set; }
         public CrawlConfiguration CrawlConfiguration { get; set; }
         public CancellationTokenSource CancellationTokenSource { get; set; }
-        public DateTime CrawlStartDate { get; set; }
         public int CrawledCount { get; set; }
         public bool IsCrawlStopRequested { get; set; }
         public bool IsCrawlHardStopRequested { get; set; }
@@ -142,7 +126,6 @@ namespace Abot.Poco
     {
         public Uri RootUri { get; set; }
         public TimeSpan Elapsed { get; set; }
-        public bool ErrorOccurred => ErrorException != null;
         public Exception ErrorException { get; set; }
         public CrawlContext CrawlContext { get; set; }
     }

@@ -51,7 +51,7 @@ namespace Abot.Crawler
         {
             var context = new CrawlContext
             {
-                RootUri = uri, CrawlConfiguration = _config, CrawlStartDate = DateTime.Now,
+                RootUri = uri, CrawlConfiguration = _config,
                 CancellationTokenSource = cancellationTokenSource
             };
             var result = new CrawlResult { RootUri = uri, CrawlContext = context };
@@ -78,7 +78,6 @@ namespace Abot.Crawler
                         var decision = ShouldCrawl(page, context);
                         if (!decision.Allow)
                         {
-                            ApplyStop(decision, context);
                             PageCrawlDisallowedAsync?.Invoke(this, new PageCrawlDisallowedArgs(context, page, decision.Reason));
                             continue;
                         }
@@ -95,7 +94,6 @@ namespace Abot.Crawler
                         var linksDecision = ShouldCrawlLinks(crawledPage, context);
                         if (!linksDecision.Allow)
                         {
-                            ApplyStop(linksDecision, context);
                             PageLinksCrawlDisallowedAsync?.Invoke(this, new PageLinksCrawlDisallowedArgs(context, crawledPage, linksDecision.Reason));
                             PageCrawlCompletedAsync?.Invoke(this, new PageCrawlCompletedArgs(context, crawledPage));
                             continue;
@@ -134,12 +132,6 @@ namespace Abot.Crawler
 
         protected virtual bool IsInternalUri(Uri uri, Uri rootUri) =>
             string.Equals(uri.Authority, rootUri.Authority, StringComparison.OrdinalIgnoreCase);
-
-        private static void ApplyStop(CrawlDecision d, CrawlContext c)
-        {
-            if (d.ShouldHardStopCrawl) c.IsCrawlHardStopRequested = true;
-            if (d.ShouldStopCrawl) c.IsCrawlStopRequested = true;
-        }
 
         private CrawlDecision ShouldCrawl(PageToCrawl page, CrawlContext context)
         {
@@ -213,10 +205,7 @@ namespace Abot.Crawler
                 crawledPage.WebException = null;
                 crawledPage.HttpWebResponse = null;
                 crawledPage.Content = new PageContent();
-                crawledPage.IsRetry = attempt > 0;
-                crawledPage.RetryCount = attempt;
                 await WaitForHostAsync(page.Uri, token).ConfigureAwait(false);
-                crawledPage.RequestStarted = DateTime.Now;
                 bool retryable = false;
                 try
                 {
@@ -247,7 +236,6 @@ namespace Abot.Crawler
                         e, inner?.Status ?? WebExceptionStatus.UnknownError, null);
                     retryable = true;
                 }
-                crawledPage.RequestCompleted = DateTime.Now;
                 if (!retryable || attempt >= _config.MaxRetryCount || token.IsCancellationRequested) break;
                 _logger.Info($"Retrying [{page.Uri}] after: {crawledPage.WebException?.Message}");
                 if (_config.MinRetryDelayInMilliseconds > 0) await Task.Delay(_config.MinRetryDelayInMilliseconds, token).ConfigureAwait(false);
@@ -272,7 +260,7 @@ namespace Abot.Crawler
             var charset = response.Content.Headers.ContentType?.CharSet?.Trim('"', ' ');
             Encoding encoding = Encoding.UTF8;
             if (!string.IsNullOrEmpty(charset)) { try { encoding = Encoding.GetEncoding(charset); } catch (ArgumentException) { } }
-            return new PageContent { Bytes = bytes, Charset = charset, Encoding = encoding, Text = encoding.GetString(bytes) };
+            return new PageContent { Bytes = bytes, Encoding = encoding, Text = encoding.GetString(bytes) };
         }
 
         private static HttpWebResponseWrapper Wrap(HttpResponseMessage response, Uri requested)
@@ -280,15 +268,9 @@ namespace Abot.Crawler
             var w = new HttpWebResponseWrapper
             {
                 StatusCode = response.StatusCode,
-                StatusDescription = response.ReasonPhrase,
                 ContentType = response.Content?.Headers.ContentType?.ToString() ?? "",
                 ContentLength = response.Content?.Headers.ContentLength ?? -1,
-                ContentEncoding = string.Join(", ", response.Content?.Headers.ContentEncoding ?? Enumerable.Empty<string>()),
-                CharacterSet = response.Content?.Headers.ContentType?.CharSet,
-                Method = response.RequestMessage?.Method.Method ?? "GET",
-                ResponseUri = response.RequestMessage?.RequestUri ?? requested,
-                ProtocolVersion = response.Version,
-                LastModified = response.Content?.Headers.LastModified?.LocalDateTime ?? DateTime.Now
+                ResponseUri = response.RequestMessage?.RequestUri ?? requested
             };
             foreach (var h in response.Headers.Concat(response.Content?.Headers ?? Enumerable.Empty<KeyValuePair<string, IEnumerable<string>>>()))
                 w.Headers.Add(h.Key, string.Join(", ", h.Value));

@@ -1,12 +1,13 @@
 // Stand-in for the IXMEBEX hub server: a minimal ASP.NET SignalR 2 server (JSON protocol, long-polling and
 // serverSentEvents transports) on System.Net.HttpListener, bound to 127.0.0.1 only, plain http.
-//   usage: mono HubServer.exe [port=18080] [uploadDir=./uploads]
+//   usage: mono HubServer.exe [port=18080] [uploadDir=./uploads] [KEY,KEY…: shared keys issued before this run]
 // Endpoints (under /dcahub/signalr): negotiate, connect, reconnect, start, send, poll, abort, ping;
 // POST /dcahub/logupload and /dcahub/fileupload save the uploaded file into uploadDir; GET /config is a plain page
 // listing the connected clients.
 // Hub "IxmebexHub": every client invocation is logged as one JSON line on stdout and acknowledged with {"I":id,"R":...};
 // "Handshake" is answered with a HandshakeResponse (result and "HandshakeResponse" client call) whose ConfigUrl is
-// this server's /config, with a fresh 40-hex-char SharedKey when the request carries a Pin and no valid shared key yet.
+// this server's /config, with a fresh 40-hex-char SharedKey when the request carries a Pin and no valid shared key yet;
+// a request signed with a shared key that this run neither issued nor was given is refused (NotAuthorized).
 // Each stdin line "METHOD JSON-ARGS-ARRAY" (e.g. LogMessage ["hello"]) is sent to every connected client.
 using System;
 using System.Collections.Concurrent;
@@ -78,6 +79,8 @@ namespace HubServer
             int port = args.Length > 0 ? int.Parse(args[0]) : 18080;
             UploadDir = Path.GetFullPath(args.Length > 1 ? args[1] : "uploads");
             Directory.CreateDirectory(UploadDir);
+            foreach (var key in (args.Length > 2 ? args[2] : "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
+                IssuedKeys[key] = true;   // shared keys issued before this run
             ThreadPool.SetMinThreads(64, 64);
             var listener = new HttpListener();
             listener.Prefixes.Add($"http://127.0.0.1:{port}/");
@@ -284,7 +287,7 @@ namespace HubServer
         // default key when activating.
         static JObject Handshake(JArray a)
         {
-            string pin = null; bool validKey = false;
+            string pin = null; bool validKey = false, unknownKey = false;
             foreach (var arg in a)
             {
                 if (arg.Type == JTokenType.String && ((string)arg).Count(ch => ch == '.') == 2)
@@ -295,11 +298,19 @@ namespace HubServer
                         var payload = JObject.Parse(Encoding.UTF8.GetString(B64Url(parts[1])));
                         pin = pin ?? (string)payload.GetValue("Pin", StringComparison.OrdinalIgnoreCase);
                         validKey |= IssuedKeys.Keys.Any(k => Sign(parts[0] + "." + parts[1], k) == parts[2]);
-                        if (!validKey && Sign(parts[0] + "." + parts[1], DefaultHandshakeKey) != parts[2])
-                            validKey = true; // signed with a key from an earlier run of this stand-in: accept it
+                        unknownKey = !validKey && Sign(parts[0] + "." + parts[1], DefaultHandshakeKey) != parts[2];
                     }
                     catch (Exception e) { Log($"Handshake: cannot decode JWT: {e.Message}"); }
                 }
+            }
+            if (unknownKey)
+            {
+                Log($"Handshake: pin={(pin ?? "-")} signed with a key this hub does not know -> refused");
+                return new JObject
+                {
+                    ["HubVersion"] = "2.4.2-stub", ["ErrorMessage"] = "Not authorized: unknown shared key", ["SharedKey"] = null,
+                    ["ConfigUrl"] = ConfigUrl, ["DisconnectReason"] = "NotAuthorized"
+                };
             }
             string sharedKey = null;
             if (!string.IsNullOrWhiteSpace(pin) && !validKey)

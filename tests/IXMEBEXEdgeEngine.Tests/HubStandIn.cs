@@ -66,8 +66,12 @@ namespace IXMEBEXEdgeEngine.Tests
                     throw new TimeoutException("Waited in vain for " + what);
         }
 
-        /// <summary>Sends a line to the stand-in's standard input.</summary>
-        public void Send(string line) => _process.StandardInput.WriteLine(line);
+        /// <summary>Sends a line to the stand-in's standard input; the lines written before it are dropped, so WaitFor sees only what follows.</summary>
+        public void Send(string line)
+        {
+            while (_lines.TryDequeue(out _)) { }
+            _process.StandardInput.WriteLine(line);
+        }
 
         /// <summary>Takes the lines written so far until one matches.</summary>
         public string WaitFor(Func<string, bool> match, TimeSpan timeout)
@@ -95,11 +99,14 @@ namespace IXMEBEXEdgeEngine.Tests
     {
         public HubStandIn() : this(FreePort(), Path.Combine(Path.GetTempPath(), "hub-uploads-" + Guid.NewGuid().ToString("N"))) { }
 
-        private HubStandIn(int port, string uploadDir) : base("HubServer/bin/Debug/HubServer.exe", $"{port} \"{uploadDir}\"", "istening")
+        private HubStandIn(int port, string uploadDir) : base("HubServer/bin/Debug/HubServer.exe", $"{port} \"{uploadDir}\" {SharedKey}", "istening")
         {
             Port = port;
             UploadDir = uploadDir;
         }
+
+        /// <summary>The shared key the tests' engines start with: the stand-in takes it as issued before.</summary>
+        public const string SharedKey = "07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c";
 
         public int Port { get; }
         public string UploadDir { get; }

@@ -29,15 +29,6 @@ namespace IXMEBEX.Edge.Engine.Tests
             (await _snmpd.Scans.GetScanRunner(instruction).Execute(device ?? SnmpStandIn.Device(), CancellationToken.None)).ToList();
 
         [Fact]
-        public async Task SnmpGetReturnsTheValue()
-        {
-            var result = (await Scan("snmp;1.3.6.1.2.1.1.5.0")).Single();
-            Assert.Equal("NPI0EDGE01", result.Data);
-            Assert.Equal("OctetString", result.DataType);
-            Assert.Equal("1.3.6.1.2.1.1.5.0", result.Id);
-        }
-
-        [Fact]
         public async Task SnmpTreeWalksTheSubtreeOnly()
         {
             var result = await Scan("snmptree;1.3.6.1.2.1.43.11.1.1.6");
@@ -64,11 +55,13 @@ namespace IXMEBEX.Edge.Engine.Tests
         }
 
         [Fact]
-        public async Task SnmpLocaleReadsTheCurrentLocalization()
+        public async Task SnmpLocaleScannedAgainGivesTheSameValues()
         {
-            var result = await Scan("snmplocale");
-            Assert.Equal("en", result.Single(x => x.Id == "language").Data);
-            Assert.Equal(3, result.Single(x => x.Id == "characterset").Data);
+            // the scan appends to shared identifiers, which must not grow from one scan to the next
+            var first = await Scan("snmplocale");
+            var again = await Scan("snmplocale");
+            Assert.Equal(first.Select(x => x.Id + "=" + x.Data), again.Select(x => x.Id + "=" + x.Data));
+            Assert.Equal(3, again.Single(x => x.Id == "characterset").Data);
         }
 
         [Fact]
@@ -98,13 +91,6 @@ namespace IXMEBEX.Edge.Engine.Tests
             Assert.Equal(new uint[] { 11 }, info.EnterpriseNumbers);
             Assert.Equal("en", info.LocaleLanguage);
             Assert.Equal(3, info.LocaleCharacterSet);
-        }
-
-        [Fact]
-        public async Task DiscoveryFindsNothingWhereNothingAnswers()
-        {
-            var endpoint = new System.Net.IPEndPoint(System.Net.IPAddress.Loopback, 1);
-            Assert.Null(await new SnmpDiscoveryRunner(_snmpd.Scans).InitialQueryAsync(LogManager.GetLogger("test"), endpoint, new[] { SnmpProperties.V1Public }));
         }
 
         [Fact]

@@ -89,6 +89,12 @@ namespace IXMEBEXEdgeEngine.Tests
             Assert.Equal("4E.50.49.30.45.44.47.45.30.31", (string)value["Data"]); // NPI0EDGE01, as hex
             Assert.Equal("NoSuchName", (string)snapshot["Data"].Single(d => (string)d["ScanInstructionId"] == "snmp;1.3.6.1.2.1.1.99.0")["Data"]);
             Assert.Contains("<td>4E.50.49.30.45.44.47.45.30.31</td>", await Html("/devices/127.0.0.1"));
+
+            // the hub's missing-data request is answered with the value once, under the interval it was scanned for
+            _web.Hub.Send("HubHeartbeat [{\"MissingIxmebexValues\":{\"DeviceIpAddress\":\"127.0.0.1\",\"MissingData\":{\"snmp;1.3.6.1.2.1.1.5.0\":null}}}]");
+            var resent = _web.Hub.WaitFor(line => line.Contains("\"method\":\"DataValueScanned\"") && line.Contains("\"Interval\":\"Standard\""), TimeSpan.FromSeconds(30));
+            var packet = JObject.Parse(resent)["args"][0];   // the scans themselves report under Default_0_5_24_Hours
+            Assert.Equal("NPI0EDGE01", (string)Assert.Single(packet["DataValues"])["Values"][0]["Data"]);
         }
 
         [Fact]

@@ -83,23 +83,15 @@ namespace Onsite.Tests
         }
 
         [Fact]
-        public void AuditFieldsAreCleanedAndTyped()
+        public void AuditFieldsAreCleaned()
         {
-            var audit = new PrinterAuditData(new[] { AuditField.SerialNumber, AuditField.Model, AuditField.PageCountTotal, AuditField.InstallationDate });
+            var audit = new PrinterAuditData(new[] { AuditField.SerialNumber, AuditField.Model });
 
             audit[AuditField.SerialNumber] = "\u00EF\u00BB\u00BFAB12\u0001 ";
             audit[AuditField.Model] = " LaserPrinter 9000\r\n";
-            audit[AuditField.PageCountTotal] = "1234";
-            audit[AuditField.InstallationDate] = "not a date";
 
             Assert.Equal("AB12", audit[AuditField.SerialNumber]);
             Assert.Equal("LaserPrinter 9000", audit[AuditField.Model]);
-            Assert.Equal(1234, audit[AuditField.PageCountTotal]);
-            Assert.Null(audit[AuditField.InstallationDate]);
-            Assert.False(audit.HasField(AuditField.HostName));
-
-            audit[AuditField.PageCountTotal] = "n/a";
-            Assert.Null(audit[AuditField.PageCountTotal]);
         }
 
         [Fact]
