@@ -23,7 +23,8 @@ namespace IXMEBEX.Edge.Engine
             HostPlatform = hostPlatform;
             GlobalStatus = globalStatus;
 
-            bus.Subscribe<ManagedSoftwareUninstallRequest>(async request => await Bus.Publish(Uninstall(request)).ConfigureAwait(false));
+            // the uninstall runs off the hub's message handler, so later hub messages don't wait for it
+            bus.Subscribe<ManagedSoftwareUninstallRequest>(request => { _ = Task.Run(() => Bus.Publish(Uninstall(request))); });
             bus.Subscribe<IIxmebexHubConnection>(async connection => await PublishHostInfo().ConfigureAwait(false));
         }
 
@@ -83,7 +84,7 @@ namespace IXMEBEX.Edge.Engine
                 }
 
                 result.ProcessResult = HostPlatform.UninstallManagedSoftware(software.UninstallString);
-                result.RequestResult = result.ProcessResult.ProcessExitCode == 0 ? UninstallRequestResultCode.Success : UninstallRequestResultCode.Failed;
+                result.RequestResult = result.ProcessResult.ProcessExitCode == 0 || result.ProcessResult.ProcessExitCode == 3010 ? UninstallRequestResultCode.Success : UninstallRequestResultCode.Failed;
             }
             catch (Exception ex)
             {

@@ -71,8 +71,8 @@ namespace IXMEBEXEdgeEngine.Tests
                     Args(hub, "InstalledManagedSoftwareUpdated", "");
                     await new LocalEnvironmentController(exiting, engine.Bus, HostPlatformFactory.GetHostPlatform(HostPlatformFactory.HostPlatformType.Windows), new GlobalStatus()).Start();
 
-                    var listed = Args(hub, "InstalledManagedSoftwareUpdated", "Printer Tool")[0].Select(x => $"{x["Name"]}|{x["Version"]}|{x["Type"]}|{x["UninstallString"]}");
-                    Assert.Equal(new[] { $"PRIVILIX Onsite Java|2.1|Onsite Java|\"/bin/sh\" \"{script}\" /quiet", "Printer Tool|||/bin/false" }, listed.OrderBy(x => x, StringComparer.Ordinal));
+                    var listed = Args(hub, "InstalledManagedSoftwareUpdated", "Onsite Java")[0].Select(x => $"{x["Name"]}|{x["Version"]}|{x["Type"]}|{x["UninstallString"]}");
+                    Assert.Equal(new[] { $"PRIVILIX Onsite Java|2.1|Onsite Java|\"/bin/sh\" \"{script}\" /quiet" }, listed); // Printer Tool is no managed software
 
                     hub.Send("UninstallManagedSoftware [{\"Software\":\"PRIVILIX Onsite Java\",\"Version\":\"2.1\",\"Context\":\"c1\"}]");
                     var result = Args(hub, "RequestedUninstallResult", "ProcessExitCode")[0]; // the engine's own controller answers too, with no process run

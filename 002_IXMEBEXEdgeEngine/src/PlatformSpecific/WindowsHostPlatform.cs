@@ -127,14 +127,14 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
                 using (var uninstall = WindowsRegistryHelper.GetRegistryKey(Logger, @"SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", view))
                     foreach (var name in uninstall?.GetSubKeyNames() ?? new string[0])
                         using (var entry = uninstall.OpenSubKey(name))
-                            if (entry?.GetValue("DisplayName") is string displayName)
-                                software.Add(new ManagedSoftware { Name = displayName, Version = entry.GetValue("DisplayVersion") as string, UninstallString = entry.GetValue("UninstallString") as string, Type = types.FirstOrDefault(displayName.Contains) });
+                            if (entry?.GetValue("DisplayName") is string displayName && types.FirstOrDefault(type => Regex.IsMatch(displayName, $@"\b{Regex.Escape(type)}\b", RegexOptions.IgnoreCase)) is string type)
+                                software.Add(new ManagedSoftware { Name = displayName, Version = entry.GetValue("DisplayVersion") as string, UninstallString = entry.GetValue("UninstallString") as string, Type = type });
 
             // where the two views are one (a 32-bit system, or Mono), an entry is listed once
             return software.GroupBy(x => new { x.Name, x.Version, x.UninstallString }).Select(x => x.First()).ToList();
         }
 
-        /// <summary>Runs the uninstall command line ("program" or "\"program\"", then its arguments) and waits for it; exit code 3010 asks for a reboot.</summary>
+        /// <summary>Runs the uninstall command line ("program" or "\"program\"", then its arguments) and waits for it; exit code 3010 (uninstalled) asks for a reboot.</summary>
         public override UninstallProcessResult UninstallManagedSoftware(string uninstallString)
         {
             var commandLine = Regex.Match(uninstallString, @"^\s*(?:""(?<command>[^""]*)""|(?<command>\S+))\s*(?<arguments>.*)$");
