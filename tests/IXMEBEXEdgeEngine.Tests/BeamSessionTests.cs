@@ -49,6 +49,7 @@ namespace IXMEBEXEdgeEngine.Tests
         public string PrinterUrl { get; }
         public HubStandIn Hub { get; }
         public EdgeEngine Engine { get; }
+        public Task<ExitCode> Exited => _exited.Task;
 
         private async Task ServePrinter()
         {
@@ -119,6 +120,24 @@ namespace IXMEBEXEdgeEngine.Tests
         {
             var status = BeamEngine.Session(_beam.Hub, new Uri("http://127.0.0.1:1/"), "RemoteDeviceAdmin", $"\"IpOrHost\":\"{_beam.PrinterUrl}\"", "rda4", BeamConnectionState.ErrorGeneral);
             Assert.NotEmpty((string)status["ErrorMessage"]);
+        }
+    }
+
+    /// <summary>A session that ends while the hub is down: its status has no hub to go to, and the engine runs on.</summary>
+    [Collection("snmpd")]
+    public class BeamSessionHubDownTests : IClassFixture<BeamEngine>
+    {
+        private readonly BeamEngine _beam;
+
+        public BeamSessionHubDownTests(BeamEngine beam, SnmpStandIn snmpd) => _beam = beam;
+
+        [Fact]
+        public async Task SessionEndingWhileTheHubIsDownLeavesTheEngineRunning()
+        {
+            _beam.Session("RemoteWebUi", "\"SessionLimit\":40", "webui2", BeamConnectionState.Connected);
+            _beam.Hub.Dispose();
+            await Task.Delay(TimeSpan.FromSeconds(55));   // past the hub client's 30 s reconnect timeout, then the session limit
+            Assert.False(_beam.Exited.IsCompleted, "the engine ended");
         }
     }
 
