@@ -303,28 +303,19 @@ namespace HubServer
                     catch (Exception e) { Log($"Handshake: cannot decode JWT: {e.Message}"); }
                 }
             }
-            if (unknownKey)
-            {
-                Log($"Handshake: pin={(pin ?? "-")} signed with a key this hub does not know -> refused");
-                return new JObject
-                {
-                    ["HubVersion"] = "2.4.2-stub", ["ErrorMessage"] = "Not authorized: unknown shared key", ["SharedKey"] = null,
-                    ["ConfigUrl"] = ConfigUrl, ["DisconnectReason"] = "NotAuthorized"
-                };
-            }
             string sharedKey = null;
-            if (!string.IsNullOrWhiteSpace(pin) && !validKey)
+            if (!string.IsNullOrWhiteSpace(pin) && !validKey && !unknownKey)
             {
                 var bytes = new byte[20];
                 using (var rng = RandomNumberGenerator.Create()) rng.GetBytes(bytes);
                 sharedKey = string.Concat(bytes.Select(b => b.ToString("x2")));
                 IssuedKeys[sharedKey] = true;
             }
-            Log($"Handshake: pin={(pin ?? "-")} validKey={validKey} -> {(sharedKey != null ? "new SharedKey issued" : "accepted")}");
+            Log($"Handshake: pin={(pin ?? "-")} validKey={validKey} -> {(unknownKey ? "refused: signed with a key this hub does not know" : sharedKey != null ? "new SharedKey issued" : "accepted")}");
             return new JObject
             {
-                ["HubVersion"] = "2.4.2-stub", ["ErrorMessage"] = null, ["SharedKey"] = sharedKey,
-                ["ConfigUrl"] = ConfigUrl, ["DisconnectReason"] = null, ["Successful"] = true
+                ["HubVersion"] = "2.4.2-stub", ["ErrorMessage"] = unknownKey ? "Not authorized: unknown shared key" : null, ["SharedKey"] = sharedKey,
+                ["ConfigUrl"] = ConfigUrl, ["DisconnectReason"] = unknownKey ? "NotAuthorized" : null, ["Successful"] = !unknownKey
             };
         }
 

@@ -38,7 +38,7 @@ namespace IXMEBEXEdgeEngine.Tests
 
             Hub = new HubStandIn();
             var options = new IxmebexConfig { ForceServer = Hub.Url, AllowUnsecureHubConnections = true, LocalWebPort = "auto" };
-            var configFile = RunningEngine.NewConfigFile("Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: 07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c\nSnmpTimeout: 1000\nSnmpRetries: 0\n");
+            var configFile = RunningEngine.NewConfigFile("Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: " + HubStandIn.SharedKey + "\nSnmpTimeout: 1000\nSnmpRetries: 0\n");
             Engine = RunningEngine.StartEngine(configFile, options, _exited).Result;
             Hub.WaitFor(line => line.Contains("validKey=True"), TimeSpan.FromSeconds(60));
             Hub.Send("UpdateConfig [{\"ScanRange\":{\"Hosts\":[\"127.0.0.1\"],\"Interval\":\"00:30:00\"}}]");

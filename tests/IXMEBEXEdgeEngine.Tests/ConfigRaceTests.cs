@@ -21,7 +21,7 @@ namespace IXMEBEXEdgeEngine.Tests
                 var done = 0;
                 var reader = Task.Run(() => { while (Volatile.Read(ref done) == 0) Assert.Equal("9d2b7c1e-6a4f-4e1b-8c3d-5e7f9a1b2c3d", file.Pin); });
                 for (var i = 0; i < 1000 && !reader.IsCompleted; i++)
-                    await file.Modify(c => c.SharedKey = i % 2 == 0 ? "07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c" : null);
+                    await file.Modify(c => c.SharedKey = i % 2 == 0 ? HubStandIn.SharedKey : null);
                 Volatile.Write(ref done, 1);
                 await reader;
             }

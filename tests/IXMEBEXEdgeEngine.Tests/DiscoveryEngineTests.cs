@@ -22,7 +22,7 @@ namespace IXMEBEX.Edge.Engine.Tests
             using (var hub = new HubStandIn())
             {
                 var engine = await RunningEngine.StartEngine(hub, RunningEngine.NewConfigFile(
-                    "Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: 07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c\n" +
+                    "Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: " + HubStandIn.SharedKey + "\n" +
                     "SnmpTimeout: 1000\nSnmpRetries: 0\nDisconnectedDeviceGracePeriod: 4000\n"), new TaskCompletionSource<ExitCode>());
                 try
                 {

@@ -17,7 +17,7 @@ namespace IXMEBEXEdgeEngine.Tests
         public RunningEngine()
         {
             Hub = new HubStandIn();
-            ConfigFile = NewConfigFile("Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: 07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c\nLogStatsInterval: 1\n");
+            ConfigFile = NewConfigFile("Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: " + HubStandIn.SharedKey + "\nLogStatsInterval: 1\n");
             Engine = StartEngine(Hub, ConfigFile, Exited).Result;
             Hub.WaitFor(line => line.Contains("validKey=True"), TimeSpan.FromSeconds(60));
         }

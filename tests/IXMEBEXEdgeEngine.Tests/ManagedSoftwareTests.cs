@@ -63,7 +63,7 @@ namespace IXMEBEXEdgeEngine.Tests
             using (var hub = new HubStandIn())
             {
                 var engine = await RunningEngine.StartEngine(hub, RunningEngine.NewConfigFile(
-                    "Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: 07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c\n"), new TaskCompletionSource<ExitCode>());
+                    "Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: " + HubStandIn.SharedKey + "\n"), new TaskCompletionSource<ExitCode>());
                 var exiting = new ApplicationExitingToken();
                 try
                 {

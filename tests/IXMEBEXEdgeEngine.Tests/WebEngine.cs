@@ -21,7 +21,7 @@ namespace IXMEBEXEdgeEngine.Tests
             Hub.WaitFor(line => line.Contains("validKey=True"), TimeSpan.FromSeconds(60));
         }
 
-        public const string SharedKey = "07a27bbc8d6b7b1b88abdaea5039a32ebbf2916c";
+        public const string SharedKey = HubStandIn.SharedKey;
 
         public HubStandIn Hub { get; }
         public EdgeEngine Engine { get; }
