@@ -402,6 +402,9 @@ namespace Lextm.SharpSnmpLib
             }
         }
 
+        /// <summary>The low <paramref name="length"/> octets of the value, most significant first.</summary>
+        public static byte[] BigEndian(ulong value, int length) => Enumerable.Range(0, length).Select(i => (byte)(value >> (8 * (length - 1 - i)))).ToArray();
+
         public static string Hex(byte[] bytes) => string.Concat(bytes.Select(x => x.ToString("X2")));
     }
 
@@ -421,6 +424,7 @@ namespace Lextm.SharpSnmpLib
         public bool AtEnd => _position >= _end;
         public int Position => _position;
         public byte[] Slice(int from, int to) { var r = new byte[to - from]; Buffer.BlockCopy(_buffer, from, r, 0, r.Length); return r; }
+        public byte[] ToArray() => Slice(_position, _end);
 
         /// <summary>Reads one TLV; returns its tag and a reader over its content.</summary>
         public byte ReadTlv(out BerReader content)

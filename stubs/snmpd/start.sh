@@ -5,7 +5,7 @@
 #   ./start.sh stop     stop the instance started here (by its pidfile)
 #   ./start.sh status   exit 0 if it answers snmpget
 # Needs root (port 161) and apt packages: snmpd snmp.
-# Log and pidfile go to $SNMPD_RUN_DIR (default /tmp/ixmebex-snmpd).
+# Log, pidfile and snmpd's persistent files (engine boots, v3 users) go to $SNMPD_RUN_DIR (default /tmp/ixmebex-snmpd).
 set -u
 HERE=$(cd "$(dirname "$0")" && pwd)
 CONF="$HERE/snmpd.conf"
@@ -41,7 +41,8 @@ start)
         # MIBS= : load no MIB text files (Debian ships few; all OIDs are numeric),
         # which keeps the log free of "Cannot find module" noise.
         # snmpd daemonizes itself (no -f), so it returns once forked.
-        MIBS= "$SNMPD" -C -c "$CONF" -Lf "$LOG" -p "$PIDFILE" || {
+        # SNMP_PERSISTENT_DIR: snmpd's persistent state stays in the run folder, not /var/lib/snmp.
+        MIBS= SNMP_PERSISTENT_DIR="$RUN_DIR/persist" "$SNMPD" -C -c "$CONF" -Lf "$LOG" -p "$PIDFILE" || {
             echo "snmpd failed to start; see $LOG" >&2; exit 1; }
     fi
     i=0
