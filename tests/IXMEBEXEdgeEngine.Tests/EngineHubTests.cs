@@ -36,15 +36,15 @@ namespace IXMEBEXEdgeEngine.Tests
             return path;
         }
 
-        public static Task<EdgeEngine> StartEngine(HubStandIn hub, string configFile, TaskCompletionSource<ExitCode> exited) =>
-            StartEngine(configFile, new IxmebexConfig { ForceServer = hub.Url, AllowUnsecureHubConnections = true, LocalWebPort = "off" }, exited);
+        public static Task<EdgeEngine> StartEngine(HubStandIn hub, string configFile, TaskCompletionSource<ExitCode> exited, IHostPlatform platform = null) =>
+            StartEngine(configFile, new IxmebexConfig { ForceServer = hub.Url, AllowUnsecureHubConnections = true, LocalWebPort = "off" }, exited, platform);
 
         /// <summary>Starts the engine as `run` does with <paramref name="options"/>; unless they name one, its registry is a free port on 127.0.0.1, as is its update server.</summary>
-        public static async Task<EdgeEngine> StartEngine(string configFile, IxmebexConfig options, TaskCompletionSource<ExitCode> exited)
+        public static async Task<EdgeEngine> StartEngine(string configFile, IxmebexConfig options, TaskCompletionSource<ExitCode> exited, IHostPlatform platform = null)
         {
             options.RegistrationServer = options.RegistrationServer ?? $"127.0.0.1:{StandIn.FreePort()}";
             options.AutoUpdateUrl = $"http://127.0.0.1:{StandIn.FreePort()}/latest.json";
-            var engine = await EdgeEngine.StartAsync(HostPlatformFactory.GetHostPlatform(), configFile, options);
+            var engine = await EdgeEngine.StartAsync(platform ?? HostPlatformFactory.GetHostPlatform(), configFile, options);
             engine.EnvironmentExitAction = code => exited.TrySetResult(code);
             return engine;
         }
