@@ -208,7 +208,7 @@ namespace Lextm.SharpSnmpLib.Messaging
         {
             var level = Header.SecurityLevel;
             var p = Parameters;
-            var data = ScopedPduBytes(Scope);
+            var data = Ber.Tlv((byte)SnmpType.Sequence, new[] { Scope.ContextEngineId.ToBytes(), Scope.ContextName.ToBytes(), Scope.Pdu.ToBytes() });
             var salt = new byte[0];
             if ((level & SecurityLevel.Privacy) != 0)
                 data = new OctetString(((PassphrasePrivacyProvider)Privacy).Encrypt(data, p.EngineId.GetRaw(), p.EngineBoots.ToInt32(), p.EngineTime.ToInt32(), out salt)).ToBytes();
@@ -233,9 +233,6 @@ namespace Lextm.SharpSnmpLib.Messaging
             var auth = (PassphraseAuthenticationProvider)Privacy.AuthenticationProvider;
             return Encode(auth.Digest(p.EngineId.GetRaw(), Encode(new byte[PassphraseAuthenticationProvider.DigestLength])));
         }
-
-        internal static byte[] ScopedPduBytes(Scope scope) =>
-            Ber.Tlv((byte)SnmpType.Sequence, new[] { scope.ContextEngineId.ToBytes(), scope.ContextName.ToBytes(), scope.Pdu.ToBytes() });
 
         public override string ToString()
         {

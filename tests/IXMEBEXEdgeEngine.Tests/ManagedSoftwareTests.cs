@@ -49,20 +49,8 @@ namespace IXMEBEXEdgeEngine.Tests
 
             public override string GenerateEdgeId(string seed) => (seed + "-4C4C4544-0042-3510-8051-B7C04F4B3732").ToSHA256();
 
-            public override IxmebexHostInfo.EnvironmentInfo GetEnvironmentInfo()
-            {
-                return new IxmebexHostInfo.EnvironmentInfo
-                {
-                    OS = "Microsoft Windows 10 Pro",
-                    Hostname = Environment.MachineName,
-                    Domain = Environment.UserDomainName,
-                    User = Environment.UserName,
-                    DotNetVersion = GetRuntimeVersion(),
-                    RAM = BytesToMegabyteString(17179869184),
-                    ProcessBitness = Environment.Is64BitProcess ? "64" : "32",
-                    SystemBitness = Environment.Is64BitOperatingSystem ? "64" : "32"
-                };
-            }
+            public override IxmebexHostInfo.EnvironmentInfo GetEnvironmentInfo() =>
+                new IxmebexHostInfo.EnvironmentInfo { OS = "Microsoft Windows 10 Pro", Hostname = Environment.MachineName, RAM = BytesToMegabyteString(17179869184) };
         }
 
         [Fact]
