@@ -6,7 +6,7 @@ namespace IXMEBEX.Edge.Common
 {
     public static class ScanIntervalsExtensions
     {
-        public static readonly IEnumerable<ScanIntervals> AllIntervals = EnumExtensions.GetAllValues<ScanIntervals>().ToList();
+        public static readonly IEnumerable<ScanIntervals> AllIntervals = EnumExtensions.GetAllValues<ScanIntervals>().Where(x => x != ScanIntervals.None && ((int)x & ((int)x - 1)) == 0).ToList();
         public static readonly ScanIntervals AllInterval = AllIntervals.Combine();
 
         public static IEnumerable<ScanInstruction> Consolidate(

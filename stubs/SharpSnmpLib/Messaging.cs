@@ -79,19 +79,16 @@ namespace Lextm.SharpSnmpLib
     /// <summary>USM security parameters. For v1/v2c only <see cref="UserName"/> is set: it holds the community.</summary>
     public sealed class SecurityParameters
     {
-        public SecurityParameters(OctetString engineId, Integer32 engineBoots, Integer32 engineTime, OctetString userName,
-                                  OctetString authenticationParameters, OctetString privacyParameters)
+        public SecurityParameters(OctetString engineId, Integer32 engineBoots, Integer32 engineTime, OctetString userName, OctetString privacyParameters)
         {
-            EngineId = engineId; EngineBoots = engineBoots; EngineTime = engineTime; UserName = userName;
-            AuthenticationParameters = authenticationParameters; PrivacyParameters = privacyParameters;
+            EngineId = engineId; EngineBoots = engineBoots; EngineTime = engineTime; UserName = userName; PrivacyParameters = privacyParameters;
         }
-        public static SecurityParameters Create(OctetString community) => new SecurityParameters(null, null, null, community, null, null);
+        public static SecurityParameters Create(OctetString community) => new SecurityParameters(null, null, null, community, null);
 
         public OctetString EngineId { get; }
         public Integer32 EngineBoots { get; }
         public Integer32 EngineTime { get; }
         public OctetString UserName { get; }
-        public OctetString AuthenticationParameters { get; }
         public OctetString PrivacyParameters { get; }
     }
 
@@ -130,7 +127,6 @@ namespace Lextm.SharpSnmpLib.Messaging
 
     public static class SnmpMessageExtension
     {
-        public static ISnmpPdu Pdu(this ISnmpMessage message) => message.Scope.Pdu;
         public static int RequestId(this ISnmpMessage message) => message.Scope.Pdu.RequestId.ToInt32();
         public static IList<Variable> Variables(this ISnmpMessage message) => message.Scope.Pdu.Variables;
     }
@@ -155,7 +151,7 @@ namespace Lextm.SharpSnmpLib.Messaging
         /// <summary>
         /// v3: header, USM parameters and scope. The authoritative engine's id, boots and time come from
         /// <paramref name="report"/> (the agent's last message); with none this is the discovery request of
-        /// RFC 3414 4 (no user, no engine id, noAuthNoPriv), which the agent answers with a report that gives them.
+        /// RFC 3414 4 (no user, no engine id, noAuthNoPriv, no variable bindings), which the agent answers with a report that gives them.
         /// </summary>
         internal SnmpMessageBase(VersionCode version, int messageId, OctetString userName, OctetString contextName, ISnmpPdu pdu,
                                  IPrivacyProvider privacy, int maxMessageSize, ISnmpMessage report)
@@ -171,8 +167,9 @@ namespace Lextm.SharpSnmpLib.Messaging
             Header = new Header(messageId, maxMessageSize, level);
             Parameters = new SecurityParameters(engine?.EngineId ?? OctetString.Empty, engine?.EngineBoots ?? new Integer32(0),
                                                 engine?.EngineTime ?? new Integer32(0), engine == null ? OctetString.Empty : userName,
-                                                OctetString.Empty, OctetString.Empty);
-            Scope = new Scope(engine?.EngineId ?? OctetString.Empty, contextName ?? OctetString.Empty, pdu);
+                                                OctetString.Empty);
+            Scope = new Scope(engine?.EngineId ?? OctetString.Empty, contextName ?? OctetString.Empty,
+                              engine == null ? new PduData(pdu.TypeCode, pdu.RequestId.ToInt32(), 0, 0, new Variable[0]) : pdu);
             Privacy = privacy;
         }
 
@@ -423,7 +420,7 @@ namespace Lextm.SharpSnmpLib.Messaging
             if (usm.ReadTlv(out var digestField) != (byte)SnmpType.OctetString) throw new FormatException("SNMPv3: msgAuthenticationParameters is no OCTET STRING");
             int digestAt = digestField.Position - packetStart;
             var digest = digestField.ToArray();
-            var parameters = new SecurityParameters(engineId, engineBoots, engineTime, userName, new OctetString(digest), usm.Read<OctetString>());
+            var parameters = new SecurityParameters(engineId, engineBoots, engineTime, userName, usm.Read<OctetString>());
             var privacy = registry.Find(userName);
 
             int dataStart = message.Position;

@@ -89,9 +89,8 @@ namespace IXMEBEX.Tests
             Assert.Equal(ExitCode.Success, await Run("set-pin", "http://127.0.0.1:18080! 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01", "-c", _configFile));
             Assert.Equal(written, File.ReadAllText(_configFile));
 
-            var before = File.ReadAllText(_configFile);
             Assert.Equal(ExitCode.SetPinNoMetadata, await Run("set-pin", "no pin here!", "-c", _configFile));
-            Assert.Equal(before, File.ReadAllText(_configFile));
+            Assert.Equal(written, File.ReadAllText(_configFile));
         }
 
         [Fact]

@@ -38,8 +38,8 @@ namespace IXMEBEXEdgeEngine.Tests
 
             Hub = new HubStandIn();
             var options = new IxmebexConfig { ForceServer = Hub.Url, AllowUnsecureHubConnections = true, LocalWebPort = "auto" };
-            var configFile = RunningEngine.NewConfigFile("Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: " + HubStandIn.SharedKey + "\nSnmpTimeout: 1000\nSnmpRetries: 0\n");
-            Engine = RunningEngine.StartEngine(configFile, options, _exited).Result;
+            ConfigFile = RunningEngine.NewConfigFile("Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: " + HubStandIn.SharedKey + "\nSnmpTimeout: 1000\nSnmpRetries: 0\n");
+            Engine = RunningEngine.StartEngine(ConfigFile, options, _exited).Result;
             Hub.WaitFor(line => line.Contains("validKey=True"), TimeSpan.FromSeconds(60));
             Hub.Send("UpdateConfig [{\"ScanRange\":{\"Hosts\":[\"127.0.0.1\"],\"Interval\":\"00:30:00\"}}]");
             Hub.WaitFor(line => line.Contains("\"method\":\"FoundDevice\""), TimeSpan.FromSeconds(60));
@@ -49,6 +49,7 @@ namespace IXMEBEXEdgeEngine.Tests
         public string PrinterUrl { get; }
         public HubStandIn Hub { get; }
         public EdgeEngine Engine { get; }
+        public string ConfigFile { get; }
         public Task<ExitCode> Exited => _exited.Task;
 
         private async Task ServePrinter()
@@ -132,11 +133,14 @@ namespace IXMEBEXEdgeEngine.Tests
         public BeamSessionHubDownTests(BeamEngine beam, SnmpStandIn snmpd) => _beam = beam;
 
         [Fact]
-        public async Task SessionEndingWhileTheHubIsDownLeavesTheEngineRunning()
+        public void SessionEndingWhileTheHubIsDownLeavesTheEngineRunning()
         {
             _beam.Session("RemoteWebUi", "\"SessionLimit\":40", "webui2", BeamConnectionState.Connected);
             _beam.Hub.Dispose();
-            await Task.Delay(TimeSpan.FromSeconds(55));   // past the hub client's 30 s reconnect timeout, then the session limit
+            // the hub client gives up after its 30 s reconnect timeout, then the session reaches its limit and its task ends
+            var log = RunningEngine.WaitForLog(_beam.ConfigFile, "Task RemoteWebUi-webui2 has ended", TimeSpan.FromSeconds(70));
+            Assert.InRange(log.IndexOf("Couldn't reconnect within the configured timeout"), 0, log.IndexOf("Remote Device Link session ended: SessionLimit"));
+            Assert.Contains("Task RemoteWebUi-webui2 has ended with status RanToCompletion", log);
             Assert.False(_beam.Exited.IsCompleted, "the engine ended");
         }
     }

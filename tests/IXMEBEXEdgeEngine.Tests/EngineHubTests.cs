@@ -49,17 +49,19 @@ namespace IXMEBEXEdgeEngine.Tests
             return engine;
         }
 
-        /// <summary>Waits until the log of the engine started on <paramref name="configFile"/> holds <paramref name="text"/>.</summary>
-        public static void WaitForLog(string configFile, string text, TimeSpan timeout)
+        /// <summary>Waits until the log of the engine started on <paramref name="configFile"/> holds <paramref name="text"/>; gives the log read then.</summary>
+        public static string WaitForLog(string configFile, string text, TimeSpan timeout)
         {
             var file = Path.Combine(Path.GetDirectoryName(configFile), LoggingHelpers.LogFileName);
+            string log = null;
             StandIn.Until(() =>
             {
                 if (!File.Exists(file))
                     return false;
                 using (var reader = new StreamReader(new FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)))
-                    return reader.ReadToEnd().Contains(text);
+                    return (log = reader.ReadToEnd()).Contains(text);
             }, timeout, "the log line " + text);
+            return log;
         }
 
         public void Dispose()

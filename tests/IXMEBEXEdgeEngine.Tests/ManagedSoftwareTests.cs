@@ -47,7 +47,7 @@ namespace IXMEBEXEdgeEngine.Tests
         {
             public WindowsPlatformWithoutWmi() : base(LogManager.GetLogger("HostPlatform")) { }
 
-            public override string GenerateEdgeId(string seed) => (seed + "-4C4C4544-0042-3510-8051-B7C04F4B3732").ToSHA256();
+            public override string GenerateEdgeId(string seed) => (seed + "-11111111-2222-3333-4444-555555555555").ToSHA256();
 
             public override IxmebexHostInfo.EnvironmentInfo GetEnvironmentInfo() =>
                 new IxmebexHostInfo.EnvironmentInfo { OS = "Microsoft Windows 10 Pro", Hostname = Environment.MachineName, RAM = BytesToMegabyteString(17179869184) };

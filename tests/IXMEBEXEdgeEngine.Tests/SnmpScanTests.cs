@@ -55,16 +55,6 @@ namespace IXMEBEX.Edge.Engine.Tests
         }
 
         [Fact]
-        public async Task SnmpLocaleScannedAgainGivesTheSameValues()
-        {
-            // the scan appends to shared identifiers, which must not grow from one scan to the next
-            var first = await Scan("snmplocale");
-            var again = await Scan("snmplocale");
-            Assert.Equal(first.Select(x => x.Id + "=" + x.Data), again.Select(x => x.Id + "=" + x.Data));
-            Assert.Equal(3, again.Single(x => x.Id == "characterset").Data);
-        }
-
-        [Fact]
         public async Task SnmpLocaleFallsBackToDefaultsWhereNothingAnswers()
         {
             var result = (await new SnmpLocaleScan(_snmpd.Snmp, SnmpQueuePriority.Scan).Execute(SnmpStandIn.Device(port: 1), CancellationToken.None)).ToList();

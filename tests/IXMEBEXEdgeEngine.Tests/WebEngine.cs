@@ -15,13 +15,11 @@ namespace IXMEBEXEdgeEngine.Tests
         {
             Hub = new HubStandIn();
             Port = StandIn.FreePort();
-            ConfigFile = RunningEngine.NewConfigFile("Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: " + SharedKey + "\n");
+            ConfigFile = RunningEngine.NewConfigFile("Pin: 5f0c8a52-3c55-4a8e-9d3c-2f1e6b7a9c01\nSharedKey: " + HubStandIn.SharedKey + "\n");
             var options = new IxmebexConfig { ForceServer = Hub.Url, AllowUnsecureHubConnections = true, LocalWebPort = Port.ToString() };
             Engine = RunningEngine.StartEngine(ConfigFile, options, new TaskCompletionSource<ExitCode>()).Result;
             Hub.WaitFor(line => line.Contains("validKey=True"), TimeSpan.FromSeconds(60));
         }
-
-        public const string SharedKey = HubStandIn.SharedKey;
 
         public HubStandIn Hub { get; }
         public EdgeEngine Engine { get; }

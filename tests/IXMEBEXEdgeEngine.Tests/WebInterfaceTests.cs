@@ -63,12 +63,12 @@ namespace IXMEBEXEdgeEngine.Tests
             Assert.Equal(_web.ConfigFile, config.Filepath);
             Assert.Equal(_web.Port.ToString(), config.Values["LocalWebPort"]);
             var sharedKey = (string)config.Values["SharedKey"];
-            Assert.Equal(WebEngine.SharedKey.Length, sharedKey.Length);
+            Assert.Equal(HubStandIn.SharedKey.Length, sharedKey.Length);
             Assert.Contains("****", sharedKey);
 
             var html = await Html("/config");
             Assert.Contains("<title>Configuration</title>", html);
-            Assert.DoesNotContain(WebEngine.SharedKey, html);
+            Assert.DoesNotContain(HubStandIn.SharedKey, html);
         }
 
         [Fact]
@@ -95,6 +95,7 @@ namespace IXMEBEXEdgeEngine.Tests
             var resent = _web.Hub.WaitFor(line => line.Contains("\"method\":\"DataValueScanned\"") && line.Contains("\"Interval\":\"Standard\""), TimeSpan.FromSeconds(30));
             var packet = JObject.Parse(resent)["args"][0];   // the scans themselves report under Default_0_5_24_Hours
             Assert.Equal("NPI0EDGE01", (string)Assert.Single(packet["DataValues"])["Values"][0]["Data"]);
+            Assert.Throws<TimeoutException>(() => _web.Hub.WaitFor(line => line.Contains("\"method\":\"DataValueScanned\"") && line.Contains("\"Interval\":\"ActScan\""), TimeSpan.FromSeconds(5)));
         }
 
         [Fact]

@@ -118,7 +118,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
 
         public override int UninstallHpJamC() => throw new NotImplementedException("HP's JAMc uninstall is done through its own installer.");
 
-        /// <summary>The entries with a display name under the uninstall key of both registry views; Type is the managed software type the name names.</summary>
+        /// <summary>The entries under the uninstall key of both registry views whose display name names a managed software type as a word; Type is that type.</summary>
         public override IEnumerable<ManagedSoftware> GetAllInstalledManagedSoftware()
         {
             var types = new[] { ManagedSoftwareTypes.OnsiteJava, ManagedSoftwareTypes.Onsite, ManagedSoftwareTypes.PELRARIO, ManagedSoftwareTypes.ICE, ManagedSoftwareTypes.HPJAM };
