@@ -43,8 +43,8 @@ namespace IXMEBEX.Edge.Common.ModelDefinitions
 
 			return Oper == instruction.Oper
 				&& Type == instruction.Type
-				&& Id.Equals(instruction.Id)
-				&& Value.Equals(instruction.Value);
+				&& string.Equals(Id, instruction.Id)
+				&& string.Equals(Value, instruction.Value);
 		}
 
 		public override int GetHashCode()
