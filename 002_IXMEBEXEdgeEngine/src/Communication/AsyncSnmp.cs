@@ -273,6 +273,7 @@ namespace IXMEBEX.Edge.Engine.Communication
                                         if (r.Exception != null) message = r.Exception.GetBaseException().Message;
                                         else if (r.IsCanceled) message = "Send canceled";
                                         SnmpLog.Warn($"Failed to send {pendingRequest}: {message}");
+                                        PendingRequests.TryRemove(pendingRequest.Key);
                                         pendingRequest.Value.Sent = DateTime.MinValue;
                                         pendingRequest.Value.TryInvokeCallback(new SnmpException("Failed to send request: " + message));
                                     }
@@ -535,6 +536,11 @@ namespace IXMEBEX.Edge.Engine.Communication
                                                 if (request.Retry(PendingRequests, RetryType.Snmpv3Report))
                                                 {
                                                     SnmpLog.Trace($"Re-queuing reqId={request.SnmpRequestId} seqId={request.PendingRequestId} due to REPORT {oidName}, {request.RemainingSnmpv3Retries + 1} tries remain");
+                                                }
+                                                else
+                                                {
+                                                    // return a failed result
+                                                    request.InvokeCallback(new SnmpV3Exception($"SNMPv3 report retries exhausted ({oidName})", snmpReport));
                                                 }
                                             }
                                         }
