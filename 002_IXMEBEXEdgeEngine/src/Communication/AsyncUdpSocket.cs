@@ -90,6 +90,7 @@ namespace IXMEBEX.Edge.Engine.Communication
         public virtual void Dispose()
         {
             Cancellation.Cancel();
+            Client.Close();
             Cancellation.Dispose();
         }
 
