@@ -1,6 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
 using System.Threading;
 using System.Threading.Tasks;
 using IXMEBEX.Edge.Common.Communication;
@@ -81,6 +83,26 @@ namespace IXMEBEX.Edge.Engine.Tests
             Assert.Equal(new uint[] { 11 }, info.EnterpriseNumbers);
             Assert.Equal("en", info.LocaleLanguage);
             Assert.Equal(3, info.LocaleCharacterSet);
+        }
+
+        [Fact]
+        public async Task DiscoveryKeepsADeviceThatStopsAnsweringAfterItsSysDescr()
+        {
+            // a relay that passes the first request (sysDescr) on to the stand-in and drops the rest
+            using (var relay = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0)))
+            using (var agent = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0)))
+            {
+                _ = Task.Run(async () =>
+                {
+                    var request = await relay.ReceiveAsync();
+                    await agent.SendAsync(request.Buffer, request.Buffer.Length, SnmpStandIn.Agent);
+                    var reply = await agent.ReceiveAsync();
+                    await relay.SendAsync(reply.Buffer, reply.Buffer.Length, request.RemoteEndPoint);
+                });
+                var device = await new SnmpDiscoveryRunner(_snmpd.Scans).InitialQueryAsync(LogManager.GetLogger("test"), (IPEndPoint)relay.Client.LocalEndPoint, new[] { SnmpProperties.V1Public });
+                Assert.StartsWith("HP LaserJet 600 M602 (Stand-in)", device.DiscoveryInfo.SysDescr);
+                Assert.Empty(device.DiscoveryInfo.EnterpriseNumbers);
+            }
         }
 
         [Fact]

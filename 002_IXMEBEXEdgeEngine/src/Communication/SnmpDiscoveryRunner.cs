@@ -82,7 +82,7 @@ namespace IXMEBEX.Edge.Engine.Communication
                 HrDeviceDescr = result["snmp;" + IXMEBEX.Edge.Common.Communication.MibBase.mgmt.mib2.host.hrDevice.hrDeviceTable.hrDeviceEntry.hrDeviceDescr.ToStringTrimmed()],
                 HrDeviceID = result["snmp;" + IXMEBEX.Edge.Common.Communication.MibBase.mgmt.mib2.host.hrDevice.hrDeviceTable.hrDeviceEntry.hrDeviceId.ToStringTrimmed()],
                 EnterpriseNumbers = result["snmpindex;" + IXMEBEX.Edge.Common.Communication.MibBase.privateEnterprise.ToStringTrimmed()].Split('/')
-                    .Where(x => !string.IsNullOrWhiteSpace(x))
+                    .Where(x => !string.IsNullOrWhiteSpace(x) && uint.TryParse(x, out _))
                     .Select(uint.Parse)
                     .ToArray(),
                 LocaleLanguage = result["language"],
@@ -100,12 +100,17 @@ namespace IXMEBEX.Edge.Engine.Communication
             device.WalkCriteria = new MibWalkCriteria()
             {
                 SysDescription = !device.DiscoveryInfo.SysDescr.IsNullOrEmpty(),
-                InterfaceTable = !string.IsNullOrEmpty(result["snmpindex;" + IXMEBEX.Edge.Common.Communication.MibBase.mgmt.mib2.interfaces.ifTable.ifEntry.ifPhysAddress.ToStringTrimmed()]),
+                InterfaceTable = HasScanValue(result["snmpindex;" + IXMEBEX.Edge.Common.Communication.MibBase.mgmt.mib2.interfaces.ifTable.ifEntry.ifPhysAddress.ToStringTrimmed()]),
                 Localization = !string.IsNullOrEmpty(device.DiscoveryInfo.LocaleLanguage) && device.DiscoveryInfo.LocaleCharacterSet != 0,
-                MarkerLifeCount = !string.IsNullOrEmpty(result["snmp;" + IXMEBEX.Edge.Common.Communication.MibBase.mgmt.mib2.printmib.prtMarkerEntry.prtMarkerLifeCount.ToStringTrimmed()]),
-                MarkerSupplies = !string.IsNullOrEmpty(result["snmpindex;" + IXMEBEX.Edge.Common.Communication.MibBase.mgmt.mib2.printmib.prtMarkerSuppliesEntry.prtMarkerSuppliesDescription.ToStringTrimmed()]),
+                MarkerLifeCount = HasScanValue(result["snmp;" + IXMEBEX.Edge.Common.Communication.MibBase.mgmt.mib2.printmib.prtMarkerEntry.prtMarkerLifeCount.ToStringTrimmed()]),
+                MarkerSupplies = HasScanValue(result["snmpindex;" + IXMEBEX.Edge.Common.Communication.MibBase.mgmt.mib2.printmib.prtMarkerSuppliesEntry.prtMarkerSuppliesDescription.ToStringTrimmed()]),
                 PrivateMib = device.DiscoveryInfo.EnterpriseNumbers?.Any() == true
             };
+        }
+
+        private static bool HasScanValue(string value)
+        {
+            return !string.IsNullOrEmpty(value) && !value.StartsWith("[SnmpError]");
         }
 
         public async Task<Dictionary<string, string>> AdditionalQueryAsync(Logger log, Models.SnmpDevice device, IEnumerable<ScanInstruction> scanInstructions)
