@@ -23,7 +23,7 @@ namespace IXMEBEX.Edge.Engine.Configuration
         public LogLevel SnmpLogLevel { get; set; }
         public string LogFolder { get; set; }
         public int? LogStatsInterval { get; set; }
-        public int? MaxArchivedLogs { get; }
+        public int? MaxArchivedLogs { get; set; }
         public bool? MemoryLogging { get; set; }
         public string LocalWebPort { get; set; }
         public string Seed { get; set; }
