@@ -153,16 +153,24 @@ namespace IXMEBEX.Edge.Engine
                 return;
             }
 
-            var fileInfo = new FileInfo(path);
-
-            using (var fileStream = File.Open(path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
-            using (var memoryStream = new MemoryStream())
+            try
             {
-                await fileStream.CopyToAsync(memoryStream);
+                var fileInfo = new FileInfo(path);
 
-                memoryStream.Seek(0, SeekOrigin.Begin);
+                using (var fileStream = File.Open(path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+                using (var memoryStream = new MemoryStream())
+                {
+                    await fileStream.CopyToAsync(memoryStream);
 
-                await PostMultipartStream(memoryStream, fileRequest, fileInfo);
+                    memoryStream.Seek(0, SeekOrigin.Begin);
+
+                    await PostMultipartStream(memoryStream, fileRequest, fileInfo);
+                }
+            }
+            catch (Exception e)
+            {
+                Logger.Error(e, $"Unable to send file {fileRequest.FileName}, because {e.Message}");
+                Bus.Publish(new EdgeLogTransportError { Exception = e, FileName = fileRequest.FileName ?? string.Empty });
             }
         }
 

@@ -158,6 +158,9 @@ namespace IXMEBEXEdgeEngine.Tests
 
             Hub.Send($"FetchLogFile [\"1\", \"{LoggingHelpers.LogFileName}\"]");
             StandIn.Until(() => Directory.Exists(Hub.UploadDir) && Directory.EnumerateFiles(Hub.UploadDir, "*", SearchOption.AllDirectories).Any(), TimeSpan.FromSeconds(30), "the uploaded log");
+
+            Hub.Send("FetchLogFile [\"1\", \"no-such.log\"]");
+            Hub.WaitFor(line => line.Contains("\"EdgeLogFileTransportError\"") && line.Contains("no-such.log"), TimeSpan.FromSeconds(30));
         }
     }
 }
