@@ -68,7 +68,7 @@ namespace IXMEBEX.Edge.Engine.Helpers
             // proxy fields unset and UseProxy false.
             if (proxyObj?.Address != null) // Mono's default proxy is a WebProxy without an address
             {
-                request.ProxyHost = proxyObj.Address.AbsoluteUri;
+                request.ProxyHost = proxyObj.Address.Host;
                 request.ProxyPort = proxyObj.Address.Port;
                 request.UseProxy = true;
 
