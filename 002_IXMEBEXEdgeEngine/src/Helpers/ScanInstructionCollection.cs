@@ -71,7 +71,8 @@ namespace IXMEBEX.Edge.Engine.Helpers
         public bool TryUpdate(DeviceDatapoint deviceDatapoint)
         {
             string key = GetKey(deviceDatapoint);
-            return _items.TryUpdate(key, deviceDatapoint, _items[key]);
+            DeviceDatapoint existing;
+            return _items.TryGetValue(key, out existing) && _items.TryUpdate(key, deviceDatapoint, existing);
         }
     }
 }
