@@ -31,7 +31,7 @@ namespace IXMEBEX.Edge.Engine.Helpers
                 case "serversentevents":
                     return IxmebexHubConnection.TransportMethod.ServerSentEvents;
 
-                case "websocket":
+                case "websockets":
                     return IxmebexHubConnection.TransportMethod.WebSocket;
 
                 default:
