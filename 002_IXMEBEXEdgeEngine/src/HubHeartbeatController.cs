@@ -153,7 +153,7 @@ namespace IXMEBEX.Edge.Engine
                                 .Publish(new ReconnectToServerRequest(DisconnectReasonCode.ConnectionTimeout, "Heartbeat response timeout"))
                                 .ConfigureAwait(false);
 
-                            break;
+                            continue;
                         }
                     }
                 });
