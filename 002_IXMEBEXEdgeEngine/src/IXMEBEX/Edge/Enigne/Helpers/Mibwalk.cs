@@ -23,6 +23,7 @@ namespace IXMEBEX.Edge.Enigne.Helpers
         private static readonly Logger Logger = LogManager.GetLogger("Mibwalk");
         private static readonly ObjectIdentifier NullOid = new ObjectIdentifier(new uint[] { 0, 0 });
         private readonly ObjectIdentifier BaseOid = new ObjectIdentifier("1.3");
+        private bool _timedOut;
 
         public Mibwalk(SnmpDevice device, IAsyncSnmp socket)
         {
@@ -120,7 +121,7 @@ namespace IXMEBEX.Edge.Enigne.Helpers
             sb.AppendLine("");
             sb.AppendLine("Stats".H2());
             sb.AppendLine($"{"Start".Bold()}: {ScanStartTime}".Bullet());
-            sb.AppendLine($"{"Duration".Bold()}: {Duration.TotalMilliseconds}ms".Bullet() + (cancellationToken.IsCancellationRequested ? $" {$"(TIMED OUT)".Bold()}" : string.Empty));
+            sb.AppendLine($"{"Duration".Bold()}: {Duration.TotalMilliseconds}ms".Bullet() + (cancellationToken.IsCancellationRequested || _timedOut ? $" {$"(TIMED OUT)".Bold()}" : string.Empty));
             sb.AppendLine($"{"Total OIDs".Bold()}: {Walk.Count()}".Bullet());
             sb.AppendLine("");
             sb.AppendLine("Settings".H2());
@@ -129,7 +130,7 @@ namespace IXMEBEX.Edge.Enigne.Helpers
             sb.AppendLine("Walk".H2());
             sb.AppendLine("");
             sb.AppendLine(ToIxmebex4TextFormat(Walk).Pre());
-            sb.AppendLine(cancellationToken.IsCancellationRequested ? "Error Unsuccessful: Timed out".Bold() : "Successful End of Tree".Bold());
+            sb.AppendLine(cancellationToken.IsCancellationRequested || _timedOut ? "Error Unsuccessful: Timed out".Bold() : "Successful End of Tree".Bold());
 
             return sb.ToString();
         }
@@ -229,6 +230,7 @@ namespace IXMEBEX.Edge.Enigne.Helpers
         private async Task RunMibwalkAsync(CancellationToken cancellationToken, ILogger logger = null)
         {
             ScanStartTime = DateTimeOffset.UtcNow;
+            _timedOut = false;
 
             var stopWatch = new Stopwatch();
             stopWatch.Start();
@@ -250,6 +252,7 @@ namespace IXMEBEX.Edge.Enigne.Helpers
             catch (SnmpTimeoutException ex)
             {
                 Logger.Trace($"SNMP Timeout attempting MIB walk. {ex}");
+                _timedOut = true;
                 Walk = new[] { new ScannedData { Id = ex.ServerMessage, DataType = "SnmpError", Data = ex.Message } };
             }
 
