@@ -523,7 +523,15 @@ namespace IXMEBEX.Edge.Engine
                 }
                 else if (handshakeResponse.Successful)
                 {
-                    await configFile.Modify(c => c.Server = Url.ToString());
+                    try
+                    {
+                        await configFile.Modify(c => c.Server = Url.ToString());
+                    }
+                    catch (Exception e)
+                    {
+                        logger.Error(
+                            $"An error occurred while saving the server address. Error: {e.GetBaseException().Message}");
+                    }
                 }
 
                 logger.Info(handshakeResponse.Successful
@@ -749,12 +757,22 @@ namespace IXMEBEX.Edge.Engine
                                 {
                                     logger.Trace(() =>
                                         $"Message {item} {sendResult}, attempt {item.NumAttempts}, queued {DateTimeOffset.Now.Subtract(item.Queued).TotalMilliseconds}ms, will retry in {ResendDelay}");
-                                    await Task.Delay(ResendDelay, cancellation);
+                                    try
+                                    {
+                                        await Task.Delay(ResendDelay, cancellation);
+                                    }
+                                    catch (OperationCanceledException)
+                                    {
+                                    }
                                     if (!cancellation.IsCancellationRequested)
                                     {
                                         SendQueue?.Add(item);
                                     }
-                                }, cancellation);
+                                    else
+                                    {
+                                        item.SetResult(HubSendResult.Disconnected);
+                                    }
+                                });
                                 break;
                             case HubSendResult.UnsupportedMethod:
                                 logger.Warn(
