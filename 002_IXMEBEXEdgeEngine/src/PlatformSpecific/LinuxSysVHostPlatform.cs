@@ -136,6 +136,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
                             "\r\n" +
                             "exit 0  ";
 
+            script = script.Replace("\r\n", "\n");
             var filename = ServiceFile(ServiceName);
             Logger.Info("Writing " + filename);
             WriteFileAndSetPermissions(filename, script, UnixFilePermissions.Executable770);
