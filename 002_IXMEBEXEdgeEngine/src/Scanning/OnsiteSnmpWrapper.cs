@@ -35,7 +35,7 @@ namespace IXMEBEX.Edge.Engine.Scanning
                 // 1.3.6.1.4.1.21866.1.1 is official ZENVIVIA SNMP descriptor for ssIpTxU
                 // 1.3.6.1.4.1.21866 is found on sysObjectID of most if not all agents
                 // 1.3.6.1.4.1.36425 is found on sysObjectID for gen2 or mib2+ibm branch and is the vendor's IANA enterprise code
-                return Get(MibBase.mgmt.mib2.system.sysObjectId.ToStringTrimmed()).Value.ToString().Equals("1.3.6.1.4.1.21866.1.1");
+                return Get(MibBase.mgmt.mib2.system.sysObjectId.ToStringTrimmed())?.Value?.ToString() == "1.3.6.1.4.1.21866.1.1";
             }
         }
 
@@ -74,7 +74,7 @@ namespace IXMEBEX.Edge.Engine.Scanning
                 try
                 {
                     toUse = GetNextEx(prefix + oid);
-                    if (toUse == null || toUse.Value == null || startOid.Equals(toUse.ObjectIdentifier) || !toUse.ObjectIdentifier.Contains(startOid))
+                    if (toUse == null || toUse.Value == null || startOid.Equals(toUse.ObjectIdentifier) || oid.Equals(toUse.ObjectIdentifier) || !toUse.ObjectIdentifier.Contains(startOid))
                         break;
 
                     rowNum++;
