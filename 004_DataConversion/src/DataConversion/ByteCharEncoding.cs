@@ -63,7 +63,7 @@ namespace DataConversion
                     continue;
                 }
 
-                bytes[byteIndex + i] = (Byte)(index >> 1);
+                bytes[byteIndex + i] = (Byte)index;
             }
 
             return charCount;
