@@ -23,7 +23,7 @@ namespace DataConversion
                 {
                     this.encodingName = "ASCII";
                 }
-                else if (encodingName.StartsWith("Cp") && features.Contains("PF502") && !KeywordMatcher.IsAutoSense(this.modelName))
+                else if (encodingName != null && encodingName.StartsWith("Cp") && features.Contains("PF502") && !KeywordMatcher.IsAutoSense(this.modelName))
                 {
                     this.encodingName = "UTF-8";
                 }
