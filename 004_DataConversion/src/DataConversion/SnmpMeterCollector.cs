@@ -82,7 +82,7 @@ namespace DataConversion {
         
         public static MeterKey ParseMeterKey(string groupName, string index) {
             int value;
-            if (((InputValidator.ContainsSuspiciousText(groupName) 
+            if (((!InputValidator.ContainsSuspiciousText(groupName) 
                         && int.TryParse(index, out value)))) {
                 if ((value != 0)) {
                     if ((value == 1)) {
