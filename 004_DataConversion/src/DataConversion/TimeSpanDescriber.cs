@@ -36,7 +36,7 @@ namespace DataConversion
             Init();
         }
         public TimeSpanDescriber(int seconds, long durationInMilliseconds)
-          : this(durationInMilliseconds + seconds * 1000)
+          : this(durationInMilliseconds + seconds * 1000L)
         { }
         public TimeSpanDescriber(int minutes, int seconds, long durationInMilliseconds)
           : this(seconds + minutes * 60, durationInMilliseconds)
@@ -88,7 +88,7 @@ namespace DataConversion
         }
         private void extracted(ref double numDays, string hours)
         {
-            if (numDays > 1)
+            if (numDays >= 1)
             {
                 double daysFloor = Math.Floor(numDays);
                 var time = hours + (daysFloor > 1 ? "s" : "");
