@@ -45,6 +45,7 @@ namespace DataConversion
             private Thread udpListenerThread;
             private Thread tcpListenerThread;
             private Socket tcpClientSocket;
+            private Socket tcpListenSocket;
             private delegate void DatagramCallback(Datagram details);
             private readonly DatagramCallback datagramCallback;
             public delegate void ErrorCallback(Exception exceptionDetails);
@@ -105,6 +106,7 @@ namespace DataConversion
                     IsListening = false;
 
                     tcpClientSocket?.Close();
+                    tcpListenSocket?.Close();
                     udpClient?.Close();
                 }
                 catch (Exception ex)
@@ -179,6 +181,7 @@ namespace DataConversion
                 try
                 {
                     Socket listenOnSocket = new Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp);
+                    tcpListenSocket = listenOnSocket;
 
                     listenOnSocket.Bind(new IPEndPoint(IPAddress.Any, EmbeddedDataReader.ReadInt32(6180)));
                     listenOnSocket.Listen(EmbeddedDataReader.ReadInt32(6184));
@@ -197,7 +200,19 @@ namespace DataConversion
             private void ConnectionAccepted(IAsyncResult ar)
             {
                 Socket listener = (Socket)ar.AsyncState;
-                Socket handler = listener.EndAccept(ar);
+                Socket handler;
+                try
+                {
+                    handler = listener.EndAccept(ar);
+                }
+                catch (ObjectDisposedException)
+                {
+                    return;
+                }
+                catch (SocketException)
+                {
+                    return;
+                }
                 if (IsListening)
                 {
                     _ = listener.BeginAccept(ConnectionAccepted, listener);
@@ -217,13 +232,23 @@ namespace DataConversion
                 Tuple<Socket, byte[]> state = (Tuple<Socket, byte[]>)ar.AsyncState;
                 Socket handler = state.Item1;
                 byte[] receiveBuffer = state.Item2;
-                int readBytesLength = handler.EndReceive(ar);
+                int readBytesLength;
+                try
+                {
+                    readBytesLength = handler.EndReceive(ar);
+                }
+                catch (SocketException ex)
+                {
+                    Log.Trace(() => ex.StackTrace);
+                    handler.Close();
+                    return;
+                }
                 if (IsListening)
                 {
                     if (handler.Available > 0)
                     {
                         int newBufferSize = receiveBuffer.GetUpperBound(0) + 1;
-                        Array.Resize(ref receiveBuffer, receiveBuffer.GetUpperBound(0) + handler.Available);
+                        Array.Resize(ref receiveBuffer, newBufferSize + handler.Available);
                         _ = handler.BeginReceive(receiveBuffer, newBufferSize, receiveBuffer.Length - newBufferSize, SocketFlags.None, DataReceived, Tuple.Create(handler, receiveBuffer));
                         return;
                     }
