@@ -27,7 +27,7 @@ namespace DataConversion
 				extra = " UTC";
 			}
 
-			return value.ToString("dd.MM.yyyy HH:mm:ss.ffffff" + extra).Replace(":", "");
+			return value.ToString("dd.MM.yyyy HH:mm:ss.ffffff").Replace(":", "") + extra;
         }
 
 		/// <summary>
@@ -58,7 +58,7 @@ namespace DataConversion
 			{
 				int length = value.Length;
 
-				if (length == 4 || length == 8 || length == 11 || length == 12)
+				if (length == 11 || length == 12)
 				{
 					byte[] reversedDate;
 
