@@ -83,9 +83,8 @@ namespace IXMEBEX.Fallback.PELRARIO.Common
                         return null;
 
                     case PFValueState.Enum.ReadSuccess:
-                        sOid = "";
                         valueState = mibResult.ValueState;
-                        break;
+                        goto default;
 
                     default: // normal processing with ability for the returned OID to be validated
                         sval = ((mibResult.DataType?.ToUpper() == "HEXSTRING" && returnRawHex) && mibResult.HexValue != null) ? BitConverter.ToString(mibResult.HexValue).Replace("-", "") : mibResult.ReturnedValue;
