@@ -43,7 +43,7 @@ namespace IXMEBEX.Fallback.PELRARIO.Common
 
         public static explicit operator string(PFDataValue datavalue)
         {
-            return datavalue.value.ToString();
+            return datavalue.value?.ToString();
         }
         [SpecialName]
         public static string op_Concatenate(PFDataValue datavalue, string str)
@@ -70,7 +70,7 @@ namespace IXMEBEX.Fallback.PELRARIO.Common
 
         public override int GetHashCode()
         {
-            int hash = value?.GetHashCode() ?? 0;
+            int hash = $"{value}".Trim().GetHashCode();
             hash = hash * 37 ^ valuestate.GetHashCode();
             return hash;
         }
