@@ -127,7 +127,7 @@ namespace IXMEBEX.Fallback.PELRARIO.Common.Vendors
                 case "ibm-862":
                     return System.Text.Encoding.GetEncoding("iso-8859-15");
                 case "ibm852":
-                    return System.Text.Encoding.GetEncoding("iso-8859-1");
+                    return System.Text.Encoding.GetEncoding("iso-8859-2");
                 case "ibm861":
                     return System.Text.Encoding.GetEncoding("iso-8859-1");
                 case "iso-8859-2":
