@@ -33,7 +33,8 @@ namespace PrinterAudit
 						{
 							if (!outputData[AuditField.BLACK_SUPPLY_PART_NUMBER].ToString().ToUpper().Contains("C1"))
 							{
-								black = Regex.Split(black, " / ")[1];
+								string[] blackParts = Regex.Split(black, " / ");
+								if (blackParts.Length > 1) black = blackParts[1];
 							}
 						}
 						outputData[AuditField.BLACK_SUPPLY_LIFE_REMAINING] = black;
@@ -94,7 +95,7 @@ namespace PrinterAudit
 							: null;
 						if (black_type == null || black_type.ToUpper().Contains("UNKNOWN"))
 						{
-							black = outputData[AuditField.BLACK_SUPPLY_STATUS].ToString();
+							black = outputData[AuditField.BLACK_SUPPLY_STATUS] != null ? outputData[AuditField.BLACK_SUPPLY_STATUS].ToString() : "";
 							if (black.ToUpper().Contains("FULL") || black.ToUpper().Contains("OK"))
 							{
 								if (outputData[AuditField.BLACK_SUPPLY_PART_NUMBER] != null)
