@@ -69,8 +69,8 @@ namespace PrinterAudit
                 {
                     foreach (PrinterAuditData e in subGroups)
                     {
-                        string serialNo = ((object)e[(AuditField)EmbeddedData.ReadInt32(2787)]).ToString();
-                        string deviceSerialNo = ((object)e[(AuditField)EmbeddedData.ReadInt32(2791)]).ToString();
+                        string serialNo = ((object)e[(AuditField)EmbeddedData.ReadInt32(2787)])?.ToString();
+                        string deviceSerialNo = ((object)e[(AuditField)EmbeddedData.ReadInt32(2791)])?.ToString();
                         if (serialNo != null && deviceSerialNo != null)
                         {
                             serialNo = serialNo.ToLower();
@@ -630,6 +630,7 @@ namespace PrinterAudit
                     }
                     catch
                     {
+                        varBind = null;
                     }
 
                     if (varBind == null || varBind.Value == null)
@@ -717,6 +718,7 @@ namespace PrinterAudit
                         }
                         catch
                         {
+                            varBind = null;
                         }
 
                         if (varBind == null || varBind.Value == null)
@@ -806,6 +808,7 @@ namespace PrinterAudit
                         }
                         catch
                         {
+                            varBind = null;
                         }
 
                         if (varBind == null || varBind.Value == null)
