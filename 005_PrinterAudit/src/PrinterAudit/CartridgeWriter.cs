@@ -125,7 +125,7 @@ namespace PrinterAudit
                 double levelPercentage = GetLevelPercentage(consumable);
                 // For example, model 10 formats the template with 12, so the OID ends
                 // "...23.12.5.2.1.2".
-                String colorantStr = GetColorantString(onsite, ipAddress + string.Format(HP_LEVEL_PERCENTAGE_OID, printerModel + 2));
+                String colorantStr = GetColorantString(onsite, string.Format(HP_LEVEL_PERCENTAGE_OID, printerModel + 2));
                 int consumableType = LookUpColorant(colorantStr, consumable);
 
                 if (CheckIfValidCartridge(colorantStr, consumable, printer))
@@ -279,7 +279,7 @@ namespace PrinterAudit
             }
 
             this.EventLogger.Log(LogLevel.INFO, "Stuffed Cartridge " + consumable[AuditField.ConsumableType] + " Total Page Count: " + sc.PageCountTotal + " Level: "
-                + ((double)consumable[AuditField.PercentLevel] / 100));
+                + (Convert.ToDouble(consumable[AuditField.PercentLevel]) / 100));
         }
 
         /// <summary>
@@ -413,8 +413,8 @@ namespace PrinterAudit
 
             StuffedCartridge sc = new StuffedCartridge();
             sc.UniqueId = uniqueConsumableId;
-            // New records start in OverprintTracking.
-            sc.Phase = Phase.OverprintTracking;
+            // New records start in Overprint.
+            sc.Phase = Phase.Overprint;
             sc.SccMaxCapacity = sccMaxCap;
             sc.MaxCapacity = pageCount;
             sc.ConsumableLevel = (int)consumable[AuditField.ConsumableLevel];
