@@ -477,7 +477,7 @@ namespace PrinterAudit
             try
             {
                 Match match = onlyBraces.Match(hexStringElement.ToLower());
-                if (commaSeparated.IsMatch(hexStringElement))
+                if (!commaSeparated.IsMatch(hexStringElement))
                 {
                     if (match.Success)
                     {
