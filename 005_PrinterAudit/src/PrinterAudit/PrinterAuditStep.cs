@@ -74,8 +74,7 @@ namespace PrinterAudit
                             }
 
                             var deviceage = ((printerReadings[AuditField.DateTimeStampYear] != null) ? (int)printerReadings[AuditField.DateTimeStampYear] : 0) -
-                                                          ((printerReadings[AuditField.DeviceYearManufactured] != null) ? (int)printerReadings[AuditField.DeviceYearManufactured] : 0) -
-                                                          ((printerReadings[AuditField.DeviceMonthInstalled] != null) ? (int)printerReadings[AuditField.DeviceMonthInstalled] : 0);
+                                                          ((printerReadings[AuditField.DeviceYearManufactured] != null) ? (int)printerReadings[AuditField.DeviceYearManufactured] : 0);
 
                             if (printerReadings[AuditField.DeviceAge] != null)
                             {
