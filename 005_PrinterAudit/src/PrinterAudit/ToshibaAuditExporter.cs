@@ -180,7 +180,7 @@ namespace PrinterAudit
             }
             catch(Exception ex)
             {
-                EventLogger.Log(LogLevel.Error, ex.ToString());
+                EventLogger?.Log(LogLevel.Error, ex.ToString());
             }
         }
 
@@ -470,7 +470,7 @@ namespace PrinterAudit
                 }
                 catch(Exception ex)
                 {
-                    EventLogger.Log(LogLevel.Error, @"Couldn't retrieve OIDs for notification" + ex.ToString());
+                    EventLogger?.Log(LogLevel.Error, @"Couldn't retrieve OIDs for notification" + ex.ToString());
                 }
                 finally
                 {
@@ -481,7 +481,7 @@ namespace PrinterAudit
                     }
                     catch(Exception exFinal)
                     {
-                        EventLogger.Log(LogLevel.Error, @"Final exception" + exFinal.ToString());
+                        EventLogger?.Log(LogLevel.Error, @"Final exception" + exFinal.ToString());
                     }
                 }
                 // Get the vendor ID as specified in the MIB2 module root
@@ -495,7 +495,7 @@ namespace PrinterAudit
             }
             catch (Exception ex)
             {
-                EventLogger.Log(LogLevel.Error, @"Couldn't create notification" + ex.ToString());
+                EventLogger?.Log(LogLevel.Error, @"Couldn't create notification" + ex.ToString());
             }
             return null;
         }
@@ -560,10 +560,10 @@ namespace PrinterAudit
                 string sn = "10061";
                 string description = null;
                 if (auditData[AuditField.DESCRIPTION] != null)
-                    description = Encoding.Default.GetString(Convert.FromBase64String(auditData[AuditField.DESCRIPTION].ToString()));
+                    description = auditData[AuditField.DESCRIPTION].ToString();
                 string systemName = null;
                 if (auditData[AuditField.SYSTEM_NAME] != null)
-                    systemName = Encoding.Default.GetString(Convert.FromBase64String(auditData[AuditField.SYSTEM_NAME].ToString()));
+                    systemName = auditData[AuditField.SYSTEM_NAME].ToString();
                 if (((description != null) && description.Contains(sn)) ||
                     ((systemName != null) && systemName.Contains(sn)))
                 {
