@@ -32,7 +32,7 @@ namespace IXMEBEX.Edge.Common.Helpers
                 else if (Validation == ValidationType.Strict)
                     throw new ArgumentException("Null ScanIntervals value");
                 else
-                    return null;
+                    return (ScanIntervals)0;
             }
 
             // Order matters here to keep number prefix std and enum obj/act scan.
