@@ -27,7 +27,7 @@ namespace IXMEBEX.Edge.Common.Helpers
                     "StartIndex must be greater or equal to 0");
             }
 
-            int pos = stringValue.IndexOf(searchString, caseSensitive ? StringComparison.Ordinal : StringComparison.OrdinalIgnoreCase);
+            int pos = stringValue.IndexOf(searchString, startIndex, caseSensitive ? StringComparison.Ordinal : StringComparison.OrdinalIgnoreCase);
             // Matched against the Nth instance
             if (pos < 0 || instanceNumber == 1)
                 return pos;
