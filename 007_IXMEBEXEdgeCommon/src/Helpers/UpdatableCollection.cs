@@ -28,9 +28,12 @@ namespace IXMEBEX.Edge.Common.Helpers
                 {
                     Wrapper newWrapper = new Wrapper(item);
 
-                    foreach (ConcurrentQueue<Wrapper> iterator in _activeIterators)
+                    lock (_activeIterators.SyncRoot)
                     {
-                        iterator.Enqueue(newWrapper);
+                        foreach (ConcurrentQueue<Wrapper> iterator in _activeIterators)
+                        {
+                            iterator.Enqueue(newWrapper);
+                        }
                     }
 
                     return newWrapper;
