@@ -25,7 +25,7 @@ namespace IXMEBEX.Edge.Common.Models
             if (obj.GetType() != GetType()) return false;
             var other = obj as DiscoveredSnmpDetails;
             if (other == null) return false;
-            return EnterpriseNumbers.SequenceEqual(other.EnterpriseNumbers)
+            return (EnterpriseNumbers == null ? other.EnterpriseNumbers == null : other.EnterpriseNumbers != null && EnterpriseNumbers.SequenceEqual(other.EnterpriseNumbers))
                    && SysDescr == other.SysDescr
                    && SysObjectID == other.SysObjectID
                    && SysName == other.SysName
@@ -40,7 +40,7 @@ namespace IXMEBEX.Edge.Common.Models
         {
             unchecked
             {
-                var hashCode = EnterpriseNumbers?.GetHashCode() ?? 0;
+                var hashCode = EnterpriseNumbers?.Aggregate(0, (h, n) => (h * 31) + n.GetHashCode()) ?? 0;
                 hashCode = (hashCode * 397) ^ (SysDescr?.GetHashCode() ?? 0);
                 hashCode = (hashCode * 397) ^ (SysObjectID?.GetHashCode() ?? 0);
                 hashCode = (hashCode * 397) ^ (SysName?.GetHashCode() ?? 0);
