@@ -49,7 +49,7 @@ namespace AuditExport
                     double fractionValue = double.Parse("0" + fraction);
                     double roundedFraction = Math.Round(fractionValue, decimals, MidpointRounding.AwayFromZero);
 
-                    value = (integral + roundedFraction);
+                    value = (integral + (number < 0 ? -roundedFraction : roundedFraction));
                 }
             }
 
@@ -68,7 +68,7 @@ namespace AuditExport
             }
             else
             {
-                if (DateTime.TryParseExact(str, "dd MMM yyyy hh:mm:ss", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out dt))
+                if (DateTime.TryParseExact(str, "dd MMM yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out dt))
                 {
                     return dt;
                 }
