@@ -51,7 +51,7 @@ namespace IXMEBEX.Edge.Console
 
                 var configFile = startOptions?.ConfigFile ?? ServiceOptions?.ConfigFile;
 
-                HostPlatform = HostPlatformFactory.GetHostPlatform(startOptions.HostPlatformOverride);
+                HostPlatform = HostPlatformFactory.GetHostPlatform(startOptions?.HostPlatformOverride ?? ServiceOptions?.HostPlatformOverride);
                 Engine = EdgeEngine
                     .StartAsync(HostPlatform, configFile, effectiveOptions,
                         typeof(IXMEBEX.Edge.Engine.Scanning.Ixmebex4ScanFactory).Assembly,
