@@ -322,6 +322,7 @@ namespace IXMEBEX.Edge.Console {
 						}
 					}
 
+					try {
 					using (IxmebexConfigFile activeConfig = await IxmebexConfigFile
 						.LoadOrCreate(Logger, hostPlatform, configFile, true).ConfigureAwait(false)) {
 						var httpClient = WebClientFactory.CreateHttpClient(CancellationToken.None, activeConfig);
@@ -354,6 +355,12 @@ namespace IXMEBEX.Edge.Console {
 						} else {
 							updateHelper.CheckAndInstallUpdate(autoUpdateOptions.SkipValidation).Wait();
 						}
+					}
+					} catch {
+						if (wasServiceInstalledAndRunning) {
+							StartService(hostPlatform);
+						}
+						throw;
 					}
 
 					if (wasServiceInstalledAndRunning) {
