@@ -114,7 +114,7 @@ namespace PrinterAudit
         try
         {
           snmpValue = this.GetNextEx(prefix + oid);
-          if (snmpValue != null && snmpValue.Value != null && !(startOid == snmpValue.ObjectIdentifier) && snmpValue.ObjectIdentifier.Contains(startOid))
+          if (snmpValue != null && snmpValue.Value != null && !(startOid == snmpValue.ObjectIdentifier) && !(oid == snmpValue.ObjectIdentifier) && snmpValue.ObjectIdentifier.Contains(startOid))
           {
             rowIndex += EmbeddedData.ReadInt32(11067);
             oid = snmpValue.ObjectIdentifier;
