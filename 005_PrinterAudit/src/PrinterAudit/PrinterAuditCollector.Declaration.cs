@@ -64,7 +64,7 @@ namespace PrinterAudit
             };
         }
 
-        // Reads one oid for the overloads in PrinterAuditCollector.6: the oid under the given prefix, or with a match value
+        // Reads one oid for the overloads in PrinterAuditCollector.OidReads: the oid under the given prefix, or with a match value
         // the matching entry.
         private object ReadOidValue(string Oid, IOnsiteSnmp snmp, string ip, Hashtable fieldMap, string matchOid, int printerSid, AuditField? auditField, ref Dictionary<string, DataTable> data, ref PrinterAuditData printerAuditData, ref Dictionary<AuditField, bool> parseErrors, string[] indexes, CancellationToken token, out AuditExport.ScanValue snmpValue)
         {
