@@ -15,8 +15,6 @@ using System.Net;
 using System.Runtime.InteropServices;
 using System.Threading;
 using System.Threading.Tasks;
-// ReSharper disable once IdentifierTypo
-using IXMEBEX.Edge.Enigne.Helpers;
 
 namespace IXMEBEX.Edge.Engine
 {

@@ -9,7 +9,6 @@ using System.Threading.Tasks;
 using IXMEBEX.Edge.Engine.Communication;
 using IXMEBEX.Edge.Engine.Helpers;
 using IXMEBEX.Edge.Engine.Models;
-using IXMEBEX.Edge.Enigne.Helpers;
 using IXMEBEXEdgeEngine.Tests;
 using Newtonsoft.Json.Linq;
 using Xunit;

@@ -16,7 +16,7 @@ using IXMEBEX.Edge.Engine.Scanning;
 using Lextm.SharpSnmpLib;
 using NLog;
 
-namespace IXMEBEX.Edge.Enigne.Helpers
+namespace IXMEBEX.Edge.Engine.Helpers
 {
     public class Mibwalk
     {
