@@ -23,7 +23,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
 
 		/// <summary>
 		/// The location of the Raspberry Pi serial number.
-		/// (If the Pi's serial has been modified from the default (see #881), it won't be reflected here)
+		/// (If the Pi's serial has been modified from the default, it won't be reflected here)
 		/// </summary>
 		protected static readonly string SerialFile = Path.Combine(UnixRootDirectory, "sys", "block", "mmcblk0", "device", "serial");
 
@@ -127,7 +127,6 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
 		/// <summary>
 		/// Retrieve a list of configuration files we want to have the HostSettingsWatcher pay attention to, in the order of preference.
 		/// For Raspberry Pi we use different formats in order to present friendlier options to less technical users.
-		/// (See global-1012)
 		/// </summary>
 		/// <returns></returns>
 		public override IEnumerable<RuntimeFilePath> GetPreferredConfigFilePaths()
@@ -161,9 +160,9 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
 				// https://www.raspberrypi.org/documentation/hardware/raspberrypi/revision-codes/README.md
 
 				var revision = Convert.ToInt64(revisionHexString, 16);
-				var overvoltageAllowed = (revision & 0b1111L);
-				var memory = ((revision >> 4) & 0b1111_1111L);
-				var fabrication = (revision >> 12) & 0b1111;
+				var boardRevision = (revision & 0b1111L);
+				var model = ((revision >> 4) & 0b1111_1111L);
+				var processor = (revision >> 12) & 0b1111;
 				var memorySize = (revision >> 20) & 0b111;
 				var isNewFormat = ((revision >> 23) & 0b1) == 1;
 
@@ -172,7 +171,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
 					// https://www.raspberrypi.com/documentation/computers/raspberry-pi.html#new-style-revision-codes
 					result = new RaspberryPiModelInfo();
 
-					switch (memory)
+					switch (model)
 					{
 						case 0x00: result.Model = "A"; break;
 						case 0x01: result.Model = "B"; break;
@@ -203,7 +202,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
 						case 0x05: result.Memory = "8GB"; break;
 					}
 
-					switch (fabrication)
+					switch (processor)
 					{
 						case 0x00: result.Processor = "BCM2835"; break;
 						case 0x01: result.Processor = "BCM2836"; break;
@@ -211,7 +210,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
 						case 0x03: result.Processor = "BCM2711"; break;
 					}
 
-					switch (overvoltageAllowed)
+					switch (boardRevision)
 					{
 						case 0x00: result.BoardRevision = "1.0"; break;
 						case 0x01: result.BoardRevision = "1.1"; break;
