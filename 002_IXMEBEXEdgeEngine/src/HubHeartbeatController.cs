@@ -109,11 +109,11 @@ namespace IXMEBEX.Edge.Engine
 
                             if (result == IxmebexHubConnection.HubSendResult.Ack)
                             {
-                                this.Logger.Info(() => $"Heartbeat {result} (Duration={(double)rtt}ms Timestamp={packet.CurrentTime.ToUnixTimestamp()})");
+                                this.Logger.Info(() => $"Heartbeat {result} (Duration={rtt}ms Timestamp={packet.CurrentTime.ToUnixTimestamp()})");
                             }
                             else
                             {
-                                this.Logger.Warn($"Heartbeat {result} (Duration={(double)rtt}ms Timestamp={packet.CurrentTime.ToUnixTimestamp()})");
+                                this.Logger.Warn($"Heartbeat {result} (Duration={rtt}ms Timestamp={packet.CurrentTime.ToUnixTimestamp()})");
 
                                 await this.Bus
                                     .Publish(new ReconnectToServerRequest(DisconnectReasonCode.ConnectionTimeout, "Heartbeat timeout"))

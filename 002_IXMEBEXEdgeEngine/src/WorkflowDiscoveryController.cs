@@ -46,8 +46,8 @@ namespace IXMEBEX.Edge.Engine
                     }
                 }
 
-                var hosts = (IEnumerable<WorkflowApiClient>)(scanConfig.WorkflowEndpoints?.Hosts
-                    ?.Select(x => new WorkflowApiClient(x.Url, x.ApiKey, applicationExitingToken, proxy))) ?? Enumerable.Empty<WorkflowApiClient>();
+                var hosts = scanConfig.WorkflowEndpoints?.Hosts
+                    ?.Select(x => new WorkflowApiClient(x.Url, x.ApiKey, applicationExitingToken, proxy)) ?? Enumerable.Empty<WorkflowApiClient>();
 
                 Servers.Sync(hosts,
                     added =>

@@ -326,6 +326,6 @@ Seed: """"
                 .ConfigureAwait(false);
         }
 
-        public Task<bool> Modify(string hjsonValues) => Modify((IIxmebexConfig)new HjsonConfig(hjsonValues));
+        public Task<bool> Modify(string hjsonValues) => Modify(new HjsonConfig(hjsonValues));
     }
 }

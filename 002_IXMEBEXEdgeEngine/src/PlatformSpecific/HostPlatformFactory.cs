@@ -43,9 +43,7 @@ namespace IXMEBEX.Edge.Engine.PlatformSpecific
 
                     if (Environment.OSVersion.Platform == PlatformID.Unix)
                     {
-                        var linuxPlatform = LinuxHostPlatform.GetLinuxPlatform(Logger, platform);
-
-                        return linuxPlatform;
+                        return LinuxHostPlatform.GetLinuxPlatform(Logger, platform);
                     }
 
                     return new WindowsHostPlatform(Logger);

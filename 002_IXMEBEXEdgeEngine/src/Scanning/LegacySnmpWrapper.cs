@@ -25,8 +25,7 @@ namespace IXMEBEX.Edge.Engine.Scanning
 
         public virtual MibResult Get(string rootOid, string communityString = "public", bool includeEmptyAndNull = false)
         {
-            var result = PulseSnmpGet(new ObjectIdentifier(rootOid));
-            return result;
+            return PulseSnmpGet(new ObjectIdentifier(rootOid));
         }
 
         public virtual MibResults GetBulk(string rootOid, string communityString = "public", bool includeEmptyAndNull = false)
@@ -40,8 +39,7 @@ namespace IXMEBEX.Edge.Engine.Scanning
         public string GetMIBValue(string sIp, ref string sOid, string sargCommunityString = "public", int nWaittime = 50, bool returnRawHex = false, bool returnNothing = false, bool getNext = false, bool packetError = false)
         {
             var valueState = new PFValueState.Enum();
-            var result = GetMIBValue(sIp, ref sOid, ref valueState, sargCommunityString, nWaittime, returnRawHex, returnNothing, getNext, packetError);
-            return result;
+            return GetMIBValue(sIp, ref sOid, ref valueState, sargCommunityString, nWaittime, returnRawHex, returnNothing, getNext, packetError);
         }
 
         public string GetMIBValue(string sIp, ref string sOid, ref PFValueState.Enum valueState, string sargCommunityString = "public", int nWaittime = 50, bool returnRawHex = false, bool returnNothing = false, bool getNext = false, bool packetError = false)
@@ -108,8 +106,7 @@ namespace IXMEBEX.Edge.Engine.Scanning
 
         public virtual MibResult GetNext(string rootOid, string communityString = "public", bool includeEmptyAndNull = false)
         {
-            var result = PulseSnmpGetNext(new ObjectIdentifier(rootOid));
-            return result;
+            return PulseSnmpGetNext(new ObjectIdentifier(rootOid));
         }
 
         public Dictionary<string, string> SNMP_GetAllTreeValues(string IP, ref string rootOidString, string community = "public", int waitTime = 50, bool includeEmptyAndNull = false, bool returnRawHex = false)

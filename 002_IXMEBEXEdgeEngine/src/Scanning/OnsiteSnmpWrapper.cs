@@ -52,8 +52,7 @@ namespace IXMEBEX.Edge.Engine.Scanning
 
         public MibOidData GetNext(string oid)
         {
-            var data = PulseSnmpGetNext(new ObjectIdentifier(oid), LocalEncoding);
-            return data;
+            return PulseSnmpGetNext(new ObjectIdentifier(oid), LocalEncoding);
         }
 
         [Obsolete("Pulse manages SNMP retries and timeout settings")]

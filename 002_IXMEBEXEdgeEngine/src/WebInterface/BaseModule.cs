@@ -46,7 +46,7 @@ namespace IXMEBEX.Edge.Engine.WebInterface
             // statusText puts a space before each capital letter that follows a lowercase one, so
             // NotFound becomes "Not Found". The status code is set after negotiation, so both the
             // JSON and the HTML results carry it.
-            Func<Negotiator> returnedResult = () => NegotiatedResponse(negotiator, new
+            return NegotiatedResponse(negotiator, new
             {
                 error = new
                 {
@@ -54,9 +54,7 @@ namespace IXMEBEX.Edge.Engine.WebInterface
                     statusText = Regex.Replace(statusCode.ToString(), "(?<=[a-z])[A-Z]", " $0"),
                     errorMessage = errorMessage
                 }
-            }, null, "_error", "Error");
-
-            return returnedResult().WithStatusCode(statusCode);
+            }, null, "_error", "Error").WithStatusCode(statusCode);
         }
 
     }

@@ -43,27 +43,27 @@ namespace IXMEBEX.Edge.Common.Models
         /// <summary>
         ///     Gets the amount of counted items
         /// </summary>
-        public ulong Total => (Addresses?.Total ?? 0) + (Hostnames?.Total ?? 0) + (ulong) (Ranges?.Values.Select(x => x.Total).Sum() ?? 0);
+        public ulong Total => (Addresses?.Total ?? 0) + (Hostnames?.Total ?? 0) + (Ranges?.Values.Select(x => x.Total).Sum() ?? 0);
 
         /// <summary>
         ///     Gets the amount of items that have begun to be scanned
         /// </summary>
-        public ulong Started => (Addresses?.Started ?? 0) + (Hostnames?.Started ?? 0) + (ulong) (Ranges?.Values.Select(x => x.Started).Sum() ?? 0);
+        public ulong Started => (Addresses?.Started ?? 0) + (Hostnames?.Started ?? 0) + (Ranges?.Values.Select(x => x.Started).Sum() ?? 0);
 
         /// <summary>
         ///     Gets the amount of items that have been scanned and found
         /// </summary>
-        public ulong Found => (Addresses?.Found ?? 0) + (Hostnames?.Found ?? 0) + (ulong) (Ranges?.Values.Select(x => x.Found).Sum() ?? 0);
+        public ulong Found => (Addresses?.Found ?? 0) + (Hostnames?.Found ?? 0) + (Ranges?.Values.Select(x => x.Found).Sum() ?? 0);
 
         /// <summary>
         ///     Gets the amount of items that have been scanned but nothing was found
         /// </summary>
-        public ulong RuledOut => (Addresses?.RuledOut ?? 0) + (Hostnames?.RuledOut ?? 0) + (ulong) (Ranges?.Values.Select(x => x.RuledOut).Sum() ?? 0);
+        public ulong RuledOut => (Addresses?.RuledOut ?? 0) + (Hostnames?.RuledOut ?? 0) + (Ranges?.Values.Select(x => x.RuledOut).Sum() ?? 0);
 
         /// <summary>
         ///     Gets the amount of items that are being scanned right now
         /// </summary>
-        public ulong Discovering => (Addresses?.Discovering ?? 0) + (Hostnames?.Discovering ?? 0) + (ulong) (Ranges?.Values.Select(x => x.Discovering).Sum() ?? 0);
+        public ulong Discovering => (Addresses?.Discovering ?? 0) + (Hostnames?.Discovering ?? 0) + (Ranges?.Values.Select(x => x.Discovering).Sum() ?? 0);
 
         /// <summary>
         ///     Gets the same string as `ToString()`

@@ -410,7 +410,7 @@ namespace IXMEBEX.Edge.Console {
 				case ImportIceProxyConfigOptions options: {
 					try {
 						using (var manager = new ConfigManager(hostPlatform, Logger, configFile, true)) {
-							var writeableConfig = (IxmebexConfigFile)await manager.GetConfigWrite();
+							var writeableConfig = await manager.GetConfigWrite();
 							await ApplyIceImportedProxy(writeableConfig, hostPlatform.ReadIceProxyConfig(options.Key));
 						}
 						Logger.Info("Successfully imported and applied proxy settings if compatible with PRIVILIX IXMEBEX.");
