@@ -1,4 +1,5 @@
 using IXMEBEX.Edge.Common;
+using IXMEBEX.Edge.Common.Communication;
 using IXMEBEX.Edge.Common.Helpers;
 using IXMEBEX.Edge.Common.Models;
 using IXMEBEX.Edge.Engine.Communication;
@@ -92,7 +93,7 @@ namespace IXMEBEX.Edge.Engine
                 else
                     ipPairLabel = filenameLabel = ipPair.Item1.ToString();
 
-                var snmpEndpoint = new IPEndPoint(ipPair.Item2, 161);
+                var snmpEndpoint = new IPEndPoint(ipPair.Item2, SnmpEndpoint.DefaultPort);
 
                 try
                 {
@@ -208,7 +209,7 @@ namespace IXMEBEX.Edge.Engine
                                     try
                                     {
                                         tasks.Add(zipArchive.AddFileAsync($"{filenameLabel}_device.json",
-                                            ((Device)device).ToDeviceSnapshot(ipPairLabel)
+                                            device.ToDeviceSnapshot(ipPairLabel)
                                                 .ToSerializedString(LoggingHelpers.SerializeMode.JsonIdented)));
                                     }
                                     catch (Exception e)

@@ -32,7 +32,7 @@ namespace IXMEBEX.Edge.Common.Helpers
                 else if (Validation == ValidationType.Strict)
                     throw new ArgumentException("Null ScanIntervals value");
                 else
-                    return (ScanIntervals)0;
+                    return ScanIntervals.None;
             }
 
             // Order matters here to keep number prefix std and enum obj/act scan.
@@ -77,7 +77,7 @@ namespace IXMEBEX.Edge.Common.Helpers
             if (Validation == ValidationType.Strict)
                 throw new ArgumentException("Null or empty ScanIntervals value");
             else
-                return (objectType == typeof(ScanIntervals?) ? (ScanIntervals?)null : (ScanIntervals)0);
+                return (objectType == typeof(ScanIntervals?) ? (ScanIntervals?)null : ScanIntervals.None);
         }
 
         public override void WriteJson(JsonWriter writer, object value, JsonSerializer serializer)

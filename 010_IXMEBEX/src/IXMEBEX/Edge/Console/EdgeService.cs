@@ -104,7 +104,7 @@ namespace IXMEBEX.Edge.Console
 
                 if (Engine is null) {
                     Status.SetServiceSpecificErrorCode(ExitCode);
-                    Environment.Exit(1066);
+                    Environment.Exit((int)WindowsServiceStatus.ERROR_SERVICE_SPECIFIC_ERROR);
                 }
                 else {
                     Engine.EnvironmentExitAction = exitCode => {
@@ -113,7 +113,7 @@ namespace IXMEBEX.Edge.Console
 
                         if (exitCode != ExitCode.Success) {
                             Status.SetServiceSpecificErrorCode(ExitCode);
-                            Environment.Exit(1066);
+                            Environment.Exit((int)WindowsServiceStatus.ERROR_SERVICE_SPECIFIC_ERROR);
                             return;
                         }
 
