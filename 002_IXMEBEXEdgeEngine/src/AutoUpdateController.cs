@@ -73,7 +73,7 @@ namespace IXMEBEX.Edge.Engine
                     try
                     {
                         var installTask = CheckAndInstallUpdate();
-                        await AsyncWaiterExtensions.Or((Task)installTask, ApplicationExiting).WaitAsync().ConfigureAwait(false);
+                        await AsyncWaiterExtensions.Or(installTask, ApplicationExiting).WaitAsync().ConfigureAwait(false);
 
                         if (!ApplicationExiting.IsCancellationRequested && installTask.IsCompleted && installTask.Result)
                         {
@@ -101,8 +101,8 @@ namespace IXMEBEX.Edge.Engine
                     }
                     catch (AggregateException ex)
                     {
-                        var senior = ex.GetBaseException();
-                        Logger.Error(Logger.IsDebugEnabled ? $"AutoUpdate check failed: {senior}" : "AutoUpdate check failed: " + senior.Message);
+                        var baseException = ex.GetBaseException();
+                        Logger.Error(Logger.IsDebugEnabled ? $"AutoUpdate check failed: {baseException}" : "AutoUpdate check failed: " + baseException.Message);
                     }
                     catch (Exception ex)
                     {
@@ -180,8 +180,8 @@ namespace IXMEBEX.Edge.Engine
             }
             catch (Exception ex)
             {
-                var senior = ex.GetBaseException();
-                Logger.Error(Logger.IsDebugEnabled ? $"Failed to record an install attempt to the config file. {senior}" : "Failed to record an install attempt to the config file. " + senior.Message);
+                var baseException = ex.GetBaseException();
+                Logger.Error(Logger.IsDebugEnabled ? $"Failed to record an install attempt to the config file. {baseException}" : "Failed to record an install attempt to the config file. " + baseException.Message);
             }
         }
 

@@ -103,7 +103,7 @@ namespace IXMEBEX.Edge.Engine
                     }
 
                     // Configure
-                    var duration = TimeSpan.FromSeconds(request.InactivityTimeout);
+                    var inactivityTimeout = TimeSpan.FromSeconds(request.InactivityTimeout);
                     var sessionLimit = TimeSpan.FromSeconds(request.SessionLimit);
                     var options = new BeamClientOptions
                     {
@@ -160,14 +160,14 @@ namespace IXMEBEX.Edge.Engine
 
                         Logger.Info($"{logPrefix} Remote Device Link session started on {beamClient.BeamServer}\n" +
                                     $" * Local endpoint: {beamClient.Target}\n" +
-                                    $" * Session expires {DateTimeOffset.Now.Add(sessionLimit)}, Inactivity timeout {duration}\n" +
+                                    $" * Session expires {DateTimeOffset.Now.Add(sessionLimit)}, Inactivity timeout {inactivityTimeout}\n" +
                                     " * Accessible at: " + beamClient.PublicUrl.Authority);
                         statusMessage.PublicUrl = beamClient.PublicUrl;
                         statusMessage.State = BeamConnectionState.Connected;
                         await Bus.Publish(statusMessage).ConfigureAwait(false);
 
                         // Manage Session
-                        var endReason = await beamClient.WaitAsync(sessionLimit, duration, ApplicationExiting).ConfigureAwait(false);
+                        var endReason = await beamClient.WaitAsync(sessionLimit, inactivityTimeout, ApplicationExiting).ConfigureAwait(false);
                         Logger.Info($"{logPrefix} Remote Device Link session ended: {endReason}");
                         statusMessage.State = BeamConnectionState.Disconnected;
                         await Bus.Publish(statusMessage).ConfigureAwait(false);

@@ -171,8 +171,8 @@ namespace IXMEBEX.Edge.TrayIcon
                 }
                 catch (Exception e)
                 {
-                    var ex = e.GetBaseException().Message;
-                    status.OverallStatus = $@"Error getting status: {ex}";
+                    var message = e.GetBaseException().Message;
+                    status.OverallStatus = $@"Error getting status: {message}";
                     status.ActivationPin = null;
                 }
                 

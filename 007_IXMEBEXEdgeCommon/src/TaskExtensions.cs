@@ -87,12 +87,12 @@ namespace IXMEBEX.Edge.Common
             {
                 throw new OperationCanceledException(timeoutMessage);
             }
-            catch (AggregateException incoming)
+            catch (AggregateException aggregateException)
             {
                 // Wait reports a faulted or cancelled task as an AggregateException; rethrowing
                 // the inner exception gives callers the original type, for example
                 // TaskCanceledException.
-                throw incoming.InnerException;
+                throw aggregateException.InnerException;
             }
         }
 
@@ -119,9 +119,9 @@ namespace IXMEBEX.Edge.Common
             {
                 throw new OperationCanceledException(timeoutMessage);
             }
-            catch (AggregateException incoming)
+            catch (AggregateException aggregateException)
             {
-                throw incoming.InnerException;
+                throw aggregateException.InnerException;
             }
         }
 

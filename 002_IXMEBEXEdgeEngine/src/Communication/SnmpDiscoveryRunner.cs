@@ -11,7 +11,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Net;
 using System.Threading.Tasks;
-using SystemExtensions = System.Environment;
 
 namespace IXMEBEX.Edge.Engine.Communication
 {
@@ -40,11 +39,11 @@ namespace IXMEBEX.Edge.Engine.Communication
             new ScanInstruction("snmpindex;" + IXMEBEX.Edge.Common.Communication.MibBase.mgmt.mib2.printmib.prtMarkerSuppliesEntry.prtMarkerSuppliesDescription.ToStringTrimmed())
         };
 
-        public async Task<Models.SnmpDevice> InitialQueryAsync(Logger log, IPEndPoint ipAddress, IEnumerable<ISnmpProperties> snmpProperties)
+        public async Task<Models.SnmpDevice> InitialQueryAsync(Logger log, IPEndPoint ipEndpoint, IEnumerable<ISnmpProperties> snmpProperties)
         {
             foreach (ISnmpProperties property in snmpProperties)
             {
-                var result = await InitialQueryAsync(log, ipAddress, property).ConfigureAwait(false);
+                var result = await InitialQueryAsync(log, ipEndpoint, property).ConfigureAwait(false);
                 if (result != null)
                 {
                     return result;
@@ -88,7 +87,7 @@ namespace IXMEBEX.Edge.Engine.Communication
                 LocaleLanguage = result["language"],
                 LocaleCharacterSet = int.Parse(result["characterset"])
             };
-            log.Debug($"Discovery: Found device at {snmpEndpoint}: {SystemExtensions.NewLine}{device.DiscoveryInfo.ToString(true)}");
+            log.Debug($"Discovery: Found device at {snmpEndpoint}: {Environment.NewLine}{device.DiscoveryInfo.ToString(true)}");
 
             return device;
         }
