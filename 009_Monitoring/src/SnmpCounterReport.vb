@@ -30,7 +30,6 @@ Friend Class SnmpCounterReport
         Results.Add(My.VLib.Constants.MIB_Stdby_Primary_Byte, objMIBValue.GetMIBValue(CMTSName, MIB.Stdby_Primary_Byte, Community, timeout, _IsTable:=False, _IsCalculate:=(PER_Calculate.Stdby_Primary_Byte <> 0), _IsDelta:=(PER_Delta.Stdby_Primary_Byte <> 0), _IsBasePause:=(PER_BasePauseInPer.Stdby_Primary_Byte <> 0)))
         Results.Add(StringTable.ReadString(75258), objMIBValue.GetMIBValue(CMTSName, StringTable.ReadString(75323), Community, timeout, _IsTable:=(EmbeddedResource.ReadInt32(23736) <> 0), _IsCalculate:=(EmbeddedResource.ReadInt32(23740) <> 0), _IsDelta:=(EmbeddedResource.ReadInt32(23744) <> 0), _IsBasePause:=(EmbeddedResource.ReadInt32(23748) <> 0)))
 
-        ' End EDS-017-D-0106-3
         If Results(My.VLib.Constants.MIB_Term_Primary_Packet) IsNot Nothing Then
             ' A total is added only when both parts came back non-null, so a missing total key
             ' means at least one read returned Nothing.

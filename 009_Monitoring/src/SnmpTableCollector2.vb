@@ -38,26 +38,20 @@ Friend Class SnmpTableCollector2 : Inherits SnmpScanner
                         ' gap keys reach the same branch.
                         Dim KeyPrt As String = GetKeyScheduler(arrItem.Key)
 
-                        ' Begin EDS-001-D-0058-2-29 Merge
                         If KeyPrt = My.VLib.Constants.Type_Sched_StartTime Then
-                            ' Begin EDS-001-D-0057-2-28 Merge
                             If arrItem.Value(My.VLib.Constants.ScheduleTypeKeyIndex) <> "" Then
                                 ' A start or gap value is read only when its key column is
                                 ' non-empty. Otherwise the previous value, initially 0, stays, and
                                 ' a later row of the same type overwrites an earlier one.
                                 CurrentTime = CInt(arrItem.Value(My.VLib.Constants.ScheduleTypeValueIndex))
                             End If
-                            ' End EDS-001-D-0057-2-28 Merge
                         End If
 
                         If KeyPrt = My.VLib.Constants.Type_Sched_GapTime Then
-                            ' Begin EDS-001-D-0057-2-28 Merge
                             If arrItem.Value(My.VLib.Constants.ScheduleTypeKeyIndex) <> "" Then
                                 GapSched = CInt(arrItem.Value(My.VLib.Constants.ScheduleTypeValueIndex))
                             End If
-                            ' End EDS-001-D-0057-2-28 Merge
                         End If
-                        ' End EDS-001-D-0058-2-29 Merge
 
                         If KeyPrt = My.VLib.Constants.Type_Sched_IntervalName Then
                             ' Any interval-name row counts as a set pause and suppresses the
@@ -70,7 +64,6 @@ Friend Class SnmpTableCollector2 : Inherits SnmpScanner
                         ResultCache.Add(StringTable.ReadString(76865) & KeyPrt, arrItem.Value(EmbeddedResource.ReadInt32(23840)))
                         ResultCache.Add(StringTable.ReadString(5696) & GetKeyScheduler(arrItem.Key), arrItem.Value(EmbeddedResource.ReadInt32(23844)))
                     Next
-                    ' Begin EDS-001-D-0057-2-28 Merge
                     If SchedulerMIB.Complete AndAlso Not bPauseScheduled Then
                         ' This needs a complete walk, because a truncated one could have missed an
                         ' interval-name row. For example, start 3600 and gap 600 give "4200", and
@@ -78,7 +71,6 @@ Friend Class SnmpTableCollector2 : Inherits SnmpScanner
                         ResultCache.Add(My.VLib.Constants.MIB_Scheduling, CStr(CurrentTime + GapSched))
                         ResultCache.Add(My.VLib.Constants.MIB_Scheduling_Type, CStr(CurrentTime + GapSched))
                     End If
-                    ' End EDS-001-D-0057-2-28 Merge
                 End If
             End If
         End If

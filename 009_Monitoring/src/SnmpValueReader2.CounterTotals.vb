@@ -111,7 +111,6 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
                                 Offseth = CInt(KeyValueMibs.Value(StringTable.ReadString(33633)))
                             End If
                         End If
-                        ' modif added for EOS-2387
                         If Not countB2.HasValue Then
                             ' "And" evaluates both operands, so Value is looked up even when
                             ' ContainsKey is False.
@@ -144,7 +143,7 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
                             ' Only a derived countB2 is added, and only under keyPrefix. A value
                             ' read directly is already in the map under its scanned key.
                             If (countB2.HasValue) Then
-                                KeyValueMibs.Add(String.Concat(keyPrefix, StringTable.ReadString(27382)), CStr(countB2.Value)) 'EOS-1511
+                                KeyValueMibs.Add(String.Concat(keyPrefix, StringTable.ReadString(27382)), CStr(countB2.Value))
                             End If
                         End If
 
@@ -170,7 +169,7 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
 
                             End If
                             If (countB1.HasValue) Then
-                                KeyValueMibs.Add(String.Concat(keyPrefix, StringTable.ReadString(27271)), CStr(countB1.Value)) 'EOS-1511
+                                KeyValueMibs.Add(String.Concat(keyPrefix, StringTable.ReadString(27271)), CStr(countB1.Value))
                             End If
                         End If
 
@@ -187,7 +186,7 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
                                 countB = If(countB.HasValue And countB2.HasValue, CType(countB.GetValueOrDefault + countB2.GetValueOrDefault, Integer?), CType(Nothing, Integer?))
                             End If
                             If (countB.HasValue) Then
-                                KeyValueMibs.Add(String.Concat(keyPrefix, StringTable.ReadString(134)), CStr(countB.Value)) 'EOS-1511
+                                KeyValueMibs.Add(String.Concat(keyPrefix, StringTable.ReadString(134)), CStr(countB.Value))
                             End If
                         End If
 
@@ -200,7 +199,7 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
                                 countA2 = CInt(KeyValueMibs.Value(StringTable.ReadString(26071)))
                             End If
                             If (countA2.HasValue) Then
-                                KeyValueMibs.Add(String.Concat(keyPrefix, StringTable.ReadString(27833)), CStr(countA2.Value)) 'EOS-1511
+                                KeyValueMibs.Add(String.Concat(keyPrefix, StringTable.ReadString(27833)), CStr(countA2.Value))
                             End If
                         End If
 
@@ -209,7 +208,7 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
                                 countA1 = CInt(KeyValueMibs.Value(StringTable.ReadString(25969)))
                             End If
                             If (countA1.HasValue) Then
-                                KeyValueMibs.Add(String.Concat(keyPrefix, StringTable.ReadString(27814)), CStr(countA1.Value)) 'EOS-1511
+                                KeyValueMibs.Add(String.Concat(keyPrefix, StringTable.ReadString(27814)), CStr(countA1.Value))
                             End If
                         End If
 
@@ -229,7 +228,7 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
                                 countA = If(countA.HasValue And countA3.HasValue, CType(countA.GetValueOrDefault + countA3.GetValueOrDefault, Integer?), CType(Nothing, Integer?))
                             End If
                             If (countA.HasValue) Then
-                                KeyValueMibs.Add(String.Concat(keyPrefix, StringTable.ReadString(107)), CStr(countA.Value)) 'EOS-1511
+                                KeyValueMibs.Add(String.Concat(keyPrefix, StringTable.ReadString(107)), CStr(countA.Value))
                             End If
                         End If
 
@@ -246,14 +245,13 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
                                 totalCount = If(totalCount.HasValue And countB.HasValue, CType(totalCount.GetValueOrDefault + countB.GetValueOrDefault, Integer?), CType(Nothing, Integer?))
                             End If
                             If (totalCount.HasValue) Then
-                                KeyValueMibs.Add(String.Concat(keyPrefix, StringTable.ReadString(88)), CStr(totalCount.Value)) 'EOS-1511
+                                KeyValueMibs.Add(String.Concat(keyPrefix, StringTable.ReadString(88)), CStr(totalCount.Value))
                             End If
                         Else
                             ' countB is seeded when missing so the subtotal below has both
                             ' operands. This seeded value is local and is not written to the
                             ' report.
                             If Not countB.HasValue Then countB = EmbeddedResource.ReadInt32(10936)
-                            'MOdif added for EOS-2387
                             If (countA.HasValue) Then
                                 Dim total = totalCount
                                 Dim subtotal = If(countA.HasValue And countB.HasValue, CType(countA.GetValueOrDefault + countB.GetValueOrDefault, Integer?), CType(Nothing, Integer?))
