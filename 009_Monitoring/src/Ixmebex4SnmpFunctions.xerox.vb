@@ -7,7 +7,7 @@ Friend Class SnmpDecimalReader
 
     Public Sub New(ByVal address As String, ByVal community As String, ByVal port As Integer, ByRef client As ISnmpClient)
         MyBase.New(client)
-        Dim LEDGree As Decimal = Support.TextHelper.c62a4286992db5cf726bde4cc2e32f567(client.GetMIBValue(address, StringTable.ReadString(101965), community, port, EmbeddedResource.ReadInt32(30848) <> 0, EmbeddedResource.ReadInt32(30852) <> 0, EmbeddedResource.ReadInt32(30856) <> 0, EmbeddedResource.ReadInt32(30860) <> 0))
+        Dim LEDGree As Decimal = Support.TextHelper.ConvertToDecimalCommon(client.GetMIBValue(address, StringTable.ReadString(101965), community, port, EmbeddedResource.ReadInt32(30848) <> 0, EmbeddedResource.ReadInt32(30852) <> 0, EmbeddedResource.ReadInt32(30856) <> 0, EmbeddedResource.ReadInt32(30860) <> 0))
         ' Decimal.Compare returns only -1, 0 or 1, so this test depends only on the sign of the
         ' reading.
         If Decimal.Compare(LEDGree, Decimal.Zero) > EmbeddedResource.ReadInt32(30864) Then

@@ -52,7 +52,7 @@ Friend Class NameTranslator
             Case Else
                 ' Unmatched keys get a prefix followed by the TextHelper result for the key, so
                 ' they are never dropped.
-                result = StringTable.ReadString(363) & CStr(TextHelper.c697b6ae0793f346d8c325ce62499dac1(key))
+                result = StringTable.ReadString(363) & TextHelper.ToText(key)
         End Select
 
         Return result

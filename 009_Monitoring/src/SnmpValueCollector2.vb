@@ -113,7 +113,7 @@ Friend Class SnmpValueCollector2
         Try
             ' Pads to at least eight hex digits. A negative value gives sixteen.
             Dim hexText = raw.ToString("X8")
-            Dim offset = TextHelper.ca32c762aa0e0b06d8297e7347c334c2a(TextHelper.cc5055c8ce8ccf6e10074e79cc2f78d39(hexText, 2))
+            Dim offset = TextHelper.ParseInt(TextHelper.RightString(hexText, 2))
             Select Case offset
                 Case 2, 3, 4, 5
                     ' With hexText "01234567" and offset 3, this returns "3.567".

@@ -24,7 +24,7 @@ Partial Friend Class SnmpValueReader2
 
                 ' The cut offset is the length of the sentinel string at 53971 plus a stored
                 ' number. Changing that table entry shifts where the reply is cut.
-                ErrorMessage = Support.TextHelper.cc7fb405317af32ee0ee986fb1ab307bf(ErrorMessage, StringTable.ReadString(53971).Length + EmbeddedResource.ReadInt32(17972))
+                ErrorMessage = ErrorMessage.Substring(StringTable.ReadString(53971).Length + EmbeddedResource.ReadInt32(17972))
 
                 ' IndexOf returns an Integer that is narrowed to Short here. An index above
                 ' Short.MaxValue fails the conversion and ends in the Catch below.
@@ -32,7 +32,7 @@ Partial Friend Class SnmpValueReader2
                 If (ErrorCodeStartIndex > EmbeddedResource.ReadInt32(17980)) Then
 
                     ' Keeps only the text before the marker, which must then be a plain integer.
-                    ErrorMessage = Support.TextHelper.cc7fb405317af32ee0ee986fb1ab307bf(ErrorMessage, EmbeddedResource.ReadInt32(17984), ErrorCodeStartIndex)
+                    ErrorMessage = ErrorMessage.Substring(EmbeddedResource.ReadInt32(17984), ErrorCodeStartIndex)
 
 
                     Dim ErrorNumber As Integer

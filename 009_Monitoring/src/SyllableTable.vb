@@ -72,8 +72,8 @@ Friend Class SyllableTable : Inherits LengthPrefixedParser
                     ' more give five or more digits and take the other branch. For example,
                     ' 12345 gives f1 from "1" and f2 from "23".
                     Dim digits = rawValue.ToString("0000")
-                    Dim f1 = If(digits.Length = 4, Support.TextHelper.ca32c762aa0e0b06d8297e7347c334c2a(digits.Substring(2, 2)), Support.TextHelper.ca32c762aa0e0b06d8297e7347c334c2a(digits.Substring(0, 1)))
-                    Dim f2 = If(digits.Length = 4, Support.TextHelper.ca32c762aa0e0b06d8297e7347c334c2a(digits.Substring(0, 2)), Support.TextHelper.ca32c762aa0e0b06d8297e7347c334c2a(digits.Substring(1, 2)))
+                    Dim f1 = If(digits.Length = 4, Support.TextHelper.ParseInt(digits.Substring(2, 2)), Support.TextHelper.ParseInt(digits.Substring(0, 1)))
+                    Dim f2 = If(digits.Length = 4, Support.TextHelper.ParseInt(digits.Substring(0, 2)), Support.TextHelper.ParseInt(digits.Substring(1, 2)))
 
                     .Label = Me.NormalizeLabel(parameterName)
                     .TotalAmount = f2
@@ -306,7 +306,7 @@ Friend Class SyllableTable : Inherits LengthPrefixedParser
             Case Else
                 ' No CreateReading case matches this prefix, so such codes never produce an
                 ' entry.
-                Return "Unknown NORVEVO:" & Support.TextHelper.c697b6ae0793f346d8c325ce62499dac1(code)
+                Return "Unknown NORVEVO:" & Support.TextHelper.ToText(code)
         End Select
 
         Return result

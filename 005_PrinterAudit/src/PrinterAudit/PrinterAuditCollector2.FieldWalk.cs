@@ -22,7 +22,7 @@ namespace PrinterAudit
             var flag = EmbeddedData.ReadInt32(6907) != 0;
             for (var i = EmbeddedData.ReadInt32(6911); i < fields.Length; i += EmbeddedData.ReadInt32(6975))
             {
-                var flag2 = auditData.SubGroups[group][EmbeddedData.ReadInt32(6915)].ca43b13c2011e969b4e1002ef8af97364(fields[i]);
+                var flag2 = auditData.SubGroups[group][EmbeddedData.ReadInt32(6915)].HasField(fields[i]);
                 while (flag2 && !string.IsNullOrEmpty(oids[i]))
                 {
                     var index = EmbeddedData.ReadInt32(6919);
@@ -165,15 +165,14 @@ namespace PrinterAudit
             var num = EmbeddedData.ReadInt32(7703);
             try
             {
-                var array2 = array;
-                foreach (var printerAuditData in array2)
+                foreach (var printerAuditData in array)
                 {
-                    if (!printerAuditData.ca43b13c2011e969b4e1002ef8af97364(AuditField.ConsumableDescription))
+                    if (!printerAuditData.HasField(AuditField.ConsumableDescription))
                     {
                         break;
                     }
 
-                    if (!printerAuditData.ca43b13c2011e969b4e1002ef8af97364(AuditField.ConsumableCurrentLevel))
+                    if (!printerAuditData.HasField(AuditField.ConsumableCurrentLevel))
                     {
                         break;
                     }
@@ -253,10 +252,10 @@ namespace PrinterAudit
         public byte[] TransformResponseBytes(PrinterAuditData auditData, byte[] response)
         {
             byte[] array;
-            var array2 = ((auditData[AuditField.Brand] != null) ? auditData[AuditField.Brand].ToString() : "");
-            var text = ((auditData[AuditField.Model] != null) ? auditData[AuditField.Model].ToString() : "");
-            var text2 = array2 + text;
-            if (text2.ToUpper().Contains(EncodedStrings.DecodeString(4433)) && response.Length > EmbeddedData.ReadInt32(7851))
+            var brand = ((auditData[AuditField.Brand] != null) ? auditData[AuditField.Brand].ToString() : "");
+            var model = ((auditData[AuditField.Model] != null) ? auditData[AuditField.Model].ToString() : "");
+            var brandAndModel = brand + model;
+            if (brandAndModel.ToUpper().Contains(EncodedStrings.DecodeString(4433)) && response.Length > EmbeddedData.ReadInt32(7851))
             {
                 array = new byte[EmbeddedData.ReadInt32(7855)];
                 Buffer.BlockCopy(response, response.Length - EmbeddedData.ReadInt32(7859), array, EmbeddedData.ReadInt32(7863), EmbeddedData.ReadInt32(7867));
@@ -269,7 +268,7 @@ namespace PrinterAudit
             foreach (string key in patternMap.Keys)
             {
                 var regex = new Regex(key, (RegexOptions)EmbeddedData.ReadInt32(7875));
-                if (regex.IsMatch(text2))
+                if (regex.IsMatch(brandAndModel))
                 {
                     var text3 = (string)patternMap[key];
                     var array3 = new char[EmbeddedData.ReadInt32(7879)];
@@ -280,7 +279,7 @@ namespace PrinterAudit
                     if (list[EmbeddedData.ReadInt32(7891)].Contains(EncodedStrings.DecodeString(23628)))
                     {
                         list[EmbeddedData.ReadInt32(7895)] = list[EmbeddedData.ReadInt32(7899)].Replace(EncodedStrings.DecodeString(23628), "");
-                        if (!list.Contains(text))
+                        if (!list.Contains(model))
                         {
                             break;
                         }
@@ -289,7 +288,7 @@ namespace PrinterAudit
                         break;
                     }
 
-                    if (list.Contains(text))
+                    if (list.Contains(model))
                     {
                         break;
                     }

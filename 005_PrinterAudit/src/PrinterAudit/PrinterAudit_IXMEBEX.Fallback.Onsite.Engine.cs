@@ -166,7 +166,7 @@ namespace PrinterAudit {
                     Queue pendingFields = new Queue(fieldQueries.Count);
                     foreach (object key in fieldQueries.Keys) {
                         AuditField field = (AuditField)Enum.Parse(typeof(AuditField), key.ToString());
-                        if (auditData.ca43b13c2011e969b4e1002ef8af97364(field)) {
+                        if (auditData.HasField(field)) {
                             if (auditData[field] != null) {
                                 int unknownValue = EmbeddedData.ReadInt32(4927);
                                 if (!unknownValue.Equals(auditData[field])) {
@@ -180,7 +180,7 @@ namespace PrinterAudit {
                         return EmbeddedData.ReadInt32(4931) != 0;
                     }
                     string model = auditData[AuditField.Model] as string;
-                    if (!auditData.ca43b13c2011e969b4e1002ef8af97364(AuditField.Manufacturer) || model == null) {
+                    if (!auditData.HasField(AuditField.Manufacturer) || model == null) {
                         return EmbeddedData.ReadInt32(4943) != 0;
                     }
                     string manufacturer = auditData[AuditField.Manufacturer] as string;

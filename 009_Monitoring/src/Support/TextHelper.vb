@@ -230,29 +230,8 @@ Namespace Global.Support
             Return value.Substring(Math.Max(value.Length - length, 0))
         End Function
 
-        ' The members below keep the obfuscated names their callers use.
-        Public Shared Function ca32c762aa0e0b06d8297e7347c334c2a(value As String) As Integer
-            Return ParseInt(value)
-        End Function
-
-        Public Shared Function c697b6ae0793f346d8c325ce62499dac1(value As Object) As String
+        Public Shared Function ToText(value As Object) As String
             Return If(value Is Nothing, "", value.ToString())
-        End Function
-
-        Public Shared Function c62a4286992db5cf726bde4cc2e32f567(value As String) As Decimal
-            Return ConvertToDecimalCommon(value)
-        End Function
-
-        Public Shared Function cc5055c8ce8ccf6e10074e79cc2f78d39(value As String, length As Integer) As String
-            Return RightString(value, length)
-        End Function
-
-        Public Shared Function cc7fb405317af32ee0ee986fb1ab307bf(value As String, start As Integer) As String
-            Return value.Substring(start)
-        End Function
-
-        Public Shared Function cc7fb405317af32ee0ee986fb1ab307bf(value As String, start As Integer, length As Integer) As String
-            Return value.Substring(start, length)
         End Function
     End Class
 End Namespace

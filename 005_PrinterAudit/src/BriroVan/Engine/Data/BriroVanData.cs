@@ -27,13 +27,13 @@ namespace BriroVan.Engine.Data
     {
       foreach (AuditField auditField in PrinterAuditData.AllKeys)
       {
-        if (auditDataSet.ca43b13c2011e969b4e1002ef8af97364(auditField) && auditDataSet[auditField] != null)
+        if (auditDataSet.HasField(auditField) && auditDataSet[auditField] != null)
         {
           string name = Enum.GetName(typeof (AuditField), (object) auditField);
           if (!string.IsNullOrEmpty(name))
           {
             FieldInfo field = auditDataObject.GetType().GetField(name);
-            if (field != (FieldInfo) null)
+            if (field != null)
             {
               try
               {
@@ -47,7 +47,7 @@ namespace BriroVan.Engine.Data
             else
             {
               PropertyInfo propertyInfo = auditDataObject.GetType().GetProperty(name);
-              if (propertyInfo != (PropertyInfo) null && propertyInfo.CanWrite)
+              if (propertyInfo != null && propertyInfo.CanWrite)
               {
                 try
                 {

@@ -42,77 +42,77 @@ namespace BriroVan.Engine.Data
       DateTime scanTime)
     {
       BriroVanData.CopyAuditFields((object) this, auditDataSet);
-      if (auditDataSet.ca43b13c2011e969b4e1002ef8af97364((AuditField) EmbeddedData.ReadInt32(12183)))
+      if (auditDataSet.HasField((AuditField) EmbeddedData.ReadInt32(12183)))
       {
         if (auditDataSet[(AuditField) EmbeddedData.ReadInt32(12187)] != null)
           this.IPAddress = auditDataSet[(AuditField) EmbeddedData.ReadInt32(12191)].ToString();
       }
-      if (auditDataSet.ca43b13c2011e969b4e1002ef8af97364((AuditField) EmbeddedData.ReadInt32(12195)))
+      if (auditDataSet.HasField((AuditField) EmbeddedData.ReadInt32(12195)))
       {
         DateTime result;
         if (auditDataSet[(AuditField) EmbeddedData.ReadInt32(12199)] != null && (DateTime) auditDataSet[(AuditField) EmbeddedData.ReadInt32(12203)] != DateTime.MinValue && DateTime.TryParse(auditDataSet[(AuditField) EmbeddedData.ReadInt32(12207)].ToString(), out result))
           this.InstallationDate = result;
       }
-      if (auditDataSet.ca43b13c2011e969b4e1002ef8af97364((AuditField) EmbeddedData.ReadInt32(12211)) && auditDataSet[(AuditField) EmbeddedData.ReadInt32(12215)] != null && (bool) auditDataSet[(AuditField) EmbeddedData.ReadInt32(12219)])
+      if (auditDataSet.HasField((AuditField) EmbeddedData.ReadInt32(12211)) && auditDataSet[(AuditField) EmbeddedData.ReadInt32(12215)] != null && (bool) auditDataSet[(AuditField) EmbeddedData.ReadInt32(12219)])
         this.ColorCapable = (bool) auditDataSet[(AuditField) EmbeddedData.ReadInt32(12223)];
       this.DeviceStatus = new ZENVIVIADeviceStatus();
-      bool flag = this.DeviceStatus.LoadDeviceStatus(auditDataSet, scanTime);
+      bool hasDeviceStatus = this.DeviceStatus.LoadDeviceStatus(auditDataSet, scanTime);
       foreach (AuditField key in auditDataSet.Keys)
       {
         string name = Enum.GetName(typeof (AuditField), (object) key);
-        string str1 = string.Empty;
-        string str2 = string.Empty;
+        string meterName = string.Empty;
+        string coverageName = string.Empty;
         if (Enum.IsDefined(typeof (ZENVIVIAMeterNames), (object) name))
         {
           ZENVIVIAMeterNames zenviviaMeterNames = (ZENVIVIAMeterNames) Enum.Parse(typeof (ZENVIVIAMeterNames), name);
-          str1 = zenviviaMeterNames.ToString();
+          meterName = zenviviaMeterNames.ToString();
         }
         if (Enum.IsDefined(typeof (ZENVIVIACoverageNames), (object) name))
         {
           ZENVIVIACoverageNames zenviviaCoverageNames = (ZENVIVIACoverageNames) Enum.Parse(typeof (ZENVIVIACoverageNames), name);
-          str2 = zenviviaCoverageNames.ToString();
+          coverageName = zenviviaCoverageNames.ToString();
         }
-        string s = auditDataSet[key] == null ? string.Empty : auditDataSet[key].ToString();
+        string valueText = auditDataSet[key] == null ? string.Empty : auditDataSet[key].ToString();
         NumberFormatInfo numberFormatInfo = new NumberFormatInfo();
-        if (!string.IsNullOrEmpty(str1) || !string.IsNullOrEmpty(str2))
+        if (!string.IsNullOrEmpty(meterName) || !string.IsNullOrEmpty(coverageName))
         {
           CultureInfo currentCulture = Thread.CurrentThread.CurrentCulture;
           numberFormatInfo.NumberDecimalSeparator = currentCulture.NumberFormat.CurrencyDecimalSeparator;
-          if (currentCulture.NumberFormat.CurrencyDecimalSeparator == EncodedStrings.DecodeString(9) && s.IndexOf((char) EmbeddedData.ReadInt32(12231)) < EmbeddedData.ReadInt32(12235) && s.IndexOf((char) EmbeddedData.ReadInt32(12239)) > EmbeddedData.ReadInt32(12243))
+          if (currentCulture.NumberFormat.CurrencyDecimalSeparator == EncodedStrings.DecodeString(9) && valueText.IndexOf((char) EmbeddedData.ReadInt32(12231)) < EmbeddedData.ReadInt32(12235) && valueText.IndexOf((char) EmbeddedData.ReadInt32(12239)) > EmbeddedData.ReadInt32(12243))
             numberFormatInfo.NumberDecimalSeparator = EncodedStrings.DecodeString(15208);
-          else if (currentCulture.NumberFormat.CurrencyDecimalSeparator == EncodedStrings.DecodeString(15208) && s.IndexOf((char) EmbeddedData.ReadInt32(12247)) < EmbeddedData.ReadInt32(12251) && s.IndexOf((char) EmbeddedData.ReadInt32(12255)) > EmbeddedData.ReadInt32(12259))
+          else if (currentCulture.NumberFormat.CurrencyDecimalSeparator == EncodedStrings.DecodeString(15208) && valueText.IndexOf((char) EmbeddedData.ReadInt32(12247)) < EmbeddedData.ReadInt32(12251) && valueText.IndexOf((char) EmbeddedData.ReadInt32(12255)) > EmbeddedData.ReadInt32(12259))
             numberFormatInfo.NumberDecimalSeparator = EncodedStrings.DecodeString(9);
         }
-        if (!string.IsNullOrEmpty(str1))
+        if (!string.IsNullOrEmpty(meterName))
         {
           double result;
-          if (double.TryParse(s, (NumberStyles) EmbeddedData.ReadInt32(12271), (IFormatProvider) numberFormatInfo, out result))
-            this.ZENVIVIAMeters.Add(new ZENVIVIAMeter(scanTime, (ZENVIVIAMeterNames) Enum.Parse(typeof (ZENVIVIAMeterNames), str1), result));
-          else if (double.TryParse(s, out result))
-            this.ZENVIVIAMeters.Add(new ZENVIVIAMeter(scanTime, (ZENVIVIAMeterNames) Enum.Parse(typeof (ZENVIVIAMeterNames), str1), result));
+          if (double.TryParse(valueText, (NumberStyles) EmbeddedData.ReadInt32(12271), (IFormatProvider) numberFormatInfo, out result))
+            this.ZENVIVIAMeters.Add(new ZENVIVIAMeter(scanTime, (ZENVIVIAMeterNames) Enum.Parse(typeof (ZENVIVIAMeterNames), meterName), result));
+          else if (double.TryParse(valueText, out result))
+            this.ZENVIVIAMeters.Add(new ZENVIVIAMeter(scanTime, (ZENVIVIAMeterNames) Enum.Parse(typeof (ZENVIVIAMeterNames), meterName), result));
         }
-        else if (!string.IsNullOrEmpty(str2))
+        else if (!string.IsNullOrEmpty(coverageName))
         {
           double result;
-          if (double.TryParse(s, (NumberStyles) EmbeddedData.ReadInt32(12283), (IFormatProvider) numberFormatInfo, out result))
-            this.ZENVIVIACoverages.Add(new ZENVIVIACoverage(scanTime, (ZENVIVIACoverageNames) Enum.Parse(typeof (ZENVIVIACoverageNames), str2), result));
-          else if (double.TryParse(s, out result))
-            this.ZENVIVIACoverages.Add(new ZENVIVIACoverage(scanTime, (ZENVIVIACoverageNames) Enum.Parse(typeof (ZENVIVIACoverageNames), str2), result));
+          if (double.TryParse(valueText, (NumberStyles) EmbeddedData.ReadInt32(12283), (IFormatProvider) numberFormatInfo, out result))
+            this.ZENVIVIACoverages.Add(new ZENVIVIACoverage(scanTime, (ZENVIVIACoverageNames) Enum.Parse(typeof (ZENVIVIACoverageNames), coverageName), result));
+          else if (double.TryParse(valueText, out result))
+            this.ZENVIVIACoverages.Add(new ZENVIVIACoverage(scanTime, (ZENVIVIACoverageNames) Enum.Parse(typeof (ZENVIVIACoverageNames), coverageName), result));
         }
         else if ((int) key == EmbeddedData.ReadInt32(12287) || (int) key == EmbeddedData.ReadInt32(12291) || (int) key == EmbeddedData.ReadInt32(12295))
         {
           double result;
-          if (double.TryParse(s, (NumberStyles) EmbeddedData.ReadInt32(12307), (IFormatProvider) numberFormatInfo, out result))
+          if (double.TryParse(valueText, (NumberStyles) EmbeddedData.ReadInt32(12307), (IFormatProvider) numberFormatInfo, out result))
             this.ZENVIVIAMeters.Add(new ZENVIVIAMeter(scanTime, (ZENVIVIAMeterNames) key, result));
-          else if (double.TryParse(s, out result))
+          else if (double.TryParse(valueText, out result))
             this.ZENVIVIAMeters.Add(new ZENVIVIAMeter(scanTime, (ZENVIVIAMeterNames) key, result));
         }
         else if ((int) key == EmbeddedData.ReadInt32(12311) || (int) key == EmbeddedData.ReadInt32(12315))
         {
           double result;
-          if (double.TryParse(s, (NumberStyles) EmbeddedData.ReadInt32(12327), (IFormatProvider) numberFormatInfo, out result))
+          if (double.TryParse(valueText, (NumberStyles) EmbeddedData.ReadInt32(12327), (IFormatProvider) numberFormatInfo, out result))
             this.ZENVIVIAMeters.Add(new ZENVIVIAMeter(scanTime, (ZENVIVIAMeterNames) key, result));
-          else if (double.TryParse(s, out result))
+          else if (double.TryParse(valueText, out result))
             this.ZENVIVIAMeters.Add(new ZENVIVIAMeter(scanTime, (ZENVIVIAMeterNames) key, result));
         }
       }
@@ -120,32 +120,32 @@ namespace BriroVan.Engine.Data
       {
         if ((int) key == EmbeddedData.ReadInt32(12335))
         {
-          foreach (PrinterAuditData auditDataSet1 in auditDataSet.SubGroups[key])
+          foreach (PrinterAuditData entryData in auditDataSet.SubGroups[key])
           {
-            if (auditDataSet1[(AuditField) EmbeddedData.ReadInt32(12343)] != null)
+            if (entryData[(AuditField) EmbeddedData.ReadInt32(12343)] != null)
             {
               ZENVIVIASupply zenviviaSupply = new ZENVIVIASupply();
-              zenviviaSupply.LoadSupplyData(auditDataSet1, scanTime);
+              zenviviaSupply.LoadSupplyData(entryData, scanTime);
               this.ZENVIVIASupplies.Add(zenviviaSupply);
             }
           }
         }
         else if ((int) key == EmbeddedData.ReadInt32(12351))
         {
-          foreach (PrinterAuditData auditDataSet1 in auditDataSet.SubGroups[key])
+          foreach (PrinterAuditData entryData in auditDataSet.SubGroups[key])
           {
-            if (auditDataSet1[(AuditField) EmbeddedData.ReadInt32(12359)] != null)
+            if (entryData[(AuditField) EmbeddedData.ReadInt32(12359)] != null)
             {
               ZENVIVIAAlertEntry zenviviaAlertEntry = new ZENVIVIAAlertEntry();
-              zenviviaAlertEntry.LoadAlertData(auditDataSet1, scanTime);
+              zenviviaAlertEntry.LoadAlertData(entryData, scanTime);
               this.ZENVIVIAAlertEntries.Add(zenviviaAlertEntry);
             }
           }
         }
       }
-      if (flag)
+      if (hasDeviceStatus)
         return;
-      this.DeviceStatus = (ZENVIVIADeviceStatus) null;
+      this.DeviceStatus = null;
     }
   }
 }

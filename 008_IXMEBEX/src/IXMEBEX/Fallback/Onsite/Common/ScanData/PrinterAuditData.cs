@@ -160,7 +160,6 @@ namespace IXMEBEX.Fallback.Onsite.Common.ScanData
         public bool HasAttribute(AuditField field) => HasField(field);
         public bool HasData(AuditField field) => HasField(field);
         public bool IsSupported(AuditField field) => HasField(field);
-        public bool ca43b13c2011e969b4e1002ef8af97364(AuditField field) => HasField(field);
 
         /// <summary>
         /// True while the field holds no definitive value: it is not in this data set or its value is still null.
@@ -179,16 +178,7 @@ namespace IXMEBEX.Fallback.Onsite.Common.ScanData
 
         public static bool IsSpecialField(AuditField field)
         {
-            bool isSpecial = false;
-            if ((uint)(field - (byte)13) <= 11u)
-            {
-                isSpecial = true;
-            }
-            else
-            {
-                isSpecial = false;
-            }
-            return isSpecial;
+            return field >= AuditField.MacAddress && field <= AuditField.InstallationDate;
         }
     }
 }
