@@ -17,7 +17,7 @@ Friend Class CleanedValueReader
                                     :
         ' Only ASCII letters and digits are kept. Accented letters, spaces and punctuation are
         ' removed.
-        cleaned = Regex.Replace(CStr(cleaned), "[^A-Za-z0-9]", "")
+        cleaned = Regex.Replace(cleaned, "[^A-Za-z0-9]", "")
     End Sub
 #End Region
 End Class

@@ -45,7 +45,7 @@ Friend Class SnmpScanner
                 Dim suffix As String = item.OidString.Replace(keyOid, "")
                 ' Null key values become an empty key and dots become underscores. A row with
                 ' no matching value cell gets an empty string.
-                result.Add(CStr(If(item.ReturnedValue, String.Empty)).Replace(".", "_"), valueResults.ValueIfPresent(valueOid & suffix, String.Empty))
+                result.Add(If(item.ReturnedValue, String.Empty).Replace(".", "_"), valueResults.ValueIfPresent(valueOid & suffix, String.Empty))
             Next
         Catch
             result = New Dictionary(Of String, String)

@@ -167,9 +167,9 @@ Partial Friend Class SnmpValueReader2
                 values.Add(StringTable.ReadString(10550) & entry.Key, entry.Value)
             Next
             ' OrElse short-circuits, so the indexer is read only when the key exists. A missing
-            ' meter, a state of 0, or a value at or below the threshold falls back to a direct
+            ' meter, an Unknown state, or a value at or below the threshold falls back to a direct
             ' GET.
-            If Not values.ContainsKey(StringTable.ReadString(5696)) OrElse (values(StringTable.ReadString(5696)).valuestate = 0 OrElse values(StringTable.ReadString(5696)).value <= EmbeddedResource.ReadInt32(17268)) Then
+            If Not values.ContainsKey(StringTable.ReadString(5696)) OrElse (values(StringTable.ReadString(5696)).valuestate = PFValueState.Enum.Unknown OrElse values(StringTable.ReadString(5696)).value <= EmbeddedResource.ReadInt32(17268)) Then
                 ' Indexer assignment replaces any existing entry instead of throwing as Add would.
                 values(StringTable.ReadString(5696)) = PFDataValue.CreateMeterFromString(SnmpClient.GetMIBValue(host, StringTable.ReadString(10598), community, port, EmbeddedResource.ReadInt32(17276) <> 0, EmbeddedResource.ReadInt32(17280) <> 0, EmbeddedResource.ReadInt32(17284) <> 0, EmbeddedResource.ReadInt32(17288) <> 0), EmbeddedResource.ReadInt32(17292) <> 0)
             End If

@@ -19,7 +19,7 @@ Partial Friend Class SnmpValueReader2
     Public Function ReadLimitedValue(ByVal address As String) As String
         Dim result As String
         Try
-            result = TextHelper.CleanText(CStr(_gateway.QueryStatus(address)))
+            result = TextHelper.CleanText(_gateway.QueryStatus(address))
             If TextHelper.ToInteger(result) <= EmbeddedResource.ReadInt32(5888) Then
                 result = ""
             End If

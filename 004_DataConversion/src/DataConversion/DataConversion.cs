@@ -73,79 +73,43 @@ namespace DataConversion
         {
             if (IsEnabled)
             {
-                var w4Color = ( int )MeterKey.Color;
-                var cleanOid = new[] { "21olorP5FQ", "21olorLUgzF" };
-                LoadFirstPresent(( MeterKey )w4Color, cleanOid);
+                LoadFirstPresent(MeterKey.Color, new[] { "21olorP5FQ", "21olorLUgzF" });
                 //color x,y 
-                var w5ColorX = ( int )MeterKey.ColorX;
-                var cleanOid2 = new[] { "2ColorRBeO4", "2ColorTzt3i" };
-                LoadFirstPresent(( MeterKey )w5ColorX, cleanOid2);
-                var w5ColorY = ( int )MeterKey.ColorY;
-                var cleanOid3 = new[] { "2ColorPelAO", "2ColorNsOoW" };
-                LoadFirstPresent(( MeterKey )w5ColorY, cleanOid3);
+                LoadFirstPresent(MeterKey.ColorX, new[] { "2ColorRBeO4", "2ColorTzt3i" });
+                LoadFirstPresent(MeterKey.ColorY, new[] { "2ColorPelAO", "2ColorNsOoW" });
                 //super color
-                var ihsSuperColor = ( int )MeterKey.IhsSuper_Color;
-                var cleanOid4 = new[] { "2ColorcXOhe", "2ColorKb1Inf" };
-                LoadFirstPresent(( MeterKey )ihsSuperColor, cleanOid4);
+                LoadFirstPresent(MeterKey.IhsSuper_Color, new[] { "2ColorcXOhe", "2ColorKb1Inf" });
 
-                var cpChargePrimary = ( int )MeterKey.Cp_Charge_Primary;
-                var cleanOid5 = new[] { "2ApirBVrsgF" };
-                LoadFirstPresent(( MeterKey )cpChargePrimary, cleanOid5);
+                LoadFirstPresent(MeterKey.Cp_Charge_Primary, new[] { "2ApirBVrsgF" });
 
-                var cpCharge = ( int )MeterKey.Cp_Charge;
-                var cleanOid6 = new[] { "2Cp_0gxEh1Qv" };
-                LoadFirstPresent(( MeterKey )cpCharge, cleanOid6);
+                LoadFirstPresent(MeterKey.Cp_Charge, new[] { "2Cp_0gxEh1Qv" });
 
-                var tr = ( int )MeterKey.Tr;
-                var cleanOid7 = new[] { "2Ds1ICYD68t" };
-                LoadFirstPresent(( MeterKey )tr, cleanOid7);
+                LoadFirstPresent(MeterKey.Tr, new[] { "2Ds1ICYD68t" });
 
-                var tr1 = ( int )MeterKey.Tr1;
-                var cleanOid8 = new[] { "2Cp_fRDkhpou" };
-                LoadFirstPresent(( MeterKey )tr1, cleanOid8);
+                LoadFirstPresent(MeterKey.Tr1, new[] { "2Cp_fRDkhpou" });
 
-                var mono = ( int )MeterKey.Mono;
-                var cleanOid9 = new[] { "2MonoWY8rAw", "2MonoD8oeAv" };
-                LoadFirstPresent(( MeterKey )mono, cleanOid9);
+                LoadFirstPresent(MeterKey.Mono, new[] { "2MonoWY8rAw", "2MonoD8oeAv" });
 
-                var hvpsPower = ( int )MeterKey.HvpsPower;
-                var cleanOid10 = new[] { "2HvpsHYE0Bq2", "2HvpsringFlahU" };
-                LoadFirstPresent(( MeterKey )hvpsPower, cleanOid10);
+                LoadFirstPresent(MeterKey.HvpsPower, new[] { "2HvpsHYE0Bq2", "2HvpsringFlahU" });
 
-                var apsrPower = ( int )MeterKey.ApsrPower;
-                var cleanOid11 = new[] { "2ApsrhXh9uhf", "2HvpsnlEkiz9" };
-                LoadFirstPresent(( MeterKey )apsrPower, cleanOid11);
+                LoadFirstPresent(MeterKey.ApsrPower, new[] { "2ApsrhXh9uhf", "2HvpsnlEkiz9" });
 
-                var imHtSecTop = ( int )MeterKey.Im_HtSec_Top;
-                var cleanOid12 = new[] { "2IntstHEQwFm", "2Im_T2DRNbPD" };
-                LoadFirstPresent(( MeterKey )imHtSecTop, cleanOid12);
+                LoadFirstPresent(MeterKey.Im_HtSec_Top, new[] { "2IntstHEQwFm", "2Im_T2DRNbPD" });
             }
             else
             {
-                var mono = ( int )MeterKey.Mono;
-                var cleanOid = new[] { "21olorP5FQ", "2ColorTzt3i" };
-                LoadFirstPresent(( MeterKey )mono, cleanOid);
+                LoadFirstPresent(MeterKey.Mono, new[] { "21olorP5FQ", "2ColorTzt3i" });
 
-                var hvpsPowerMax = ( int )MeterKey.HvpsPowerMax;
-                var cleanOid2 = new[] { "2ApirBVrsgF" };
-                LoadFirstPresent(( MeterKey )hvpsPowerMax, cleanOid2);
+                LoadFirstPresent(MeterKey.HvpsPowerMax, new[] { "2ApirBVrsgF" });
 
-                var imHreSecTop = ( int )MeterKey.Im_HreSec_Top;
-                var cleanOid3 = new[] { "2MonoWY8rAw", "2HvpsringFlahU" };
-                LoadFirstPresent(( MeterKey )imHreSecTop, cleanOid3);
+                LoadFirstPresent(MeterKey.Im_HreSec_Top, new[] { "2MonoWY8rAw", "2HvpsringFlahU" });
             }
 
-            var inPrinting = ( int )MeterKey.InPrinting;
-            var cleanOid13 = new[] { "2InRINTi2Ad", "2InRINT4BZYX" };
-            LoadFirstPresent(( MeterKey )inPrinting, cleanOid13);
+            LoadFirstPresent(MeterKey.InPrinting, new[] { "2InRINTi2Ad", "2InRINT4BZYX" });
 
-            var sharedPwm = ( int )MeterKey.SharedPwm;
-            var cleanOid14 = new[] { "2SharedsBoutW", "2PositivewZSqC" };
-            LoadFirstPresent(( MeterKey )sharedPwm, cleanOid14);
+            LoadFirstPresent(MeterKey.SharedPwm, new[] { "2SharedsBoutW", "2PositivewZSqC" });
 
-            var hvpsPowerRing = ( int )MeterKey.HvpsPowerRing;
-            var cleanOid15 = new[] { "" };
-            LoadFirstPresent(( MeterKey )hvpsPowerRing, cleanOid15);
+            LoadFirstPresent(MeterKey.HvpsPowerRing, new[] { "" });
         }
 
         /// <summary>

@@ -218,7 +218,7 @@ namespace DataConversion
 			StringBuilder stringBuilder = new StringBuilder();
 			if (bytes == null)
 			{
-				StringBuilder stringBuilder2 = stringBuilder.Append("<null>");
+				stringBuilder.Append("<null>");
 			}
 			else
 			{
@@ -226,9 +226,9 @@ namespace DataConversion
 				{
 					if (index > 0)
 					{
-						StringBuilder stringBuilder2 = stringBuilder.Append(".");
+						stringBuilder.Append(".");
 					}
-					StringBuilder stringBuilder3 = stringBuilder.Append(bytes[index].ToString());
+					stringBuilder.Append(bytes[index].ToString());
 				}
 			}
 			return stringBuilder.ToString();

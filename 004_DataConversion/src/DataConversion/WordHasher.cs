@@ -89,9 +89,7 @@ namespace DataConversion
 
                     for (int AACount = EmbeddedDataReader.ReadInt32(4148); AACount <= EmbeddedDataReader.ReadInt32(4156); AACount += EmbeddedDataReader.ReadInt32(4152))
                     {
-                        string Temptostr = Tempstr;
-                        ref byte ptr = ref temparr[AACount];
-                        Tempstr = Temptostr + ptr.ToString(StringTable.GetString(19776));
+                        Tempstr += temparr[AACount].ToString(StringTable.GetString(19776));
                     }
                 }
 

@@ -22,7 +22,6 @@ namespace PrinterAudit
 			{
 				return;
 			}
-			string source = this._source;
 			string separator = EncodedStrings.DecodeString(4503);
 			string text;
 			if (args == null || args.Length <= 0)
@@ -33,8 +32,7 @@ namespace PrinterAudit
 			{
 				text = string.Format(format, args);
 			}
-			string suffix = separator + text;
-			string message = source + suffix;
+			string message = this._source + separator + text;
 			switch (level)
 			{
 			case LogLevel.Critical:

@@ -30,8 +30,7 @@ namespace PrinterAudit
             hash = multiplier * hash + GetHash(secondaryValue2);
             hash = multiplier * hash + GetHash(secondaryValue3);
             hash = multiplier * hash + GetHash(secondaryValue4);
-            var result = hash.ToString();
-            return result != null ? result : "";
+            return hash.ToString();
         }
         int GetHash(object value)
         {

@@ -667,7 +667,7 @@ namespace PrinterAudit
 
                     oid = varBind.ObjectIdentifier.ToString();
                     int result;
-                    if (int.TryParse(((object)varBind.Value).ToString(), out result))
+                    if (int.TryParse(varBind.Value.ToString(), out result))
                     {
                         supplyIndex.Add(result);
                     }
@@ -755,7 +755,7 @@ namespace PrinterAudit
 
                         oid = varBind.ObjectIdentifier.ToString();
                         int result;
-                        if (int.TryParse(((object)varBind.Value).ToString(), out result))
+                        if (int.TryParse(varBind.Value.ToString(), out result))
                         {
                             supplyIndex.Add(result);
                         }
@@ -832,14 +832,14 @@ namespace PrinterAudit
                         {
                             if (varBind.Value != null)
                             {
-                                if (!string.IsNullOrEmpty(((object)varBind.Value).ToString()))
+                                if (!string.IsNullOrEmpty(varBind.Value.ToString()))
                                 {
                                     try
                                     {
                                         var valueString = BitConverter.ToString(varBind.ValueByte).Replace(EncodedStrings.DecodeString(6), EncodedStrings.DecodeString(4503));
                                         if (!string.IsNullOrEmpty(community))
                                         {
-                                            valueString = ((object)varBind.Value).ToString();
+                                            valueString = varBind.Value.ToString();
                                         }
 
                                         byte[] bytes = PrinterAuditHelpers.ParseUInt64Bytes(valueString, (NumberStyles)EmbeddedData.ReadInt32(3795));

@@ -23,7 +23,7 @@ namespace PrinterAudit
 			{
 				if (!Directory.Exists(this._logDirectory))
 				{
-					DirectoryInfo directoryInfo = Directory.CreateDirectory(this._logDirectory);
+					Directory.CreateDirectory(this._logDirectory);
 				}
 			}
 			catch
@@ -43,10 +43,9 @@ namespace PrinterAudit
 				this._lock.AcquireWriterLock(EmbeddedData.ReadInt32(10855));
 				try
 				{
-					string text = this._source + EncodedStrings.DecodeString(4503) + ((args == null || args.Length == 0) ? format : string.Format(format, args));
-					string text2 = this.FormatEntry(level, text);
-					string text3 = this.GetLogFilePath();
-					File.AppendAllText(text3, text2);
+					string message = this._source + EncodedStrings.DecodeString(4503) + ((args == null || args.Length == 0) ? format : string.Format(format, args));
+					string entry = this.FormatEntry(level, message);
+					File.AppendAllText(this.GetLogFilePath(), entry);
 				}
 				catch
 				{

@@ -100,12 +100,10 @@ namespace PrinterAudit
       CancellationToken cancellationToken)
     {
       List<int> intList = new List<int>();
-      DataColumnCollection columns = metersTable.Columns;
-      string columnName1 = columnName;
       Type dataType = typeof (string);
       if (columnName.Equals(EncodedStrings.DecodeString(4649)) && (string.IsNullOrEmpty(valueType) || valueType.Equals(EncodedStrings.DecodeString(33781))))
         dataType = typeof (int);
-      DataColumn column = columns.Add(columnName1, dataType);
+      DataColumn column = metersTable.Columns.Add(columnName, dataType);
       AuditExport.ScanValue snmpValue;
       string oid = startOid;
       int rowIndex = EmbeddedData.ReadInt32(11063);

@@ -291,23 +291,23 @@ namespace PrinterAudit
             }
         }
 
-        bool ProbeSnmpSupport(ProbeKind kind, IOnsiteSnmp ee, int p)
+        bool ProbeSnmpSupport(ProbeKind kind, IOnsiteSnmp snmp, int instance)
         {
             bool retval = EmbeddedData.ReadInt32(2495) != 0;
-            int org = ee.Timeout;
-            ee.Timeout = ee.Timeout + retryDelay;
+            int originalTimeout = snmp.Timeout;
+            snmp.Timeout = snmp.Timeout + retryDelay;
 
             try
             {
-                string educationOID = (int)kind != EmbeddedData.ReadInt32(2499)
+                string probeOid = (int)kind != EmbeddedData.ReadInt32(2499)
                     ? EncodedStrings.DecodeString(3043)
                     : EncodedStrings.DecodeString(2990);
-                var snmpData = ee.Get(educationOID + p.ToString() + EncodedStrings.DecodeString(9) + EmptyValueMarker);
-                string val1 = (string)(object)snmpData.Value;
+                var snmpData = snmp.Get(probeOid + instance.ToString() + EncodedStrings.DecodeString(9) + EmptyValueMarker);
+                string reply = (string)snmpData.Value;
 
-                if (!String.IsNullOrEmpty(val1))
+                if (!String.IsNullOrEmpty(reply))
                 {
-                    if (!val1.Equals(EmptyValueMarker))
+                    if (!reply.Equals(EmptyValueMarker))
                     {
                         retval = EmbeddedData.ReadInt32(2503) != 0;
                     }
@@ -317,22 +317,22 @@ namespace PrinterAudit
             {
             }
 
-            ee.Timeout = org;
+            snmp.Timeout = originalTimeout;
 
             return retval;
         }
 
-        bool ProbeUsbMode(IOnsiteSnmp ee, int p)
+        bool ProbeUsbMode(IOnsiteSnmp snmp, int instance)
         {
             bool retval = EmbeddedData.ReadInt32(2507) != 0;
-            int org = ee.Timeout;
-            ee.Timeout = ee.Timeout + retryDelay;
+            int originalTimeout = snmp.Timeout;
+            snmp.Timeout = snmp.Timeout + retryDelay;
 
             try
             {
-                string val1 = (string)(object)ee.Get(EncodedStrings.DecodeString(2990) + p.ToString() + EncodedStrings.DecodeString(9) + EnabledValueMarker).Value;
+                string reply = (string)snmp.Get(EncodedStrings.DecodeString(2990) + instance.ToString() + EncodedStrings.DecodeString(9) + EnabledValueMarker).Value;
 
-                if (val1.Equals(EnabledValueMarker))
+                if (reply.Equals(EnabledValueMarker))
                 {
                     retval = EmbeddedData.ReadInt32(2511) != 0;
                 }
@@ -341,7 +341,7 @@ namespace PrinterAudit
             {
             }
 
-            ee.Timeout = org;
+            snmp.Timeout = originalTimeout;
 
             return retval;
         }

@@ -21,8 +21,7 @@ namespace PrinterAudit
             try
             {
                 onsiteSnmpValue = snmp.Get(BaseOidPattern);
-                bool flag = onsiteSnmpValue != null;
-                if (flag)
+                if (onsiteSnmpValue != null)
                 {
                     result = (string)onsiteSnmpValue.Value;
                 }
@@ -30,14 +29,12 @@ namespace PrinterAudit
             catch
             {
             }
-            bool flag2 = onsiteSnmpValue == null || (string.IsNullOrEmpty(result) || (result == "SyntaxError" || result == "notWritable" || result == "Null" || this.FindMatchingOids(result, snmp, null, this.errorLimit, ref lookupTablesinfo, ref printerAudit, ref printerCountersUsingGetNext, EmbeddedData.ReadInt32(1243) != 0, ct) == null));
-            if (flag2)
+            if (onsiteSnmpValue == null || (string.IsNullOrEmpty(result) || (result == "SyntaxError" || result == "notWritable" || result == "Null" || this.FindMatchingOids(result, snmp, null, this.errorLimit, ref lookupTablesinfo, ref printerAudit, ref printerCountersUsingGetNext, EmbeddedData.ReadInt32(1243) != 0, ct) == null)))
             {
                 try
                 {
                     onsiteSnmpValue = snmp.Get(DeviceOidPattern);
-                    bool flag3 = onsiteSnmpValue != null;
-                    if (flag3)
+                    if (onsiteSnmpValue != null)
                     {
                         result = (string)onsiteSnmpValue.Value;
                     }
@@ -56,8 +53,7 @@ namespace PrinterAudit
             try
             {
                 onsiteSnmpValue = snmp.GetEx(ifc + BaseOidPattern);
-                bool flag2 = onsiteSnmpValue != null;
-                if (flag2)
+                if (onsiteSnmpValue != null)
                 {
                     result = (onsiteSnmpValue.Value as string);
                 }
@@ -65,14 +61,12 @@ namespace PrinterAudit
             catch
             {
             }
-            bool flag3 = result == null || (InvalidValuePattern.IsMatch(result) || !ValidValuePattern.IsMatch(result) || result == "SyntaxError" || result == "notWritable");
-            if (flag3)
+            if (result == null || (InvalidValuePattern.IsMatch(result) || !ValidValuePattern.IsMatch(result) || result == "SyntaxError" || result == "notWritable"))
             {
                 try
                 {
                     onsiteSnmpValue = snmp.Get(ifc + DeviceOidPattern);
-                    bool flag4 = onsiteSnmpValue == null;
-                    if (flag4)
+                    if (onsiteSnmpValue == null)
                     {
                         result = null;
                     }
@@ -95,8 +89,7 @@ namespace PrinterAudit
             List<AuditField> list3 = new List<AuditField>();
             foreach (AuditField auditField in fields)
             {
-                bool flag = (int)auditField < 120 || ((int)auditField >= 130 && (int)auditField <= 134) || (int)auditField == 140;
-                if (flag)
+                if ((int)auditField < 120 || ((int)auditField >= 130 && (int)auditField <= 134) || (int)auditField == 140)
                 {
                     otherAuditFields.Add(auditField);
                 }
@@ -117,16 +110,14 @@ namespace PrinterAudit
             list4.AddRange(otherAuditFields);
             list4.AddRange(list3);
             PrinterAuditData printerAuditData = new PrinterAuditData(list4.ToArray());
-            bool flag2 = list.Count > 0;
-            if (flag2)
+            if (list.Count > 0)
             {
                 printerAuditData.SubGroups.Add(AuditGroup.aliasUEDashboard, new PrinterAuditData[]
                 {
                     new PrinterAuditData(list.ToArray())
                 });
             }
-            bool flag3 = list2.Count > 0;
-            if (flag3)
+            if (list2.Count > 0)
             {
                 printerAuditData.SubGroups.Add(AuditGroup.fieldCopies, new PrinterAuditData[]
                 {
@@ -139,14 +130,11 @@ namespace PrinterAudit
         public static string FormatAuditValue(int blockDeviceIp, string configUrl)
         {
             string result = "";
-            bool flag = blockDeviceIp != 0;
-            if (flag)
+            if (blockDeviceIp != 0)
             {
-                bool flag2 = !string.IsNullOrEmpty(configUrl);
-                if (flag2)
+                if (!string.IsNullOrEmpty(configUrl))
                 {
-                    bool flag3 = configUrl.Equals("IDX");
-                    if (flag3)
+                    if (configUrl.Equals("IDX"))
                     {
                         result = "http://IXMEBEX_DEVICE" + blockDeviceIp.ToString() + "/telem/telem";
                     }
@@ -163,11 +151,10 @@ namespace PrinterAudit
         {
             string[] array = Regex.Split(key, ",");
             object obj = null;
-            string[] array2 = array;
             int j = 0;
-            while (j < array2.Length)
+            while (j < array.Length)
             {
-                string eventName = array2[j];
+                string eventName = array[j];
                 Log.Log(LogLevel.Events, string.Format("FetchDataFromFeGroups from '" + snmp.IPAddress?.ToString() + "' for field #{0} as '{1}'", field.ToString(), eventName), new object[0]);
                 try
                 {
@@ -177,12 +164,10 @@ namespace PrinterAudit
                 catch (Exception)
                 {
                 }
-                bool flag = obj != null;
-                if (flag)
+                if (obj != null)
                 {
                     PrinterAuditHelpers.NormalizeStringValue(deviceIp, PrinterAuditHelpers.GetAuditFieldType(field), ref obj);
-                    bool flag2 = obj != null;
-                    if (flag2)
+                    if (obj != null)
                     {
                         Log.Log(LogLevel.Events, string.Format("FetchDataFromFeGroups from '" + snmp.IPAddress?.ToString() + "' for field #{0} FOUND! ({1}, and written to file using key {2})", field.ToString(), obj != null ? obj.ToString() : "null", eventName), new object[0]);
                         break;
@@ -199,23 +184,20 @@ namespace PrinterAudit
             {
                 foreach (object[] array in MappingQueue)
                 {
-                    bool flag = ((Regex)array[0]).IsMatch(requestedString);
-                    if (flag)
+                    if (((Regex)array[0]).IsMatch(requestedString))
                     {
-                        string[] array2 = (string[])array[1];
+                        string[] lookupRow = (string[])array[1];
                         paData[AuditField.aliasCurrentSupplyLookup] = Convert.ToBase64String(Encoding.Default.GetBytes(((Regex)array[0]).ToString().Replace("(.*?)", "").Replace("(.+)", "")));
-                        string lookupIdIndic = array2[PrinterAuditHelpers.IndexOfAuditField(AuditField.supplyLookupIndic)];
-                        bool flag2 = lookupIdIndic == null;
-                        if (!flag2)
+                        string lookupIdIndic = lookupRow[PrinterAuditHelpers.IndexOfAuditField(AuditField.supplyLookupIndic)];
+                        if (lookupIdIndic != null)
                         {
                             string[] array3 = Regex.Split(lookupIdIndic, ",");
                             object[] array4 = new object[array3.Length];
                             bool mismatch = false;
                             for (int j = 0; j < array4.Length && !mismatch; j++)
                             {
-                                array4[j] = this.Evaluate(array3[j], snmp, deviceIp, null, deviceType, null, ref lookupTablesinfo, ref paData, ref printerCountersUsingGetNext, array2, ct);
-                                bool flag3 = array4[j] == null;
-                                if (flag3)
+                                array4[j] = this.Evaluate(array3[j], snmp, deviceIp, null, deviceType, null, ref lookupTablesinfo, ref paData, ref printerCountersUsingGetNext, lookupRow, ct);
+                                if (array4[j] == null)
                                 {
                                     mismatch = true;
                                 }
@@ -226,8 +208,7 @@ namespace PrinterAudit
                             }
                             for (int k = 0; k < array4.Length - 1 && !mismatch; k++)
                             {
-                                bool flag4 = !array4[k].Equals(array4[k + 1]);
-                                if (flag4)
+                                if (!array4[k].Equals(array4[k + 1]))
                                 {
                                     mismatch = true;
                                 }
@@ -237,62 +218,54 @@ namespace PrinterAudit
                                 continue;
                             }
                         }
-                        bool flag5 = shouldParseFailures;
-                        if (flag5)
+                        if (shouldParseFailures)
                         {
-                            string lookupIdEventLog = array2[PrinterAuditHelpers.IndexOfAuditField(AuditField.supplyLookupEventLog)];
-                            bool flag6 = lookupIdEventLog != null;
-                            if (flag6)
+                            string lookupIdEventLog = lookupRow[PrinterAuditHelpers.IndexOfAuditField(AuditField.supplyLookupEventLog)];
+                            if (lookupIdEventLog != null)
                             {
                                 string[] array5 = Regex.Split(lookupIdEventLog, ",");
                                 foreach (string text in array5)
                                 {
-                                    object obj = this.Evaluate(text, snmp, deviceIp, null, deviceType, null, ref lookupTablesinfo, ref paData, ref printerCountersUsingGetNext, array2, ct);
-                                    bool flag7 = obj != null;
-                                    if (flag7)
+                                    object obj = this.Evaluate(text, snmp, deviceIp, null, deviceType, null, ref lookupTablesinfo, ref paData, ref printerCountersUsingGetNext, lookupRow, ct);
+                                    if (obj != null)
                                     {
                                         string indexKey = array[0].ToString().Replace("(.*?)", obj.ToString() + ".(.*)");
-                                        bool flag8 = this.AliasTable.ContainsKey(indexKey);
-                                        if (flag8)
+                                        if (this.AliasTable.ContainsKey(indexKey))
                                         {
-                                            array2 = (string[])this.AliasTable[indexKey];
+                                            lookupRow = (string[])this.AliasTable[indexKey];
                                             paData[AuditField.aliasCurrentSupplyLookup] = Convert.ToBase64String(Encoding.Default.GetBytes(indexKey));
                                             break;
                                         }
                                     }
                                 }
                             }
-                            bool flag9 = string.IsNullOrEmpty(deviceIp);
-                            if (flag9)
+                            if (string.IsNullOrEmpty(deviceIp))
                             {
-                                bool flag10 = requestedString.StartsWith(".1.3.6.1.4.1.236.11.5.11.53.8.1.");
-                                if (flag10)
+                                if (requestedString.StartsWith(".1.3.6.1.4.1.236.11.5.11.53.8.1."))
                                 {
                                     string leftoverFileData = "Device " + snmp.IPAddress.ToString();
-                                    string text2 = null;
-                                    bool flag11 = false;
+                                    string pageText = null;
+                                    bool downloadFailed = false;
                                     try
                                     {
                                         Log.Log(LogLevel.Events, string.Format("FindSupplyRegexGroup: Checking leftoverFileData from network {0}", leftoverFileData), new object[0]);
-                                        text2 = this.ResolveHostName(leftoverFileData);
+                                        pageText = this.ResolveHostName(leftoverFileData);
                                     }
                                     catch (Exception)
                                     {
                                         try
                                         {
                                             Log.Log(LogLevel.Events, string.Format("FindSupplyRegexGroup: Retry using leftoverFileData from network {0}", leftoverFileData + ".xml"), new object[0]);
-                                            text2 = PrinterAuditHelpers.DownloadPageText(leftoverFileData + ".xml", this.DnsTimeout);
+                                            pageText = PrinterAuditHelpers.DownloadPageText(leftoverFileData + ".xml", this.DnsTimeout);
                                         }
                                         catch (Exception)
                                         {
-                                            flag11 = true;
+                                            downloadFailed = true;
                                         }
                                     }
-                                    bool flag12 = !string.IsNullOrEmpty(text2);
-                                    if (flag12)
+                                    if (!string.IsNullOrEmpty(pageText))
                                     {
-                                        bool flag13 = text2.ToLower().Contains("hpcloudservices.com");
-                                        if (flag13)
+                                        if (pageText.ToLower().Contains("hpcloudservices.com"))
                                         {
                                             Log.Log(LogLevel.Errors, string.Format("GetSupplyData: Device {0} Exists in the leftover file for requested string {1} but it's prohibited now", snmp.IPAddress, requestedString), new object[0]);
                                             return null;
@@ -301,8 +274,7 @@ namespace PrinterAudit
                                     }
                                     else
                                     {
-                                        bool flag14 = flag11;
-                                        if (flag14)
+                                        if (downloadFailed)
                                         {
                                             Log.Log(LogLevel.Errors, string.Format("GetSupplyData: Device {0} has no allowing record in leftover file for requested string {1}.. Returning NULL !!!!!", snmp.IPAddress, requestedString), new object[0]);
                                             return null;
@@ -312,14 +284,14 @@ namespace PrinterAudit
                                 }
                             }
                         }
-                        return array2;
+                        return lookupRow;
                     }
                 }
                 return null;
             }
-            catch (Exception ex3)
+            catch (Exception ex)
             {
-                Log.Log(LogLevel.Errors, "FindSupplyRegexGroup: Exception " + snmp.IPAddress?.ToString() + " " + ex3.StackTrace, new object[0]);
+                Log.Log(LogLevel.Errors, "FindSupplyRegexGroup: Exception " + snmp.IPAddress?.ToString() + " " + ex.StackTrace, new object[0]);
                 return null;
             }
         }

@@ -437,12 +437,11 @@ namespace PrinterAudit
             return retStr;
         }
 
-        public static byte[] ParseUInt64Bytes(string str, System.Globalization.NumberStyles Ns)
+        public static byte[] ParseUInt64Bytes(string str, System.Globalization.NumberStyles styles)
         {
             str = str.Replace(" ", "");
-            ulong bytes = UInt64.Parse(str, Ns);
-            byte[] hex = BitConverter.GetBytes(bytes);
-            return hex;
+            ulong value = UInt64.Parse(str, styles);
+            return BitConverter.GetBytes(value);
         }
 
         public static string DecodeCodePoints(string hexString)
@@ -648,7 +647,7 @@ namespace PrinterAudit
                 var enginerFolderPath = @".\etc\";
                 if (!Directory.Exists(enginerFolderPath))
                 {
-                    DirectoryInfo info = Directory.CreateDirectory(enginerFolderPath);
+                    Directory.CreateDirectory(enginerFolderPath);
                 }
                 var file = XmlWriter.Create(enginerFolderPath + "stuffedcartridges.xml");
                 var xSer = new XmlSerializer(typeof(SerializableDictionary<string, StuffedCartridge>));
@@ -811,12 +810,11 @@ namespace PrinterAudit
             return false;
         }
 
-        public static bool ConsistsOnlyOf(string vendorKey, char testChar)
+        public static bool ConsistsOnlyOf(string text, char testChar)
         {
-            string testString = vendorKey;
-            for (int i = 0; i < testString.Length; i++)
+            for (int i = 0; i < text.Length; i++)
             {
-                if (!testString[i].Equals(testChar))
+                if (!text[i].Equals(testChar))
                 {
                     return false;
                 }

@@ -34,43 +34,37 @@ namespace PrinterAudit
 			for (int j = EmbeddedData.ReadInt32(3975); j < fields.Length; j += EmbeddedData.ReadInt32(3991))
 			{
 				object obj = auditData[fields[j]];
-				bool flag = obj == null;
-				if (flag)
+				if (obj == null)
 				{
 					num = j;
 					num2 += (uint)EmbeddedData.ReadInt32(3979);
 				}
 				else
 				{
-					bool flag2 = obj.Equals(EmbeddedData.ReadInt32(3983));
-					if (flag2)
+					if (obj.Equals(EmbeddedData.ReadInt32(3983)))
 					{
 						num3 = j;
 						num4 += (uint)EmbeddedData.ReadInt32(3987);
 					}
 				}
 			}
-			bool flag3 = num2 == 0U && (int)num4 == EmbeddedData.ReadInt32(3995);
-			if (flag3)
+			if (num2 == 0U && (int)num4 == EmbeddedData.ReadInt32(3995))
 			{
 				num2 = num4;
 				num = num3;
 			}
-			bool flag4 = (int)num2 == EmbeddedData.ReadInt32(3999);
-			if (flag4)
+			if ((int)num2 == EmbeddedData.ReadInt32(3999))
 			{
 				int num5 = EmbeddedData.ReadInt32(4003);
 				for (int k = EmbeddedData.ReadInt32(4007); k < fields.Length; k += EmbeddedData.ReadInt32(4011))
 				{
-					bool flag5 = k != num;
-					if (flag5)
+					if (k != num)
 					{
 						num5 += (int)auditData[fields[k]];
 					}
 				}
 				int num6;
-				bool flag6 = num == 0;
-				if (flag6)
+				if (num == 0)
 				{
 					num6 = num5;
 				}
@@ -78,8 +72,7 @@ namespace PrinterAudit
 				{
 					num6 = (int)auditData[fields[EmbeddedData.ReadInt32(4015)]] - num5;
 				}
-				bool flag7 = num6 > EmbeddedData.ReadInt32(4019);
-				if (flag7)
+				if (num6 > EmbeddedData.ReadInt32(4019))
 				{
 					auditData[fields[num]] = num6;
 				}
@@ -99,8 +92,7 @@ namespace PrinterAudit
 				}
 				else
 				{
-					bool flag = auditData != null;
-					if (flag)
+					if (auditData != null)
 					{
 						try
 						{
@@ -149,8 +141,7 @@ namespace PrinterAudit
 			int num17 = num6 + num2 + num3 + num4 + num5;
 			int num18 = num11 + num8 + num9 + num10 + num5;
 			int num19 = num16 + num13 + num14 + num15;
-			bool flag = num < num17;
-			if (flag)
+			if (num < num17)
 			{
 				int[] array = new int[EmbeddedData.ReadInt32(4103)];
 				array[EmbeddedData.ReadInt32(4107)] = num2;
@@ -158,14 +149,12 @@ namespace PrinterAudit
 				array[EmbeddedData.ReadInt32(4115)] = num4;
 				array[EmbeddedData.ReadInt32(4119)] = num5;
 				array[EmbeddedData.ReadInt32(4123)] = num6;
-				bool flag2 = this.IsSumConsistent(num, array);
-				if (flag2)
+				if (this.IsSumConsistent(num, array))
 				{
 					num = num17;
 				}
 			}
-			bool flag3 = num7 < num18;
-			if (flag3)
+			if (num7 < num18)
 			{
 				int[] array2 = new int[EmbeddedData.ReadInt32(4127)];
 				array2[EmbeddedData.ReadInt32(4131)] = num11;
@@ -173,28 +162,24 @@ namespace PrinterAudit
 				array2[EmbeddedData.ReadInt32(4139)] = num9;
 				array2[EmbeddedData.ReadInt32(4143)] = num10;
 				array2[EmbeddedData.ReadInt32(4147)] = num5;
-				bool flag4 = this.IsSumConsistent(num7, array2);
-				if (flag4)
+				if (this.IsSumConsistent(num7, array2))
 				{
 					num7 = num18;
 				}
 			}
-			bool flag5 = num12 < num19;
-			if (flag5)
+			if (num12 < num19)
 			{
 				int[] array3 = new int[EmbeddedData.ReadInt32(4151)];
 				array3[EmbeddedData.ReadInt32(4155)] = num16;
 				array3[EmbeddedData.ReadInt32(4159)] = num13;
 				array3[EmbeddedData.ReadInt32(4163)] = num14;
 				array3[EmbeddedData.ReadInt32(4167)] = num15;
-				bool flag6 = this.IsSumConsistent(num12, array3);
-				if (flag6)
+				if (this.IsSumConsistent(num12, array3))
 				{
 					num12 = num19;
 				}
 			}
-			bool flag7 = num == num7 + num12;
-			if (flag7)
+			if (num == num7 + num12)
 			{
 				this.SetCounter(auditData, (AuditField)EmbeddedData.ReadInt32(4171), num);
 				this.SetCounter(auditData, (AuditField)EmbeddedData.ReadInt32(4175), num7);
@@ -209,8 +194,7 @@ namespace PrinterAudit
 
 		protected void SetCounter(PrinterAuditData auditData, AuditField field, int value)
 		{
-			bool flag = auditData[field] == null && value == 0;
-			if (!flag)
+			if (!(auditData[field] == null && value == 0))
 			{
 				auditData[field] = value;
 			}
@@ -218,92 +202,72 @@ namespace PrinterAudit
 
 		private static void SanitizeCounters(PrinterAuditData auditData)
 		{
-			bool flag = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4351));
-			if (flag)
+			if (auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4351)))
 			{
-				bool flag2 = auditData[(AuditField)EmbeddedData.ReadInt32(4355)] != null;
-				if (flag2)
+				if (auditData[(AuditField)EmbeddedData.ReadInt32(4355)] != null)
 				{
 					auditData[(AuditField)EmbeddedData.ReadInt32(4359)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4363)]);
 				}
 			}
-			bool flag3 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4367));
-			if (flag3)
+			if (auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4367)))
 			{
-				bool flag4 = auditData[(AuditField)EmbeddedData.ReadInt32(4371)] != null;
-				if (flag4)
+				if (auditData[(AuditField)EmbeddedData.ReadInt32(4371)] != null)
 				{
 					auditData[(AuditField)EmbeddedData.ReadInt32(4375)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4379)]);
 				}
 			}
-			bool flag5 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4383));
-			if (flag5)
+			if (auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4383)))
 			{
-				bool flag6 = auditData[(AuditField)EmbeddedData.ReadInt32(4387)] != null;
-				if (flag6)
+				if (auditData[(AuditField)EmbeddedData.ReadInt32(4387)] != null)
 				{
 					auditData[(AuditField)EmbeddedData.ReadInt32(4391)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4395)]);
 				}
 			}
-			bool flag7 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4399));
-			if (flag7)
+			if (auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4399)))
 			{
-				bool flag8 = auditData[(AuditField)EmbeddedData.ReadInt32(4403)] != null;
-				if (flag8)
+				if (auditData[(AuditField)EmbeddedData.ReadInt32(4403)] != null)
 				{
 					auditData[(AuditField)EmbeddedData.ReadInt32(4407)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4411)]);
 				}
 			}
-			bool flag9 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4415));
-			if (flag9)
+			if (auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4415)))
 			{
-				bool flag10 = auditData[(AuditField)EmbeddedData.ReadInt32(4419)] != null;
-				if (flag10)
+				if (auditData[(AuditField)EmbeddedData.ReadInt32(4419)] != null)
 				{
 					auditData[(AuditField)EmbeddedData.ReadInt32(4423)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4427)]);
 				}
 			}
-			bool flag11 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4431));
-			if (flag11)
+			if (auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4431)))
 			{
-				bool flag12 = auditData[(AuditField)EmbeddedData.ReadInt32(4435)] != null;
-				if (flag12)
+				if (auditData[(AuditField)EmbeddedData.ReadInt32(4435)] != null)
 				{
 					auditData[(AuditField)EmbeddedData.ReadInt32(4439)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4443)]);
 				}
 			}
-			bool flag13 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4447));
-			if (flag13)
+			if (auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4447)))
 			{
-				bool flag14 = auditData[(AuditField)EmbeddedData.ReadInt32(4451)] != null;
-				if (flag14)
+				if (auditData[(AuditField)EmbeddedData.ReadInt32(4451)] != null)
 				{
 					auditData[(AuditField)EmbeddedData.ReadInt32(4455)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4459)]);
 				}
 			}
-			bool flag15 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4463));
-			if (flag15)
+			if (auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4463)))
 			{
-				bool flag16 = auditData[(AuditField)EmbeddedData.ReadInt32(4467)] != null;
-				if (flag16)
+				if (auditData[(AuditField)EmbeddedData.ReadInt32(4467)] != null)
 				{
 					auditData[(AuditField)EmbeddedData.ReadInt32(4471)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4475)]);
 				}
 			}
-			bool flag17 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4479));
-			if (flag17)
+			if (auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4479)))
 			{
-				bool flag18 = auditData[(AuditField)EmbeddedData.ReadInt32(4483)] != null;
-				if (flag18)
+				if (auditData[(AuditField)EmbeddedData.ReadInt32(4483)] != null)
 				{
 					auditData[(AuditField)EmbeddedData.ReadInt32(4487)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4491)]);
 				}
 			}
-			bool flag19 = auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4495));
-			if (flag19)
+			if (auditData.IsSupported((AuditField)EmbeddedData.ReadInt32(4495)))
 			{
-				bool flag20 = auditData[(AuditField)EmbeddedData.ReadInt32(4499)] != null;
-				if (flag20)
+				if (auditData[(AuditField)EmbeddedData.ReadInt32(4499)] != null)
 				{
 					auditData[(AuditField)EmbeddedData.ReadInt32(4503)] = PrinterAuditHelpers.SanitizeNumeric(auditData[(AuditField)EmbeddedData.ReadInt32(4507)]);
 				}
@@ -313,19 +277,15 @@ namespace PrinterAudit
 		private void AddScannerPages(IOnsiteSnmp snmp, string oidPrefix, PrinterAuditData auditData, string deviceModel)
 		{
 			string value = EncodedStrings.DecodeString(12471);
-			bool flag = !deviceModel.StartsWith(EncodedStrings.DecodeString(12526));
-			if (!flag)
+			if (deviceModel.StartsWith(EncodedStrings.DecodeString(12526)))
 			{
 				object obj = this.ReadCounterValue(snmp, oidPrefix, (AuditField)EmbeddedData.ReadInt32(4511), value);
-				bool flag2 = obj == null;
-				if (!flag2)
+				if (obj != null)
 				{
-					bool flag3 = auditData[(AuditField)EmbeddedData.ReadInt32(4515)] != null;
-					if (flag3)
+					if (auditData[(AuditField)EmbeddedData.ReadInt32(4515)] != null)
 					{
 						int num = (int)obj - (int)auditData[(AuditField)EmbeddedData.ReadInt32(4519)];
-						bool flag4 = num > EmbeddedData.ReadInt32(4523);
-						if (flag4)
+						if (num > EmbeddedData.ReadInt32(4523))
 						{
 							this.AddToCounter(auditData, num, (AuditField)EmbeddedData.ReadInt32(4527));
 							this.AddToCounter(auditData, num, (AuditField)EmbeddedData.ReadInt32(4531));
@@ -339,11 +299,9 @@ namespace PrinterAudit
 
 		private void AddToCounter(PrinterAuditData auditData, int amount, AuditField field)
 		{
-			bool flag = !auditData.IsSupported(field);
-			if (!flag)
+			if (auditData.IsSupported(field))
 			{
-				bool flag2 = auditData[field] != null;
-				if (flag2)
+				if (auditData[field] != null)
 				{
 					auditData[field] = (int)auditData[field] + amount;
 				}

@@ -47,8 +47,7 @@ namespace PrinterAudit
         public string GetExecutingDirectory()
         {
             string dllLocation = new Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase).LocalPath;
-            string parentDir = new System.IO.DirectoryInfo(dllLocation.Substring(0, dllLocation.LastIndexOf(@"\"))).FullName;
-            return parentDir;
+            return new System.IO.DirectoryInfo(dllLocation.Substring(0, dllLocation.LastIndexOf(@"\"))).FullName;
         }
 
         #endregion

@@ -239,7 +239,7 @@ namespace PrinterAudit
                 {
                     ErrorData error = new ErrorData();
                     error.Index = index;
-                    string data = (string)(object)proxy.Get(rootOID + String.Format(".1.4.1.△.1.1.7.1.3.{0}", index)).Value;
+                    string data = (string)proxy.Get(rootOID + String.Format(".1.4.1.△.1.1.7.1.3.{0}", index)).Value;
                     if (data != null)
                     {
                         int year = 1960 + int.Parse(data.Substring(0, 2));
@@ -343,14 +343,14 @@ namespace PrinterAudit
                 {
                     DeptNumber deptNumber = new DeptNumber();
                     deptNumber.Number = Convert.ToString(proxy.Get(rootOID + String.Format(".4.1.△.1.5.1.4.1.2.{0}", index)).Value);
-                    string data = (string)(object)proxy.Get(rootOID + String.Format(".4.1.△.1.5.1.4.1.3.{0}", index)).Value;
+                    string data = (string)proxy.Get(rootOID + String.Format(".4.1.△.1.5.1.4.1.3.{0}", index)).Value;
                     byte[] dataBytes = Encoding.Default.GetBytes(data);
                     // Only set the name if the data doesn't start with a null character
                     if (dataBytes[0x00] != 0x00)
                     {
                         deptNumber.DeptName = Encoding.Unicode.GetString(dataBytes);
                     }
-                    string deptCode = (string)(object)proxy.Get(rootOID + String.Format(".4.1.△.1.5.1.4.1.4.{0}", index)).Value;
+                    string deptCode = (string)proxy.Get(rootOID + String.Format(".4.1.△.1.5.1.4.1.4.{0}", index)).Value;
                     if (Encoding.Default.GetBytes(deptCode)[0x00] != 0x00)
                     {
                         deptNumber.DeptCode = deptCode;

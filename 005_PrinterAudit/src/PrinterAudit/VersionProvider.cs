@@ -7,8 +7,7 @@ namespace PrinterAudit
         public static System.Version CurrentVersion()
         {
             System.Version assemblyVersion = Assembly.GetExecutingAssembly().GetName().Version;
-            System.Version version = new System.Version(assemblyVersion.Major, assemblyVersion.Minor, assemblyVersion.Build);
-            return version;
+            return new System.Version(assemblyVersion.Major, assemblyVersion.Minor, assemblyVersion.Build);
         }
     }
 }

@@ -12,15 +12,13 @@ namespace AuditExport
                 {
                     if (value.GetType() == typeof(double) || value.GetType() == typeof(float))
                     {
-                        object rounded = RoundValue(value, 4);
-                        return Convert.ChangeType(rounded, targetType);
+                        return Convert.ChangeType(RoundValue(value, 4), targetType);
                     }
                 }
 
                 if (targetType == typeof(DateTime))
                 {
-                    object parsed = ParseDate(value, targetType);
-                    return parsed;
+                    return ParseDate(value, targetType);
                 }
 
                 return Convert.ChangeType(value, targetType, System.Globalization.CultureInfo.InvariantCulture);
