@@ -217,12 +217,12 @@ Partial Friend Class SnmpValueReader2
                             iSmacPrinterMode = SnmpClient.GetMIBValue(ipAddress, "1.3.6.1.4.1.641.17.6.5.1.2.1.33", community, snmpPort, True, True, False, False)
                         End If
                     End If
-                    Dim b64 As Boolean = Support.ProtocolHelpers.IsWideFormat(model)
+                    Dim isWideFormat As Boolean = Support.ProtocolHelpers.IsWideFormat(model)
                     ' Items are read only for wide-format models or models with a tray table;
                     ' any other model adds nothing in this branch.
-                    If (b64 = False AndAlso Support.ProtocolHelpers.HasTrayTable(model) = False) Then
+                    If (isWideFormat = False AndAlso Support.ProtocolHelpers.HasTrayTable(model) = False) Then
                     Else
-                        Dim dp As Support.ItemSource = New Support.ItemSource(model, b64, SnmpClient, community)
+                        Dim dp As Support.ItemSource = New Support.ItemSource(model, isWideFormat, SnmpClient, community)
                         For Each li As Support.ResultItem2 In dp.GetItems()
                             ' Each item adds its name, then its value inside CDATA, so
                             ' characters such as < or & in the value do not break the markup.

@@ -67,13 +67,13 @@ namespace DataConversion
                 formattedString = "";
                 FormattableObject = new Dictionary<string, string>();
                 double numDays = TimeSpan.FromMilliseconds(_timeMilliseconds).TotalDays;
-                extracted(ref numDays, "D");
+                AppendUnit(ref numDays, "D");
                 double numHours = TimeSpan.FromDays(numDays).TotalHours;
-                extracted(ref numHours, "H");
+                AppendUnit(ref numHours, "H");
                 double numMinutes = TimeSpan.FromHours(numHours).TotalMinutes;
-                extracted(ref numMinutes, "M");
+                AppendUnit(ref numMinutes, "M");
                 double numSeconds = TimeSpan.FromMinutes(numMinutes).TotalSeconds;
-                extracted(ref numSeconds, "S");
+                AppendUnit(ref numSeconds, "S");
                 if (string.IsNullOrWhiteSpace(formattedString))
                 {
                     FormattableObject.Add("0", "0");
@@ -86,15 +86,15 @@ namespace DataConversion
                 _logger.Trace(() => e.StackTrace);
             }
         }
-        private void extracted(ref double numDays, string hours)
+        private void AppendUnit(ref double amount, string unit)
         {
-            if (numDays >= 1)
+            if (amount >= 1)
             {
-                double daysFloor = Math.Floor(numDays);
-                var time = hours + (daysFloor > 1 ? "s" : "");
-                formattedString += string.Format("{0}{1}", daysFloor, time);
-                FormattableObject.Add("t" + time, string.Format("{0}", daysFloor));
-                numDays = numDays - daysFloor;
+                double whole = Math.Floor(amount);
+                var label = unit + (whole > 1 ? "s" : "");
+                formattedString += string.Format("{0}{1}", whole, label);
+                FormattableObject.Add("t" + label, string.Format("{0}", whole));
+                amount = amount - whole;
             }
         }
 

@@ -92,7 +92,7 @@ namespace PrinterAudit
         /// Returns false only when cancellation is already requested on entry. Every other path,
         /// including a failed calculation, returns true.
         /// </summary>
-        bool IDeviceProbe.TryReadDevice(IOnsiteSnmp snmp, string call, PrinterAuditData onsitePayload, int timeout, string readCommunity, string[] cRIDs, Dictionary<PrinterAuditHelpers.RuntimeDataFile, byte[]> rawXmls, CancellationToken cancellationToken)
+        bool IDeviceProbe.TryReadDevice(IOnsiteSnmp snmp, string snmpReadCommunity, PrinterAuditData onsitePayload, int timeout, string lastKnownModelNumber, string[] targetedSuppliesOidArray, Dictionary<PrinterAuditHelpers.RuntimeDataFile, byte[]> cachedData, CancellationToken cancellationToken)
         {
             try
             {

@@ -15,8 +15,8 @@ namespace PrinterAudit
 			this.EventLogger = eventLogger;
 		}
 
-		bool IDeviceProbe.TryReadDevice(IOnsiteSnmp snmp, string serialNumber, PrinterAuditData outputData, int timeout,
-								   string communityString, string[] communityStrings, Dictionary<PrinterAuditHelpers.RuntimeDataFile, byte[]> discoveryResults,
+		bool IDeviceProbe.TryReadDevice(IOnsiteSnmp snmp, string snmpReadCommunity, PrinterAuditData outputData, int timeout,
+								   string lastKnownModelNumber, string[] targetedSuppliesOidArray, Dictionary<PrinterAuditHelpers.RuntimeDataFile, byte[]> cachedData,
 								   CancellationToken cancel)
 		{
 			try

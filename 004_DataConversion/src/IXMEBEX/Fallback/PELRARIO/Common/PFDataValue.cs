@@ -25,8 +25,8 @@ namespace IXMEBEX.Fallback.PELRARIO.Common
                 return new PFDataValue(PFValueState.Enum.NotExist, null);
             if (value.Trim() == "")
                 return new PFDataValue(PFValueState.Enum.OtherError, value);
-            if (Int32.TryParse(value, out int dummyOutVal))
-                if (validatePositiveInteger && dummyOutVal < 0)
+            if (Int32.TryParse(value, out int parsed))
+                if (validatePositiveInteger && parsed < 0)
                     return new PFDataValue(PFValueState.Enum.OtherError, value);
                 else
                     return new PFDataValue(PFValueState.Enum.Complete, value);

@@ -15,23 +15,23 @@ namespace IXMEBEX.Fallback.PELRARIO.Common.Helpers
 
         internal static IPAddress GetNetworkAddress(this IPAddress address, IPAddress subnetMask)
         {
-            var ipAdressBytes = address.GetAddressBytes();
+            var ipAddressBytes = address.GetAddressBytes();
             var subnetMaskBytes = subnetMask.GetAddressBytes();
 
-            if (ipAdressBytes.Length != subnetMaskBytes.Length)
+            if (ipAddressBytes.Length != subnetMaskBytes.Length)
                 return null;
 
-            var broadcastAddress = new byte[ipAdressBytes.Length];
-            for (var i = 0; i < broadcastAddress.Length; i++)
+            var networkAddress = new byte[ipAddressBytes.Length];
+            for (var i = 0; i < networkAddress.Length; i++)
             {
-                broadcastAddress[i] = (byte)(ipAdressBytes[i] & subnetMaskBytes[i]);
+                networkAddress[i] = (byte)(ipAddressBytes[i] & subnetMaskBytes[i]);
             }
 
-            return new IPAddress(broadcastAddress);
+            return new IPAddress(networkAddress);
         }
         public static bool IsLocalAddress(this IPAddress ipAddress)
         {
-            return GetUnicastInfo().Any(unicatIpInfo => ipAddress.IsOnSubnet(unicatIpInfo.Address, unicatIpInfo.IPv4Mask));
+            return GetUnicastInfo().Any(unicastIpInfo => ipAddress.IsOnSubnet(unicastIpInfo.Address, unicastIpInfo.IPv4Mask));
         }
         private static IEnumerable<UnicastIPAddressInformation> GetUnicastInfo(string nicDescription = null)
         {
@@ -59,9 +59,9 @@ namespace IXMEBEX.Fallback.PELRARIO.Common.Helpers
                 return false;
             }
 
-            var broadcast = GetNetworkAddress(address, hostSubnet);
-            var hostBroadcast = GetNetworkAddress(hostIp, hostSubnet);
-            return broadcast != null && broadcast.Equals(hostBroadcast);
+            var network = GetNetworkAddress(address, hostSubnet);
+            var hostNetwork = GetNetworkAddress(hostIp, hostSubnet);
+            return network != null && network.Equals(hostNetwork);
         }
         public static string StripInvalidCharacters(this string dirtyString)
         {
