@@ -323,39 +323,39 @@ namespace IXMEBEX.Edge.Console {
 					}
 
 					try {
-					using (IxmebexConfigFile activeConfig = await IxmebexConfigFile
-						.LoadOrCreate(Logger, hostPlatform, configFile, true).ConfigureAwait(false)) {
-						var httpClient = WebClientFactory.CreateHttpClient(CancellationToken.None, activeConfig);
-						var messageBus = new MessageBus();
-						messageBus.Subscribe<ExpectedShutdownReason>(shutdown => {
-							if (shutdown != null) {
-								Logger.Info($"Expecting shutdown for {shutdown.Reason} by {shutdown.Expiry}");
+						using (IxmebexConfigFile activeConfig = await IxmebexConfigFile
+							.LoadOrCreate(Logger, hostPlatform, configFile, true).ConfigureAwait(false)) {
+							var httpClient = WebClientFactory.CreateHttpClient(CancellationToken.None, activeConfig);
+							var messageBus = new MessageBus();
+							messageBus.Subscribe<ExpectedShutdownReason>(shutdown => {
+								if (shutdown != null) {
+									Logger.Info($"Expecting shutdown for {shutdown.Reason} by {shutdown.Expiry}");
+								}
+							});
+							EffectiveIxmebexConfig effectiveConfig = new EffectiveIxmebexConfig(autoUpdateOptions, activeConfig
+								, new DefaultIxmebexConfig());
+
+							TlsHelper.SetProtocols(effectiveConfig, Logger);
+							var updateHelper = new AutoUpdateController(ApplicationExitingToken.None, effectiveConfig
+								, activeConfig, hostPlatform, httpClient, messageBus);
+							if (!autoUpdateOptions.ForceUpdateUrl.IsNullOrWhiteSpace()) {
+								var version = new AutoUpdateController.AvailableVersion {
+									Url = new Uri(autoUpdateOptions.ForceUpdateUrl)
+									, ReleaseChannel = autoUpdateOptions.AutoUpdateReleaseChannel ?? ReleaseChannel.BetaProduction
+									, Version = Version.Parse(autoUpdateOptions.ForceUpdateUrl.IfRegexMatch("(\\d+(?:\\.\\d+)+)"
+										, (s, match) => match.Groups[1].Value, "0.1"))
+								};
+
+								Logger.Info($"Forced update using specified URL: {version.Url}");
+								Logger.Debug($"HostPlatform = {hostPlatform.OsPlatformName}");
+								updateHelper.InstallUpdate(version).Wait();
+							} else if (autoUpdateOptions.CheckOnly) {
+								Logger.Info("Checking for update only (will not be installed)");
+								updateHelper.CheckForUpdate().Wait();
+							} else {
+								updateHelper.CheckAndInstallUpdate(autoUpdateOptions.SkipValidation).Wait();
 							}
-						});
-						EffectiveIxmebexConfig effectiveConfig = new EffectiveIxmebexConfig(autoUpdateOptions, activeConfig
-							, new DefaultIxmebexConfig());
-
-						TlsHelper.SetProtocols(effectiveConfig, Logger);
-						var updateHelper = new AutoUpdateController(ApplicationExitingToken.None, effectiveConfig
-							, activeConfig, hostPlatform, httpClient, messageBus);
-						if (!autoUpdateOptions.ForceUpdateUrl.IsNullOrWhiteSpace()) {
-							var version = new AutoUpdateController.AvailableVersion {
-								Url = new Uri(autoUpdateOptions.ForceUpdateUrl)
-								, ReleaseChannel = autoUpdateOptions.AutoUpdateReleaseChannel ?? ReleaseChannel.BetaProduction
-								, Version = Version.Parse(autoUpdateOptions.ForceUpdateUrl.IfRegexMatch("(\\d+(?:\\.\\d+)+)"
-									, (s, match) => match.Groups[1].Value, "0.1"))
-							};
-
-							Logger.Info($"Forced update using specified URL: {version.Url}");
-							Logger.Debug($"HostPlatform = {hostPlatform.OsPlatformName}");
-							updateHelper.InstallUpdate(version).Wait();
-						} else if (autoUpdateOptions.CheckOnly) {
-							Logger.Info("Checking for update only (will not be installed)");
-							updateHelper.CheckForUpdate().Wait();
-						} else {
-							updateHelper.CheckAndInstallUpdate(autoUpdateOptions.SkipValidation).Wait();
 						}
-					}
 					} catch {
 						if (wasServiceInstalledAndRunning) {
 							StartService(hostPlatform);
