@@ -122,8 +122,8 @@ Friend Class SnmpTableReader3
                                 entry.Percent = ((entry.UsedAmount / entry.TotalAmount).Value * EmbeddedResource.ReadDouble(1940))
                             End If
                         End If
-                        ' Labels are unique only for indexes 0 to 3. Every later index gets
-                        ' the same empty label, which becomes its key in entries.
+                        ' Labels for indexes 0 to 3 come from the string table. Every later
+                        ' index gets its own number as label, which becomes its key in entries.
                         .Label = InstanceName(index)
                     End With
                     entries.Add(entry.Label, entry)
@@ -144,7 +144,7 @@ Friend Class SnmpTableReader3
             Case 3
                 Return StringTable.ReadString(1891)
             Case Else
-                Return ""
+                Return index.ToString()
         End Select
     End Function
 End Class
