@@ -90,12 +90,12 @@ Friend Class SnmpTableReader
             'get the marker name ( or color, known only via index oid)
 
             Dim consumableDescription As String = Me.GetConsumableDescription(CStr(indexOidMarkerName), primaryAddress, libraryCommunityName, version, doAddLccNameWhenExists, m_ixmebex4snmp)
-            ' Only a Nothing level is stored without a value. Any other level is parsed and
-            ' rounded.
-            If (idx Is Nothing) Then
+            ' A level without a description has no key and is not stored. Only a Nothing or
+            ' empty level is stored without a value. Any other level is parsed and rounded.
+            If (consumableDescription Is Nothing) Then
+                ' No key to store this level under.
+            ElseIf (String.IsNullOrEmpty(idx)) Then
                 Me.Values.Add(consumableDescription, PFDataValue.Create(CType(EmbeddedResource.ReadInt32(28124), PFValueState.Enum), Nothing))
-            ElseIf (consumableDescription Is Nothing) Then
-                Me.Values.Add(Nothing, PFDataValue.Create(CType(EmbeddedResource.ReadInt32(28128), PFValueState.Enum), Math.Round(Decimal.Parse(idx), EmbeddedResource.ReadInt32(28132))))
             Else
                 Me.Values.Add(consumableDescription, PFDataValue.Create(CType(EmbeddedResource.ReadInt32(28136), PFValueState.Enum), Math.Round(Decimal.Parse(idx), EmbeddedResource.ReadInt32(28140))))
             End If
