@@ -80,13 +80,13 @@ Partial Friend Class FieldParser
   ''' are.
   ''' </summary>
   Public Sub ExtractDuration(ByVal text As String, ByRef firstValue As String, ByRef secondValue As String, ByRef thirdValue As String, ByRef fourthValue As String)
-    Dim energyRegex As New Regex("^Energy\[\s*(\d+)\]\s*:\s+(\S+)\s+kWh\s*\|\s+(\S+)\s+kVARh\s*\|\s+(\S+)\s+kVAh")
+    Dim energyRegex As New Regex("^Energy\[\s*(\d+)\]\s*:\s+(\S+)\s+kWh\s*\|\s+(\S+)\s+kVARh\s*\|\s+(\S+)\s+kVAh", RegexOptions.Multiline)
 
     Try
       Dim energyMatches As MatchCollection = energyRegex.Matches(text)
       If energyMatches.Count >= 3 Then
-        ' The last match is never read.
-        For index As Integer = 0 To energyMatches.Count - 2
+        ' Every match is read.
+        For index As Integer = 0 To energyMatches.Count - 1
           Dim registerNumber As String = energyMatches(index).Groups(1).Value.ToUpper().Trim()
           ' Register 1 goes to firstValue, register 3 to secondValue and register 4 to thirdValue.
           ' Other register numbers are ignored.
@@ -236,7 +236,7 @@ Partial Friend Class FieldParser
         If words(wordIndex).ContainsAny(True, keyword) Then
           ' The value is the word after the keyword, cut before "kWh". For example, "[1] 120kWh"
           ' gives "120".
-          result = words(wordIndex + 1).Substring(0, words(wordIndex + 1).IndexOf("kWh"))
+          result = words(wordIndex + 1).Substring(0, words(wordIndex + 1).IndexOf("kWh", StringComparison.OrdinalIgnoreCase))
           Exit For
         End If
       Next
