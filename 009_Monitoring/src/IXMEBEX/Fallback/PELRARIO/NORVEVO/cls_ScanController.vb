@@ -289,8 +289,8 @@ Public Class cls_ScanController
             sManufacturer = sscanData.NormalizeUnit(sDeviceDescr, sSysObject, iSysClass, sModeNum)
             sModelName = sscanData.NormalizeText(sDeviceDescr, sSysObject, iSysClass, sModeNum)
 
-            ' Builds a 16-character stamp of the form yyyyMMddTHHmmssZ from DateTime.Now.
-            sScanDatetime = System.DateTime.Now
+            ' Builds a 16-character stamp of the form yyyyMMddTHHmmssZ from DateTime.UtcNow.
+            sScanDatetime = System.DateTime.UtcNow
             sScanDate = sScanDatetime.ToString("yyyy") & sScanDatetime.ToString("MM") & sScanDatetime.ToString("dd") & "T" & sScanDatetime.ToString("HH") & sScanDatetime.ToString("mm") & sScanDatetime.ToString("ss") & "Z"
 
 
@@ -521,9 +521,9 @@ Public Class cls_ScanController
                         ' 2.1" becomes label "Firmware: FW Version" with value " 2.1"; the leading
                         ' space is kept.
                         sLabel = sPrefix & sVal.Split(":"c)(0)
-                        ' Only the text between the first and second colon is kept, so "Build
-                        ' Time: 10:32" stores " 10".
-                        sValue = sVal.Split(":"c)(1)
+                        ' Everything after the first colon is kept, so "Build Time: 10:32"
+                        ' stores " 10:32".
+                        sValue = sVal.Split(New Char() {":"c}, 2)(1)
                         ' Values that are empty or whitespace-only are dropped. The toner-serial
                         ' loop below keeps whitespace-only values, since it tests only
                         ' IsNullOrEmpty.
@@ -550,7 +550,7 @@ Public Class cls_ScanController
                     sVal = misc(LoopMisc)
                     If sVal.Contains(": ") Then
                         sLabel = "Maint Kit " & sVal.Split(":"c)(0)
-                        sValue = sVal.Split(":"c)(1)
+                        sValue = sVal.Split(New Char() {":"c}, 2)(1)
                         If sValue.Trim <> "" Then
                             ' For maintenance kits, toner serials and firmware, the first
                             ' occurrence of a label wins and later duplicates are ignored.
@@ -582,7 +582,7 @@ Public Class cls_ScanController
                         Else
                             sLabel = "Meta " & oLabel
                         End If
-                        sValue = sVal.Split(":"c)(1)
+                        sValue = sVal.Split(New Char() {":"c}, 2)(1)
                         If Not String.IsNullOrEmpty(sValue) Then
                             If Not scanDictionary.ContainsKey(sLabel) Then
                                 scanDictionary.Add(sLabel, PFDataValue.Create(getValueStateForKey(myScanStruc.ValueStates, sLabel), sValue))
@@ -606,7 +606,7 @@ Public Class cls_ScanController
                         ' yields "Firmware: ..." with a colon, so the two sets of labels do not
                         ' collide.
                         sLabel = firmwareLabel & " " & sVal.Split(":"c)(0)
-                        sValue = sVal.Split(":"c)(1)
+                        sValue = sVal.Split(New Char() {":"c}, 2)(1)
                         If sValue.Trim <> "" Then
                             If Not scanDictionary.ContainsKey(sLabel) Then
                                 scanDictionary.Add(sLabel, PFDataValue.Create(getValueStateForKey(myScanStruc.ValueStates, sLabel), sValue))
