@@ -114,7 +114,9 @@ Friend Class SnmpIndexedReader
 
                 ' The raw description is the key, with no vendor lookup. Values.Add throws if
                 ' two markers report the same description.
-                Me.Values.Add(consumableDesc, PFDataValue.Create(CType(EmbeddedResource.ReadInt32(28280), PFValueState.Enum), marker))
+                If consumableDescIndexRead IsNot Nothing AndAlso consumableDesc IsNot Nothing Then
+                    Me.Values.Add(consumableDesc, PFDataValue.Create(CType(EmbeddedResource.ReadInt32(28280), PFValueState.Enum), marker))
+                End If
             End If
         Next markerIndex
     End Sub
