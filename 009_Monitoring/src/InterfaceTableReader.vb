@@ -70,9 +70,13 @@ Friend Class InterfaceTableReader
                                                 keyParts(EmbeddedResource.ReadInt32(31828)) = StringTable.ReadString(80)
                                                 keyParts(EmbeddedResource.ReadInt32(31832)) = opt
                                                 ' Two rows with the same size, mode, type and option
-                                                ' give the same key. Add then throws on a
-                                                ' Dictionary, and the Catch clears everything.
-                                                ResultCache.Add(String.Concat(keyParts), CStr(dp))
+                                                ' give the same key, and their counts are summed.
+                                                Dim rowKey As String = String.Concat(keyParts)
+                                                If ResultCache.ContainsKey(rowKey) Then
+                                                    ResultCache(rowKey) = CStr(Integer.Parse(ResultCache(rowKey)) + dp)
+                                                Else
+                                                    ResultCache.Add(rowKey, CStr(dp))
+                                                End If
                                             End If
                                         End If
                                     End If
@@ -82,7 +86,7 @@ Friend Class InterfaceTableReader
                 End Select
             Next kvp
         Catch
-            ' Any exception, including one from GetBulk, a row fetch or a repeated key,
+            ' Any exception, including one from GetBulk or a row fetch,
             ' replaces the cache with an empty one, so rows already added are discarded too.
             ResultCache = New Dictionary(Of String, String)
         End Try
