@@ -249,8 +249,8 @@ Friend Class MibDefinitionSet
 
                                 ' The list here always holds exactly one entry, which is replaced
                                 ' by the running sum. Non-numeric or overflowing text throws, and
-                                ' the empty Catch then stops the whole loop and returns only the
-                                ' sums built so far.
+                                ' the Catch then traces it, stops the whole loop and returns only
+                                ' the sums built so far.
                                 d(colorKey) = New List(Of String)({CStr(Integer.Parse(d(colorKey)(EmbeddedResource.ReadInt32(26700))) + Integer.Parse(blades))})
 
                             End If
@@ -262,7 +262,7 @@ Friend Class MibDefinitionSet
 
 
         Catch ex As Exception
-
+            If _logger.IsTraceEnabled Then _logger.Trace(String.Format(StringTable.ReadString(86017), ex.Message, ex.StackTrace))
         End Try
 
         Return d
@@ -270,8 +270,8 @@ Friend Class MibDefinitionSet
     End Function
 
     ''' <summary>
-    ''' Builds status, date, duration and level values per supply name. Any exception ends the loop
-    ''' silently, so later supplies are dropped while earlier ones are kept.
+    ''' Builds status, date, duration and level values per supply name. Any exception is traced and
+    ''' ends the loop, so later supplies are dropped while earlier ones are kept.
     ''' </summary>
     Private Function ParseSupplies(document As XmlDocumentWrapper) As PollDataSet
 
@@ -434,7 +434,7 @@ Friend Class MibDefinitionSet
             End If
 
         Catch ex As Exception
-
+            If _logger.IsTraceEnabled Then _logger.Trace(String.Format(StringTable.ReadString(86017), ex.Message, ex.StackTrace))
         End Try
 
         Return consumablesData
