@@ -82,9 +82,10 @@ Friend Class PfStatusReader
                 fourthValue = ""
             End If
 
-            ' CInt throws on an empty or non-numeric string. A missing type or slot entry
-            ' therefore ends the constructor with an exception. The first value is stored
+            ' CInt throws on an empty or non-numeric string. A row with a missing type or slot
+            ' entry is therefore skipped. The first value is stored
             ' under the bare key, and the other three are stored under prefixed keys.
+            If String.Equals(typeValue, "") OrElse String.Equals(slotValue, "") Then Continue For
             Dim key As String = GetTypeName(CInt(typeValue)) & GetSlotName(CInt(slotValue))
             AddToDictionaryIfNotNull(key, firstValue, ResultCache)
             AddToDictionaryIfNotNull(StringTable.ReadString(69380) & key, secondValue, ResultCache)
