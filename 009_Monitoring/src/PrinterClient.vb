@@ -50,34 +50,39 @@ Friend Class PrinterClient
     ''' </summary>
     Private Function SendQuery(ByVal mode As EncodingMode, ByVal host As String, ByVal timeout As Integer) As ReportParser
         _socket.Open(CType(EmbeddedResource.ReadInt32(24556), ProtocolType))
-        ' The handler is attached before sending, so a reply that arrives right after Send is
-        ' not lost.
-        AddHandler _socket.PacketReceived, AddressOf OnPacketReceived
-        Dim requestBytes As List(Of Byte) = ToBytes(BuildRequest(CType(EmbeddedResource.ReadInt32(24560), EncodingMode), _transactionId))
-        Dim request As New Packet(requestBytes, host, CType(EmbeddedResource.ReadInt32(24564), ProtocolType))
-        request.RemotePort = EmbeddedResource.ReadInt32(24568)
-        _socket.Send(request)
+        Try
+            ' The handler is attached before sending, so a reply that arrives right after Send is
+            ' not lost.
+            AddHandler _socket.PacketReceived, AddressOf OnPacketReceived
+            Dim requestBytes As List(Of Byte) = ToBytes(BuildRequest(CType(EmbeddedResource.ReadInt32(24560), EncodingMode), _transactionId))
+            Dim request As New Packet(requestBytes, host, CType(EmbeddedResource.ReadInt32(24564), ProtocolType))
+            request.RemotePort = EmbeddedResource.ReadInt32(24568)
+            _socket.Send(request)
 
-        Dim timer As New Stopwatch
-        timer.Start()
-        ' Polls until the receive handler sets _receivedAll. The timeout is in milliseconds. A
-        ' negative timeout skips waiting, and zero allows about one sleep.
-        While Not _receivedAll AndAlso timer.ElapsedMilliseconds <= timeout
-            System.Threading.Thread.Sleep(EmbeddedResource.ReadInt32(24572))
-        End While
-        timer.Stop()
-        Dim reply As ReportParser = Nothing
-        Dim data As New List(Of Byte)
-        If _responseParts IsNot Nothing Then
-            ' SortedDictionary enumerates keys in ascending order, so parts are joined by part
-            ' ID, not by arrival order. Gaps are not detected here.
-            For Each responsePart In _responseParts
-                data.AddRange(responsePart.Value)
-            Next
-            reply = New ReportParser(data.ToArray, CType(EmbeddedResource.ReadInt32(24576), ReportParser.ParseMode))
-        End If
-        _socket.Close()
-        Return reply
+            Dim timer As New Stopwatch
+            timer.Start()
+            ' Polls until the receive handler sets _receivedAll. The timeout is in milliseconds. A
+            ' negative timeout skips waiting, and zero allows about one sleep.
+            While Not _receivedAll AndAlso timer.ElapsedMilliseconds <= timeout
+                System.Threading.Thread.Sleep(EmbeddedResource.ReadInt32(24572))
+            End While
+            timer.Stop()
+            Dim reply As ReportParser = Nothing
+            Dim data As New List(Of Byte)
+            If _responseParts IsNot Nothing Then
+                ' SortedDictionary enumerates keys in ascending order, so parts are joined by part
+                ' ID, not by arrival order. Gaps are not detected here.
+                SyncLock _syncRoot
+                    For Each responsePart In _responseParts
+                        data.AddRange(responsePart.Value)
+                    Next
+                End SyncLock
+                reply = New ReportParser(data.ToArray, CType(EmbeddedResource.ReadInt32(24576), ReportParser.ParseMode))
+            End If
+            Return reply
+        Finally
+            _socket.Close()
+        End Try
     End Function
 
 
