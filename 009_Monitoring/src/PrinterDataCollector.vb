@@ -60,7 +60,7 @@ Friend Class PrinterDataCollector
             ' The patterns are built once, before the loop, so every tree entry reuses them. The
             ' first pattern includes the model name so that this text can be removed from each
             ' value.
-            prefixRegex = New System.Text.RegularExpressions.Regex(StringTable.ReadString(103299) + modelName + StringTable.ReadString(103302), CType(EmbeddedResource.ReadInt32(31160), System.Text.RegularExpressions.RegexOptions))
+            prefixRegex = New System.Text.RegularExpressions.Regex(StringTable.ReadString(103299) + System.Text.RegularExpressions.Regex.Escape(modelName) + StringTable.ReadString(103302), CType(EmbeddedResource.ReadInt32(31160), System.Text.RegularExpressions.RegexOptions))
             valueRegex = New System.Text.RegularExpressions.Regex(StringTable.ReadString(103309), CType(EmbeddedResource.ReadInt32(31164), System.Text.RegularExpressions.RegexOptions))
             cleanupRegex = New System.Text.RegularExpressions.Regex(StringTable.ReadString(103358), CType(EmbeddedResource.ReadInt32(31168), System.Text.RegularExpressions.RegexOptions))
             For Each entry In treeValues
