@@ -49,14 +49,18 @@ Friend Class PrinterQueryBase
             MyBase.New(objService)
 
             Dim countValue As Integer?
+            Dim countReply As String
 
             ' CInt throws on a non-numeric reply. There is no Try here, so the exception
-            ' reaches the caller.
-            countValue = CInt(objService.GetMIBValue(address, StringTable.ReadString(131865), community, version,
-                                                     EmbeddedResource.ReadInt32(34800) <> 0,
-                                                     EmbeddedResource.ReadInt32(34804) <> 0,
-                                                     EmbeddedResource.ReadInt32(34808) <> 0,
-                                                     EmbeddedResource.ReadInt32(34812) <> 0))
+            ' reaches the caller. An empty or null reply leaves the value unset.
+            countReply = objService.GetMIBValue(address, StringTable.ReadString(131865), community, version,
+                                                EmbeddedResource.ReadInt32(34800) <> 0,
+                                                EmbeddedResource.ReadInt32(34804) <> 0,
+                                                EmbeddedResource.ReadInt32(34808) <> 0,
+                                                EmbeddedResource.ReadInt32(34812) <> 0)
+            If Not String.IsNullOrEmpty(countReply) Then
+                countValue = CInt(countReply)
+            End If
 
             If countValue.HasValue Then
                 ' The / operator divides as Double, so the fraction survives until
