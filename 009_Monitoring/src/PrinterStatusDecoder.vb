@@ -6,7 +6,7 @@ Friend Class PrinterStatusDecoder
 
     ''' <summary>
     ''' Values fall into ranges by their high bits (0x40, 0x80, 0x100, 0x200, 0x400). Each value is
-    ''' tested below as a bit mask.
+    ''' compared below as a whole code.
     ''' </summary>
     Private Enum printerSta_Enum As Integer
         offlinekey = &H1
@@ -58,9 +58,9 @@ Friend Class PrinterStatusDecoder
         ' A reply that does not parse as an integer adds nothing.
         If Integer.TryParse(client.GetMIBValue(ipAddress, StringTable.ReadString(103387), community, timeout, EmbeddedResource.ReadInt32(31184) <> 0, EmbeddedResource.ReadInt32(31188) <> 0, EmbeddedResource.ReadInt32(31192) <> 0, EmbeddedResource.ReadInt32(31196) <> 0), statusValue) Then
             For Each flag As Integer In [Enum].GetValues(GetType(printerSta_Enum))
-                ' Every enum value is tested with And, so one status can add several names, all
-                ' under the same key.
-                If ((statusValue And flag) > EmbeddedResource.ReadInt32(31200)) Then
+                ' Every enum value is compared with the whole status, so one status adds at most
+                ' one name, under the same key.
+                If (statusValue = flag) Then
                     ResultCache.Add(StringTable.ReadString(103444), [Enum].GetName(GetType(printerSta_Enum), flag))
                 End If
             Next
