@@ -35,13 +35,13 @@ Friend Class SnmpCounterReport
             ' means at least one read returned Nothing.
             If Results(My.VLib.Constants.MIB_Stdby_Primary_Packet) IsNot Nothing Then
                 ' For example, terminated "1200" and standby "300" give "1500".
-                Dim GetAllPacket As Integer = CInt_Ex(Results.Item(My.VLib.Constants.MIB_Term_Primary_Packet)) + CInt_Ex(Results.Item(My.VLib.Constants.MIB_Stdby_Primary_Packet))
+                Dim GetAllPacket As Decimal = CDec_Ex(Results.Item(My.VLib.Constants.MIB_Term_Primary_Packet)) + CDec_Ex(Results.Item(My.VLib.Constants.MIB_Stdby_Primary_Packet))
                 Results.Add(My.VLib.Constants.MIB_All_Primary_Packet, CStr(GetAllPacket))
             End If
         End If
         If Results(My.VLib.Constants.MIB_Term_Primary_Byte) IsNot Nothing Then
             If Results(My.VLib.Constants.MIB_Stdby_Primary_Byte) IsNot Nothing Then
-                Dim GetAllByte As Integer = CInt_Ex(Results.Item(My.VLib.Constants.MIB_Term_Primary_Byte)) + CInt_Ex(Results.Item(My.VLib.Constants.MIB_Stdby_Primary_Byte))
+                Dim GetAllByte As Decimal = CDec_Ex(Results.Item(My.VLib.Constants.MIB_Term_Primary_Byte)) + CDec_Ex(Results.Item(My.VLib.Constants.MIB_Stdby_Primary_Byte))
                 Results.Add(My.VLib.Constants.MIB_All_Primary_Byte, CStr(GetAllByte))
             End If
         End If
@@ -61,5 +61,13 @@ Friend Class SnmpCounterReport
         ' adds nothing to a total.
         Dim dummy As Boolean = Integer.TryParse(strMIBValue, ReturnIntMIBValue)
         Return ReturnIntMIBValue
+    End Function
+    ''' <summary>
+    ''' Converts a counter string to Decimal so that large counters can be summed.
+    ''' </summary>
+    Private Function CDec_Ex(ByVal strMIBValue As String) As Decimal
+        Dim ReturnDecMIBValue As Decimal = DefaultUndeterminedValue_Integer
+        Dim dummy As Boolean = Decimal.TryParse(strMIBValue, Globalization.NumberStyles.Integer, Globalization.NumberFormatInfo.CurrentInfo, ReturnDecMIBValue)
+        Return ReturnDecMIBValue
     End Function
 End Class
