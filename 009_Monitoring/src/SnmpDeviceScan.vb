@@ -84,11 +84,16 @@ Friend Class SnmpDeviceScan
                 ' the label.
                 Dim Alt2MibValue As String = Alt2MibResults.ValueIfPresent(StringTable.ReadString(98710) & OID1, String.Empty)
 
-                ' A null value becomes empty. CInt of an empty or non-numeric string throws, and
-                ' because the Try sits outside the loop, every remaining row is skipped.
+                ' A null value becomes empty. A row whose code is empty or non-numeric is skipped,
+                ' and the remaining rows are still read.
                 Dim sData As String = If(item.ReturnedValue, String.Empty)
 
-                Dim PrinterPort As Integer = CInt(sData)
+                Dim PrinterPort As Integer
+                Try
+                    PrinterPort = CInt(sData)
+                Catch
+                    Continue For
+                End Try
 
                 Dim ResultStringResult As String = Me.GetPrinterPortResult(PrinterPort)
 
@@ -100,6 +105,7 @@ Friend Class SnmpDeviceScan
                     End If
                 End If
             Next
+            Return True
 
         Catch ex As System.Exception
             ' Failures are only written to the console and are not passed on to the caller.
