@@ -80,9 +80,9 @@ Friend Class SnmpPageCollector
                     errorName = NormalizeErrorName(description)
                 End If
             End If
-            If Not String.IsNullOrEmpty(errorName) Then
-                ' Dictionary.Add throws on a key already present, so each normalized name can
-                ' be stored only once.
+            If Not String.IsNullOrEmpty(errorName) AndAlso Not Entries.ContainsKey(errorName) Then
+                ' Each normalized name is stored only once; a later row with the same name
+                ' keeps the first reading.
                 Entries.Add(errorName, New Reading(errorName, CType(CInt(count), Integer?), CType(EmbeddedResource.ReadInt32(30584), Integer?)))
             End If
         Next
