@@ -26,7 +26,7 @@ Friend Class SnmpTable
             valueList.Add(value.Value)
         Next
 
-        For i As Integer = EmbeddedResource.ReadInt32(23196) To keysToBeAdded.Count - EmbeddedResource.ReadInt32(23192) Step EmbeddedResource.ReadInt32(23200)
+        For i As Integer = EmbeddedResource.ReadInt32(23196) To Math.Min(keysToBeAdded.Count, valueList.Count) - EmbeddedResource.ReadInt32(23192) Step EmbeddedResource.ReadInt32(23200)
             ' A repeated key makes Add throw to the caller.
             Me.Entries.Add(keysToBeAdded(i), valueList(i))
         Next
