@@ -38,19 +38,16 @@ Friend Class SnmpTreeReader
 		' any nonzero number means True. Entries are handled in the order the client yields them.
 		For Each oDic As KeyValuePair(Of String, String) In client.SNMP_GetAllTreeValues(docType, rootOid, ipAddress, port, EmbeddedResource.ReadInt32(34736) <> 0, EmbeddedResource.ReadInt32(34740) <> 0)
 			If oDic.Key Is Nothing Then
-				If Not (TreeValues.ContainsKey(oDic.Key)) Then
-					TreeValues.Add(oDic.Key, PFDataValue.Create(CType(EmbeddedResource.ReadInt32(34744), PFValueState.[Enum]), oDic.Value))
-				Else
-					TreeValues(oDic.Key) = PFDataValue.Create(CType(EmbeddedResource.ReadInt32(34748), PFValueState.[Enum]), oDic.Value)
-				End If
+				' A missing key cannot be a dictionary key, so the entry is passed over.
+				Continue For
+			ElseIf TreeValues.ContainsKey(KeyNameGetFromOid3(oDic.Key)) Then
+				TreeValues(KeyNameGetFromOid3(oDic.Key)) = PFDataValue.Create(CType(EmbeddedResource.ReadInt32(34748), PFValueState.[Enum]), oDic.Value)
 			Else
 				' A key with no value is still stored, under its own state flag, so readers can
 				' tell a missing value from an empty one. The stored value stays Nothing.
 				If oDic.Value Is Nothing Then
-					' KeyNameGetFromOid3 must return a name not yet in TreeValues. Add throws
-					' ArgumentException on a repeated key, so two OIDs that translate to the same
-					' element name abort the whole constructor. Nothing is kept from a partly
-					' built tree.
+					' A name already in TreeValues is handled by the update branch above, so
+					' two OIDs that translate to the same element name keep the later value.
 					TreeValues.Add(KeyNameGetFromOid3(oDic.Key), PFDataValue.Create(CType(EmbeddedResource.ReadInt32(34752), PFValueState.[Enum]), oDic.Value))
 				Else
 					' Normal case: the element name comes from the OID, and the raw string value
@@ -690,9 +687,8 @@ Friend Class SnmpTreeReader
 		ElseIf If(flag, 1, 0) = If(part1 <= EmbeddedResource.ReadInt32(34720), EmbeddedResource.ReadInt32(34728), If(part2 > EmbeddedResource.ReadInt32(34724), 1, 0)) Then
 			result = StringTable.ReadString(363) & CStr(part1) & StringTable.ReadString(80) & EnumNameGet3(part2)
 		Else
-			' Any OID that no rule matches gets the empty string as its name. The constructor
-			' stores entries with Dictionary.Add, so a second unmatched OID in one tree maps to
-			' the same "" key and throws ArgumentException, ending construction.
+			' Any OID that no rule matches gets the empty string as its name. A second unmatched
+			' OID in one tree maps to the same "" key and replaces the earlier entry.
 			result = ""
 		End If
 
