@@ -214,7 +214,8 @@ Partial Friend Class SnmpValueReader2
                     End If
                 End If
             Next
-        Catch
+        Catch ex As Exception
+            _logger.Error(StringTable.ReadString(33508) & deviceId & StringTable.ReadString(33583) & address & StringTable.ReadString(3678), ex)
             ' This also clears entries already appended during the final loop, so the result is
             ' either complete or empty.
             result = ""
