@@ -114,7 +114,7 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
                         If Not countB2.HasValue Then
                             ' "And" evaluates both operands, so Value is looked up even when
                             ' ContainsKey is False.
-                            If ((KeyValueMibs.ContainsKey(StringTable.ReadString(27292)) And KeyValueMibs.Value(StringTable.ReadString(27292)) IsNot Nothing)) Then
+                            If ((KeyValueMibs.ContainsKey(StringTable.ReadString(27292)) And Not String.IsNullOrEmpty(KeyValueMibs.Value(StringTable.ReadString(27292))))) Then
                                 ' Seeding from the embedded value before the first addend means
                                 ' the sum starts from that seed, not from Nothing. For example,
                                 ' with parts 100 and 20 present and the third absent, countB2 =
@@ -127,14 +127,14 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
                                 countB2 = If(Not current.HasValue, CType(Nothing, Integer?), CType(current.GetValueOrDefault + addend, Integer?))
 
                             End If
-                            If ((KeyValueMibs.ContainsKey(StringTable.ReadString(31880)) And KeyValueMibs.Value(StringTable.ReadString(31880)) IsNot Nothing)) Then
+                            If ((KeyValueMibs.ContainsKey(StringTable.ReadString(31880)) And Not String.IsNullOrEmpty(KeyValueMibs.Value(StringTable.ReadString(31880))))) Then
                                 If (Not countB2.HasValue) Then countB2 = EmbeddedResource.ReadInt32(10880)
                                 Dim current = countB2
                                 Dim addend = Integer.Parse(KeyValueMibs.Value(StringTable.ReadString(31880)))
                                 countB2 = If(Not current.HasValue, CType(Nothing, Integer?), CType(current.GetValueOrDefault + addend, Integer?))
 
                             End If
-                            If ((KeyValueMibs.ContainsKey(StringTable.ReadString(27337)) And KeyValueMibs.Value(StringTable.ReadString(27337)) IsNot Nothing)) Then
+                            If ((KeyValueMibs.ContainsKey(StringTable.ReadString(27337)) And Not String.IsNullOrEmpty(KeyValueMibs.Value(StringTable.ReadString(27337))))) Then
                                 If (Not countB2.HasValue) Then countB2 = EmbeddedResource.ReadInt32(10884)
                                 Dim current = countB2
                                 Dim addend = Integer.Parse(KeyValueMibs.Value(StringTable.ReadString(27337)))
@@ -148,20 +148,20 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
                         End If
 
                         If Not countB1.HasValue Then
-                            If (KeyValueMibs.ContainsKey(StringTable.ReadString(27185)) And KeyValueMibs.Value(StringTable.ReadString(27185)) IsNot Nothing) Then
+                            If (KeyValueMibs.ContainsKey(StringTable.ReadString(27185)) And Not String.IsNullOrEmpty(KeyValueMibs.Value(StringTable.ReadString(27185)))) Then
                                 If (Not countB1.HasValue) Then countB1 = EmbeddedResource.ReadInt32(10888)
                                 Dim current = countB1
                                 Dim addend = Integer.Parse(KeyValueMibs.Value(StringTable.ReadString(27185)))
                                 countB1 = If(Not current.HasValue, CType(Nothing, Integer?), CType(current.GetValueOrDefault + addend, Integer?))
 
                             End If
-                            If (KeyValueMibs.ContainsKey(StringTable.ReadString(31964)) And KeyValueMibs.Value(StringTable.ReadString(31964)) IsNot Nothing) Then
+                            If (KeyValueMibs.ContainsKey(StringTable.ReadString(31964)) And Not String.IsNullOrEmpty(KeyValueMibs.Value(StringTable.ReadString(31964)))) Then
                                 If (Not countB1.HasValue) Then countB1 = EmbeddedResource.ReadInt32(10892)
                                 Dim current = countB1
                                 Dim addend = Integer.Parse(KeyValueMibs.Value(StringTable.ReadString(31964)))
                                 countB1 = If(Not current.HasValue, CType(Nothing, Integer?), CType(current.GetValueOrDefault + addend, Integer?))
                             End If
-                            If (KeyValueMibs.ContainsKey(StringTable.ReadString(27228)) And KeyValueMibs.Value(StringTable.ReadString(27228)) IsNot Nothing) Then
+                            If (KeyValueMibs.ContainsKey(StringTable.ReadString(27228)) And Not String.IsNullOrEmpty(KeyValueMibs.Value(StringTable.ReadString(27228)))) Then
                                 If (Not countB1.HasValue) Then countB1 = EmbeddedResource.ReadInt32(10896)
                                 Dim current = countB1
                                 Dim addend = Integer.Parse(KeyValueMibs.Value(StringTable.ReadString(27228)))
