@@ -152,12 +152,12 @@ Partial Friend Class SnmpValueReader2
                                 For j As Integer = EmbeddedResource.ReadInt32(3436) To EmbeddedResource.ReadInt32(3488) Step EmbeddedResource.ReadInt32(3484)
                                     If lngetAllTableValuesTemp.ContainsKey(strOid & StringTable.ReadString(4622) & j) Then
                                         Dim decTemp As Decimal
-                                        ' Double.Parse follows the current culture, and a value
+                                        ' Double.Parse uses the invariant culture, and a value
                                         ' that is not numeric throws, which empties the report.
                                         ' The floor is taken before the division: a raw 7.9
                                         ' becomes 7 first, though the quotient may still carry a
                                         ' fraction.
-                                        decTemp = CDec(Math.Floor(Double.Parse(lngetAllTableValuesTemp(strOid & StringTable.ReadString(4622) & j))) / EmbeddedResource.ReadDouble(3440))
+                                        decTemp = CDec(Math.Floor(Double.Parse(lngetAllTableValuesTemp(strOid & StringTable.ReadString(4622) & j), CultureInfo.InvariantCulture)) / EmbeddedResource.ReadDouble(3440))
                                         ' Only indices above this threshold count toward the major
                                         ' total. Every index that is present counts toward the
                                         ' grand total.
@@ -186,9 +186,10 @@ Partial Friend Class SnmpValueReader2
             ' Text built before the failure is dropped. Partial readings never reach the caller
             ' through strReturn.
             strReturn = ""
+            dicReturn = Nothing
         End Try
-        ' This block runs outside the Try, so dictionary entries collected before an exception are
-        ' still appended after strReturn was cleared. An exception thrown while appending them is
+        ' This block runs outside the Try. Dictionary entries collected before an exception were
+        ' dropped in the Catch. An exception thrown while appending them is
         ' not caught here.
         If dicReturn IsNot Nothing Then
             If dicReturn.Count > EmbeddedResource.ReadInt32(3492) Then
