@@ -143,7 +143,7 @@ ByVal deviceType As String, ByVal alreadyCorrected As Boolean) As String
               Integer) = EmbeddedResource.ReadInt32(13224)) Then
               If (CType(meterValues.Item(StringTable.ReadString(39610)).valuestate, _
                 Integer) = EmbeddedResource.ReadInt32(13228)) Then
-                meterValues.Add(StringTable.ReadString(25969), PFDataValue.CreateMeterFromString(meterValues.Item(StringTable.ReadString(39322)).value + meterValues.Item(StringTable.ReadString(39418)).value * EmbeddedResource.ReadInt32(13232) + meterValues.Item(StringTable.ReadString(39512)).value * EmbeddedResource.ReadInt32(13236) + meterValues.Item(StringTable.ReadString(39610)).value * EmbeddedResource.ReadInt32(13240), EmbeddedResource.ReadInt32(13244) <> 0))
+                meterValues.Item(StringTable.ReadString(25969)) = PFDataValue.CreateMeterFromString(meterValues.Item(StringTable.ReadString(39322)).value + meterValues.Item(StringTable.ReadString(39418)).value * EmbeddedResource.ReadInt32(13232) + meterValues.Item(StringTable.ReadString(39512)).value * EmbeddedResource.ReadInt32(13236) + meterValues.Item(StringTable.ReadString(39610)).value * EmbeddedResource.ReadInt32(13240), EmbeddedResource.ReadInt32(13244) <> 0)
               End If
             End If
           End If
