@@ -144,11 +144,12 @@ Partial Friend Class SnmpValueReader2
                     End If
                 Next
 
-                ' The value is stored as CStr of an Integer, so this entry is never an empty
-                ' string when it is first added.
-                intCounterValue = TextHelper.StringToInteger(SnmpClient.GetMIBValue(pastrDeviceIPAddress, StringTable.ReadString(10598), pastrCommunityString, pintSNMPRetries, _
-                    EmbeddedResource.ReadInt32(13432) <> 0, EmbeddedResource.ReadInt32(13436) <> 0, EmbeddedResource.ReadInt32(13440) <> 0, EmbeddedResource.ReadInt32(13444) <> 0))
-                dicVPNParameterDetail.Add(StringTable.ReadString(5696), CStr(intCounterValue))
+                ' The value is stored as the text returned by the query, so an empty or failed
+                ' reply leaves this entry for the later steps to fill.
+                Dim strCounterValue As String = SnmpClient.GetMIBValue(pastrDeviceIPAddress, StringTable.ReadString(10598), pastrCommunityString, pintSNMPRetries, _
+                    EmbeddedResource.ReadInt32(13432) <> 0, EmbeddedResource.ReadInt32(13436) <> 0, EmbeddedResource.ReadInt32(13440) <> 0, EmbeddedResource.ReadInt32(13444) <> 0)
+                intCounterValue = TextHelper.StringToInteger(strCounterValue)
+                dicVPNParameterDetail.Add(StringTable.ReadString(5696), strCounterValue)
 
                 dicVPNParameterDetail.Add(StringTable.ReadString(5727), SnmpClient.GetMIBValue(pastrDeviceIPAddress, StringTable.ReadString(42417), pastrCommunityString, pintSNMPRetries, _
                     EmbeddedResource.ReadInt32(13448) <> 0, EmbeddedResource.ReadInt32(13452) <> 0, EmbeddedResource.ReadInt32(13456) <> 0, EmbeddedResource.ReadInt32(13460) <> 0))
