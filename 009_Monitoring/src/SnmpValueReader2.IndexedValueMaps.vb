@@ -37,9 +37,8 @@ Partial Friend Class SnmpValueReader2
                     OIDIndex = StringTable.ReadString(48032) & newOID
 
                     If returnedValues.ContainsKey(OIDIndex) Then
-                        ' Dictionary.Add throws on a repeated name. The Catch then discards every
-                        ' pair, so one duplicate name makes the whole result empty.
-                        mergedOIDs.Add(StringTable.ReadString(10550) & OIDValPair.Value.Replace(StringTable.ReadString(77), StringTable.ReadString(80)), returnedValues(OIDIndex))
+                        ' A repeated name keeps the value of its last occurrence.
+                        mergedOIDs(StringTable.ReadString(10550) & OIDValPair.Value.Replace(StringTable.ReadString(77), StringTable.ReadString(80))) = returnedValues(OIDIndex)
                     End If
                 End If
             Next
@@ -128,20 +127,19 @@ Partial Friend Class SnmpValueReader2
                     ' Components are skipped unless both the drawer id and the tray id parse as
                     ' integers.
                     If Not deviceComponentIndexString.IsNullOrEmpty() AndAlso Integer.TryParse(deviceComponentIndexString, drawerIndex) Then
-                        Dim trayIndex As Integer
+                        Dim trayIndex, componentValue As Integer
                         Dim trayIndexString As String = trayResults.ValueIfPresent(deviceTrayIdObject & newOID, String.Empty)
 
-                        If Not trayIndexString.IsNullOrEmpty() AndAlso Integer.TryParse(trayIndexString, trayIndex) Then
+                        ' A non-numeric or empty component value skips only that component.
+                        If Not trayIndexString.IsNullOrEmpty() AndAlso Integer.TryParse(trayIndexString, trayIndex) AndAlso Integer.TryParse(If(deviceComponentMib.ReturnedValue, String.Empty), componentValue) Then
                             Dim componentEncoding As String
 
                             ' The creator's byte order decides which part leads the key and which
                             ' message helper is used.
                             If CInt(creator) = EmbeddedResource.ReadInt32(14340) Then
-                                ' CInt on a non-numeric or empty component value throws. That
-                                ' makes the Catch return an empty map for the whole walk.
-                                componentEncoding = GetDetailedErrorMessage(drawerIndex).ToUpper() & GetCategoryName(CInt(If(deviceComponentMib.ReturnedValue, String.Empty)))
+                                componentEncoding = GetDetailedErrorMessage(drawerIndex).ToUpper() & GetCategoryName(componentValue)
                             Else
-                                componentEncoding = GetCategoryName(CInt(If(deviceComponentMib.ReturnedValue, String.Empty))).ToUpper() & GetRangeMessage(drawerIndex).ToUpper()
+                                componentEncoding = GetCategoryName(componentValue).ToUpper() & GetRangeMessage(drawerIndex).ToUpper()
                             End If
 
                             ' Here the first component wins on a duplicate key, whereas
