@@ -43,11 +43,13 @@ Partial Class SnmpValueReader2
             Next
 
             Dim levelTotal As Integer = EmbeddedResource.ReadInt32(14440)
+            Dim levelSum As Double = levelTotal
             For Each levelEntry As KeyValuePair(Of String, String) In GetBulkValueMap(StringTable.ReadString(48561), StringTable.ReadString(48648), host, community, port)
                 values(StringTable.ReadString(48735) + DescribeLevel(CInt((levelEntry.Key)))) = levelEntry.Value
-                ' CInt rounds half to even, so a running sum of 2 + 2.5 becomes 2, not 3.
-                levelTotal = CInt(levelTotal + CDbl(levelEntry.Value))
+                ' The sum is kept unrounded and converted to an integer once, after the loop.
+                levelSum += CDbl(levelEntry.Value)
             Next
+            levelTotal = CInt(levelSum)
 
             For Each typeEntry As KeyValuePair(Of String, String) In GetBulkValueMap(StringTable.ReadString(48758), StringTable.ReadString(48841), host, community, port)
                 If typeEntry.Value <> StringTable.ReadString(11121) Then values(StringTable.ReadString(10550) + GetTypeName(CInt((typeEntry.Key))).ToUpper) = typeEntry.Value
