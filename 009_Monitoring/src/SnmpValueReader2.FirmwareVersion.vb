@@ -41,7 +41,7 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
 
                         If treeEntry.Value.Trim.ToUpper.Contains("CHECKING") Then
 
-                            isOnlyBasic = True
+                            isOnlyBasic = False
 
                         End If
                     Next
@@ -162,7 +162,7 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
 
                     For Each firmwareValue In firmwareValues
 
-                        If Not String.IsNullOrEmpty(result) Then
+                        If Not String.IsNullOrEmpty(firmwareValue.Value) Then
 
                             result = firmwareValue.Value
 
