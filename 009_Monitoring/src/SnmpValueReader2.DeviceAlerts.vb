@@ -12,11 +12,10 @@ Partial Friend Class SnmpValueReader2
         Dim alertText As String = ""
         Dim sSNMPValues As String = ""
         Try
-            ' And and Or do not short-circuit, so both model names and sysDesc are upper-cased
-            ' even when the first test fails. A Nothing sysDesc therefore lands in the Catch and
-            ' yields an empty result. The remap must precede the Select Case, because it decides
-            ' which branch runs.
-            If v4Model = StringTable.ReadString(10763) And (sysDesc.ToUpper().IndexOf(StringTable.ReadString(15034)) > EmbeddedResource.ReadInt32(14956) Or v4Model.ToUpper().IndexOf(StringTable.ReadString(15034)) > EmbeddedResource.ReadInt32(14960)) Then
+            ' AndAlso and OrElse short-circuit, so the names are upper-cased only when the first
+            ' test passes. A Nothing sysDesc is treated as empty text here. The remap must
+            ' precede the Select Case, because it decides which branch runs.
+            If v4Model = StringTable.ReadString(10763) AndAlso (If(sysDesc, "").ToUpper().IndexOf(StringTable.ReadString(15034)) > EmbeddedResource.ReadInt32(14956) OrElse v4Model.ToUpper().IndexOf(StringTable.ReadString(15034)) > EmbeddedResource.ReadInt32(14960)) Then
                 v4Model = StringTable.ReadString(15034)
             End If
 
