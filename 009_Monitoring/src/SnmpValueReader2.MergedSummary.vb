@@ -114,7 +114,7 @@ Partial Friend Class SnmpValueReader2
             End If
             ' In Visual Basic, Nothing = "" is True, so the first test already covers a
             ' missing value.
-            If values.Entry(StringTable.ReadString(5696)) = "" OrElse values.Entry(StringTable.ReadString(5696)) Is Nothing Then
+            If values.Entry(StringTable.ReadString(5696)) = "" OrElse values.Entry(StringTable.ReadString(5696)) Is Nothing OrElse values.Entry(StringTable.ReadString(5696)) = StringTable.ReadString(11121) OrElse values.Entry(StringTable.ReadString(5696)) = StringTable.ReadString(35230) Then
                 values.Entry(StringTable.ReadString(5696)) = CStr(DC.TextHelper.NormalizeValue(SnmpClient.GetMIBValue(ipAddress, StringTable.ReadString(10598), community, port, False, False, False, False)))
             End If
             ' Written after the merge so the chosen counts replace whatever the snapshots
@@ -143,7 +143,7 @@ Partial Friend Class SnmpValueReader2
                         sumC += pair.Value
                     Case upperKey.StartsWith(StringTable.ReadString(5840))
                         sumD += pair.Value
-                    Case Not upperKey.StartsWith(StringTable.ReadString(5939)) AndAlso hasTotalKey
+                    Case Not upperKey.StartsWith(StringTable.ReadString(5939)) AndAlso Not hasTotalKey
                         otherSum += pair.Value
                 End Select
             Next
