@@ -39,7 +39,8 @@ Partial Friend Class SnmpValueReader2
 						strValue = arrList(iIndex)
 						If Not String.IsNullOrEmpty(strValue) Then
 							If Not strValue.Equals(StringTable.ReadString(53928)) Then
-								SnmpOID = strValue
+								tempVal = GetSnmpString(host, strValue, timeout)
+								SnmpOID = ExtractMatchedValue(tempVal)
 								Exit For
 							End If
 						End If
