@@ -6,11 +6,11 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
     Public Function ReadValue(ipAddress As String, readType As String, description As String, instance As String, index As Integer) As String
 
         Dim o As String = ""
-        ' This read sits outside the Try, so a failure here leaves the method instead of returning
-        ' "". The value is used only by the OID/MIB fallback.
-        Dim u As Long = GetSnmpInt(ipAddress, instance, index)
-
         Try
+            ' This read sits inside the Try, so a failure here returns "". The value is used only
+            ' by the OID/MIB fallback.
+            Dim u As Long = GetSnmpInt(ipAddress, instance, index)
+
             ' The comparison is on the raw readType, before the Trim and ToUpper below. A Nothing
             ' description throws here or in later checks, and the Catch then turns that into "".
             If readType = "IFMACADDRESS" And description.ToUpper.Contains("GETMACADDRESS") Then readType = "GETMACADDRESS"
@@ -113,9 +113,9 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
                 Case "GETMACADDRESS"
                     ' Info Collector : Interface MAC address
                     Dim tmp As String = SnmpClient.GetMIBValue(ipAddress, "ifPhysAddress", instance, index)
-                    ' Values of 17 characters or fewer are dropped and left to the fallbacks
+                    ' Values of fewer than 17 characters are dropped and left to the fallbacks
                     ' below.
-                    If tmp.Length > 17 Then
+                    If tmp.Length >= 17 Then
                         o = tmp
                     End If
                 Case "TXSSN"
@@ -189,7 +189,7 @@ Partial Friend Class SnmpValueReader2 : Implements IDisposable
 
             If o = "" Or o = "ERROR" Then
                 If description.ToUpper.IndexOf("OID") >= 0 Or description.ToUpper.IndexOf("MIB") > -1 Or readType.ToUpper.IndexOf("OID") > -1 Or readType.ToUpper.IndexOf("MIB") > -1 Then
-                    ' u comes from the read made before the Try.
+                    ' u comes from the read made at the start of the Try.
                     o = ReadMibValue(description, u, ipAddress, instance, index)
                 End If
             End If
