@@ -100,7 +100,16 @@ Partial Friend Class SnmpValueReader2
         Dim result As String
         Try
             If value.IndexOf(StringTable.ReadString(18116)) > EmbeddedResource.ReadInt32(5916) Or value.IndexOf(StringTable.ReadString(18130)) > EmbeddedResource.ReadInt32(5920) Or value.IndexOf(StringTable.ReadString(18139)) > EmbeddedResource.ReadInt32(5924) Or value.IndexOf(StringTable.ReadString(18123)) > EmbeddedResource.ReadInt32(5928) Then
-                Dim marker As String = StringTable.ReadString(18130)
+                Dim marker As String
+                If value.IndexOf(StringTable.ReadString(18130)) > EmbeddedResource.ReadInt32(5920) Then
+                    marker = StringTable.ReadString(18130)
+                ElseIf value.IndexOf(StringTable.ReadString(18116)) > EmbeddedResource.ReadInt32(5916) Then
+                    marker = StringTable.ReadString(18116)
+                ElseIf value.IndexOf(StringTable.ReadString(18139)) > EmbeddedResource.ReadInt32(5924) Then
+                    marker = StringTable.ReadString(18139)
+                Else
+                    marker = StringTable.ReadString(18123)
+                End If
                 result = ExtractTrailingValue(value, marker)
             Else
                 result = value
