@@ -321,7 +321,7 @@ Partial Friend Class SnmpValueReader2
             ' The e-mail state is recorded only when the value's string form is not empty.
             If Not String.IsNullOrEmpty(CStr(emailValue)) Then
                 ValueStates.Add("EMailState", emailValue.valuestate)
-                result = result + "<EmailConfiguration>" + emailValue.ToString()
+                result = result + "<EmailConfiguration>" + emailValue.ToString() + "</EmailConfiguration>"
             End If
         Catch ex As Exception
             ' Any exception, including a Nothing argument, discards the partial report. The
