@@ -162,9 +162,9 @@ Partial Friend Class SnmpValueReader2
 
                     If snmpValue IsNot Nothing Then
                         result = snmpValue
-                        ' Dictionary.Add throws if valueKey is already present. A repeated read on
-                        ' the same instance then ends in the catch and returns an empty string.
-                        Me.ValueStates.Add(valueKey, CType(EmbeddedResource.ReadInt32(3024), IXMEBEX.Fallback.PELRARIO.Common.PFValueState.Enum))
+                        ' The indexer replaces any state already stored for valueKey, so a repeated
+                        ' read on the same instance keeps the value.
+                        Me.ValueStates(valueKey) = CType(EmbeddedResource.ReadInt32(3024), IXMEBEX.Fallback.PELRARIO.Common.PFValueState.Enum)
                     End If
 
                     ' Fallbacks run in a fixed order: live SNMP, stored definitions, first page
@@ -177,7 +177,7 @@ Partial Friend Class SnmpValueReader2
 
                             If Not String.IsNullOrEmpty(storedValue) Then
                                 result = storedValue
-                                Me.ValueStates.Add(valueKey, CType(EmbeddedResource.ReadInt32(3028), IXMEBEX.Fallback.PELRARIO.Common.PFValueState.Enum))
+                                Me.ValueStates(valueKey) = CType(EmbeddedResource.ReadInt32(3028), IXMEBEX.Fallback.PELRARIO.Common.PFValueState.Enum)
                             End If
 
                         End If
