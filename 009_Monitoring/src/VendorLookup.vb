@@ -63,7 +63,7 @@ Friend Class VendorLookup
         Dim s_atm As String() = New String() {StringTable.ReadString(1867), StringTable.ReadString(1876), StringTable.ReadString(1891), StringTable.ReadString(1856)}
         Dim s_val As String = String.Empty
 
-        If index > 3 And includeAtm Then
+        If index > 0 And index <= 3 And includeAtm Then
             s_val = If(state = StringTable.ReadString(4557), s_atm(index),
                    s_arr(index))
         ElseIf index = 0 And includeAtm Then
