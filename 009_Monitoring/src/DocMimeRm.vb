@@ -52,7 +52,7 @@ Friend Class SnmpTableReader
 
         Dim res As Dictionary(Of String, String)
         ' This divisor is read once and used to scale every marker level in the loop below.
-        Me.m_cAxisteryTenTimes = EmbeddedResource.ReadInt32(28084)
+        Me.m_levelDivisor = EmbeddedResource.ReadInt32(28084)
         Dim markerNames As List(Of String) = New List(Of String)
         Dim markerLevels As List(Of String) = New List(Of String)
         ' Only the values of the names table are kept. They are paired with the levels table
@@ -76,7 +76,7 @@ Friend Class SnmpTableReader
                 ' VB "/" divides as Double, so there is no integer truncation. For example, a
                 ' divisor of 4 and a factor of 100 turn a raw level of 3 into 75.
                 ' Integer.Parse throws on text that is not a whole number.
-                idx = CStr(Integer.Parse(idx) / Me.m_cAxisteryTenTimes * EmbeddedResource.ReadDouble(28112))
+                idx = CStr(Integer.Parse(idx) / Me.m_levelDivisor * EmbeddedResource.ReadDouble(28112))
             End If
 
             Dim indexOidMarkerName As Object = Nothing
@@ -199,7 +199,7 @@ Friend Class SnmpTableReader
 
     Public Values As Dictionary(Of String, PFDataValue)
 
-    Private m_cAxisteryTenTimes As Integer
+    Private m_levelDivisor As Integer
 End Class
 
 ''' <summary>

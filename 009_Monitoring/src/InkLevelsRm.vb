@@ -75,7 +75,7 @@ Friend Class SnmpIndexedReader
     ''' <remarks></remarks>
     Public Sub New(primaryAddress As String, communityName As String, version As Integer, ByRef m_ixmebex4snmp As ISnmpClient)
         Me.Values = New Dictionary(Of String, PFDataValue)(StringComparer.CurrentCultureIgnoreCase)
-        Me.m_cAxisteryTenTimes = EmbeddedResource.ReadInt32(28216)
+        Me.m_levelDivisor = EmbeddedResource.ReadInt32(28216)
 
         Dim markerOidsIndex As List(Of String) = New List(Of String)
 
@@ -124,7 +124,7 @@ Friend Class SnmpIndexedReader
 
     Public Values As Dictionary(Of String, PFDataValue)
 
-    Private m_cAxisteryTenTimes As Integer
+    Private m_levelDivisor As Integer
 End Class
 
 ''' <summary>

@@ -10,10 +10,10 @@ Friend Class InterfaceTableReader
     Inherits SnmpScanner
     Public Sub New(mib_ As String, com_ As String, ver_ As Integer, ByRef snmp_ As ISnmpClient)
         MyBase.New(snmp_)
-        Dim kvpxx As MibResults = Nothing
+        Dim tableRows As MibResults = Nothing
         Try
-            kvpxx = snmp_.GetBulk(StringTable.ReadString(104305), StringTable.ReadString(64), EmbeddedResource.ReadInt32(31724) <> 0)
-            For Each kvp As MibResult In kvpxx
+            tableRows = snmp_.GetBulk(StringTable.ReadString(104305), StringTable.ReadString(64), EmbeddedResource.ReadInt32(31724) <> 0)
+            For Each kvp As MibResult In tableRows
                 ' Only the row index remains after both prefixes are removed. It is appended
                 ' to each column's base OID below.
                 Dim replyPath As String = kvp.OidString.Replace(StringTable.ReadString(104380), "").Replace(StringTable.ReadString(43643), "")

@@ -60,13 +60,13 @@ Partial Friend Class SnmpValueReader2
         If tempval1 Is Nothing Then
           tempval1 = String.Empty
         End If
-        Dim tempspragt1 As String() = tempval1.Split(New String() {"|"}, StringSplitOptions.RemoveEmptyEntries)
+        Dim valueParts As String() = tempval1.Split(New String() {"|"}, StringSplitOptions.RemoveEmptyEntries)
 
         ' A value with no usable "|" separator, such as "|x", discards every row already
         ' collected.
-        If tempspragt1.Length > 1 Then
-          Dim desc1 As String = tempspragt1(0)
-          Dim oid1 As String = tempspragt1(1)
+        If valueParts.Length > 1 Then
+          Dim desc1 As String = valueParts(0)
+          Dim oid1 As String = valueParts(1)
           If oid1.Trim <> "" Then
             ret = ret & desc1.Replace(",", ";") & "," & oid1 & ","
           End If

@@ -102,8 +102,8 @@ Partial Friend Class SnmpValueReader2
 
             ' This value is read with the final normalised mode. The AL- branch reuses it
             ' untrimmed.
-            Dim tempStringv2_u As String = ReadNumericValue(ipAddress, community, snmpPort, printerMode)
-            result += "<Line>" + tempStringv2_u.Trim() + "</Line>"
+            Dim lineValue As String = ReadNumericValue(ipAddress, community, snmpPort, printerMode)
+            result += "<Line>" + lineValue.Trim() + "</Line>"
 
             result += "<HasBoot>" + Config.HasBoot + "</HasBoot>"
 
@@ -179,7 +179,7 @@ Partial Friend Class SnmpValueReader2
                     result += BuildThresholdReport(ipAddress, community, snmpPort, model, isFullScan)
 
                 Case "AL-"
-                    result += CollectSnmpReport(ipAddress, community, snmpPort, model, isFullScan, tempStringv2_u)
+                    result += CollectSnmpReport(ipAddress, community, snmpPort, model, isFullScan, lineValue)
 
                 Case "NO_LANBOOT"
                     result += BuildSnmpSummary(ipAddress, community, snmpPort, model, isFullScan)
@@ -247,10 +247,10 @@ Partial Friend Class SnmpValueReader2
 
             ' This overload takes the mode instead of the model and is separate from the COLOR
             ' CAPABLE report call above.
-            Dim tempStringv2_aa As String = BuildReport(ipAddress, printerMode, community, snmpPort, isFullScan)
-            If tempStringv2_aa IsNot Nothing Then
-                If tempStringv2_aa.Trim() <> "" Then
-                    result += tempStringv2_aa
+            Dim modeReport As String = BuildReport(ipAddress, printerMode, community, snmpPort, isFullScan)
+            If modeReport IsNot Nothing Then
+                If modeReport.Trim() <> "" Then
+                    result += modeReport
                 End If
             End If
 
