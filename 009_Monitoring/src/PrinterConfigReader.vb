@@ -76,57 +76,57 @@ Friend Class PrinterConfigReader
     ''' </summary>
     Private Sub ReadCounters(ByVal extendedCounters As Boolean)
 
-        Dim _check_all_A = AddCounter("PageCount", "hp5_laserjet")
-        Dim _check_all_B = AddCounter("Pages_8_1_2x11", "8MP")
-        Dim _check_all_C = AddCounter("Pages_Grand_Format", "5MP")
-        Dim _check_all_D = AddCounter("GrandFormat_Simplex", "hp4_scanjet")
+        AddCounter("PageCount", "hp5_laserjet")
+        AddCounter("Pages_8_1_2x11", "8MP")
+        AddCounter("Pages_Grand_Format", "5MP")
+        AddCounter("GrandFormat_Simplex", "hp4_scanjet")
 
         ' Read only when extendedCounters is True.
         If extendedCounters = True Then
-            Dim _check_formats_OkLastAll As Boolean = AddCounter("Annuler_Simplex", "hp1_over_MFP")
-            Dim _check_formats_OkLastPrev As Boolean = AddCounter("Annuler_Simplex", "hp1 PageCount x")
-            Dim _check_formatsUnol_AndEu As Boolean = AddCounter("Annuler_Simplex", "hp1_Jobs")
-            Dim _tbd_1 = AddCounter("Copies_N_Et_B", "hp3_laserjet")
-            Dim _tbd_2 = AddCounter("Pages_Noir_Blanc", "hp4_over_MFP")
+            AddCounter("Annuler_Simplex", "hp1_over_MFP")
+            AddCounter("Annuler_Simplex", "hp1 PageCount x")
+            AddCounter("Annuler_Simplex", "hp1_Jobs")
+            AddCounter("Copies_N_Et_B", "hp3_laserjet")
+            AddCounter("Pages_Noir_Blanc", "hp4_over_MFP")
         End If
 
-        Dim _tbd_3 = AddCounter("Noir_Blanc", "hp4")
-        Dim _tbd_4 = AddCounter("Annuler_Simplex", "hp5")
-        Dim _tbd_5 = AddCounter("CopyColorTotal", "hp2_laserjet_700_and_4730 (here goes the new norm)")
-        Dim _tbd_6 = AddCounter("CopyBlackWhiteTotal", "hp1_38-44_expired")
+        AddCounter("Noir_Blanc", "hp4")
+        AddCounter("Annuler_Simplex", "hp5")
+        AddCounter("CopyColorTotal", "hp2_laserjet_700_and_4730 (here goes the new norm)")
+        AddCounter("CopyBlackWhiteTotal", "hp1_38-44_expired")
 
         If extendedCounters = True Then
-            Dim _check_formats_InProgress As Boolean = AddCounter("Noir_Allongee_Parallelo", "hp4_scanjet")
-            Dim _check_formats__f = AddCounter("Neutre_Black", "hp2_RIP_1300")
-            Dim _check_formats__g = AddCounter("Another_counter_Color", "hp3_RIP_1700")
-            Dim _check_formats__k = AddCounter("ScanToEmail", "hp2_RIP_2000")
-            Dim _chk_09__1 = AddCounter("Sent_Color", "2500cm_Color_LJ")
+            AddCounter("Noir_Allongee_Parallelo", "hp4_scanjet")
+            AddCounter("Neutre_Black", "hp2_RIP_1300")
+            AddCounter("Another_counter_Color", "hp3_RIP_1700")
+            AddCounter("ScanToEmail", "hp2_RIP_2000")
+            AddCounter("Sent_Color", "2500cm_Color_LJ")
         End If
 
-        Dim _chk_09__2 = AddCounter("Sent_Black_White", "2500cm_BlackW_LJ")
-        Dim _chk_09__3 = AddCounter("Audit_Color", "2600n_Color_LJ")
-        Dim _chk_09__4 = AddCounter("Audit_Black_White", "2600n_BlackW_LJ")
-        Dim _chk_09__5 = AddCounter("CopyColorTotal", "3000cm_Color_LJ")
+        AddCounter("Sent_Black_White", "2500cm_BlackW_LJ")
+        AddCounter("Audit_Color", "2600n_Color_LJ")
+        AddCounter("Audit_Black_White", "2600n_BlackW_LJ")
+        AddCounter("CopyColorTotal", "3000cm_Color_LJ")
 
         If extendedCounters = True Then
-            Dim _chk_09__6 = AddCounter("CopyBlackWhiteTotal", "3000cm_2Colors_LJ")
-            Dim _chk_09__7 = AddCounter("PageCount", "5550_Color_LJ")
-            Dim _chk_09__8 = AddCounter("Impression_Couleur_Total", "5500d_DuplexLJ")
-            Dim _chk_11__1 = AddCounter("CopyColorTotal", "9085 - hp8MP_Mopier")
-            Dim _chk_11__2 = AddCounter("Counter_27", "counter_27")
+            AddCounter("CopyBlackWhiteTotal", "3000cm_2Colors_LJ")
+            AddCounter("PageCount", "5550_Color_LJ")
+            AddCounter("Impression_Couleur_Total", "5500d_DuplexLJ")
+            AddCounter("CopyColorTotal", "9085 - hp8MP_Mopier")
+            AddCounter("Counter_27", "counter_27")
         End If
 
-        Dim _chk_11__3 = AddCounter("Counter_28", "counter_28")
-        Dim _chk_11__4 = AddCounter("Counter_29", "counter_29")
-        Dim _chk_11__5 = AddCounter("Counter_30", "counter_30")
-        Dim _chk_11__6 = AddCounter("Counter_31", "counter_31")
+        AddCounter("Counter_28", "counter_28")
+        AddCounter("Counter_29", "counter_29")
+        AddCounter("Counter_30", "counter_30")
+        AddCounter("Counter_31", "counter_31")
 
         If extendedCounters = True Then
-            Dim _chk_11__7 = AddCounter("Counter_32", "counter_32")
-            Dim _chk_11__8 = AddCounter("Counter_33", "counter_33")
-            Dim _chk_11__9 = AddCounter("Counter_34", "counter_34")
-            Dim _chk_11__10 = AddCounter("Counter_35", "counter_35")
-            Dim _chk_11__11 = AddCounter("Counter_36", "counter_36")
+            AddCounter("Counter_32", "counter_32")
+            AddCounter("Counter_33", "counter_33")
+            AddCounter("Counter_34", "counter_34")
+            AddCounter("Counter_35", "counter_35")
+            AddCounter("Counter_36", "counter_36")
         End If
 
     End Sub
