@@ -27,7 +27,6 @@ Partial Friend Class SnmpValueReader2
 
         Try
             Dim intTotalTraffic As Integer
-            Dim intCounterValue As Integer
 
             ' Only this branch adds the counter and MIB keys that the later steps read by index.
             ' The later blocks repeat this test for that reason, because the Dictionary indexer
@@ -148,7 +147,6 @@ Partial Friend Class SnmpValueReader2
                 ' reply leaves this entry for the later steps to fill.
                 Dim strCounterValue As String = SnmpClient.GetMIBValue(pastrDeviceIPAddress, StringTable.ReadString(10598), pastrCommunityString, pintSNMPRetries, _
                     EmbeddedResource.ReadInt32(13432) <> 0, EmbeddedResource.ReadInt32(13436) <> 0, EmbeddedResource.ReadInt32(13440) <> 0, EmbeddedResource.ReadInt32(13444) <> 0)
-                intCounterValue = TextHelper.StringToInteger(strCounterValue)
                 dicVPNParameterDetail.Add(StringTable.ReadString(5696), strCounterValue)
 
                 dicVPNParameterDetail.Add(StringTable.ReadString(5727), SnmpClient.GetMIBValue(pastrDeviceIPAddress, StringTable.ReadString(42417), pastrCommunityString, pintSNMPRetries, _
