@@ -112,6 +112,7 @@ namespace IXMEBEX.WebCrawler
             {
                 var crawlStartTime = System.DateTimeOffset.UtcNow;
                 var result = await Task.Run(() => Crawler.Crawl(BeginUri, cancellationTokenSource));
+                lock (zipLock)
                 using (var sw = new StreamWriter(ZipArchive.CreateEntry(BeginUri.Host + "-Readme.md").Open()))
                 {
                     //header line for imports
@@ -317,7 +318,8 @@ namespace IXMEBEX.WebCrawler
             foreach (var tagHref in hrefLocations)
             {
                 string tagHrefValue = tagHref.GetAttribute(attribute);
-                if (string.IsNullOrWhiteSpace(tagHrefValue))
+                // absolute, protocol-relative and same-page links stay as they are
+                if (string.IsNullOrWhiteSpace(tagHrefValue) || tagHrefValue.StartsWith("#") || tagHrefValue.StartsWith("//") || Uri.IsWellFormedUriString(tagHrefValue, UriKind.Absolute))
                     continue;
                 if (removeQueryString)
                 {
@@ -326,8 +328,8 @@ namespace IXMEBEX.WebCrawler
 
                 string localizedUrl = SanitizeUri(tagHrefValue);
                 int dirtyRefPos = localizedUrl.IndexOf("../");
-                // Rewrite absolute root path links to accepte a subfolder
-                if (dirtyRefPos > -1)
+                // Rewrite absolute root path links, and relative ones that climb to the site's root, to accepte a subfolder
+                if (dirtyRefPos > -1 && localizedUrl.StartsWith(GetRelativeRoot(htmlPage.Uri)))
                 {
                     string patchedUrl = localizedUrl.Insert(dirtyRefPos + 3, htmlPage.Uri.Host.SanitizeFilename() + "/");
                     tagHref.SetAttribute(attribute, patchedUrl);

@@ -72,7 +72,11 @@ namespace IXMEBEX.Edge.Engine.Tests
             Assert.Contains("href=\"../127.0.0.1/style.css\"", index);
             Assert.Contains("src=\"../127.0.0.1/logo.png\"", index);
             Assert.Contains("href=\"http://127.0.0.2/elsewhere.html\"", index);
+            Assert.Contains("href=\"http://127.0.0.2/help\"", index);
+            Assert.Contains("href=\"//127.0.0.2/help\"", index);
+            Assert.Contains("href=\"#top\"", index);
             Assert.Contains("href=\"../../127.0.0.1/status.html\"", files["127.0.0.1/info/supplies.html"]);
+            Assert.Contains("href=\"../style.css\"", files["127.0.0.1/info/supplies.html"]);
         }
 
         [Fact]
