@@ -35,8 +35,10 @@ namespace IXMEBEX.Edge.Engine.Tests
                     Assert.Equal("NPI0EDGE01", (string)WaitFor(hub, "DataValueScanned")["args"][0]["DataValues"][0]["Values"][0]["Data"]);
                     Assert.Equal("d1", (string)WaitFor(hub, "DataValueScanned")["args"][0]["ServerDeviceId"]);
 
-                    hub.Send("DiscoverSingle [\"127.0.0.1\",[{\"Id\":\"snmp;1.3.6.1.2.1.43.5.1.1.17.1\"}]]");
-                    Assert.Equal("CNBCB12345", (string)WaitFor(hub, "MdsRequestedScanDeviceResult")["args"][0]["Snmp"]["AdditionalData"]["snmp;1.3.6.1.2.1.43.5.1.1.17.1"]);
+                    hub.Send("DiscoverSingle [\"127.0.0.1\",[{\"Id\":\"snmp;1.3.6.1.2.1.43.5.1.1.17.1\"},{\"Id\":\"snmpindex;1.3.6.1.4.1.9999\"}]]");
+                    var additional = WaitFor(hub, "MdsRequestedScanDeviceResult")["args"][0]["Snmp"]["AdditionalData"];
+                    Assert.Equal("CNBCB12345", (string)additional["snmp;1.3.6.1.2.1.43.5.1.1.17.1"]);
+                    Assert.Equal(JTokenType.Null, additional["snmpindex;1.3.6.1.4.1.9999"].Type);
 
                     SnmpStandIn.Run("stop");
                     var disconnected = WaitFor(hub, "DeviceConnectionUpdated");

@@ -148,6 +148,7 @@ namespace IXMEBEX.Edge.Engine.Communication
                     if (scanResult == null || scanResult.Count == 0)
                     {
                         results.AddOrUpdate(scanInstruction.Id.StartsWith("snmptree;") ? scanInstruction.Id + ".0" : scanInstruction.Id, default(string), (identifier, value) => null);
+                        continue;
                     }
 
                     if (scanInstruction.Id.StartsWith("snmpindex;"))
