@@ -28,7 +28,7 @@ namespace IXMEBEX.Edge.TrayIcon.Remote
             try {
                 return unicastIpAddressInformation.SuffixOrigin == SuffixOrigin.LinkLayerAddress;
             }
-            catch (NotImplementedException) {
+            catch (Exception ex) when (ex is NotImplementedException || ex is PlatformNotSupportedException) {
                 return false;
             }
         }
