@@ -15,7 +15,7 @@ namespace PrinterAudit
             {
                 List<PrinterAuditData> devices = new List<PrinterAuditData>();
 
-                ScanValue cloudVarbind = snmpTarget.GetEx(oid + "." + "9.1.");
+                ScanValue cloudVarbind = snmpTarget.GetEx(oid + "9.1");
 
                 PrinterAuditData networkGroupdata = new PrinterAuditData(deviceDataSample[(int)AuditGroup.Network].Keys);
                 networkGroupdata[AuditField.Key] = "Hp1.NetworkICenter.External." + "Status";
@@ -75,7 +75,7 @@ namespace PrinterAudit
 
                 PrinterAuditData networkGroupdata = new PrinterAuditData(deviceDataSample[(int)AuditGroup.Network].Keys);
 
-                ScanValue speedDuplexOID = snmpTarget.GetEx(oid + "3.1.2," + "hpSndsLinkConfigLinkMode");
+                ScanValue speedDuplexOID = snmpTarget.GetEx(oid + "3.1.2"); // hpSndsLinkConfigLinkMode
                 if (speedDuplexOID != null && speedDuplexOID.Value != null)
                 {
                     if (!string.IsNullOrEmpty(speedDuplexOID.Value.ToString()))
@@ -84,7 +84,7 @@ namespace PrinterAudit
                     }
                 }
 
-                speedDuplexOID = snmpTarget.GetEx(oid + "3.1.3," + "hpSndsLinkConfigConfigurationMode");
+                speedDuplexOID = snmpTarget.GetEx(oid + "3.1.3"); // hpSndsLinkConfigConfigurationMode
                 if (speedDuplexOID != null && speedDuplexOID.Value != null)
                 {
                     if (!string.IsNullOrEmpty(speedDuplexOID.Value.ToString()))
