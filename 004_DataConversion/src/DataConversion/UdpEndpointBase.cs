@@ -44,7 +44,7 @@ namespace DataConversion
         {
             private Thread udpListenerThread;
             private Thread tcpListenerThread;
-            private Socket tcpClientSocket;
+            private readonly Dictionary<string, Socket> tcpClientSockets = new Dictionary<string, Socket>();
             private Socket tcpListenSocket;
             private delegate void DatagramCallback(Datagram details);
             private readonly DatagramCallback datagramCallback;
@@ -105,7 +105,7 @@ namespace DataConversion
                 {
                     IsListening = false;
 
-                    tcpClientSocket?.Close();
+                    lock (tcpClientSockets) foreach (Socket clientSocket in tcpClientSockets.Values) clientSocket.Close();
                     tcpListenSocket?.Close();
                     udpClient?.Close();
                 }
@@ -257,7 +257,7 @@ namespace DataConversion
                     {
                         IPEndPoint tcpExternalAddress = (IPEndPoint)handler.RemoteEndPoint;
                         Datagram details = new Datagram(new List<byte>(receiveBuffer), tcpExternalAddress.Address.ToString(), ProtocolType.Tcp);
-                        tcpClientSocket = new Socket(handler.DuplicateAndClose(Process.GetCurrentProcess().Id));
+                        lock (tcpClientSockets) tcpClientSockets[details.Address + ":" + tcpExternalAddress.Port] = new Socket(handler.DuplicateAndClose(Process.GetCurrentProcess().Id));
                         details.Port = tcpExternalAddress.Port;
 
                         _ = datagramCallback.BeginInvoke(details, null, null);
@@ -301,6 +301,8 @@ namespace DataConversion
                 try
                 {
                     Log.Debug(() => "Sending data over TCP.");
+                    Socket tcpClientSocket;
+                    lock (tcpClientSockets) if (tcpClientSockets.TryGetValue(datagram.Address + ":" + datagram.Port, out tcpClientSocket)) tcpClientSockets.Remove(datagram.Address + ":" + datagram.Port);
                     Log.Trace(() => string.Format("Sending to {0}: {1} bytes on port {2}.", datagram.Address, datagram.Payload.Count, datagram.Port));
                     int sentBytes = tcpClientSocket.SendTo(datagram.Payload.ToArray(), 0, datagram.Payload.Count, SocketFlags.None, new IPEndPoint(IPAddress.Parse(datagram.Address), datagram.Port));
                     Log.Trace(() => string.Format("{0} bytes sent.", sentBytes));
