@@ -11,8 +11,8 @@ Partial Friend Class FieldParser
   Public Function ExtractTokens(ByVal text As String) As Nullable(Of ParsedRecord)
     Dim record As New ParsedRecord
 
-    Dim firstKeyRegex As New Regex("^Encryption\s+Key\s+#(\d):\s+" + ChrW(12304).ToString() + "\d+" + ChrW(12305).ToString(), RegexOptions.IgnoreCase)
-    Dim secondKeyRegex As New Regex("^Encryption\s+Key\s+#(\d):\s+" + ChrW(12304).ToString() + "\d+" + ChrW(12305).ToString(), RegexOptions.IgnoreCase)
+    Dim firstKeyRegex As New Regex("^Encryption\s+Key\s+#(1):\s+" + ChrW(12304).ToString() + "\d+" + ChrW(12305).ToString(), RegexOptions.IgnoreCase)
+    Dim secondKeyRegex As New Regex("^Encryption\s+Key\s+#(2):\s+" + ChrW(12304).ToString() + "\d+" + ChrW(12305).ToString(), RegexOptions.IgnoreCase)
     Dim maxDemandRegex As New Regex("^Max\s+Demand:\s+" + ChrW(12304).ToString() + "\d+" + ChrW(12305).ToString(), RegexOptions.IgnoreCase)
     Dim powerFactorRegex As New Regex("^Power\s+Factor:\s+" + ChrW(12304).ToString() + "\d+" + ChrW(12305).ToString(), RegexOptions.IgnoreCase)
     Try

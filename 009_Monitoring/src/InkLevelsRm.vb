@@ -112,10 +112,10 @@ Friend Class SnmpIndexedReader
                 Dim consumableDescIndexRead As String = m_ixmebex4snmp.GetMIBValue(primaryAddress, StringTable.ReadString(90166) & idx, communityName, version, EmbeddedResource.ReadInt32(28248) <> 0, EmbeddedResource.ReadInt32(28252) <> 0, EmbeddedResource.ReadInt32(28256) <> 0, EmbeddedResource.ReadInt32(28260) <> 0)
                 Dim consumableDesc As String = m_ixmebex4snmp.GetMIBValue(primaryAddress, StringTable.ReadString(3611) & consumableDescIndexRead, communityName, version, EmbeddedResource.ReadInt32(28264) <> 0, EmbeddedResource.ReadInt32(28268) <> 0, EmbeddedResource.ReadInt32(28272) <> 0, EmbeddedResource.ReadInt32(28276) <> 0)
 
-                ' The raw description is the key, with no vendor lookup. Values.Add throws if
-                ' two markers report the same description.
+                ' The raw description is the key, with no vendor lookup. Of two markers that
+                ' report the same description, the later one's level is kept.
                 If consumableDescIndexRead IsNot Nothing AndAlso consumableDesc IsNot Nothing Then
-                    Me.Values.Add(consumableDesc, PFDataValue.Create(CType(EmbeddedResource.ReadInt32(28280), PFValueState.Enum), marker))
+                    Me.Values(consumableDesc) = PFDataValue.Create(CType(EmbeddedResource.ReadInt32(28280), PFValueState.Enum), marker)
                 End If
             End If
         Next markerIndex

@@ -29,10 +29,9 @@ Friend Class CodeExtractor
                     ' The loop counter is Int16, so more than 32768 fields overflow the bound; the
                     ' Catch turns that into an empty result.
                     For i = 0 To strCnts.GetUpperBound(0)
-                        ' A field of another length, or with a non-alphanumeric character, clears
-                        ' any code found so far. A code survives only when the loop exits early,
-                        ' which needs a second two-character alphanumeric field, with OK and NA
-                        ' counted.
+                        ' The first two-character alphanumeric field other than OK and NA ends
+                        ' the loop, so later fields of another length or with a non-alphanumeric
+                        ' character no longer clear it.
                         If strCnts(i).Length = 2 Then
                             If IsCharSuitable(strCnts(i)) Then
                                 IChr = IChr + 1
@@ -40,7 +39,7 @@ Friend Class CodeExtractor
                                 ' removed by the upper-case replacements below.
                                 If Not strCnts(i) = "OK" And Not strCnts(i) = "NA" Then
                                     res1 = strCnts(i)
-                                    If IChr > 1 Then Exit For
+                                    Exit For
                                 End If
                             Else
                                 res1 = ""

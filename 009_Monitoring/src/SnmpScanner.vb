@@ -116,14 +116,14 @@ Friend Class SnmpScanner
             requestedOid = oid
             value = SnmpClient.GetMIBValue(ipAddress, requestedOid, community, port, True, True, True, True)
             If value Is Nothing Then
-                Return ValueCheckResult.Match
+                Return ValueCheckResult.Mismatch
             ElseIf value = "" OrElse (requestedOid = "" OrElse TextHelper.Left(requestedOid, oid.Length) <> oid) Then
                 Return ValueCheckResult.Unknown
             Else
-                Return ValueCheckResult.Mismatch
+                Return ValueCheckResult.Match
             End If
         Catch
-            ' Any client exception maps to Mismatch, the same as a non-empty value.
+            ' Any client exception maps to Mismatch, the same as a failed read.
             Return ValueCheckResult.Mismatch
         End Try
     End Function

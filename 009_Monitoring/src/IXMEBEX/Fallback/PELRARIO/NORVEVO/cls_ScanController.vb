@@ -391,10 +391,11 @@ Public Class cls_ScanController
         Catch excError As Exception
             If _log.IsTraceEnabled Then _log.Trace("SCAN ERROR", excError)
 
-            ' Any failure discards every value read so far. The struct is rebuilt empty, apart
-            ' from Const_IPAddress.
+            ' Any failure discards every value read so far and reaches the caller as the
+            ' exception, after the Finally below.
             myScanStruc = New SCAN_STRUC
             myScanStruc.Const_IPAddress = IPAddress.ToString()
+            Throw
 
         Finally
 
@@ -409,8 +410,7 @@ Public Class cls_ScanController
         End Try
 
         If _log.IsTraceEnabled Then _log.Trace($"[ScanController.Scan_IP] Scanned IP - Complete => {IPAddress}")
-        ' The dictionary is built after the Try, so a failed scan still returns a dictionary
-        ' rather than Nothing.
+        ' The dictionary is built after the Try, which only a scan without failure reaches.
         Dim scanDict As Dictionary(Of String, PFDataValue) = CreateScanDict(myScanStruc)
         _log.Cleanup()
         Return scanDict
